@@ -22,10 +22,10 @@ Public Class ActivitiesListView
         Dim _lstCols As New Generic.List(Of Wasp.DataStoreColumn)
         ' BuildRow writes this column as "yyyy-MM-dd HH:mm:ss" in the user's time zone. That
         ' fixed-width text is what the descending sort in LoadList orders on.
-        _lstCols.Add(New Wasp.DataStoreColumn("Timestamp", Wasp.DataStoreColumnType.DateAndTime, "Date & Time", 0, True, True, True, False, False, 0))
-        _lstCols.Add(New Wasp.DataStoreColumn("User", Wasp.DataStoreColumnType.Text))
-        _lstCols.Add(New Wasp.DataStoreColumn("Description", Wasp.DataStoreColumnType.Text))
-        _lstCols.Add(New Wasp.DataStoreColumn("Id", Wasp.DataStoreColumnType.Text, "", 0, True, True, True, True, False))
+        _lstCols.Add(New Wasp.DataStoreColumn("Timestamp", Wasp.DataStoreColumnType.DateTime, "Date & Time", 0, True, True, True, False, False, 0))
+        _lstCols.Add(New Wasp.DataStoreColumn("User", Wasp.DataStoreColumnType.String))
+        _lstCols.Add(New Wasp.DataStoreColumn("Description", Wasp.DataStoreColumnType.String))
+        _lstCols.Add(New Wasp.DataStoreColumn("Id", Wasp.DataStoreColumnType.String, "", 0, True, True, True, True, False))
         Call SetFilterColumn("Description")
 
         ' "Id" is the store's key column, so activity IDs are expected to be unique within one
@@ -49,7 +49,7 @@ Public Class ActivitiesListView
         Grid.SetStore(rStore)
 
         ' The sort runs after the store is attached, so the grid shows the newest activity first.
-        rStore.Sort("Timestamp", Wasp.SortOrder.Descending)
+        rStore.Sort("Timestamp", Wasp.SortOrder.DESC)
 
     End Sub
 

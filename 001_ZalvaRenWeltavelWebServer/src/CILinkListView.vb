@@ -39,10 +39,10 @@ Public Class CILinkListView
 
 		' --- Create Columns -----------------------------------------------------
 
-		zCols.Add(New DataStoreColumn("ObjectSpec", DataStoreColumnType.DSCT_String, "Related Item", 0, True, True, True, False, False, 0))
+		zCols.Add(New DataStoreColumn("ObjectSpec", DataStoreColumnType.String, "Related Item", 0, True, True, True, False, False, 0))
 		' "FLD:A$OLKID" is the DataStore key column. BuildRow fills columns 0 and 1 itself and
 		' loops from index 2, so these two must stay first and in this order.
-		zCols.Add(New DataStoreColumn("FLD:A$OLKID", DataStoreColumnType.DSCT_String, "Id", 0, True, True, True, True, False, 0))
+		zCols.Add(New DataStoreColumn("FLD:A$OLKID", DataStoreColumnType.String, "Id", 0, True, True, True, True, False, 0))
 
 		' --- Add columns for each field marked to display in the link -----------
 

@@ -60,10 +60,10 @@ Public Sub LoadCIsAndVersions(
 
         Dim lzCols As New List(Of DataStoreColumn)
         lzCols.Add(New DataStoreColumn( _
-                        "ObjectSpec", Wasp.DataStoreColumnType.Text, "Item"))
+                        "ObjectSpec", Wasp.DataStoreColumnType.String, "Item"))
         ' This list has fixed columns and an unsaved columns config, so reordering is turned off
         ' below.
-        mzSortSettings = New SortSettings("ObjectSpec", SortOrder.Ascending)
+        mzSortSettings = New SortSettings("ObjectSpec", SortOrder.ASC)
         ColsConfig = New Wasp.ColumnsConfig
         mzFieldDefs = New FieldDefCollection
         If rstrItemTypeID = "TYP:$ROOT" Then
@@ -167,7 +167,7 @@ Private Sub LoadList(
     ' Focus moves to the filter only on a standard desktop and only when there are rows.
     If rzCIs IsNot Nothing AndAlso
             rzCIs.Count > 0 AndAlso
-            BrowserWindow.WindowInfo.Type = Wasp.DeviceType.DesktopStandard Then
+            BrowserWindow.WindowInfo.Type = Wasp.DeviceType.Desktop Then
         Filter.Focus()
     End If
 
@@ -204,7 +204,7 @@ Private Function BuildRow(
         Dim lstrColumnValue As String = ""
 
         Select Case lzColumn.Type
-            Case DataStoreColumnType.Numeric
+            Case DataStoreColumnType.Float
                 If rzCI.Fields.Exists(lstrColumnId) Then
                     lstrColumnValue = rzCI.Fields(lstrColumnId).Value
                 Else
@@ -269,7 +269,7 @@ Private Class SortSettings
     End Sub
 
     Public FieldId As String = ""
-    Public SortOrder As Wasp.SortOrder = Wasp.SortOrder.Ascending
+    Public SortOrder As Wasp.SortOrder = Wasp.SortOrder.ASC
 
 End Class
 
@@ -457,7 +457,7 @@ Private Function GetSortSettings(
     If lastrSortFields.Length > 1 AndAlso
             lastrSortFields(1) = "D" _
             Then
-        rSortSetting.SortOrder = Wasp.SortOrder.Descending
+        rSortSetting.SortOrder = Wasp.SortOrder.DESC
     End If
 
     Return rSortSetting

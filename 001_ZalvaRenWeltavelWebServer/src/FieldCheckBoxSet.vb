@@ -26,7 +26,7 @@ Public Class FieldCheckBoxSet
   Public ReadOnly Property SelectedFieldList As String = ""
 
   Public Sub New(rBrowserWindow As WebBrowserWindow)
-    MyBase.New(rBrowserWindow, LayoutType.Flow)
+    MyBase.New(rBrowserWindow, LayoutType.float)
     InitializeComponent()
   End Sub
 

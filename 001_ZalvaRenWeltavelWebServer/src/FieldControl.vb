@@ -29,7 +29,7 @@ Public Class FieldControl
     Private mValidationMsg As String
 
     Public Sub New(ByVal rBrowserWindow As Wasp.WebBrowserWindow)
-        MyBase.New(rBrowserWindow, Wasp.LayoutType.table)
+        MyBase.New(rBrowserWindow, Wasp.LayoutType.hbox)
 
         InitializeComponent()
     End Sub

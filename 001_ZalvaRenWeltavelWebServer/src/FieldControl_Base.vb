@@ -83,7 +83,7 @@ Public Class FieldControl_Base
 
 
     Public Sub New(ByVal rBrowserWindow As Wasp.WebBrowserWindow)
-        MyBase.New(rBrowserWindow, Wasp.LayoutType.layoutSingle)
+        MyBase.New(rBrowserWindow, Wasp.LayoutType.hbox)
         Me.InitializeComponent()
     End Sub
 

@@ -44,7 +44,7 @@ Public Class FieldControl_FileAttachments
     Friend WithEvents mnuAttachment As FileAttachmentContextMenu
     Private Sub InitializeComponent()
 
-        pnlAttachments = New WebContainer(MyBase.BrowserWindow, LayoutType.Vertical)
+        pnlAttachments = New WebContainer(MyBase.BrowserWindow, LayoutType.vbox)
         pnlAttachments.AddClass("weltavel-valid-panel")
         pnlAttachments.BackColour = Color.White
         pnlAttachments.FocusEventsEnabled = True
@@ -154,7 +154,7 @@ Public Class FieldControl_FileAttachments
         Next
 
         AttachmentsGrid.Grid.SetStore(ods)
-        ods.Sort("Filename", SortOrder.Ascending)
+        ods.Sort("Filename", SortOrder.ASC)
 
         ' Encoding happens before the line breaks become <BR>, so only those tags survive as
         ' markup.

@@ -36,7 +36,7 @@ Public Class FieldControl_GroupUser
 
         cboGroupUserList = New WebComboBox(BrowserWindow, True)
         cboGroupUserList.Editable = True
-        cboGroupUserList.Sort(SortOrder.AlphabeticalAsc)
+        cboGroupUserList.Sort(SortOrder.ASC)
 
         cmdDisplayUser = New WebButton(Me.BrowserWindow, Nothing)
         cmdDisplayUser.UI = "toolbar-grey-button"

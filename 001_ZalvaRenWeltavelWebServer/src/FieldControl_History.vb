@@ -23,14 +23,14 @@ Public Class FieldControl_History
     End Sub
 
     Public Sub InitializeComponent()
-        pnlHistory = New WebContainer(Me.BrowserWindow, LayoutType.BorderLayout)
+        pnlHistory = New WebContainer(Me.BrowserWindow, LayoutType.vbox)
         Me.Controls.Add(pnlHistory)
 
         NewEntry = New HistoryControl_EditableEntry(Me.BrowserWindow)
         NewEntry.Padding = New Padding(0, 5, 0, 0)
         pnlHistory.Controls.Add(NewEntry)
 
-        pnlHistoryEntries = New WebContainer(Me.BrowserWindow, LayoutType.BorderLayout)
+        pnlHistoryEntries = New WebContainer(Me.BrowserWindow, LayoutType.vbox)
         pnlHistoryEntries.Scrollable = True
         pnlHistory.Controls.Add(pnlHistoryEntries)
         Me.Controls.Add(ErrorIndicator)
@@ -76,7 +76,7 @@ Public Class FieldControl_History
             ' The editor is bound to the same entry held in mHistoryChanges, so typing updates the
             ' serialized changes.
             mHistoryChanges = New HistoryEntryListChanges()
-            mNewEntry = New HistoryEntry(Globals.GetUsersTimeZone.StandardName)
+            mNewEntry = New HistoryEntry(ZalvaRen.Utilities.Globals.GetUsersTimeZone.StandardName)
             mHistoryChanges.Add(mNewEntry)
             NewEntry.Initialize(mNewEntry)
 

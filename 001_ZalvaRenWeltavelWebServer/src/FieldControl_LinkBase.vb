@@ -110,12 +110,12 @@ Public Class FieldControl_LinkBase
    Friend WithEvents ErrorIndicator As WebErrorIndicator
 
    Protected Sub New(ByVal rBrowserWindow As WebBrowserWindow)
-      MyBase.New(rBrowserWindow, LayoutType.Horizontal)
+      MyBase.New(rBrowserWindow, LayoutType.hbox)
       InitializeComponent()
    End Sub
 
    Private Sub InitializeComponent()
-      Me.pnlLinks = New WebContainer(MyBase.BrowserWindow, LayoutType.Anchor)
+      Me.pnlLinks = New WebContainer(MyBase.BrowserWindow, LayoutType.vbox)
       Me.pnlLinks.Flex = 1
       Me.pnlLinks.FocusEventsEnabled = True
       Me.pnlLinks.Padding = New Padding(5)
@@ -124,7 +124,7 @@ Public Class FieldControl_LinkBase
       MyBase.Controls.Add(Me.pnlLinks)
 
       'ButtonStrip
-      Me.ButtonStrip = New WebToolbar(MyBase.BrowserWindow, LayoutType.Horizontal)
+      Me.ButtonStrip = New WebToolbar(MyBase.BrowserWindow, LayoutType.hbox)
       Me.ButtonStrip.Scrollable = True
       'DisplayLinkButton
       Me.DisplayLinkButton = New WebButton(MyBase.BrowserWindow)
@@ -191,7 +191,7 @@ Public Class FieldControl_LinkBase
       'ShowFinalItems
       Me.CheckboxShowFinalItems = New WebCheckBox(MyBase.BrowserWindow)
       Me.CheckboxShowFinalItems.Text = "Show items in final state"
-      Me.CheckboxShowFinalItems.Dock = DockArea.East
+      Me.CheckboxShowFinalItems.Dock = DockArea.right
       Me.ButtonStrip.Controls.Add(Me.CheckboxShowFinalItems)
       Me.pnlLinks.Controls.Add(Me.ButtonStrip)
       Me.ErrorIndicator = New WebErrorIndicator(MyBase.BrowserWindow)

@@ -86,9 +86,9 @@ Public Class FieldControl_Links
 		' Lists flagged IsYYYYMMDDItemList sort by ObjectSpec descending. All other lists sort
 		' ascending.
 		If mzDisplayItem.ControlFormatSettings_IsOptionSet(FormDisplayItem.ControlFormatSettings_ValidLink.IsYYYYMMDDItemList) Then
-			LinksGrid.Grid.Sort("ObjectSpec", SortOrder.Descending)
+			LinksGrid.Grid.Sort("ObjectSpec", SortOrder.DESC)
 		Else
-			LinksGrid.Grid.Sort("ObjectSpec", SortOrder.Ascending)
+			LinksGrid.Grid.Sort("ObjectSpec", SortOrder.ASC)
 		End If
 	End Sub
 

@@ -15,7 +15,7 @@ Partial Class Form_AttachmentProperties
 
         IconCls = "weltavel-icon-properties"
 
-        FileTitle = New Wasp.WebContainer(BrowserWindow, Wasp.LayoutType.Horizontal)
+        FileTitle = New Wasp.WebContainer(BrowserWindow, Wasp.LayoutType.hbox)
         FileTitle.Width = Wasp.Width.Absolute(500)
         FileTitle.Height = Wasp.Height.Absolute(32)
         FileTitle.Margins = New Wasp.Margin(5)

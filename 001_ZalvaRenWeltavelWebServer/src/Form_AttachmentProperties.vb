@@ -10,7 +10,7 @@ Public Class Form_AttachmentProperties
     Private Const mclngKB As Long = 1024
 
     Public Sub New(ByVal rBrowserWindow As Wasp.WebBrowserWindow)
-        MyBase.New(rBrowserWindow, LayoutType.Vertical)
+        MyBase.New(rBrowserWindow, LayoutType.vbox)
 
         InitializeComponent()
     End Sub

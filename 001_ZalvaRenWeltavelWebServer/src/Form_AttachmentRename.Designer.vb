@@ -18,7 +18,7 @@ Partial Class Form_AttachmentRename
         txtFileName.Margins = New Wasp.Margin(5)
         Me.Controls.Add(txtFileName)
 
-        pnlButtons = New WebToolbar(Me.BrowserWindow, Wasp.LayoutType.Horizontal)
+        pnlButtons = New WebToolbar(Me.BrowserWindow, Wasp.LayoutType.hbox)
         pnlButtons.Pack = LayoutPack.Center
 
         cmdOk = New Wasp.WebButton(Me.BrowserWindow, Nothing)

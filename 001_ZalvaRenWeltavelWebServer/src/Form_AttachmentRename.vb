@@ -6,7 +6,7 @@ Public Class Form_AttachmentRename
     Inherits WebForm
 
     Public Sub New(ByVal rBrowserWindow As WebBrowserWindow)
-        MyBase.New(rBrowserWindow, LayoutType.Anchor)
+        MyBase.New(rBrowserWindow, LayoutType.vbox)
 
         InitializeComponent()
     End Sub

@@ -22,7 +22,7 @@ Public Class Form_BulkUpdater
   End Enum
 
   Public Sub New(rBrowserWindow As ZalvaRen.Wasp.WebBrowserWindow)
-    MyBase.New(rBrowserWindow, ZalvaRen.Wasp.LayoutType.Grid)
+    MyBase.New(rBrowserWindow, ZalvaRen.Wasp.LayoutType.vbox)
 
     InitializeComponent()
 
@@ -209,11 +209,11 @@ Public Class Form_BulkUpdater
 
     Dim lCols As New List(Of Wasp.DataStoreColumn)
 
-    lCols.Add(New Wasp.DataStoreColumn("Item", Wasp.DataStoreColumnType.vbString))
-    lCols.Add(New Wasp.DataStoreColumn("Result", Wasp.DataStoreColumnType.vbString))
+    lCols.Add(New Wasp.DataStoreColumn("Item", Wasp.DataStoreColumnType.String))
+    lCols.Add(New Wasp.DataStoreColumn("Result", Wasp.DataStoreColumnType.String))
     ' Rows are keyed by this column, which holds the ObjectID, so ProcessNextItem can find each
     ' row with GetRow.
-    lCols.Add(New Wasp.DataStoreColumn("Id", Wasp.DataStoreColumnType.vbString, "", 0, True, True, True, True, False, 0))
+    lCols.Add(New Wasp.DataStoreColumn("Id", Wasp.DataStoreColumnType.String, "", 0, True, True, True, True, False, 0))
 
     Dim lDataStore As New Wasp.DataStore(lCols, "Id")
 
@@ -224,7 +224,7 @@ Public Class Form_BulkUpdater
 
     Me.ItemsList.Grid.SetStore(lDataStore)
 
-    Me.ItemsList.Grid.Sort("Item", Wasp.SortOrder.Ascending)
+    Me.ItemsList.Grid.Sort("Item", Wasp.SortOrder.ASC)
 
   End Sub
 

@@ -7,7 +7,7 @@ Public Class Form_CIList
 
     Friend WithEvents CiList As UserControl_CiList
     Public Sub New(ByVal rBrowserWindow As WebBrowserWindow)
-        MyBase.New(rBrowserWindow, LayoutType.Vertical)
+        MyBase.New(rBrowserWindow, LayoutType.vbox)
 
         InitializeComponent()
 

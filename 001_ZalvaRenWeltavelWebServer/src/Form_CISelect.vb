@@ -50,7 +50,7 @@ Public Class Form_CISelect
 
 
     Public Sub New(ByVal rBrowserWindow As WebBrowserWindow)
-        MyBase.New(rBrowserWindow, LayoutType.Vertical)
+        MyBase.New(rBrowserWindow, LayoutType.vbox)
 
         InitializeComponent()
 
@@ -74,7 +74,7 @@ Public Class Form_CISelect
         Me.Modal = True
         MyBase.IconCls = CStr("weltavel-icon-item")
 
-        pnlHeader = New WebContainer(BrowserWindow, LayoutType.Vertical)
+        pnlHeader = New WebContainer(BrowserWindow, LayoutType.vbox)
         pnlHeader.Height = Height.Absolute(40)
         pnlHeader.Width = Width.Percentage(100)
 
@@ -84,7 +84,7 @@ Public Class Form_CISelect
         Me.Controls.Add(pnlHeader)
 
 
-        pnlCIsAndVersionsList_Or_Search = New WebContainer(BrowserWindow, LayoutType.Vertical)
+        pnlCIsAndVersionsList_Or_Search = New WebContainer(BrowserWindow, LayoutType.vbox)
 
         pnlCIsAndVersionsList_Or_Search.Width = Width.Percentage(100)
         pnlCIsAndVersionsList_Or_Search.Flex = 1
@@ -98,7 +98,7 @@ Public Class Form_CISelect
         CIsAndVersionList.Width = Width.Percentage(100)
         CIsAndVersionList.Flex = 1
 
-        pnlButtons = New WebToolbar(MyBase.BrowserWindow, LayoutType.Horizontal)
+        pnlButtons = New WebToolbar(MyBase.BrowserWindow, LayoutType.hbox)
         pnlButtons.Dock = DockArea.Bottom
         pnlButtons.Pack = LayoutPack.Center
 
@@ -143,7 +143,7 @@ Public Class Form_CISelect
                 If rModalCallback IsNot Nothing Then
                     ' The callback is given the caller's delegate directly, because FormClosed
                     ' never runs for a form that was not shown.
-                    rModalCallback.Invoke(DialogResult.Aborted, Nothing)
+                    rModalCallback.Invoke(DialogResult.Abort, Nothing)
                 End If
                 Return
             End If
@@ -275,7 +275,7 @@ Public Class Form_CISelect
         Try
             ' DialogResult must be set before Close so that FormClosed sees which button ended the
             ' dialog.
-            Me.DialogResult = DialogResult.Canceled
+            Me.DialogResult = DialogResult.Cancel
 
             Me.Close()
             Me.Dispose()

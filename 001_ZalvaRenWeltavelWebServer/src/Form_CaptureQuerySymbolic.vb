@@ -43,7 +43,7 @@ Public Class Form_CaptureQuerySymbolic
     Me.pnlDetails.Controls.Add(Me.pnlQueryControl)
     Me.pnlButtons = New WebToolbar(Me.BrowserWindow, LayoutType.HBox)
     Me.pnlButtons.Width = Width.Percentage(100)
-    Me.pnlButtons.Pack = LayoutPack.RightEnd
+    Me.pnlButtons.Pack = LayoutPack.End
     Me.cmdOK = New WebButton(Me.BrowserWindow, Nothing)
     Me.cmdOK.UI = "button-action"
     Me.cmdOK.Text = "Ok"

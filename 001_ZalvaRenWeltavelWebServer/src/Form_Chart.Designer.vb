@@ -5,7 +5,7 @@ Partial Class Form_Chart
     Friend WithEvents Chart As UserControl_ChartManager
 
     Public Sub New(rBrowserWindow As WebBrowserWindow)
-        MyBase.New(rBrowserWindow, LayoutType.Flexible)
+        MyBase.New(rBrowserWindow, LayoutType.fit)
 
         'This call is required by the Windows Form component.
         InitializeComponent()

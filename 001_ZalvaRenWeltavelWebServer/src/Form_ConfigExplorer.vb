@@ -135,7 +135,7 @@ Public Class ConfigExplorerNode_Item
 
 		Next
 
-		Treeview.Sort(SortOrder.Ascending)
+		Treeview.Sort(SortOrder.ASC)
 
 		Return 0
 	End Function
@@ -222,7 +222,7 @@ Public Class ConfigExplorerNode_Link
 
 		Next
 
-		Treeview.Sort(SortOrder.Ascending)
+		Treeview.Sort(SortOrder.ASC)
 
 		Return 0
 
@@ -287,7 +287,7 @@ Public Class ConfigExplorerNode_Versions
 			MyBase.AddChild(New ConfigExplorerNode_Item(Key, ao_VersionsList.GetObjectSpec(li_Ver), Treeview))
 		Next
 
-		Treeview.Sort(SortOrder.Ascending)
+		Treeview.Sort(SortOrder.ASC)
 
 		Return 0
 	End Function
@@ -435,7 +435,7 @@ Public Class TabPanel_ConfigExplorer
 	Friend WithEvents ShowFinalStateCheckbox As WebCheckBox
 
 	Public Sub New(ByVal rBrowserWindow As WebBrowserWindow)
-		MyBase.New(rBrowserWindow, LayoutType.Dock, "/")
+		MyBase.New(rBrowserWindow, LayoutType.vbox, "/")
 
 		InitializeComponent()
 	End Sub
@@ -444,7 +444,7 @@ Public Class TabPanel_ConfigExplorer
 
 		MyBase.IconCls = "weltavel-icon-exploreLinks"
 
-		Toolbar = New WebToolbar(MyBase.BrowserWindow, LayoutType.FlexHorizontal)
+		Toolbar = New WebToolbar(MyBase.BrowserWindow, LayoutType.hbox)
 		Toolbar.UI = "toolbar-tabpanels"
 
 		HeaderLabel = New WebHtmlArea(MyBase.BrowserWindow, False)
@@ -453,7 +453,7 @@ Public Class TabPanel_ConfigExplorer
 
 		ShowFinalStateCheckbox = New WebCheckBox(MyBase.BrowserWindow)
 		ShowFinalStateCheckbox.Text = "Show items in final state"
-		ShowFinalStateCheckbox.Dock = DockArea.FillAvailableSpaceToTheRight
+		ShowFinalStateCheckbox.Dock = DockArea.right
 		ShowFinalStateCheckbox.Margins = New Margin(5)
 		Toolbar.Controls.Add(ShowFinalStateCheckbox)
 

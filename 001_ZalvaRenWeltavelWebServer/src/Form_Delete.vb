@@ -13,7 +13,7 @@ Public Class Form_Delete
 #Region " Windows Form Designer generated code "
 
   Public Sub New(ByVal rBrowserWindow As WebBrowserWindow)
-    MyBase.New(rBrowserWindow, LayoutType.Absolute)
+    MyBase.New(rBrowserWindow, LayoutType.vbox)
 
     'This call is required by the Windows Form Designer.
     InitializeComponent()
@@ -47,7 +47,7 @@ Public Class Form_Delete
     HeaderLabel = New WebLabel(BrowserWindow, False) With {.Html = $"<img src='{FileManagement.GetIconUrl("alert.png")}'>&nbsp;&nbsp;<font color='{Theme.GetThemeColor(Theme.ThemeElement.Alert).ToHtmlCode}'>Are you sure you want to delete the following item(s)?</font>", .Margins = New Margin(10), .Height = Height.Absolute(30), .Width = Width.Percentage(100)}
 
     'ItemsList
-    ItemsList = New WebContainer(BrowserWindow, LayoutType.Column) With {.Margins = New Margin(20, 5, 20, 5), .Width = Width.Percentage(100), .Height = Height.Absolute(100), .Scrollable = True}
+    ItemsList = New WebContainer(BrowserWindow, LayoutType.vbox) With {.Margins = New Margin(20, 5, 20, 5), .Width = Width.Percentage(100), .Height = Height.Absolute(100), .Scrollable = True}
 
     'FooterLabel
     FooterLabel = New WebLabel(BrowserWindow, False) With {.Html = $"<font color='{Theme.GetThemeColor(Theme.ThemeElement.Alert).ToHtmlCode}'>This will delete the item, any child items, any versions it may have and any links that it may have to other items</font>", .Margins = New Margin(10), .Height = Height.Absolute(40), .Width = Width.Percentage(100)}

@@ -12,7 +12,7 @@ Inherits WebForm
     ''' initialise the panel before showing it.
     ''' </summary>
     Private Sub New(rBrowserWindow As WebBrowserWindow)
-        MyBase.New(rBrowserWindow, LayoutType.Vertical)
+        MyBase.New(rBrowserWindow, LayoutType.vbox)
 
         'Set up the UI
         InitializeComponent()
@@ -22,7 +22,7 @@ Inherits WebForm
 
         'Set some overall form preferences
         MyBase.Maximizable = True
-        MyBase.ResizableEdges = PanelEdge.AllEdges
+        MyBase.ResizableEdges = PanelEdge.All
         MyBase.IconCls = "weltavel-icon-linkEdit"
 
         'Add the panel that displays the link

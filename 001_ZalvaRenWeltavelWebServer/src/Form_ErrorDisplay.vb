@@ -13,7 +13,7 @@ Public Class Form_ErrorDisplay
     Private Const DELIM_HALF = "~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~~" & vbCrLf
 
     Public Sub New(ByVal rBrowserWindow As WebBrowserWindow)
-        MyBase.New(rBrowserWindow, LayoutType.Row)
+        MyBase.New(rBrowserWindow, LayoutType.vbox)
 
         InitializeComponent()
 
@@ -29,7 +29,7 @@ Public Class Form_ErrorDisplay
         IsClosable = True
         Maximizable = True
 
-        ResizableEdges = PanelEdge.Top Or PanelEdge.Left Or PanelEdge.Right Or PanelEdge.Bottom
+        ResizableEdges = PanelEdge.North Or PanelEdge.West Or PanelEdge.East Or PanelEdge.South
         Scrollable = True
         TopMost = True
         IconCls = "weltavel-icon-alert"
@@ -39,7 +39,7 @@ Public Class Form_ErrorDisplay
         Width = Width.Absolute(500)
 
 
-        ButtonsBar = New WebToolbar(BrowserWindow, LayoutType.ColRight)
+        ButtonsBar = New WebToolbar(BrowserWindow, LayoutType.hbox)
         ButtonsBar.Dock = DockArea.Bottom
         Controls.Add(ButtonsBar)
 
@@ -94,7 +94,7 @@ Public Class Form_ErrorDisplay
 
     Private Sub AddError(ByVal rError As WeltavelError)
 
-        Dim lBar As New WebContainer(BrowserWindow, LayoutType.ColRight)
+        Dim lBar As New WebContainer(BrowserWindow, LayoutType.hbox)
         lBar.Margins = New Margin(0, 5, 0, 5)
         lBar.Width = Width.Percentage(100)
 
@@ -109,14 +109,14 @@ Public Class Form_ErrorDisplay
         End Select
 
         'Error level icon, also left side of holder bar.
-        Dim lErrorLevelIcon As New WebContainer(BrowserWindow, LayoutType.None)
+        Dim lErrorLevelIcon As New WebContainer(BrowserWindow, LayoutType.auto)
         lErrorLevelIcon.Width = Width.Absolute(20)
         lErrorLevelIcon.Margins = New Margin(5, 3, 0, 0)
         lErrorLevelIcon.Html = String.Format("<img src='{0}'/>", lErrorLevelIconUrl)
         lBar.Controls.Add(lErrorLevelIcon)
 
         'Text:
-        Dim lErrorText As New WebContainer(BrowserWindow, LayoutType.None)
+        Dim lErrorText As New WebContainer(BrowserWindow, LayoutType.auto)
         lErrorText.Flex = 1
         lErrorText.Html = rError.MessageText
         lErrorText.Margins = New Margin(0, 3, 0, 0)
@@ -134,7 +134,7 @@ Public Class Form_ErrorDisplay
         Controls.Add(lBar)
 
         'Extended error info
-        Dim lErrDetailPane As New WebContainer(BrowserWindow, LayoutType.None)
+        Dim lErrDetailPane As New WebContainer(BrowserWindow, LayoutType.auto)
         lBar.Width = Width.Percentage(100)
         lErrDetailPane.Html = GetErrorInfoHtml(rError)
         lErrDetailPane.Margins = New Margin(5)

@@ -7,7 +7,7 @@ Partial Class Form_Grid
 
     Private Sub InitializeComponent()
         Maximizable = True
-        ResizableEdges = PanelEdge.Default
+        ResizableEdges = PanelEdge.All
         Iconcls = "x-fa fa-th"
 
         Grid = New UserControl_Grid(BrowserWindow)

@@ -6,7 +6,7 @@ Public Class Form_Grid
     Inherits WebForm
 
     Public Sub New(ByVal rBrowserWindow As WebBrowserWindow)
-        MyBase.New(rBrowserWindow, LayoutType.Default)
+        MyBase.New(rBrowserWindow, LayoutType.fit)
         InitializeComponent()
     End Sub
 

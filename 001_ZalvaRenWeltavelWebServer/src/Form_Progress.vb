@@ -11,7 +11,7 @@ Public Class Form_Progress
   Public Sub New(ByVal rBrowserWindow As WebBrowserWindow)
 
     ' This call is required by the Web Form Designer.
-    MyBase.New(rBrowserWindow, LayoutType.Vertical)
+    MyBase.New(rBrowserWindow, LayoutType.vbox)
     InitializeComponent()
 
     ' Add any initialization after the InitializeComponent() call.
@@ -40,7 +40,7 @@ Public Class Form_Progress
         Me.Controls.Add(Me.ProgressBar)
 
         ' Buttons panel
-        Me.ButtonsPanel = New WebToolbar(MyBase.BrowserWindow, LayoutType.Horizontal)
+        Me.ButtonsPanel = New WebToolbar(MyBase.BrowserWindow, LayoutType.hbox)
         Me.Controls.Add(Me.ButtonsPanel)
 
         ' Cancel button

@@ -19,7 +19,7 @@ Public Class Form_Promote
   Public Sub New(ByVal rBrowserWindow As WebBrowserWindow)
 
         ' This call is required by the Web Form Designer.
-        MyBase.New(rBrowserWindow, LayoutType.Vertical)
+        MyBase.New(rBrowserWindow, LayoutType.vbox)
         InitializeComponent()
         ' Add any initialization after the InitializeComponent() call.
     End Sub
@@ -48,7 +48,7 @@ Public Class Form_Promote
     Me.Controls.Add(Me.txtCIObjSpec)
     Me.Controls.Add(Me.cboToStatus)
 
-    Me.pnlButtons = New WebToolbar(Me.BrowserWindow, LayoutType.Horizontal)
+    Me.pnlButtons = New WebToolbar(Me.BrowserWindow, LayoutType.hbox)
     Me.pnlButtons.Dock = DockArea.Bottom
     Me.pnlButtons.Pack = LayoutPack.Center
 

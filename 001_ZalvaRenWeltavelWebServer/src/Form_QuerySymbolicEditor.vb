@@ -30,7 +30,7 @@ Public Class Form_QuerySymbolicEditor
     Me.IconCls = "weltavel-icon-querySymbolic"
     Me.Title = "Edit Symbolic"
 
-    Me.pnlDetails = New WebContainer(Me.BrowserWindow, LayoutType.Vertical)
+    Me.pnlDetails = New WebContainer(Me.BrowserWindow, LayoutType.vbox)
 
     Me.txtName = New WebTextBox(Me.BrowserWindow)
     Me.txtName.Label = "Name"
@@ -69,7 +69,7 @@ Public Class Form_QuerySymbolicEditor
 
     Me.pnlDetails.Controls.Add(Me.txtWhereCriteria)
 
-    Me.pnlButtons = New WebToolbar(Me.BrowserWindow, LayoutType.Horizontal)
+    Me.pnlButtons = New WebToolbar(Me.BrowserWindow, LayoutType.hbox)
     Me.pnlButtons.Width = ZalvaRen.Wasp.Width.Percentage(100)
     Me.pnlButtons.Pack = LayoutPack.End
 

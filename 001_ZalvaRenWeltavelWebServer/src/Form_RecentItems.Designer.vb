@@ -16,7 +16,7 @@ Partial Public Class Form_RecentItems
 		Me.IconCls = "weltavel-icon-recentActions"
 
 
-		Me.TopToolbar = New Wasp.WebToolbar(Me.BrowserWindow, Wasp.LayoutType.Horizontal)
+		Me.TopToolbar = New Wasp.WebToolbar(Me.BrowserWindow, Wasp.LayoutType.hbox)
 		Me.TopToolbar.Dock = Wasp.DockArea.Top
 
 		Me.ListLengthCombo = New Wasp.WebComboBox(Me.BrowserWindow, True)
@@ -36,7 +36,7 @@ Partial Public Class Form_RecentItems
 		Me.TabbedCIDisplay.Flex = 1
 		Me.Controls.Add(Me.TabbedCIDisplay)
 
-		Me.ButtonsToolbar = New Wasp.WebToolbar(Me.BrowserWindow, Wasp.LayoutType.Horizontal)
+		Me.ButtonsToolbar = New Wasp.WebToolbar(Me.BrowserWindow, Wasp.LayoutType.hbox)
 		Me.ButtonsToolbar.Dock = Wasp.DockArea.Bottom
 		Me.ButtonsToolbar.Pack = Wasp.LayoutPack.Center
 		Me.CloseButton = New Wasp.WebButton(Me.BrowserWindow, Nothing)

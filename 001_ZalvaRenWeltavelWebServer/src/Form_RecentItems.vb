@@ -14,7 +14,7 @@ Public Class Form_RecentItems
 
 #Region "Constructors and initialisation"
 	Public Sub New(ByVal rBrowserWindow As Wasp.WebBrowserWindow)
-		MyBase.New(rBrowserWindow, Wasp.LayoutType.Vertical)
+		MyBase.New(rBrowserWindow, Wasp.LayoutType.vbox)
 
 		InitializeComponent()
 

@@ -21,25 +21,25 @@ Partial Public Class Form_SetPassword
 		Me.CurrentPassword = New Wasp.WebTextBox(Me.BrowserWindow, Wasp.WebTextBox.TextboxType.Password)
 		Me.CurrentPassword.Label = "Old password"
 		Me.CurrentPassword.Width = Wasp.Width.Absolute(300)
-		Me.CurrentPassword.InputType = Wasp.InputType.Text
+		Me.CurrentPassword.InputType = Wasp.InputType.password
 		Me.CurrentPassword.ChangeEventEnabled = True
 		Me.Controls.Add(Me.CurrentPassword)
 
 		Me.NewPassword = New Wasp.WebTextBox(Me.BrowserWindow, Wasp.WebTextBox.TextboxType.Password)
 		Me.NewPassword.Label = "New password"
 		Me.NewPassword.Width = Wasp.Width.Absolute(300)
-		Me.NewPassword.InputType = Wasp.InputType.Text
+		Me.NewPassword.InputType = Wasp.InputType.password
 		Me.NewPassword.ChangeEventEnabled = True
 		Me.Controls.Add(Me.NewPassword)
 
 		Me.ConfirmPassword = New Wasp.WebTextBox(Me.BrowserWindow, Wasp.WebTextBox.TextboxType.Password)
 		Me.ConfirmPassword.Label = "Confirm password"
 		Me.ConfirmPassword.Width = Wasp.Width.Absolute(300)
-		Me.ConfirmPassword.InputType = Wasp.InputType.Text
+		Me.ConfirmPassword.InputType = Wasp.InputType.password
 		Me.ConfirmPassword.ChangeEventEnabled = True
 		Me.Controls.Add(Me.ConfirmPassword)
 
-		Me.ButtonsBar = New Wasp.WebToolbar(Me.BrowserWindow, Wasp.LayoutType.Horizontal)
+		Me.ButtonsBar = New Wasp.WebToolbar(Me.BrowserWindow, Wasp.LayoutType.hbox)
 		Me.ButtonsBar.Dock = Wasp.DockArea.Bottom
 		Me.ButtonsBar.Pack = Wasp.LayoutPack.Center
 

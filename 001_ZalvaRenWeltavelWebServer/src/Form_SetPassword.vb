@@ -24,11 +24,11 @@ Public Class Form_SetPassword
 		Dim zForm As Form_SetPassword
 
 		' A non-administrator asking for another user's password gets a message and the
-		' callback receives Ignore. No dialog is created.
+		' callback receives Abort. No dialog is created.
 		If Not Globals.gzSession.User.ObjectID = rstrUserObjID Then
 			If Not Globals.gzSession.User.IsAdministrator Then
 				rBrowserWindow.MsgBox("Not Authorised", "Only an administrator can set another user's password")
-				If rModalCallback IsNot Nothing Then rModalCallback.Invoke(Wasp.DialogResult.Ignore)
+				If rModalCallback IsNot Nothing Then rModalCallback.Invoke(Wasp.DialogResult.Abort)
 				Exit Sub
 			End If
 		End If

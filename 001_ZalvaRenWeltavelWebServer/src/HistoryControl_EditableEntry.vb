@@ -46,7 +46,7 @@ Public Class HistoryControl_FileAttachment
 
         ' The extension keeps its dot and is lowercased, e.g. ".PNG" becomes ".png". A preview is
         ' added only when that key maps to an "image/" type.
-        If Globals.MimeTypes.ContainsKey(lExt) AndAlso Globals.MimeTypes(lExt).StartsWith("image/") Then
+        If System.Web.MimeMapping.GetMimeMapping(lExt).StartsWith("image/") Then
             lSB.Append(String.Format("{0}<img class='weltavel-historyAttachment' src='{1}' /></a>", lOpen, Net.WebUtility.HtmlEncode(lOpenUrl)))
         End If
 
@@ -86,14 +86,14 @@ Public Class HistoryControl_EditableEntry
 
     Public Sub New(rBrowserWindow As WebBrowserWindow)
 
-        MyBase.New(rBrowserWindow, LayoutType.Vertical)
+        MyBase.New(rBrowserWindow, LayoutType.vbox)
         InitializeComponent()
 
     End Sub
 
     Private Sub InitializeComponent()
 
-        AttachmentControls = New WebToolbar(MyBase.BrowserWindow, LayoutType.Horizontal)
+        AttachmentControls = New WebToolbar(MyBase.BrowserWindow, LayoutType.hbox)
 
         AddButton = New WebFilePickerButton(MyBase.BrowserWindow)
         AddButton.IconCls = "weltavel-icon-paperclip"
@@ -118,7 +118,7 @@ Public Class HistoryControl_EditableEntry
         TextArea.Cue = "Write a comment..."
         MyBase.Controls.Add(TextArea)
 
-        FileArea = New WebContainer(MyBase.BrowserWindow, LayoutType.Vertical)
+        FileArea = New WebContainer(MyBase.BrowserWindow, LayoutType.vbox)
         MyBase.Controls.Add(FileArea)
 
     End Sub

@@ -11,7 +11,7 @@ Public Class HistoryControl_Entry
     Friend WithEvents FileArea As WebContainer
 
     Public Sub New(rBrowserWindow As WebBrowserWindow)
-        MyBase.New(rBrowserWindow, Wasp.LayoutType.Vertical)
+        MyBase.New(rBrowserWindow, Wasp.LayoutType.vbox)
         InitializeComponent()
     End Sub
 
@@ -29,7 +29,7 @@ Public Class HistoryControl_Entry
         Me.TextArea.Padding = New Wasp.Padding(20, 0, 10, 0)
         Me.Controls.Add(Me.TextArea)
 
-        Me.FileArea = New Wasp.WebContainer(BrowserWindow, Wasp.LayoutType.Vertical)
+        Me.FileArea = New Wasp.WebContainer(BrowserWindow, Wasp.LayoutType.vbox)
         Me.FileArea.Padding = New Wasp.Padding(20, 0, 10, 12)
         Me.Controls.Add(Me.FileArea)
     End Sub
@@ -37,12 +37,12 @@ Public Class HistoryControl_Entry
     Public Sub Initialize(rHistoryEntry As HistoryEntry)
         Dim headerHtml As New StringBuilder
         headerHtml.Append("<div class='weltavel-historyEntryHeader'>")
-        Dim date1 As Date = rHistoryEntry.GetOriginalTimestamp(Globals.GetUsersTimeZone())
+        Dim date1 As Date = rHistoryEntry.GetOriginalTimestamp(ZalvaRen.Utilities.Globals.GetUsersTimeZone())
         ' The date is in the user's time zone, with a fixed day-month-year format.
         headerHtml.Append(String.Format("<strong>{0}</strong> {1}", System.Net.WebUtility.HtmlEncode(rHistoryEntry.OriginalUserName), date1.ToString("dd MMM yyyy HH:mm")))
         ' The edited line appears only when an edit timestamp exists.
         If rHistoryEntry.EditedTimestamp.IsNotNull Then
-            Dim date2 As Date = rHistoryEntry.GetEditedTimestamp(Globals.GetUsersTimeZone())
+            Dim date2 As Date = rHistoryEntry.GetEditedTimestamp(ZalvaRen.Utilities.Globals.GetUsersTimeZone())
             headerHtml.Append(String.Format("<br>{0}: {1} {2}", "Edited", System.Net.WebUtility.HtmlEncode(rHistoryEntry.EditedUserName), date2.ToString("dd MMM yyyy HH:mm")))
         End If
         headerHtml.Append("</div>")

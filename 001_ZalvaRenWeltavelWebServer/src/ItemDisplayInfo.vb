@@ -129,7 +129,7 @@ Public Class MultipleFieldControl
 	Inherits WebContainer
 
 	Public Sub New(rBrowserWindow As WebBrowserWindow)
-		MyBase.New(rBrowserWindow, LayoutType.Horizontal)
+		MyBase.New(rBrowserWindow, LayoutType.hbox)
 		InitializeComponent()
 	End Sub
 
@@ -154,7 +154,7 @@ Public Class UserControl_ItemDisplayBase
 
 	Private mItemDisplayInfo As ItemDisplayInfo
 
-	Protected Sub New(rBrowserWindow As WebBrowserWindow, Optional rLayout As LayoutType = LayoutType.Vertical)
+	Protected Sub New(rBrowserWindow As WebBrowserWindow, Optional rLayout As LayoutType = LayoutType.vbox)
 		MyBase.New(rBrowserWindow, rLayout)
 		InitializeComponent()
 	End Sub
@@ -283,12 +283,12 @@ Public Class UserControl_ItemDisplaySection
 	Public Const MINIMUM_WIDTH = 600				'Only set in display.Browse mode
 
 	Public Sub New(rBrowserWindow As WebBrowserWindow)
-		MyBase.New(rBrowserWindow, LayoutType.Vertical)
+		MyBase.New(rBrowserWindow, LayoutType.vbox)
 		InitializeComponent()
 	End Sub
 
 	Private Sub InitializeComponent()
-		IsCollapsible = CollapsibleDirection.Vertical
+		IsCollapsible = CollapsibleDirection.top
 		BackColour = Theme.GetThemeColor(Theme.ThemeElement.LightBackground)
 		UI = "panel-section"
 		Border = True
@@ -515,8 +515,8 @@ Public Class UserControl_ItemDisplayStandard
 		Scrollable = True		'For compatibility with mobile interface- works for desktop interface too.
 		Align = LayoutAlign.Center
 
-		pnlDetails = New WebContainer(BrowserWindow, LayoutType.Vertical)
-		pnlDetails.Align = LayoutAlign.Top
+		pnlDetails = New WebContainer(BrowserWindow, LayoutType.vbox)
+		pnlDetails.Align = LayoutAlign.begin
 		Controls.Add(pnlDetails)
 
 	End Sub

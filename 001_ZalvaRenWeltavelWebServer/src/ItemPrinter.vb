@@ -66,7 +66,7 @@ Public Class ItemPrinter
     End Sub
 
     Public Sub Report(rBrowserWindow As WebBrowserWindow)
-        OutputItems(rBrowserWindow, PrintTarget.Report)
+        OutputItems(rBrowserWindow, PrintTarget.Screen)
     End Sub
 
     Private Sub OutputItems(rBrowserWindow As WebBrowserWindow, rTarget As PrintTarget)

@@ -37,7 +37,7 @@ Public Class PlugInManager
 
                ' Both collections are replaced before any file is read, so a load that fails
                ' partway leaves only the plug-ins found so far and no templates.
-               _PlugIns = New Dictionary(Of String, WeltavelWebPlugIn)
+               _PlugIns = New Dictionary(Of String, WeltavelWebPlugIn)(StringComparer.OrdinalIgnoreCase)
                _Templates = New List(Of WeltavelWebTemplate)
 
                Dim DirInfo As New System.IO.DirectoryInfo(PlugInsPath)

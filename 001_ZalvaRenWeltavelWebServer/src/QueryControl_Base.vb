@@ -28,7 +28,7 @@ Public Class QueryControl_Base
 #End Region
 
     Public Sub New(rBrowserWindow As WebBrowserWindow)
-        MyBase.New(rBrowserWindow, LayoutType.Absolute)
+        MyBase.New(rBrowserWindow, LayoutType.fit)
 
         InitializeComponent()
     End Sub

@@ -43,7 +43,7 @@ Public Class QueryControl_ConditionBuilder
   ''' NOT starts False. The lists stay empty until one of the public Initialise overloads runs.
   ''' </summary>
   Public Sub New(ByVal rBrowserWindow As ZalvaRen.Wasp.WebBrowserWindow)
-    MyBase.New(rBrowserWindow, Wasp.LayoutType.None)
+    MyBase.New(rBrowserWindow, Wasp.LayoutType.hbox)
     'This call is required by the Web Form Designer
     InitializeComponent()
 
@@ -107,7 +107,7 @@ Public Class QueryControl_ConditionBuilder
     Next
     ' Sorting happens after filling, so "first item" in the default fallbacks means alphabetically
     ' first.
-    cboSubject.Sort(Wasp.SortOrder.Ascending)
+    cboSubject.Sort(Wasp.SortOrder.ASC)
 
   End Sub
 

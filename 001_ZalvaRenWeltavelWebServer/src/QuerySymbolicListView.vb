@@ -67,7 +67,7 @@ Public Class QuerySymbolicListView : Inherits WeltavelListView
             Next
         End If
 
-        rStore.Sort("Name", Wasp.SortOrder.Ascending)
+        rStore.Sort("Name", Wasp.SortOrder.ASC)
         Grid.SetStore(rStore)
 
     End Sub

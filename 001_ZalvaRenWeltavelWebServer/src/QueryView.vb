@@ -51,15 +51,15 @@ Public Class QueryListView
 		' Column order must match the order BuildRow adds values, because rows are built
 		' positionally. A mismatch shifts values into the wrong columns.
 		Dim lCols As New List(Of DataStoreColumn)
-		lCols.Add(New DataStoreColumn("Name", DataStoreColumnType.TypeString))
-		lCols.Add(New DataStoreColumn("Type", DataStoreColumnType.TypeString))
-		lCols.Add(New DataStoreColumn("Visibility", DataStoreColumnType.TypeString))
-		lCols.Add(New DataStoreColumn("Owner", DataStoreColumnType.TypeString))
-		lCols.Add(New DataStoreColumn("Shortcut Category", DataStoreColumnType.TypeString))
-		lCols.Add(New DataStoreColumn("Description", DataStoreColumnType.TypeString))
-		lCols.Add(New DataStoreColumn("Restrict To", DataStoreColumnType.TypeString))
-		lCols.Add(New DataStoreColumn("Default view", DataStoreColumnType.TypeString))
-		lCols.Add(New DataStoreColumn("ID", DataStoreColumnType.TypeString))
+		lCols.Add(New DataStoreColumn("Name", DataStoreColumnType.String))
+		lCols.Add(New DataStoreColumn("Type", DataStoreColumnType.String))
+		lCols.Add(New DataStoreColumn("Visibility", DataStoreColumnType.String))
+		lCols.Add(New DataStoreColumn("Owner", DataStoreColumnType.String))
+		lCols.Add(New DataStoreColumn("Shortcut Category", DataStoreColumnType.String))
+		lCols.Add(New DataStoreColumn("Description", DataStoreColumnType.String))
+		lCols.Add(New DataStoreColumn("Restrict To", DataStoreColumnType.String))
+		lCols.Add(New DataStoreColumn("Default view", DataStoreColumnType.String))
+		lCols.Add(New DataStoreColumn("ID", DataStoreColumnType.String))
 
 		SetFilterColumn("Name", "Query")
 
@@ -68,7 +68,7 @@ Public Class QueryListView
 		LoadList(New DataStore(lCols, "ID"), rzQueries)
 
 
-		If BrowserWindow.WindowInfo.Type = DeviceType.Mobile Then
+		If BrowserWindow.WindowInfo.Type = DeviceType.Phone Then
 			Filter.Focus()
 		End If
 
@@ -92,7 +92,7 @@ Public Class QueryListView
 			Next
 		End If
 
-		rStore.Sort("Name", SortOrder.Ascending)
+		rStore.Sort("Name", SortOrder.ASC)
 
 		Grid.SetStore(rStore)
 
@@ -298,7 +298,7 @@ Public Class Form_QuerySymbolics
 	Private mblnOkToClose As Boolean = False
 
 	Public Sub New(ByVal rBrowserWindow As WebBrowserWindow)
-		MyBase.New(rBrowserWindow, LayoutType.Absolute)
+		MyBase.New(rBrowserWindow, LayoutType.vbox)
 
 		InitializeComponent()
 
@@ -307,7 +307,7 @@ Public Class Form_QuerySymbolics
 	Private Sub InitializeComponent()
 
 		Modal = True ' Tell the browser this is a modal dialog/form/whatever.
-		ResizableEdges = PanelEdge.Top Or PanelEdge.Right Or PanelEdge.Bottom Or PanelEdge.Left
+		ResizableEdges = PanelEdge.North Or PanelEdge.East Or PanelEdge.South Or PanelEdge.West
 		Maximizable = True
 
 		Title = "Manage Symbolics"

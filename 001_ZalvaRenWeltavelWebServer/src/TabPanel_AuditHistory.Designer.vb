@@ -12,7 +12,7 @@ Partial Public Class TabPanel_AuditHistory
 		'
 		'Toolbar
 		'
-		Me.Toolbar = New ZalvaRen.Wasp.WebToolbar(Me.BrowserWindow, Wasp.LayoutType.Horizontal)
+		Me.Toolbar = New ZalvaRen.Wasp.WebToolbar(Me.BrowserWindow, Wasp.LayoutType.hbox)
 		Me.Toolbar.UI = "toolbar-tabpanels"
 		'
 		'HeaderLabel

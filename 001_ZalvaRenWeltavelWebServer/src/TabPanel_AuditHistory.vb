@@ -6,7 +6,7 @@ Partial Public Class TabPanel_AuditHistory
     Private mObjectId As String
 
     Public Sub New(ByVal rBrowserWindow As Wasp.WebBrowserWindow)
-        MyBase.New(rBrowserWindow, Wasp.LayoutType.Vertical, "/")
+        MyBase.New(rBrowserWindow, Wasp.LayoutType.vbox, "/")
         Me.InitializeComponent()
 	End Sub
 

@@ -29,7 +29,7 @@ Public Class TabPanel_CiExplorer
     Public Event CIObjectsSelected(rzCIObjects As LiveObjects)
 
     Public Sub New(rBrowserWindow As WebBrowserWindow)
-        MyBase.New(rBrowserWindow, LayoutType.Vertical, "/itemexplorer")
+        MyBase.New(rBrowserWindow, LayoutType.vbox, "/itemexplorer")
 
         'This call is required by the Web Form Designer.
         InitializeComponent()
@@ -42,12 +42,12 @@ Public Class TabPanel_CiExplorer
 #Region " Web Form Designer Generated Code "
 
     Private Sub InitializeComponent()
-        Me.Header = New WebContainer(BrowserWindow, LayoutType.Horizontal)
+        Me.Header = New WebContainer(BrowserWindow, LayoutType.hbox)
         Me.Header.Height = Wasp.Height.Absolute(10)
         Me.Header.BackColour = Theme.GetThemeColor(Theme.ThemeElement.TabHeader)
         Me.Controls.Add(Header)
 
-        Me.Main = New WebContainer(BrowserWindow, LayoutType.Horizontal)
+        Me.Main = New WebContainer(BrowserWindow, LayoutType.hbox)
         Me.Main.Flex = 1
         Me.Controls.Add(Main)
 
@@ -58,7 +58,7 @@ Public Class TabPanel_CiExplorer
         Me.BucketTypeTree.Height = Wasp.Height.Percentage(100)
         Me.BucketTypeTree.Width = Wasp.Width.Absolute(250)
         Me.BucketTypeTree.MinWidth = Wasp.Width.Absolute(100)
-        Me.BucketTypeTree.ResizableEdges = PanelEdge.Right
+        Me.BucketTypeTree.ResizableEdges = PanelEdge.East
         Me.BucketTypeTree.MaxWidth = Width.Percentage(50)
 
         Me.BucketTypeContextMenu = New CiExplorerBucketTypeTreeviewContextMenu(BrowserWindow, Me)
@@ -116,7 +116,7 @@ Public Class TabPanel_CiExplorer
                 mzCIControl = SimpleQueryControl
             End If
             'This does the display
-            SimpleQueryControl.Initialise(UserControl_CIsAndVersions.DisplayMode.ItemTypeCiBucketSE,
+            SimpleQueryControl.Initialise(UserControl_CIsAndVersions.DisplayMode.CIsAndVersions,
                                            rzSelectedBucket.ObjectID, rzSelectedCIType.ObjectID, 0,
                                            True, Nothing, Nothing, Globals.IsHideItemsInFinalState)
         Else
@@ -231,7 +231,7 @@ Public Class TabPanel_CiExplorer
     End Sub
     Private Sub QueryControl_AdvancedQueryClicked(rstrTypeObjID As String,
                                                    rstrBucketObjID As String,
-                                                   rzExistingQuery As QueryBlock) Handles SimpleQueryControl.AdvancedQueryClicked
+                                                   rzExistingQuery As QueryCondition) Handles SimpleQueryControl.AdvancedQueryClicked
         Try
 
 

@@ -7,7 +7,7 @@ Public Class TabPanel_CiList
 
 
     Public Sub New(rBrowserWindow As WebBrowserWindow)
-        MyBase.New(rBrowserWindow, LayoutType.Vertical, "/")
+        MyBase.New(rBrowserWindow, LayoutType.vbox, "/")
         InitializeComponent()
     End Sub
 

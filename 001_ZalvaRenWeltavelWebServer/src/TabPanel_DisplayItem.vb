@@ -18,7 +18,7 @@ Public Class TabPanel_DisplayItem
     '  not needed at the moment.
 
     Public Sub New(rBrowserWindow As WebBrowserWindow)
-        MyBase.New(rBrowserWindow, LayoutType.Absolute, "/")
+        MyBase.New(rBrowserWindow, LayoutType.fit, "/")
         InitializeComponent()
     End Sub
 
@@ -87,7 +87,7 @@ Public Class TabPanel_DisplayItem
     ''' so any other CIObject subtype throws InvalidCastException. Modes other than these three
     ''' leave the URL unchanged.
     ''' </summary>
-    Private Sub SetUrl(rMode As DisplayMode, rItem As CIObject)
+    Private Overloads Sub SetUrl(rMode As DisplayMode, rItem As CIObject)
         Select Case rMode
             Case DisplayMode.Create
                 If TypeOf rItem Is CIVersion Then

@@ -6,7 +6,7 @@ Partial Public Class TabPanel_DisplayLink
 
   Public Sub New(ByVal rBrowserWindow As WebBrowserWindow)
     ' Starts at "/". SetUrl replaces this once the link is initialised.
-    MyBase.New(rBrowserWindow, Wasp.LayoutType.Horizontal, "/")
+    MyBase.New(rBrowserWindow, Wasp.LayoutType.hbox, "/")
 
     Me.InitializeComponent()
 

@@ -16,7 +16,7 @@ Public Class TabPanel_FullTextSearch
 	Private mintResultsPerPage As Integer
 
 	Public Sub New(ByVal rBrowserWindow As WebBrowserWindow)
-		MyBase.New(rBrowserWindow, LayoutType.Dock, "/")
+		MyBase.New(rBrowserWindow, LayoutType.hbox, "/")
 
 		' This call is required by the designer.
 		InitializeComponent()
@@ -42,17 +42,17 @@ Public Class TabPanel_FullTextSearch
 		' It can be modified using the layout editor.
 		Me.Title = "New Search"
 		Me.IconCls = "x-fa fa-search"
-		Me.Toolbar = New WebToolbar(Me.BrowserWindow, LayoutType.Vertical)
+		Me.Toolbar = New WebToolbar(Me.BrowserWindow, LayoutType.vbox)
 		Me.Toolbar.UI = "toolbar-tabpanels"
 		Me.HeaderLabel = New WebHtmlArea(MyBase.BrowserWindow, False)
 		Me.HeaderLabel.UserClass = "weltavel-header-label"
 		Me.Toolbar.Controls.Add(Me.HeaderLabel)
 		Me.Toolbar.Dock = DockArea.Left
 		Me.Controls.Add(Me.Toolbar)
-		Me.SearchPanel = New WebPanel(Me.BrowserWindow, LayoutType.Dock)
+		Me.SearchPanel = New WebPanel(Me.BrowserWindow, LayoutType.vbox)
 		Me.SearchPanel.Padding = New Padding(5)
 		Me.SearchPanel.Flex = 1
-		Me.SearchBar = New WebToolbar(Me.BrowserWindow, LayoutType.Vertical)
+		Me.SearchBar = New WebToolbar(Me.BrowserWindow, LayoutType.vbox)
 		Me.SearchText = New WebTextBox(Me.BrowserWindow, WebTextBox.TextboxType.Standard)
 		Me.SearchText.Flex = 1
 		Me.SearchText.MaxWidth = Width.Absolute(400)
@@ -72,7 +72,7 @@ Public Class TabPanel_FullTextSearch
 		Me.ResultsPerPage.Dock = DockArea.Right
 		Me.SearchBar.Controls.Add(Me.ResultsPerPage)
 		Me.SearchPanel.Controls.Add(Me.SearchBar)
-		Me.ResultsPanel = New WebPanel(Me.BrowserWindow, LayoutType.Dock)
+		Me.ResultsPanel = New WebPanel(Me.BrowserWindow, LayoutType.vbox)
 		Me.ResultsPanel.Flex = 1
 		Me.ResultsPanel.Width = Width.Percentage(100)
 		Me.ResultsPanel.Title = "Search Results"
@@ -88,7 +88,7 @@ Public Class TabPanel_FullTextSearch
 		Me.ResultsPanel.Controls.Add(Me.Results)
 		Me.SearchPanel.Controls.Add(Me.ResultsPanel)
 		Me.Controls.Add(Me.SearchPanel)
-		Me.HelperPanel = New WebPanel(Me.BrowserWindow, LayoutType.Dock)
+		Me.HelperPanel = New WebPanel(Me.BrowserWindow, LayoutType.vbox)
 		Me.HelperPanel.IconCls = "weltavel-icon-dictionaryWhite"
 		Me.HelperPanel.Dock = DockArea.Right
 		Me.HelperPanel.IsCollapsible = CollapsibleDirection.Left
@@ -108,7 +108,7 @@ Public Class TabPanel_FullTextSearch
 
 	Public Shared Function GetInitialisedControl(rBrowserWindow As WebBrowserWindow, rUrl As UrlRequest) As TabPanel_FullTextSearch
 		Dim lControl As New TabPanel_FullTextSearch(rBrowserWindow)
-		lControl.Initialise(rUrl.GetPart(1), rUrl.GetPart(2))
+		lControl.Initialise(Net.WebUtility.UrlDecode(rUrl.GetPart(1)), Net.WebUtility.UrlDecode(rUrl.GetPart(2)))
 		Return lControl
 	End Function
 

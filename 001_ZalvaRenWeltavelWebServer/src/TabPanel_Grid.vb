@@ -7,7 +7,7 @@ Public Class TabPanel_Grid
     Inherits DesktopTabPanel
 
     Public Sub New(ByVal rBrowserWindow As WebBrowserWindow)
-        MyBase.New(rBrowserWindow, LayoutType.Default, "/")
+        MyBase.New(rBrowserWindow, LayoutType.fit, "/")
         InitializeComponent()
     End Sub
 

@@ -14,7 +14,7 @@ Public Class TabPanel_ManageQueries : Inherits DesktopTabPanel : Implements IUpd
 #Region " Designer "
 
     Public Sub New(ByVal rBrowserWindow As WebBrowserWindow)
-        MyBase.New(rBrowserWindow, LayoutType.Responsive, "/queries")
+        MyBase.New(rBrowserWindow, LayoutType.vbox, "/queries")
         InitializeComponent()
     End Sub
 
@@ -23,7 +23,7 @@ Public Class TabPanel_ManageQueries : Inherits DesktopTabPanel : Implements IUpd
         Title = "Manage Queries"
         IconCls = "weltavel-icon-queryManageGrey"
 
-        Toolbar = New WebToolbar(BrowserWindow, LayoutType.FormLayout)
+        Toolbar = New WebToolbar(BrowserWindow, LayoutType.hbox)
         Toolbar.Dock = DockArea.Top
         Toolbar.UI = "toolbar-tabpanels"
 
@@ -37,6 +37,12 @@ Public Class TabPanel_ManageQueries : Inherits DesktopTabPanel : Implements IUpd
         Me.chkShowAllQueries.Margins = New Margin(5)
         Me.chkShowAllQueries.Dock = DockArea.Right
         Toolbar.Controls.Add(Me.chkShowAllQueries)
+
+        cmdClose = New WebButton(BrowserWindow, Nothing)
+        cmdClose.Text = "Close"
+        cmdClose.UI = "toolbar-tabpanels-button"
+        cmdClose.Dock = DockArea.Right
+        Toolbar.Controls.Add(cmdClose)
 
         Me.Controls.Add(Toolbar)
 

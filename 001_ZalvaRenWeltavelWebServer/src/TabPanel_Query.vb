@@ -32,7 +32,7 @@ Public Class TabPanel_Query
     Private mzDictStack As New Stack
 
     Public Sub New(ByVal rBrowserWindow As WebBrowserWindow)
-        MyBase.New(rBrowserWindow, LayoutType.Border, "/")
+        MyBase.New(rBrowserWindow, LayoutType.hbox, "/")
         InitializeComponent()
     End Sub
 
@@ -72,7 +72,7 @@ Public Class TabPanel_Query
         Me.IconCls = "weltavel-icon-query"
 
         ' Toolbar
-        Me.Toolbar = New WebToolbar(Me.BrowserWindow, LayoutType.Horizontal)
+        Me.Toolbar = New WebToolbar(Me.BrowserWindow, LayoutType.hbox)
         Me.Toolbar.UI = "toolbar-tabpanels"
         Me.Toolbar.Dock = DockArea.Top
         ' File Button
@@ -121,7 +121,7 @@ Public Class TabPanel_Query
         mnuView_ShowReportingDbAssistant.Visible = False
         ViewButton.DropDownMenu.Items.Add(mnuView_ShowReportingDbAssistant)
         ' Show resolved query string
-        mnuView_ShowResolvedQueryString = New WebMenuItem(Me.BrowserWindow, "Show Resolved Query String", False, Nothing, "", "x-fa fa-pencile-square-o", "")
+        mnuView_ShowResolvedQueryString = New WebMenuItem(Me.BrowserWindow, "Show Resolved Query String", False, Nothing, "", "x-fa fa-pencil-square-o", "")
         ViewButton.DropDownMenu.Items.Add(mnuView_ShowResolvedQueryString)
         '
         Toolbar.Controls.Add(ViewButton)
@@ -151,13 +151,13 @@ Public Class TabPanel_Query
         Me.Controls.Add(Toolbar)
 
         ' Query Panel
-        pnlQuery = New WebContainer(Me.BrowserWindow, LayoutType.Vertical)
+        pnlQuery = New WebContainer(Me.BrowserWindow, LayoutType.vbox)
         pnlQuery.Padding = New Padding(5)
         pnlQuery.Height = Height.Percentage(100)
         pnlQuery.Width = Width.Percentage(100)
         Me.Controls.Add(pnlQuery)
         ' Query Criteria Panel
-        pnlQueryCriteria = New WebPanel(Me.BrowserWindow, LayoutType.Vertical)
+        pnlQueryCriteria = New WebPanel(Me.BrowserWindow, LayoutType.vbox)
         pnlQueryCriteria.IsCollapsible = CollapsibleDirection.Top
         pnlQueryCriteria.ResizableEdges = PanelEdge.South
         pnlQueryCriteria.UI = "panel-section"
@@ -177,7 +177,7 @@ Public Class TabPanel_Query
         '
         pnlQuery.Controls.Add(pnlQueryCriteria)
         ' Results panel
-        pnlResults = New WebPanel(Me.BrowserWindow, LayoutType.Vertical)
+        pnlResults = New WebPanel(Me.BrowserWindow, LayoutType.vbox)
         pnlResults.Flex = 3
         pnlResults.Width = Width.Percentage(100)
         pnlResults.Title = "Results"
@@ -196,7 +196,7 @@ Public Class TabPanel_Query
     Public Sub AddDictionary()
         If Me.Dictionary IsNot Nothing Then Exit Sub
 
-        Dictionary = New WebPanel(Me.BrowserWindow, LayoutType.Vertical)
+        Dictionary = New WebPanel(Me.BrowserWindow, LayoutType.vbox)
         Dictionary.IconCls = "weltavel-icon-dictionaryWhite"
         Dictionary.Dock = DockArea.Right
         Dictionary.IsCollapsible = CollapsibleDirection.Right

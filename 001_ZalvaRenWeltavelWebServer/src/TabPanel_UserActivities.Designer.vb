@@ -15,7 +15,7 @@ Partial Public Class TabPanel_UserActivities
 		'
 		'Toolbar
 		'
-		Me.Toolbar = New ZalvaRen.Wasp.WebToolbar(Me.BrowserWindow, Wasp.LayoutType.Horizontal)
+		Me.Toolbar = New ZalvaRen.Wasp.WebToolbar(Me.BrowserWindow, Wasp.LayoutType.hbox)
 		Me.Toolbar.UI = "toolbar-tabpanels"
 		'
 		'HeaderLabel
@@ -43,7 +43,7 @@ Partial Public Class TabPanel_UserActivities
 		'
 		'ActionsList
 		'
-		Me.ActionsList = New ZalvaRen.Wasp.WebPanel(Me.BrowserWindow, Wasp.LayoutType.Vertical)
+		Me.ActionsList = New ZalvaRen.Wasp.WebPanel(Me.BrowserWindow, Wasp.LayoutType.vbox)
 		Me.ActionsList.Flex = 1
 		Me.ActionsList.Margins = New ZalvaRen.Wasp.Margin(5)
 		Me.ActionsList.Title = "Actions for selected Activity"

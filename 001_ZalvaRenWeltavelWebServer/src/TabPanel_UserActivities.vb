@@ -6,7 +6,7 @@ Partial Public Class TabPanel_UserActivities
     Private mStandardQuery As ActivitiesQuery
 
     Public Sub New(ByVal rBrowserWindow As Wasp.WebBrowserWindow)
-        MyBase.New(rBrowserWindow, Wasp.LayoutType.Vertical, "/")
+        MyBase.New(rBrowserWindow, Wasp.LayoutType.vbox, "/")
         Me.InitializeComponent()
 	End Sub
 

@@ -50,7 +50,7 @@ Public Class TabPanel_UserDetails
 #End Region
 
     Public Sub New(ByVal rBrowserWindow As WebBrowserWindow)
-        MyBase.New(rBrowserWindow, LayoutType.rows, "/")
+        MyBase.New(rBrowserWindow, LayoutType.vbox, "/")
         InitializeComponent()
     End Sub
 
@@ -60,7 +60,7 @@ Public Class TabPanel_UserDetails
         Me.BackColour = Theme.GetThemeColor(Theme.ThemeElement.LightBackground)
         Me.IconCls = "x-fa fa-user"
 
-        Toolbar = New WebToolbar(BrowserWindow, LayoutType.columns)
+        Toolbar = New WebToolbar(BrowserWindow, LayoutType.hbox)
         Toolbar.UI = "toolbar-tabpanels"
         Me.Controls.Add(Toolbar)
 
@@ -107,12 +107,12 @@ Public Class TabPanel_UserDetails
         SaveButton.IconCls = "weltavel-icon-actionSave"
         Toolbar.Controls.Add(SaveButton)
 
-        grpIdentity = New WebPanel(BrowserWindow, LayoutType.rows)
+        grpIdentity = New WebPanel(BrowserWindow, LayoutType.vbox)
         grpIdentity.UI = "panel-section"
         grpIdentity.Title = "Identity"
         grpIdentity.Border = True
         grpIdentity.Margins = New Margin(5)
-        grpIdentity.IsCollapsible = CollapsibleDirection.vertical
+        grpIdentity.IsCollapsible = CollapsibleDirection.top
         Me.Controls.Add(grpIdentity)
 
         txtUserid = New WebTextBox(BrowserWindow, WebTextBox.TextboxType.text)
@@ -179,15 +179,15 @@ Public Class TabPanel_UserDetails
         txtUserObjID.Margins = New Margin(5, 0, 5, 5)
         grpIdentity.Controls.Add(txtUserObjID)
 
-        grpContact = New WebPanel(BrowserWindow, LayoutType.rows)
+        grpContact = New WebPanel(BrowserWindow, LayoutType.vbox)
         grpContact.UI = "panel-section"
         grpContact.Title = "Contact Details"
         grpContact.Border = True
         grpContact.Margins = New Margin(5)
-        grpContact.IsCollapsible = CollapsibleDirection.vertical
+        grpContact.IsCollapsible = CollapsibleDirection.top
         Me.Controls.Add(grpContact)
 
-        grpEmail = New WebPanel(BrowserWindow, LayoutType.columns)
+        grpEmail = New WebPanel(BrowserWindow, LayoutType.hbox)
         grpEmail.BackColour = Theme.GetThemeColor(Theme.ThemeElement.LightBackground)
         grpContact.Controls.Add(grpEmail)
 
@@ -242,12 +242,12 @@ Public Class TabPanel_UserDetails
         txtAddress.MaxLength = 255
         grpContact.Controls.Add(txtAddress)
 
-        grpOrganisation = New WebPanel(BrowserWindow, LayoutType.rows)
+        grpOrganisation = New WebPanel(BrowserWindow, LayoutType.vbox)
         grpOrganisation.Title = "Organisation"
         grpOrganisation.UI = "panel-section"
         grpOrganisation.Border = True
         grpOrganisation.Margins = New Margin(5)
-        grpOrganisation.IsCollapsible = CollapsibleDirection.vertical
+        grpOrganisation.IsCollapsible = CollapsibleDirection.top
         Me.Controls.Add(grpOrganisation)
 
         txtDepartment = New WebTextBox(BrowserWindow, WebTextBox.TextboxType.text)
@@ -266,12 +266,12 @@ Public Class TabPanel_UserDetails
         txtJobTitle.Margins = New Margin(5, 0, 5, 5)
         grpOrganisation.Controls.Add(txtJobTitle)
 
-        grpNotes = New WebPanel(BrowserWindow, LayoutType.rows)
+        grpNotes = New WebPanel(BrowserWindow, LayoutType.vbox)
         grpNotes.UI = "panel-section"
         grpNotes.Title = "Additional Information"
         grpNotes.Border = True
         grpNotes.Margins = New Margin(5)
-        grpNotes.IsCollapsible = CollapsibleDirection.vertical
+        grpNotes.IsCollapsible = CollapsibleDirection.top
         Me.Controls.Add(grpNotes)
 
         txtNotes = New WebTextArea(BrowserWindow)
@@ -286,12 +286,12 @@ Public Class TabPanel_UserDetails
         txtNotes.MaxLength = 4096
         grpNotes.Controls.Add(txtNotes)
 
-        grpGroupMembership = New WebPanel(BrowserWindow, LayoutType.rows)
+        grpGroupMembership = New WebPanel(BrowserWindow, LayoutType.vbox)
         grpGroupMembership.UI = "panel-section"
         grpGroupMembership.Title = "Groups user has roles on"
         grpGroupMembership.Border = True
         grpGroupMembership.Margins = New Margin(5)
-        grpGroupMembership.IsCollapsible = CollapsibleDirection.vertical
+        grpGroupMembership.IsCollapsible = CollapsibleDirection.top
         Me.Controls.Add(grpGroupMembership)
 
         GroupMembershipList = New WebGrid(BrowserWindow)
@@ -371,9 +371,9 @@ Public Class TabPanel_UserDetails
         End Select
 
         Dim zDataColumns As New List(Of DataStoreColumn)
-        zDataColumns.Add(New DataStoreColumn("Group", DataStoreColumnType.TextType))
-        zDataColumns.Add(New DataStoreColumn("Role", DataStoreColumnType.TextType))
-        zDataColumns.Add(New DataStoreColumn("ID", DataStoreColumnType.TextType, "", 0, True, True, True, True, False, 0))
+        zDataColumns.Add(New DataStoreColumn("Group", DataStoreColumnType.String))
+        zDataColumns.Add(New DataStoreColumn("Role", DataStoreColumnType.String))
+        zDataColumns.Add(New DataStoreColumn("ID", DataStoreColumnType.String, "", 0, True, True, True, True, False, 0))
         Dim zDataStore As New DataStore(zDataColumns, "ID")
         ' Each group and role pair becomes one row, so a group with three roles gives three
         ' rows.

@@ -16,7 +16,7 @@ Public Class TabPanel_VersionPedigree
     Friend WithEvents Diagram As NetworkDiagram
 
     Public Sub New(rBrowserWindow As WebBrowserWindow)
-        MyBase.New(rBrowserWindow, LayoutType.Free, "/")
+        MyBase.New(rBrowserWindow, LayoutType.auto, "/")
         Me.InitializeComponent()
     End Sub
 
@@ -24,7 +24,7 @@ Public Class TabPanel_VersionPedigree
         Scrollable = True
         IconCls = "weltavel-icon-versionPedigree"
         ClickEventEnabled = True
-        Toolbar = New WebToolbar(BrowserWindow, LayoutType.Dock)
+        Toolbar = New WebToolbar(BrowserWindow, LayoutType.hbox)
         Toolbar.UI = "toolbar-tabpanels"
         Controls.Add(Toolbar)
         HeaderLabel = New WebHtmlArea(BrowserWindow, False)

@@ -6,7 +6,7 @@ Public Class TabPanel_WorkflowQueues
     Implements IUpdateHandler
 
     Sub New(rBrowserWindow As WebBrowserWindow)
-        MyBase.New(rBrowserWindow, LayoutType.Tree, "/")
+        MyBase.New(rBrowserWindow, LayoutType.vbox, "/")
         InitializeComponent()
     End Sub
     Private Sub InitializeComponent()

@@ -23,7 +23,7 @@ Inherits ZalvaRen.Wasp.WebPanel
 
     Me.UI = "panel-red"
 
-    FilterToolStrip = New ZalvaRen.Wasp.WebToolbar(Me.BrowserWindow, ZalvaRen.Wasp.LayoutType.Horizontal)
+    FilterToolStrip = New ZalvaRen.Wasp.WebToolbar(Me.BrowserWindow, ZalvaRen.Wasp.LayoutType.hbox)
     FilterToolStrip.Dock = ZalvaRen.Wasp.DockArea.Top
     FilterToolStrip.UI = "toolbar-grey"
     Controls.Add(FilterToolStrip)

@@ -15,7 +15,7 @@ Partial Public Class UserControl_BucketTypeTree
 
 
 	Public Sub New(ByVal rBrowserWindow As WebBrowserWindow)
-		MyBase.New(rBrowserWindow, LayoutType.Vertical)
+		MyBase.New(rBrowserWindow, LayoutType.vbox)
 
     InitializeComponent()
     Initialize()
@@ -65,7 +65,7 @@ Partial Public Class UserControl_BucketTypeTree
       End If
     Next
 
-    BucketTypeTree.Sort(ZalvaRen.Wasp.SortOrder.Ascending)
+    BucketTypeTree.Sort(ZalvaRen.Wasp.SortOrder.ASC)
 
     If BucketTypeTree.RootNode.Nodes.Count = 1 Then
       'If this user only has access to one bucket, expand it automatically.
@@ -242,7 +242,7 @@ Partial Public Class UserControl_BucketTypeTree
     Finally
       ' Runs on every exit from the Try, including Exit Sub and exceptions, which still propagate
       ' to the caller afterwards.
-      If lblnTreeSortRequired Then BucketTypeTree.Sort(ZalvaRen.Wasp.SortOrder.Ascending)
+      If lblnTreeSortRequired Then BucketTypeTree.Sort(ZalvaRen.Wasp.SortOrder.ASC)
     End Try
 
 

@@ -43,7 +43,7 @@ Public Class UserControl_CIsAndVersions
 #End Region
 
     Sub New(ByVal rBrowserWindow As WebBrowserWindow)
-        MyBase.New(rBrowserWindow, LayoutType.Stack)
+        MyBase.New(rBrowserWindow, LayoutType.vbox)
 
         ' This call is required by the Web Form Designer.
         InitializeComponent()
@@ -70,7 +70,7 @@ Public Class UserControl_CIsAndVersions
     ''' Instead create the control through the forms designer.</remarks>
     Private Sub InitializeComponent()
         ' Create controls
-        align = LayoutAlign.Fill
+        align = LayoutAlign.stretch
 
         CIListView = New CIListView(BrowserWindow)
         CIListView.AllowShowHide = True

@@ -25,16 +25,16 @@ Partial Class UserControl_ChartManager
         '
         'pnlChartOptions
         '
-        pnlChartOptions = New WebPanel(Me.BrowserWindow, LayoutType.Horizontal)
+        pnlChartOptions = New WebPanel(Me.BrowserWindow, LayoutType.hbox)
         pnlChartOptions.UI = "panel-red"
         pnlChartOptions.Title = "Options"
-        pnlChartOptions.IsCollapsible = CollapsibleDirection.Both
+        pnlChartOptions.IsCollapsible = CollapsibleDirection.top
         pnlChartOptions.Dock = DockArea.Top
         pnlChartOptions.IsCollapsed = False
         '
         'ChartTools 
         '
-        ChartTools = New WebToolbar(Me.BrowserWindow, LayoutType.Vertical)
+        ChartTools = New WebToolbar(Me.BrowserWindow, LayoutType.vbox)
         ChartTools.UI = "toolbar-grey"
         '
         'RefreshButton
@@ -124,7 +124,7 @@ Partial Class UserControl_ChartManager
         'lblMessage
         '
         lblMessage = New WebLabel(Me.BrowserWindow, False)
-        lblMessage.Dock = DockArea.Fill
+        lblMessage.Dock = DockArea.none
         Me.Controls.Add(lblMessage)
         ShowMessage("Please configure the chart using the options")
         '

@@ -38,7 +38,7 @@ Public Class UserControl_ChartManager
 #Region "Constructor"
 
     Public Sub New(rBrowserWindow As WebBrowserWindow)
-        MyBase.New(rBrowserWindow, LayoutType.Horizontal)
+        MyBase.New(rBrowserWindow, LayoutType.hbox)
         InitializeComponent()
         Me.Initialize()
     End Sub
@@ -460,10 +460,10 @@ Public Class UserControl_ChartManager
                     Chart = New WebChart(Me.BrowserWindow, WebChartType.Line3D)
 
                 Case ChartUserConfig.ChartType.DoughnutChart
-                    Chart = New WebChart(Me.BrowserWindow, WebChartType.Doughnut)
+                    Chart = New WebChart(Me.BrowserWindow, WebChartType.Donut)
 
                 Case ChartUserConfig.ChartType.DoughnutChart3D
-                    Chart = New WebChart(Me.BrowserWindow, WebChartType.Doughnut3D)
+                    Chart = New WebChart(Me.BrowserWindow, WebChartType.Donut3d)
 
                 Case ChartUserConfig.ChartType.PieChart
                     Chart = New WebChart(Me.BrowserWindow, WebChartType.Pie)
@@ -472,10 +472,10 @@ Public Class UserControl_ChartManager
                     Chart = New WebChart(Me.BrowserWindow, WebChartType.Pie3D)
 
                 Case ChartUserConfig.ChartType.lineChart
-                    Chart = New WebChart(Me.BrowserWindow, WebChartType.Spider)
+                    Chart = New WebChart(Me.BrowserWindow, WebChartType.Line)
 
                 Case ChartUserConfig.ChartType.lineChart3D
-                    Chart = New WebChart(Me.BrowserWindow, WebChartType.Scatter)
+                    Chart = New WebChart(Me.BrowserWindow, WebChartType.Line3d)
 
             End Select
 
@@ -715,8 +715,8 @@ Public Class UserControl_ChartManager
 
         End Select
 
-        cboGroupByField1.Sort(SortOrder.Ascending)
-        cboGroupByField2.Sort(SortOrder.Ascending)
+        cboGroupByField1.Sort(SortOrder.ASC)
+        cboGroupByField2.Sort(SortOrder.ASC)
 
         mblnInternalChange_NoEvent = EventState
 

@@ -10,7 +10,7 @@ Public Class UserControl_CiList
     Implements IUpdateHandler
 
     Public Sub New(rBrowserWindow As WebBrowserWindow)
-        MyBase.New(rBrowserWindow, LayoutType.Vertical)
+        MyBase.New(rBrowserWindow, LayoutType.vbox)
         InitializeComponent()
     End Sub
 
@@ -30,7 +30,7 @@ Public Class UserControl_CiList
         TabbedCIDisplay.Width = Width.Percentage(100)
         TabbedCIDisplay.Flex = 1
 
-        Toolbar = New WebToolbar(BrowserWindow, LayoutType.Horizontal)
+        Toolbar = New WebToolbar(BrowserWindow, LayoutType.hbox)
         Toolbar.Border = True
 
         HeaderLabel = New WebHtmlArea(BrowserWindow, False)

@@ -66,7 +66,7 @@ Public Class UserControl_CisTabbedByType
 
 #Region "Windows Form Designer generated code "
   Public Sub New(ByVal rBrowserWindow As WebBrowserWindow)
-    MyBase.New(rBrowserWindow, LayoutType.Horizontal)
+    MyBase.New(rBrowserWindow, LayoutType.hbox)
     'This call is required by the Windows Form Designer.
     InitializeComponent()
     'Add any initialization after the InitializeComponent() call
@@ -79,9 +79,9 @@ Public Class UserControl_CisTabbedByType
   Friend SummaryTabItem As WebTabItem
 
   Private Sub InitializeComponent()
-    Me.Align = LayoutAlign.Fill
+    Me.Align = LayoutAlign.stretch
 
-    Me.TypesTab = New WebTabStrip(Me.BrowserWindow, LayoutType.Vertical)
+    Me.TypesTab = New WebTabStrip(Me.BrowserWindow, LayoutType.vbox)
     Me.TypesTab.UI = "itemlist-tabs"
     Me.SummaryTabItem = New WebTabItem(Me.BrowserWindow)
     Me.SummaryTabItem.Text = "Summary"
@@ -93,7 +93,7 @@ Public Class UserControl_CisTabbedByType
     Me.CIsAndVersionsList = New UserControl_CIsAndVersions(Me.BrowserWindow)
     Me.Controls.Add(Me.CIsAndVersionsList)
 
-    Me.NoItemsLabel = New WebToolbar(Me.BrowserWindow, LayoutType.Vertical)
+    Me.NoItemsLabel = New WebToolbar(Me.BrowserWindow, LayoutType.vbox)
     Me.NoItemsLabel.Title = "No matching items found"
     Me.NoItemsLabel.UI = "toolbar-info"
     Me.NoItemsLabel.Height = Wasp.Height.Absolute(100)

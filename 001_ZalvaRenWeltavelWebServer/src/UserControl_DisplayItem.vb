@@ -26,14 +26,14 @@ Public Class UserControl_DisplayItem
 	Private mReadonlyValidLinkKey As ValidLinkKey
 
 	Public Sub New(rBrowserWindow As WebBrowserWindow)
-		MyBase.New(rBrowserWindow, ZalvaRen.Wasp.LayoutType.Vertical)
+		MyBase.New(rBrowserWindow, ZalvaRen.Wasp.LayoutType.vbox)
 		InitializeComponent
 	End Sub
 
 	Private Sub InitializeComponent
 		MyBase.DisplayTitle = False
 
-		ToolBar = new ZalvaRen.Wasp.webToolBar(MyBase.BrowserWindow, ZalvaRen.Wasp.LayoutType.Horizontal)
+		ToolBar = new ZalvaRen.Wasp.webToolBar(MyBase.BrowserWindow, ZalvaRen.Wasp.LayoutType.hbox)
 		Controls.Add(ToolBar)
 
 		HeaderLabel = new ZalvaRen.Wasp.webHTMLArea(MyBase.BrowserWindow, false)
@@ -43,7 +43,7 @@ Public Class UserControl_DisplayItem
 		mzDisplayItemActionContextMenu = new CIListViewContextMenu(MyBase.BrowserWindow)
 		ActionsButton = new ZalvaRen.Wasp.WebButton(MyBase.BrowserWindow, mzDisplayItemActionContextMenu)
 		ActionsButton.Text = "More"
-		ActionsButton.Dock = DockArea.Right_Top
+		ActionsButton.Dock = DockArea.right
 		ActionsButton.Margins = new ZalvaRen.Wasp.Margin(5)
 		ToolBar.Controls.Add(ActionsButton)
 
@@ -52,7 +52,7 @@ Public Class UserControl_DisplayItem
 		RefreshButton.ToolTipText = "Reload item"
 		RefreshButton.MaskMessage = "Refetching item..."
 		RefreshButton.IconCls = "x-fa fa-refresh"
-		RefreshButton.Dock = DockArea.Right_Top
+		RefreshButton.Dock = DockArea.right
 		RefreshButton.Margins = New ZalvaRen.Wasp.Margin(5)
 		ToolBar.Controls.Add(RefreshButton)
 
@@ -60,7 +60,7 @@ Public Class UserControl_DisplayItem
 		CancelButton.Text = "Cancel"
 		CancelButton.ToolTipText = "Cancel"
 		CancelButton.IconCls = "x-fa fa-times"
-		CancelButton.Dock = DockArea.Right_Top
+		CancelButton.Dock = DockArea.right
 		CancelButton.Margins = New ZalvaRen.Wasp.Margin(5)
 		ToolBar.Controls.Add(CancelButton)
 
@@ -68,7 +68,7 @@ Public Class UserControl_DisplayItem
 		EditButton.Text = "Edit"
 		EditButton.ToolTipText = "Edit"
 		EditButton.MaskMessage = "Fetching item for edit..."
-		EditButton.Dock = DockArea.Right_Top
+		EditButton.Dock = DockArea.right
 		EditButton.Margins = new ZalvaRen.Wasp.Margin(5)
 		EditButton.IconCls = "weltavel-icon-actionEdit"
 		ToolBar.Controls.Add(EditButton)
@@ -76,7 +76,7 @@ Public Class UserControl_DisplayItem
 		ApplyButton = new ZalvaRen.Wasp.WebButton(MyBase.BrowserWindow, Nothing)
 		ApplyButton.Text = "Apply"
 		ApplyButton.MaskMessage = "Saving..."
-		ApplyButton.Dock = DockArea.Right_Top
+		ApplyButton.Dock = DockArea.right
 		ApplyButton.Margins = new ZalvaRen.Wasp.Margin(5)
 		ApplyButton.ToolTipText = "Save & keep open"
 		ApplyButton.IconCls = "weltavel-icon-actionApply"
@@ -85,13 +85,13 @@ Public Class UserControl_DisplayItem
 		SaveButton = new ZalvaRen.Wasp.WebButton(MyBase.BrowserWindow, Nothing)
 		SaveButton.Text = "Save"
 		SaveButton.MaskMessage = "Saving..."
-		SaveButton.Dock = DockArea.Right_Top
+		SaveButton.Dock = DockArea.right
 		SaveButton.Margins = new ZalvaRen.Wasp.Margin(5)
 		SaveButton.ToolTipText = "Save & close"
 		SaveButton.IconCls = "weltavel-icon-actionSave"
 		ToolBar.Controls.Add(SaveButton)
 
-		DisplayArea = new ZalvaRen.Wasp.WebContainer(MyBase.BrowserWindow, ZalvaRen.Wasp.LayoutType.Vertical)
+		DisplayArea = new ZalvaRen.Wasp.WebContainer(MyBase.BrowserWindow, ZalvaRen.Wasp.LayoutType.vbox)
 		DisplayArea.Width= ZalvaRen.Wasp.Width.Percentage(100)
 		DisplayArea.Flex = 1
 		DisplayArea.Scrollable = True

@@ -11,7 +11,7 @@ Public Class UserControl_DisplayLink
 #Region " Designer Code "
 
     Public Sub New(ByVal rBrowserWindow As WebBrowserWindow)
-        MyBase.New(rBrowserWindow, LayoutType.Dock)
+        MyBase.New(rBrowserWindow, LayoutType.vbox)
 
         'This call is required by the Web Form Designer.
         InitializeComponent()
@@ -30,7 +30,7 @@ Public Class UserControl_DisplayLink
         DisplayTitle = False
 
 
-        Toolbar = New WebToolbar(BrowserWindow, LayoutType.Horizontal)
+        Toolbar = New WebToolbar(BrowserWindow, LayoutType.hbox)
         Controls.Add(Toolbar)
 
         HeaderLabel = New WebHtmlArea(BrowserWindow, False)
@@ -61,7 +61,7 @@ Public Class UserControl_DisplayLink
         SaveButton.IconCls = "weltavel-icon-actionSave"
         Toolbar.Controls.Add(SaveButton)
 
-        DisplayArea = New WebContainer(BrowserWindow, LayoutType.Dock)
+        DisplayArea = New WebContainer(BrowserWindow, LayoutType.vbox)
         DisplayArea.Width = Width.Percentage(100)
         DisplayArea.Flex = 1
         DisplayArea.Scrollable = True

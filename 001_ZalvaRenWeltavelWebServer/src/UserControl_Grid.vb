@@ -11,7 +11,7 @@ Public Class UserControl_Grid
 	Private mDataTable As DataTable
 
 	Sub New(rBrowserWindow As WebBrowserWindow)
-		MyBase.New(rBrowserWindow, LayoutType.Vertical)
+		MyBase.New(rBrowserWindow, LayoutType.vbox)
 
 		'This call is required by the designer.
 		InitializeComponent()
@@ -33,7 +33,7 @@ Public Class UserControl_Grid
 
 	Private Sub InitializeComponent()
 
-		Toolbar = New WebToolbar(BrowserWindow, LayoutType.Horizontal)
+		Toolbar = New WebToolbar(BrowserWindow, LayoutType.hbox)
 		Toolbar.Dock = DockArea.Top
 		Controls.Add(Toolbar)
 
@@ -204,14 +204,14 @@ Public Class UserControl_Grid
 		Try
 			SetAllColsVisibility(True)
 		Catch ex As Exception
-			Form_ErrorDisplay.DisplayModal(BrowserWindow, CIM001(ex))
+			Form_ErrorDisplay.DisplayModal(BrowserWindow, WeltavelError.CIM001(ex))
 		End Try
 	End Sub
 	Private Sub HideAllCols_Clicked(sender As Object, e As EventArgs)
 		Try
 			SetAllColsVisibility(False)
 		Catch ex As Exception
-			Form_ErrorDisplay.DisplayModal(BrowserWindow, CIM001(ex))
+			Form_ErrorDisplay.DisplayModal(BrowserWindow, WeltavelError.CIM001(ex))
 		End Try
 	End Sub
 
@@ -239,7 +239,7 @@ Public Class UserControl_Grid
 				Grid.HideColumn(lrColumn.Name)
 			End If
 		Catch ex As Exception
-			Form_ErrorDisplay.DisplayModal(BrowserWindow, CIM001(ex))
+			Form_ErrorDisplay.DisplayModal(BrowserWindow, WeltavelError.CIM001(ex))
 		End Try
 	End Sub
 
@@ -254,7 +254,7 @@ Public Class UserControl_Grid
 				Grid.UnpinColumn(lrColumn.Name)
 			End If
 		Catch ex As Exception
-			Form_ErrorDisplay.DisplayModal(BrowserWindow, CIM001(ex))
+			Form_ErrorDisplay.DisplayModal(BrowserWindow, WeltavelError.CIM001(ex))
 		End Try
 	End Sub
 
@@ -263,14 +263,14 @@ Public Class UserControl_Grid
 		Try
 			Grid.ExportData(WebSuperGrid.ExportFormat.Csv)
 		Catch ex As Exception
-			Form_ErrorDisplay.DisplayModal(BrowserWindow, CIM001(ex))
+			Form_ErrorDisplay.DisplayModal(BrowserWindow, WeltavelError.CIM001(ex))
 		End Try
 	End Sub
 	Private Sub ExportXlsClicked(sender As Object, e As EventArgs) Handles ExportXlsButton.Clicked
 		Try
 			Grid.ExportData(WebSuperGrid.ExportFormat.Xls)
 		Catch ex As Exception
-			Form_ErrorDisplay.DisplayModal(BrowserWindow, CIM001(ex))
+			Form_ErrorDisplay.DisplayModal(BrowserWindow, WeltavelError.CIM001(ex))
 		End Try
 	End Sub
 
@@ -278,7 +278,7 @@ Public Class UserControl_Grid
 		Try
 			Grid.AutosizeColumns()
 		Catch ex As Exception
-			Form_ErrorDisplay.DisplayModal(BrowserWindow, CIM001(ex))
+			Form_ErrorDisplay.DisplayModal(BrowserWindow, WeltavelError.CIM001(ex))
 		End Try
 	End Sub
 
@@ -286,7 +286,7 @@ Public Class UserControl_Grid
 		Try
 			DisplaySelectedItem()
 		Catch ex As Exception
-			Form_ErrorDisplay.DisplayModal(BrowserWindow, CIM001(ex))
+			Form_ErrorDisplay.DisplayModal(BrowserWindow, WeltavelError.CIM001(ex))
 		End Try
 	End Sub
 
@@ -297,7 +297,7 @@ Public Class UserControl_Grid
 			If Not GridMenu_Display.Visible Then Exit Sub
 			DisplaySelectedItem()
 		Catch ex As Exception
-			Form_ErrorDisplay.DisplayModal(BrowserWindow, CIM001(ex))
+			Form_ErrorDisplay.DisplayModal(BrowserWindow, WeltavelError.CIM001(ex))
 		End Try
 	End Sub
 
@@ -327,7 +327,7 @@ Public Class UserControl_Grid
 			End If
 
 		Catch ex As Exception
-			Form_ErrorDisplay.DisplayModal(BrowserWindow, CIM001(ex))
+			Form_ErrorDisplay.DisplayModal(BrowserWindow, WeltavelError.CIM001(ex))
 		End Try
 
 	End Sub
@@ -336,7 +336,7 @@ Public Class UserControl_Grid
 		Try
 			GetDesktop(BrowserWindow).DisplayItemList(GetItemIdsInRow(GetSelectedRow), "Item List")
 		Catch ex As Exception
-			Form_ErrorDisplay.DisplayModal(BrowserWindow, CIM001(ex))
+			Form_ErrorDisplay.DisplayModal(BrowserWindow, WeltavelError.CIM001(ex))
 		End Try
 	End Sub
 

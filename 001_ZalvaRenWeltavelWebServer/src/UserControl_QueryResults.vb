@@ -11,7 +11,7 @@ Public Class UserControl_QueryResults
 	Private mzDataTable As DataTable
 
 	Public Sub New(ByVal rBrowserWindow As WebBrowserWindow)
-		MyBase.New(rBrowserWindow, LayoutType.Docking)
+		MyBase.New(rBrowserWindow, LayoutType.vbox)
 		InitializeComponent()
 		Call Initialise()
 	End Sub
@@ -25,7 +25,7 @@ Public Class UserControl_QueryResults
 #Region " Windows Form Designer generated code "
 	Private Sub InitializeComponent()
 
-		Me.NoItemsLabel = New WebToolbar(BrowserWindow, LayoutType.Row)
+		Me.NoItemsLabel = New WebToolbar(BrowserWindow, LayoutType.hbox)
 		With Me.NoItemsLabel
 			.UI = "toolbar-info"
 			.Title = "No matching items found"
@@ -65,7 +65,7 @@ Public Class UserControl_QueryResults
 		End With
 		Me.ResultsTab.Controls.Add(Me.ResultsChart)
 
-		Me.WarningLabel = New WebToolbar(BrowserWindow, LayoutType.Row)
+		Me.WarningLabel = New WebToolbar(BrowserWindow, LayoutType.hbox)
 		With Me.WarningLabel
 			.UI = "toolbar-error"
 		End With

@@ -34,7 +34,7 @@ Public Class UserControl_QueryWithinType
 
 
   Public Sub New(ByVal rBrowserWindow As WebBrowserWindow)
-    MyBase.New(rBrowserWindow, LayoutType.vertical)
+    MyBase.New(rBrowserWindow, LayoutType.vbox)
     InitializeComponent()
   End Sub
 
@@ -45,7 +45,7 @@ Public Class UserControl_QueryWithinType
     ' QueryControls
     ' 
 
-    Me.QueryControls = New WebContainer(Me.BrowserWindow, LayoutType.horizontal)
+    Me.QueryControls = New WebContainer(Me.BrowserWindow, LayoutType.hbox)
     Me.Controls.Add(Me.QueryControls)
 
     ' 
@@ -77,7 +77,7 @@ Public Class UserControl_QueryWithinType
     ' 
     ' ResultsHeader
     ' 
-    Me.ResultsHeader = New WebToolbar(Me.BrowserWindow, LayoutType.horizontal)
+    Me.ResultsHeader = New WebToolbar(Me.BrowserWindow, LayoutType.hbox)
 
     ' 
     ' ResultsHeaderLabel

@@ -32,7 +32,7 @@ Public Class UserControl_ReportingAssistant
 
 	Public Sub New(ByVal rBrowserWindow As WebBrowserWindow)
 
-		MyBase.New(rBrowserWindow, LayoutType.Border)
+		MyBase.New(rBrowserWindow, LayoutType.vbox)
 
 		InitializeComponent()
 
@@ -47,7 +47,7 @@ Public Class UserControl_ReportingAssistant
 		PathTree.Flex = 1
 		Controls.Add(PathTree)
 
-		PathBreadcrumbPanel = New WebContainer(BrowserWindow, LayoutType.Border)
+		PathBreadcrumbPanel = New WebContainer(BrowserWindow, LayoutType.auto)
 		PathBreadcrumbPanel.BackColour = Theme.GetThemeColor(Theme.ThemeElement.AlternateHeader)
 		PathBreadcrumbPanel.Visible = False
 		Controls.Add(PathBreadcrumbPanel)
@@ -108,7 +108,7 @@ Public Class UserControl_ReportingAssistant
 			End If
 		Next
 
-		PathTree.Sort(SortOrder.Ascending)
+		PathTree.Sort(SortOrder.ASC)
 
 	End Sub
 
@@ -211,7 +211,7 @@ Public Class UserControl_ReportingAssistant
 		End Select
 
 		' Sorting after adding keeps sibling order alphabetical regardless of cache order.
-		PathTree.Sort(SortOrder.Ascending)
+		PathTree.Sort(SortOrder.ASC)
 
 	End Sub
 

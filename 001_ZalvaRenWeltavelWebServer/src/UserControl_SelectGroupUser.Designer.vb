@@ -7,7 +7,7 @@ Partial Public Class UserControl_SelectGroupUser
     Friend WithEvents MeDropdownButton As Wasp.WebSplitButton
 
     Public Sub New(rBrowserWindow As WebBrowserWindow)
-        MyBase.New(rBrowserWindow, LayoutType.FlexibleHorizontal)
+        MyBase.New(rBrowserWindow, LayoutType.hbox)
 
         'This call is required by the Windows Form component.
         InitializeComponent()

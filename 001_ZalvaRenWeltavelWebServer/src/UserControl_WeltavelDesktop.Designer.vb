@@ -57,7 +57,7 @@ Partial Public Class UserControl_WeltavelDesktop
     Friend WithEvents mnuSettings_WebServerStatus As WebMenuItem
 
     Public Sub New(rBrowserWindow As WebBrowserWindow)
-        MyBase.New(rBrowserWindow, LayoutType.Dock)
+        MyBase.New(rBrowserWindow, LayoutType.vbox)
         InitializeComponent()
     End Sub
 
@@ -254,7 +254,7 @@ Partial Public Class UserControl_WeltavelDesktop
 
         ItemPreview = New UserControl_ItemPreview(BrowserWindow)
         ItemPreview.Width = Width.Absolute(400)
-        ItemPreview.ResizableEdges = PanelEdge.Left
+        ItemPreview.ResizableEdges = PanelEdge.West
         ItemPreview.MaxWidth = Width.Percentage(80)
         ItemPreview.Height = Height.Percentage(100)
         ItemPreview.Title = "Preview"

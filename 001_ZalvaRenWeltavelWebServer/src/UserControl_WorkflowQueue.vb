@@ -19,7 +19,7 @@ Public Class UserControl_WorkflowQueue
     Private mblnEventsEnabled As Boolean
 
     Sub New(rBrowserWindow As WebBrowserWindow)
-        MyBase.New(rBrowserWindow, LayoutType.Block)
+        MyBase.New(rBrowserWindow, LayoutType.vbox)
         InitializeComponent()
     End Sub
 
@@ -37,12 +37,12 @@ Public Class UserControl_WorkflowQueue
         'This line is used by the VB.Net editor to detect errors.
         '
 
-        Me.Align = LayoutAlign.Fill
+        Me.Align = LayoutAlign.stretch
 
         '
         'Toolbar
         '
-        Me.Toolbar = New WebToolbar(Me.BrowserWindow, LayoutType.Inline)
+        Me.Toolbar = New WebToolbar(Me.BrowserWindow, LayoutType.hbox)
         Me.Controls.Add(Me.Toolbar)
 
         Me.QueueHeaderLabel = New WebHtmlArea(Me.BrowserWindow, False)

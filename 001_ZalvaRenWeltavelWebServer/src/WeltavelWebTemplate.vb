@@ -59,7 +59,7 @@ Public Class WeltavelWebTemplate
             Select Case True
                 Case TypeOf zItem Is Common.CIVersion
                     ' CIVersion -> Validator/Depiction type should be superclass of CIVersion. CIVersion key ends with '#V' ...Chop that
-                    If Not ObjectKey.EndsWith("#V") Then Return False
+                    If Not ObjectKey.EndsWith(":V") Then Return False
                     ' Drops the two-character "#V" suffix to get the type to look for among the
                     ' version's ancestors.
                     Dim strVersionType As String = ObjectKey.Substring(0, ObjectKey.Length - 2)

@@ -1,0 +1,20 @@
+''' <summary>
+''' Unqualified Absolute(n) / Percentage(n): the result converts to both Width and Height.
+''' </summary>
+Public Module Dimensions
+
+    ''' <summary>
+    ''' A size in pixels, assignable to a Width or a Height property.
+    ''' </summary>
+    Public Function Absolute(rPixels As Integer) As Dimension
+        Return New Dimension(rPixels.ToString(Globalization.CultureInfo.InvariantCulture) & "px")
+    End Function
+
+    ''' <summary>
+    ''' A size in percent, assignable to a Width or a Height property.
+    ''' </summary>
+    Public Function Percentage(rPercent As Integer) As Dimension
+        Return New Dimension(rPercent.ToString(Globalization.CultureInfo.InvariantCulture) & "%")
+    End Function
+
+End Module

@@ -1,0 +1,49 @@
+''' <summary>
+''' CSS margin in pixels, sent in shorthand order top right bottom left ("5px 0px 0px 5px").
+''' </summary>
+Public Class Margin : Implements IClientValue
+
+    Private mTop As Integer
+    Private mRight As Integer
+    Private mBottom As Integer
+    Private mLeft As Integer
+
+    ''' <summary>
+    ''' The same margin on all four sides.
+    ''' </summary>
+    Public Sub New(rAll As Integer)
+        Me.New(rAll, rAll, rAll, rAll)
+    End Sub
+
+    ''' <summary>
+    ''' CSS two-value shorthand: rVertical for top and bottom, rHorizontal for right and left.
+    ''' </summary>
+    Public Sub New(rVertical As Integer, rHorizontal As Integer)
+        Me.New(rVertical, rHorizontal, rVertical, rHorizontal)
+    End Sub
+
+    ''' <summary>
+    ''' Each side in CSS order.
+    ''' </summary>
+    Public Sub New(rTop As Integer, rRight As Integer, rBottom As Integer, rLeft As Integer)
+        mTop = rTop
+        mRight = rRight
+        mBottom = rBottom
+        mLeft = rLeft
+    End Sub
+
+    ''' <summary>
+    ''' The CSS text sent to the browser.
+    ''' </summary>
+    Friend Function ToClientValue() As Object Implements IClientValue.ToClientValue
+        Return ToString()
+    End Function
+
+    ''' <summary>
+    ''' "Tpx Rpx Bpx Lpx".
+    ''' </summary>
+    Public Overrides Function ToString() As String
+        Return String.Format(Globalization.CultureInfo.InvariantCulture, "{0}px {1}px {2}px {3}px", mTop, mRight, mBottom, mLeft)
+    End Function
+
+End Class
