@@ -549,8 +549,8 @@ Namespace ZalvaRen.Weltavel.Common
                 Select Case leType
                     Case FieldDef.FieldType.FileAttachments
                         For Each lzEntry As FileAttachmentsEntry In New FileAttachmentCollection(New SerializedData(lstrValue))
-                            Texts.Add(New FieldText With {.FieldID = lzField.FieldObjectID, .Text = lzEntry.Name, .IsSystem = False})
-                            Texts.Add(New FieldText With {.FieldID = lzField.FieldObjectID, .Text = ReadAttachmentText(rzStore, lzEntry.ItemLibraryID), .Attachment = lzEntry})
+                            ' The file's name is searched with its text.
+                            Texts.Add(New FieldText With {.FieldID = lzField.FieldObjectID, .Text = lzEntry.Name & vbCrLf & ReadAttachmentText(rzStore, lzEntry.ItemLibraryID), .Attachment = lzEntry})
                         Next
                     Case FieldDef.FieldType.History
                         Texts.Add(New FieldText With {.FieldID = lzField.FieldObjectID, .Text = HistoryEntryList.PlainText(lstrValue)})

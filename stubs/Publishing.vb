@@ -68,18 +68,6 @@ Namespace ZalvaRen.Weltavel.Common
                 {"Owner", lzOptions.Owner}, {"Permitted groups", lzOptions.PermittedGroups.ToString(", ")}}
         End Function
 
-        Friend Overridable Function ToXml() As XElement
-            Dim lzOptions As PublishingOptions = Me.PublishingOptions
-            Dim lzElement As New XElement(Me.GetType.Name,
-                New XAttribute("id", ObjectID), New XAttribute("name", lzOptions.Name),
-                New XAttribute("category", lzOptions.ShortcutCategory), New XAttribute("description", lzOptions.Description),
-                New XAttribute("owner", lzOptions.Owner))
-            For Each lstrGroupID As String In lzOptions.PermittedGroups
-                lzElement.Add(New XElement("PermittedGroup", New XAttribute("id", lstrGroupID)))
-            Next
-            Return lzElement
-        End Function
-
         Friend Shared Function OptionsFromXml(ByVal rzElement As XElement) As PublishingOptions
             Dim lzGroups As New KeyList
             For Each lzGroup As XElement In rzElement.Elements("PermittedGroup")
@@ -342,11 +330,6 @@ Namespace ZalvaRen.Weltavel.Common
 
         Public Function Clone() As ChartUserConfig
             Return New ChartUserConfig(GroupByField1, GroupByField2, Type, DataFormat, GroupingPeriod, mintValues(0), mintValues(1), mintValues(2), mintValues(3))
-        End Function
-
-        Friend Function ToXml() As XElement
-            Return New XElement("Chart", New XAttribute("groupBy1", GroupByField1), New XAttribute("groupBy2", GroupByField2),
-                                New XAttribute("type", Type.ToString), New XAttribute("format", DataFormat.ToString), New XAttribute("period", GroupingPeriod.ToString))
         End Function
 
         ''' <summary>

@@ -30,8 +30,8 @@ Namespace ZalvaRen.Weltavel.Common
 #Region " Publishable items "
 
         ''' <summary>
-        ''' Loads the seed's &lt;PublishableItems&gt;: &lt;UserQuery&gt; elements (see UserQuery.ToXml) and
-        ''' &lt;Dashboard id name category description owner&gt; elements.
+        ''' Loads the seed's &lt;PublishableItems&gt;: &lt;UserQuery&gt; elements (see UserQuery.FromXml) and
+        ''' &lt;Dashboard id name category description owner&gt; elements (with &lt;PermittedGroup id&gt; children).
         ''' </summary>
         Friend Sub LoadPublishableItems()
             LogSeedItems()

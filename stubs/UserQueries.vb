@@ -1,7 +1,6 @@
 ' Part of the stand-in for the Weltavel servers and their client library: saved user queries and their symbolic parameters.
 Imports System.Collections
 Imports System.ComponentModel
-Imports System.Text.RegularExpressions
 Imports System.Xml.Linq
 
 Namespace ZalvaRen.Weltavel.Common
@@ -135,21 +134,10 @@ Namespace ZalvaRen.Weltavel.Common
         End Function
 
         ''' <summary>
-        ''' &lt;UserQuery id name category description owner type view&gt; with &lt;PermittedGroup&gt;, &lt;QueryString&gt;,
-        ''' &lt;Symbolic&gt;, &lt;Chart&gt; and &lt;GridXml&gt; children.
+        ''' From &lt;UserQuery id name category description owner type view&gt; with &lt;PermittedGroup id&gt;,
+        ''' &lt;QueryString&gt;, &lt;Symbolic name type prompt itemType where contextMenu&gt;, &lt;Chart groupBy1 groupBy2 type
+        ''' format period&gt; and &lt;GridXml&gt; children (enum values by name).
         ''' </summary>
-        Friend Overrides Function ToXml() As XElement
-            Dim lzElement As XElement = MyBase.ToXml()
-            lzElement.Add(New XAttribute("type", meType.ToString), New XAttribute("view", meDefaultView.ToString))
-            lzElement.Add(New XElement("QueryString", mstrQueryString))
-            For Each lzSymbolic As QuerySymbolic In mzSymbolics
-                lzElement.Add(lzSymbolic.ToXml)
-            Next
-            If mzChartConfig IsNot Nothing Then lzElement.Add(mzChartConfig.ToXml)
-            lzElement.Add(New XElement("GridXml", mstrGridXmlConfig))
-            Return lzElement
-        End Function
-
         Friend Shared Function FromXml(ByVal rzElement As XElement) As UserQuery
             Dim lzSymbolics As New QuerySymbolicCollection
             For Each lzSymbolic As XElement In rzElement.Elements("Symbolic")
@@ -280,12 +268,6 @@ Namespace ZalvaRen.Weltavel.Common
             Return mstrName = rzOther.mstrName AndAlso meType = rzOther.meType AndAlso mstrUserPrompt = rzOther.mstrUserPrompt AndAlso
                    mstrItemTypeSpec = rzOther.mstrItemTypeSpec AndAlso mstrWhereCondition = rzOther.mstrWhereCondition AndAlso
                    mblnIsContextMenuEnabled = rzOther.mblnIsContextMenuEnabled
-        End Function
-
-        Friend Function ToXml() As XElement
-            Return New XElement("Symbolic", New XAttribute("name", mstrName), New XAttribute("type", meType.ToString),
-                                New XAttribute("prompt", mstrUserPrompt), New XAttribute("itemType", mstrItemTypeSpec),
-                                New XAttribute("where", mstrWhereCondition), New XAttribute("contextMenu", If(mblnIsContextMenuEnabled, "1", "0")))
         End Function
 
         Friend Shared Function FromXml(ByVal rzElement As XElement) As QuerySymbolic

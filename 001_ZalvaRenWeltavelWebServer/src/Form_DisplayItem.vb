@@ -141,7 +141,7 @@ Public Class Form_DisplayItem
     Private Sub ConfirmClose(ByVal rButton As WebBrowserWindow.ConfirmButton)
         Try
             Select Case rButton
-                Case Wasp.WebBrowserWindow.ConfirmButton.ButtonYes
+                Case Wasp.WebBrowserWindow.ConfirmButton.Yes
                     ' Uses the same threshold as opening: a result above 4 keeps the form open
                     ' with its changes still pending.
                     Dim ret As Integer = Me.ItemDisplay.UpdateOrCreate(False) 'no user validation needed for closing
@@ -151,10 +151,10 @@ Public Class Form_DisplayItem
                     End If
 
                 ' Cancel leaves the form open with its unsaved changes.
-                Case Wasp.WebBrowserWindow.ConfirmButton.ButtonCancel
+                Case Wasp.WebBrowserWindow.ConfirmButton.Cancel
                     'do nothing
 
-                Case Wasp.WebBrowserWindow.ConfirmButton.ButtonNo
+                Case Wasp.WebBrowserWindow.ConfirmButton.No
                     ' Closes without saving and reports Cancel to the caller.
                     Me.DialogResult = Wasp.DialogResult.Cancel
                     MyBase.Close(True)

@@ -251,22 +251,22 @@ Public Class WeltavelListView
     ''' Removes the row whose key is rKey, shown or filtered out.
     ''' </summary>
     Public Sub RemoveItem(ByVal rKey As String)
-        RestoreHiddenRows()
+        Dim lblnRestored As Boolean = RestoreHiddenRows()
         Grid.DataStore.RemoveRow(rKey)
-        ApplyFilter(False)
+        ApplyFilter(lblnRestored)
     End Sub
 
     ''' <summary>
     ''' Replaces the row whose key is rKey by rRow; nothing when the list has no such row.
     ''' </summary>
     Public Sub UpdateItem(ByVal rKey As String, ByVal rRow As DataStoreRow)
-        RestoreHiddenRows()
+        Dim lblnRestored As Boolean = RestoreHiddenRows()
         Dim lzOldRow As DataStoreRow = Grid.DataStore.GetRow(rKey)
         If lzOldRow IsNot Nothing Then
             Grid.DataStore.RemoveRow(lzOldRow)
             Grid.DataStore.AddRow(rRow)
         End If
-        ApplyFilter(lzOldRow IsNot Nothing)
+        ApplyFilter(lblnRestored OrElse lzOldRow IsNot Nothing)
     End Sub
 
     ''' <summary>
@@ -323,7 +323,8 @@ Public Class WeltavelListView
     ''' <summary>
     ''' Puts the filtered-out rows back, then keeps aside the rows whose filter column does not
     ''' contain the filter text (ignoring case and HTML). Rows put back or added are ordered by
-    ''' the store's last sort; rblnSort sorts even when no row moved.
+    ''' the store's last sort; rblnSort sorts even when no row is put back here (the caller put
+    ''' rows back or added one).
     ''' </summary>
     Private Sub ApplyFilter(ByVal rblnSort As Boolean)
         Dim lzStore As DataStore = Grid.DataStore
