@@ -6,7 +6,7 @@ Namespace ZalvaRen.Weltavel.Common
     ''' <summary>
     ''' A query on the transaction log. The where block sees the activity fields FLD:A$ACVID, FLD:A$ACVSESSION,
     ''' FLD:A$ACVUSER, FLD:A$ACVDATETIME, FLD:I$ACVTYPE and the action fields FLD:A$ACTPRIMARYOBJID,
-    ''' FLD:A$ACTSECONDARYOBJID1, FLD:A$ACTSECONDARYOBJID2, FLD:I$ACTTYPE; an activity matches when one of its
+    ''' FLD:A$ACTSECONDARYOBJID1, FLD:A$ACTSECONDARYOBJID2; an activity matches when one of its
     ''' actions matches.
     ''' </summary>
     Public Class TransactionLogQuery
@@ -154,15 +154,12 @@ Namespace ZalvaRen.Weltavel.Common
                 Case "FLD:A$ACVUSER" : Return mstrUserObjectID
                 Case "FLD:A$ACVDATETIME" : Return New WeltavelDateTime(mdtDateTime).ToString
                 Case "FLD:I$ACVTYPE" : Return ActivityTypeToInteger(meType).ToString
-                Case "FLD:A$ACVPRIMARYOBJID" : Return mstrPrimaryObjectID
             End Select
             If rzAction Is Nothing Then Return Nothing
             Select Case rstrFieldID.ToUpperInvariant
                 Case "FLD:A$ACTPRIMARYOBJID" : Return rzAction.PrimaryObjectID
                 Case "FLD:A$ACTSECONDARYOBJID1" : Return rzAction.SecondaryObjectID1
                 Case "FLD:A$ACTSECONDARYOBJID2" : Return rzAction.SecondaryObjectID2
-                Case "FLD:I$ACTTYPE" : Return CInt(rzAction.Type).ToString
-                Case "FLD:A$ACTDATETIME" : Return New WeltavelDateTime(rzAction.DateTime).ToString
             End Select
             Return Nothing
         End Function

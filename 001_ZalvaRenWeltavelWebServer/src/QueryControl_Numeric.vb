@@ -31,16 +31,16 @@ Partial Public Class QueryControl_Numeric
       ' Value(0) holds a decimal string. For example, "10" shows as "1010" in binary and "A" in
       ' hexadecimal. Field types not listed leave the text unchanged.
       Select Case FieldType
-        Case FieldDef.FieldType.Numeric_Binary
+        Case FieldDef.FieldType.Binary
           TextBox.Text = Convert.ToString(Convert.ToInt64(Value(0)), 2)
 
-        Case FieldDef.FieldType.Numeric_Hexadecimal
+        Case FieldDef.FieldType.Hex
           TextBox.Text = Convert.ToInt64(Value(0)).ToString("X")
 
-        Case FieldDef.FieldType.Numeric_Integer
+        Case FieldDef.FieldType.Integer
           TextBox.Text = Value(0)
 
-        Case FieldDef.FieldType.Numeric_Real_2
+        Case FieldDef.FieldType.Float
           TextBox.Text = Value(0)
 
       End Select
@@ -76,17 +76,17 @@ Partial Public Class QueryControl_Numeric
 
     Try
       Select Case FieldType
-        Case FieldDef.FieldType.Numeric_Binary
+        Case FieldDef.FieldType.Binary
           Return Convert.ToInt64(TextBox.Text, 2).ToString()
 
-        Case FieldDef.FieldType.Numeric_Hexadecimal
+        Case FieldDef.FieldType.Hex
           Return Convert.ToInt64(TextBox.Text, 16).ToString()
 
-        Case FieldDef.FieldType.Numeric_Integer
+        Case FieldDef.FieldType.Integer
           ' CLng rounds fractions to even, so "2.5" gives "2".
           Return CLng(TextBox.Text).ToString()
 
-        Case FieldDef.FieldType.Numeric_Real_2
+        Case FieldDef.FieldType.Float
           Return CDbl(TextBox.Text).ToString()
 
       End Select
@@ -110,28 +110,28 @@ Partial Public Class QueryControl_Numeric
     End If
 
     Select Case FieldType
-      Case FieldDef.FieldType.Numeric_Binary
+      Case FieldDef.FieldType.Binary
         Try
           Convert.ToInt64(TextBox.Text, 2)
         Catch ex As Exception
           Return False
         End Try
 
-      Case FieldDef.FieldType.Numeric_Hexadecimal
+      Case FieldDef.FieldType.Hex
         Try
           Convert.ToInt64(TextBox.Text, 16)
         Catch ex As Exception
           Return False
         End Try
 
-      Case FieldDef.FieldType.Numeric_Integer
+      Case FieldDef.FieldType.Integer
         If IsNumeric(TextBox.Text) = False Then Return False
 
         Dim strValue As String = TextBox.Text
         Dim lngValue As Long = 0
         Return Long.TryParse(strValue, lngValue)
 
-      Case FieldDef.FieldType.Numeric_Real_2
+      Case FieldDef.FieldType.Float
         If IsNumeric(TextBox.Text) = False Then Return False
 
     End Select

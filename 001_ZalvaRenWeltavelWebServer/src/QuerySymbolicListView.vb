@@ -82,7 +82,7 @@ Public Class QuerySymbolicListView : Inherits WeltavelListView
 
         zStrings.Add(rzSymbolic.UserPrompt.TruncateWithEllipses(100))
 
-        If rzSymbolic.Type = QuerySymbolic.SymbolicType.CI OrElse rzSymbolic.Type = QuerySymbolic.SymbolicType.MultiCi Then
+        If rzSymbolic.Type = QuerySymbolic.SymbolicType.ItemID OrElse rzSymbolic.Type = QuerySymbolic.SymbolicType.UserLinkedList Then
             If Globals.gzSession.Cache.CITypes.Exists(rzSymbolic.GetItemTypeId) Then
                 zStrings.Add(Globals.gzSession.Cache.CITypes.Item(rzSymbolic.GetItemTypeId).Name)
             Else

@@ -87,14 +87,14 @@ Public Class QuerySymbolicResolver
                 If mSymbolicBag.ContainsKey(mSymbolicKey) = False OrElse mDontAskForSymbolicIfAlreadyHaveValue = False Then
 
                     Select Case zSymbolic.Type
-                        Case QuerySymbolic.SymbolicType.CI, QuerySymbolic.SymbolicType.MultiCi
+                        Case QuerySymbolic.SymbolicType.ItemID, QuerySymbolic.SymbolicType.UserLinkedList
                             Dim zPrompt As String = "Enter symbolic '" & zSymbolic.Name & "'"
                             Dim zPrompt2 As String = ""
                             If zSymbolic.UserPrompt <> "" Then
                                 zPrompt2 = zSymbolic.UserPrompt
                             Else
                                 ' No user prompt has been defined for this symbolic
-                                If zSymbolic.Type = QuerySymbolic.SymbolicType.CI Then
+                                If zSymbolic.Type = QuerySymbolic.SymbolicType.ItemID Then
                                     zPrompt2 = "Select an item for '" & zSymbolic.Name & "'"
                                 Else
                                     zPrompt2 = "Select one or more items for '" & zSymbolic.Name & "'"
@@ -116,7 +116,7 @@ Public Class QuerySymbolicResolver
                             End If
 
                             Dim zSelectType As Form_CISelect.eSelectType
-                            If zSymbolic.Type = QuerySymbolic.SymbolicType.CI Then
+                            If zSymbolic.Type = QuerySymbolic.SymbolicType.ItemID Then
                                 zSelectType = Form_CISelect.eSelectType.Single
                             Else
                                 zSelectType = Form_CISelect.eSelectType.Multi

@@ -189,22 +189,22 @@ Public Class QueryListView
 	Public Overloads Sub UpdateHandler(reAction As ObjectAction, rstrObjID As String, rzAffectedObject As WeltavelObject) Implements IUpdateHandler.UpdateHandler
 
 		' Updates for other object types are ignored.
-		If Not rstrObjID.IsWeltavelObjectType(WeltavelObjectType.ISIS_USER_QUERY) Then
+		If Not rstrObjID.IsWeltavelObjectType(WeltavelObjectType.UserQuery) Then
 			Return
 
 		Else
 			Select Case reAction
-				Case ObjectAction.Add
+				Case ObjectAction.Create
 					' Implicit conversion; throws if the affected object is not a UserQuery.
 					' Remove needs only the ID.
 					Dim lzTarget As UserQuery = rzAffectedObject
 					AddItem(BuildRow(Grid.DataStore.GetColumns, lzTarget))
-				Case ObjectAction.Change
+				Case ObjectAction.Update
 					Dim lzAffected As UserQuery = rzAffectedObject
 					' Finds the row by ObjectID, which must equal the ID column value used as
 					' the store key.
 					UpdateItem(lzAffected.ObjectID, BuildRow(Grid.DataStore.GetColumns, lzAffected))
-				Case ObjectAction.Remove
+				Case ObjectAction.Delete
 					RemoveItem(rstrObjID)
 			End Select
 		End If

@@ -34,7 +34,7 @@ Partial Public Class TabPanel_AuditHistory
             Select Case rObjectId.Split(CChar(":"))(0)
                 Case "CIV", "CI", "CIS"
                     Dim lzCI As CIObject = Nothing
-                    lResult = gzSession.GetCI(rObjectId, lzCI, lPredictedErrors, ge_CIDetail.AllLinks, False, True, Nothing)
+                    lResult = gzSession.GetCI(rObjectId, lzCI, lPredictedErrors, ge_CIDetail.AttributesAndLinks, False, True, Nothing)
                     If lResult > 0 Then
                         Form_ErrorDisplay.DisplayModal(MyBase.BrowserWindow, lPredictedErrors)
                         If lResult > 4 Then Return 0
@@ -45,15 +45,15 @@ Partial Public Class TabPanel_AuditHistory
         End If
 
 
-        Dim lzQueryCondition As New QueryCondition("FLD:A$ACTPRIMARYOBJID", QueryCondition.QueryOperator.isEqualTo, rObjectId)
+        Dim lzQueryCondition As New QueryCondition("FLD:A$ACTPRIMARYOBJID", QueryCondition.QueryOperator.eqEqualTo, rObjectId)
         Dim lzQuery As New QueryOR(lzQueryCondition)
 
         Select Case rObjectId.Split(CType(":", Char))(0)
             Case "CI", "CIS", "CIV", "GRP", "ROL", "USR"
-                Dim lzSecondaryQueryCondition1 As New QueryCondition("FLD:A$ACTSECONDARYOBJID1", QueryCondition.QueryOperator.isEqualTo, rObjectId)
+                Dim lzSecondaryQueryCondition1 As New QueryCondition("FLD:A$ACTSECONDARYOBJID1", QueryCondition.QueryOperator.eqEqualTo, rObjectId)
                 lzQuery.QueryBlocks.Add(lzSecondaryQueryCondition1)
 
-                Dim lzSecondaryQueryCondition2 As New QueryCondition("FLD:A$ACTSECONDARYOBJID2", QueryCondition.QueryOperator.isEqualTo, rObjectId)
+                Dim lzSecondaryQueryCondition2 As New QueryCondition("FLD:A$ACTSECONDARYOBJID2", QueryCondition.QueryOperator.eqEqualTo, rObjectId)
                 lzQuery.QueryBlocks.Add(lzSecondaryQueryCondition2)
         End Select
 

@@ -432,7 +432,7 @@ Public Class TabPanel_Query
         End Select
 
         ' Query block to filter on items of a given type
-        Dim zCITypeIDBlock As New QueryCondition("FLD:O$CITYPE", QueryCondition.QueryOperator.EqualTo, "TYP:$ROOT")
+        Dim zCITypeIDBlock As New QueryCondition("FLD:O$CITYPE", QueryCondition.QueryOperator.eqEqualTo, "TYP:$ROOT")
 
         ' The AND block holds the type condition, then the optional final-state condition, then
         ' the OR of assignee/owner conditions added below.
@@ -477,10 +477,10 @@ Public Class TabPanel_Query
 
         ' Create the Find with the above condition
         ' FIND Item WHERE OwnerId CONTAINS <current user / groups user belongs to> AND TypeID Ends With <item type> AndNot StatusID CONTAINS <final state>
-        Dim zQueryZero As New CIQuery(CIObject.CIObjectType.Item, ge_CIDetail.everything, ge_CIDetail.everything, ge_CIDetail.CICode, zFilterItemTypeBlock, IsHideItemsInFinalState, False, Nothing, False)
+        Dim zQueryZero As New CIQuery(CIObject.CIObjectType.NonVersionable, ge_CIDetail.allAttributes, ge_CIDetail.allAttributes, ge_CIDetail.IdentityOnly, zFilterItemTypeBlock, IsHideItemsInFinalState, False, Nothing, False)
         ' The owner "USR:$SYSTEM" makes IsQueryEditable return False, so standard queries open
         ' read-only and Save falls through to SaveAs.
-        Dim zQuery As New UserQuery(New PublishingOptions(strName, "", "", "USR:$SYSTEM", Nothing), UserQuery.QueryType.Find, zQueryZero.SerializeObject().ToString(), New ChartUserConfig("FLD:O$CISTATUS", "", ChartUserConfig.ChartType.PieChart, ChartUserConfig.ChartDataFormat.Number, ChartUserConfig.DateGroupingPeriod.Year, 0, 0, 0, 0), "", UserQuery.ViewType.Grid)
+        Dim zQuery As New UserQuery(New PublishingOptions(strName, "", "", "USR:$SYSTEM", Nothing), UserQuery.QueryType.Find, zQueryZero.SerializeObject().ToString(), New ChartUserConfig("FLD:O$CISTATUS", "", ChartUserConfig.ChartType.PieChart, ChartUserConfig.ChartDataFormat.Unsummarised, ChartUserConfig.DateGroupingPeriod.ByYear, 0, 0, 0, 0), "", UserQuery.ViewType.Grid)
         ' The enum name becomes the object ID, so SetQueryUrl gives e.g.
         ' "/query/run/everythingassignedtome". The RUN/EDIT branch of the URL overload matches
         ' that name and rebuilds the standard query instead of loading a saved one.
@@ -1376,7 +1376,7 @@ Public Class TabPanel_Query
                     If Not rzFieldDef.RangeLow.StartsWith("00") Then
                         strRange = rzFieldDef.RangeLow
                     End If
-                Case FieldDef.FieldType.List, FieldDef.FieldType.MultipleSelect
+                Case FieldDef.FieldType.List, FieldDef.FieldType.List
                     ' Add values as links
                     For Each strValue As String In rzFieldDef.GetRangeSelectionList
                         ' List values become insertable links joined by commas, and the trailing

@@ -34,7 +34,7 @@ Partial Public Class TabPanel_UserActivities
 			Case ActivitiesQuery.thissession
 				Me.Title = "My activities in this session"
 
-				lzQueryCondition = New QueryCondition("FLD:A$ACVSESSION", QueryCondition.QueryOperator.isEqualTo, lzSession.SessionID)
+				lzQueryCondition = New QueryCondition("FLD:A$ACVSESSION", QueryCondition.QueryOperator.eqEqualTo, lzSession.SessionID)
 				lzTransactionLogQuery = New TransactionLogQuery(False, lzQueryCondition)
 
 				Return Me.Initialise(lzTransactionLogQuery)
@@ -66,15 +66,15 @@ Partial Public Class TabPanel_UserActivities
 		Dim lzUserIdQuery As QueryCondition
 		Dim lzUserIds As Strings
 		If rUserIds Is Nothing OrElse rUserIds.Count = 0 Then
-			lzUserIdQuery = New QueryCondition("FLD:A$ACVUSER", QueryCondition.QueryOperator.isNotEqualTo, "blah blah blah")
+			lzUserIdQuery = New QueryCondition("FLD:A$ACVUSER", QueryCondition.QueryOperator.eqNotEqualTo, "blah blah blah")
 		Else
 			lzUserIds = New Strings(rUserIds.ToString.Replace("ME", lzSession.User.ObjectID))
-			lzUserIdQuery = New QueryCondition("FLD:A$ACVUSER", QueryCondition.QueryOperator.isContainedIn, lzUserIds)
+			lzUserIdQuery = New QueryCondition("FLD:A$ACVUSER", QueryCondition.QueryOperator.eqIsIn, lzUserIds)
 		End If
 
-		Dim lzDateQuery As New QueryCondition("FLD:A$ACVDATETIME", QueryCondition.QueryOperator.isLaterThanOrEqualTo, New WeltavelDateTime(rSince, WeltavelDateTime.TimeZoneMode.Universal).ToString)
+		Dim lzDateQuery As New QueryCondition("FLD:A$ACVDATETIME", QueryCondition.QueryOperator.eqGreaterThanOrEqualTo, New WeltavelDateTime(rSince, WeltavelDateTime.TimeZoneMode.Universal).ToString)
 
-		Dim lzTypeQuery As New QueryCondition("FLD:I$ACVTYPE", QueryCondition.QueryOperator.isNotEqualTo)
+		Dim lzTypeQuery As New QueryCondition("FLD:I$ACVTYPE", QueryCondition.QueryOperator.eqNotEqualTo)
 		lzTypeQuery.AddValue(Activity.ActivityTypeToInteger(Activity.ActivityType.SystemEvent))
 
 		Dim lzQueryAnd As New QueryAND(lzUserIdQuery, lzDateQuery, lzTypeQuery)

@@ -80,7 +80,7 @@ Public Class TabPanel_VersionPedigree
             ' We are resurrecting this VersionPedigree view using a specific version ID
             Dim lzErrInfo As New ErrorInfo
             Dim lzCIObject As CIObject = Nothing
-            lintResponse = Globals.gzSession.GetCI(rSelectedVersionID, lzCIObject, lzErrInfo, ge_CIDetail.ciReadOnlyDetail, False, True, Nothing)
+            lintResponse = Globals.gzSession.GetCI(rSelectedVersionID, lzCIObject, lzErrInfo, ge_CIDetail.allAttributes, False, True, Nothing)
             If lintResponse > 0 Then
                 Call Form_ErrorDisplay.DisplayModal(BrowserWindow, lzErrInfo)
                 ' Codes 1 to 4 show the error but carry on to resolve the stem from the fetched
@@ -112,8 +112,8 @@ Public Class TabPanel_VersionPedigree
         Dim lzGridNodes As Dictionary(Of String, NetworkNode)
         Dim lzTargetNode As NetworkNode = Nothing
 
-        Dim lzCond As New QueryCondition("FLD:A$CIVCIID", QueryCondition.QueryOperator.Equals, mObjectId)
-        Dim lzQuery As New Common.CIQuery(CIObject.CIObjectType.CIVer, ge_CIDetail.ciReadOnlyDetail, ge_CIDetail.ciShallowDetail, ge_CIDetail.ciNullLoad, lzCond, False, False, Nothing, False)
+        Dim lzCond As New QueryCondition("FLD:A$CIVCIID", QueryCondition.QueryOperator.eqEqualTo, mObjectId)
+        Dim lzQuery As New Common.CIQuery(CIObject.CIObjectType.CIVer, ge_CIDetail.allAttributes, ge_CIDetail.basicAttributes, ge_CIDetail.None, lzCond, False, False, Nothing, False)
         Dim lzCIVs As LiveObjects = Nothing
         Dim lzErrInfo As New ErrorInfo
         lintResponse = Globals.gzSession.Query(lzQuery, lzCIVs, lzErrInfo)

@@ -128,8 +128,8 @@ Public Class WeltavelContextMenu
                     Dim oSelectedUserQuery As UserQuery = oSelectedPublishableItem
 
                     For Each oQuerySymbolic As QuerySymbolic In oSelectedUserQuery.Symbolics
-                        If oQuerySymbolic.Type <> QuerySymbolic.SymbolicType.TemplateBased AndAlso
-                        oQuerySymbolic.Type <> QuerySymbolic.SymbolicType.PostBased Then
+                        If oQuerySymbolic.Type <> QuerySymbolic.SymbolicType.ItemID AndAlso
+                        oQuerySymbolic.Type <> QuerySymbolic.SymbolicType.UserLinkedList Then
                             Continue For
                         End If
 
@@ -137,15 +137,15 @@ Public Class WeltavelContextMenu
                         If Not oQuerySymbolic.IsContextMenuEnabled Then Continue For
 
                         '* Quick check - TemplateBased symbolic cannot be accessed with multiselection, so exclude if more than 1 selected
-                        If oQuerySymbolic.Type = QuerySymbolic.SymbolicType.TemplateBased AndAlso oSelectedWeltavelObjects.Count > 1 Then
+                        If oQuerySymbolic.Type = QuerySymbolic.SymbolicType.ItemID AndAlso oSelectedWeltavelObjects.Count > 1 Then
                             Continue For
                         End If
 
                         '* Check if available only for versions
                         '* If so, check if selClass is version type
 
-                        If oQuerySymbolic.IsSelectVersion AndAlso lngSelectedType <> CIObject.CIObjectType.PGVersion Then Continue For
-                        If Not oQuerySymbolic.IsSelectVersion AndAlso lngSelectedType = CIObject.CIObjectType.PGVersion Then Continue For
+                        If oQuerySymbolic.IsSelectVersion AndAlso lngSelectedType <> CIObject.CIObjectType.CIVersion Then Continue For
+                        If Not oQuerySymbolic.IsSelectVersion AndAlso lngSelectedType = CIObject.CIObjectType.CIVersion Then Continue For
 
                         Dim blnValid = True
 

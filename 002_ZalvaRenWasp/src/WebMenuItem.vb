@@ -26,7 +26,7 @@ Public Class WebMenuItem : Inherits WebMenuComponent
     ''' <param name="rMaskMessage">Busy-mask text the browser shows after a click until the reply; "" = none.</param>
     ''' <param name="rIconCls">CSS class(es) of the icon.</param>
     ''' <param name="rIconUrl">URL of an icon image.</param>
-    Public Sub New(rBrowserWindow As WebBrowserWindow, rText As String, rHasSubMenu As Boolean, onClick As ClickEventHandler, Optional rMaskMessage As String = "", Optional rIconCls As String = "", Optional rIconUrl As String = "")
+    Public Sub New(rBrowserWindow As WebBrowserWindow, rText As String, Optional rHasSubMenu As Boolean = False, Optional onClick As ClickEventHandler = Nothing, Optional rMaskMessage As String = "", Optional rIconCls As String = "", Optional rIconUrl As String = "")
         Me.New(rBrowserWindow, "MenuItem", rText, rHasSubMenu, onClick, rMaskMessage, rIconCls, rIconUrl)
     End Sub
 
