@@ -11,7 +11,7 @@ Public Class ActionsHtmlArea
     Public Sub Initialise(ByVal rActivityId As String)
 
         'This is used to get an activity when needed for populating the UI, it should have no other purpose
-        Dim _zQueryCondition As New Common.QueryCondition("FLD:A$ACVID", Common.QueryCondition.QueryOperator.Equals, rActivityId)
+        Dim _zQueryCondition As New Common.QueryCondition("FLD:A$ACVID", Common.QueryCondition.QueryOperator.eqEqualTo, rActivityId)
         Dim _zActivityQuery As New Common.TransactionLogQuery(True, _zQueryCondition)
         Dim _zActivities As Common.ActivityCollection = Nothing
         Dim _zEI As New Common.ErrorInfo

@@ -51,7 +51,7 @@ Public Class ActivityContextMenu
         ' Only these object types get actions. Any other type shows just the disabled
         ' "unavailable" item and skips all further setup.
         Select Case Common.StringExtensions.GetWeltavelObjectTypeFromObjectId(_strTargetObjectID)
-            Case Common.WeltavelObjectType.Group, Common.WeltavelObjectType.User, Common.WeltavelObjectType.Item, Common.WeltavelObjectType.Link, Common.WeltavelObjectType.ChildItem
+            Case Common.WeltavelObjectType.Group, Common.WeltavelObjectType.User, Common.WeltavelObjectType.CI, Common.WeltavelObjectType.Link, Common.WeltavelObjectType.CIVersion
                 'No action here
             Case Else
                 'Object type not supported

@@ -63,7 +63,7 @@ Public Class CILinkListView
 				If Not mzLink.Fields.Exists(zFmtDisplayItem.ObjectID) Then Continue For
 				zFieldDef = mzLink.Fields(zFmtDisplayItem.ObjectID)
 				Select Case zFieldDef.Type
-					Case FieldDef.FieldType.CIMFT_ObjectRef, FieldDef.FieldType.CIMFT_ExternalFile		' 	External Files are excluded because of problems with Displaying in a List and because of the risk of deleting the physical file by accident (just like with UserLinks).
+					Case FieldDef.FieldType.CIReference, FieldDef.FieldType.FileAttachments		' 	External Files are excluded because of problems with Displaying in a List and because of the risk of deleting the physical file by accident (just like with UserLinks).
 						Continue For
 				End Select
 				zCols.Add(New DataStoreColumn(zFieldDef.ID, GetDataColumnType(zFieldDef), zFmtDisplayItem.LabelText, 0, True, True, True, False, False, 0))	'  For Excel export, the columns need to be set as 'visible' so they are included.
@@ -123,11 +123,11 @@ Public Class CILinkListView
 					Dim zFieldData = rzCILink.Fields.Item(strColName)
 					Dim zFieldDef = mzLink.Fields(strColName)
 					Select Case zFieldDef.Type
-						Case FieldDef.FieldType.CIMFT_ItemRef
+						Case FieldDef.FieldType.CIReference
 							strText = gzSession.Cache.ResolveObjectReferences(gzSession.Cache.GetWeltavelObject(zFieldData.Value).ToString)
-						Case FieldDef.FieldType.CIMFT_Url
+						Case FieldDef.FieldType.Alphanum
 							strText = zFieldData.Value
-						Case FieldDef.FieldType.CIMFT_DateTime
+						Case FieldDef.FieldType.DateTime
 							' A value "d t" becomes "dTt+00:00". Every space is replaced, and
 							' a UTC offset is appended.
 							strText = zFieldData.Value.Replace(" ", "T") & "+00:00"

@@ -16,7 +16,7 @@ Public Sub LoadCIs(
             ByVal rstrItemTypeID As String)
     mzType = Globals.gzSession.Cache.CITypes(rstrItemTypeID)
     mzSortSettings = GetSortSettings(mzType)
-    meCIObjType = Common.CIObject.CIObjectType.CIOBJTYPE_Item
+    meCIObjType = Common.CIObject.CIObjectType.NonVersionable
     mzFieldDefs = mzType.CIFields
     mzSections = mzType.CISections
     mzDisplayItems = mzType.CIDisplayItems
@@ -37,7 +37,7 @@ Public Sub LoadCIVersions(
         mzType = Globals.gzSession.Cache.CITypes(rstrItemTypeID)
     End If
     mzSortSettings = GetSortSettings(mzType, True)
-    meCIObjType = Common.CIObject.CIObjectType.CIOBJTYPE_Version
+    meCIObjType = Common.CIObject.CIObjectType.CIVersion
     mzFieldDefs = mzType.CIVFields
     mzSections = mzType.CIVSections
     mzDisplayItems = mzType.CIVDisplayItems
@@ -69,14 +69,14 @@ Public Sub LoadCIsAndVersions(
         If rstrItemTypeID = "TYP:$ROOT" Then
             lzCols.Add(New DataStoreColumn(
                     "FLD:O$CISTATUS", "Status"))
-            mzFieldDefs.Add(New FieldDef("FLD:O$CISTATUS", FieldDef.FieldType.FDType_CIStatus))
+            mzFieldDefs.Add(New FieldDef("FLD:O$CISTATUS", FieldDef.FieldType.Status))
             lzCols.Add(New DataStoreColumn(
                     "FLD:O$CIASSIGNEE", "Assignee"))
-            mzFieldDefs.Add(New FieldDef("FLD:O$CIASSIGNEE", FieldDef.FieldType.FDType_CIAssignee))
+            mzFieldDefs.Add(New FieldDef("FLD:O$CIASSIGNEE", FieldDef.FieldType.GroupUser))
         End If
         lzCols.Add(New DataStoreColumn( _
                         "FLD:A$CIOBJID", "ID"))
-        mzFieldDefs.Add(New FieldDef("FLD:A$CIOBJID", FieldDef.FieldType.FDType_AutoNumeric))
+        mzFieldDefs.Add(New FieldDef("FLD:A$CIOBJID", FieldDef.FieldType.Alphanum))
 
         SetFilterColumn("", "")
         ' "FLD:A$CIOBJID" is the row key, which UpdateItem and RemoveItem use to find rows.
@@ -93,7 +93,7 @@ Private Sub Load(
             ByVal rstrFilterFieldObjId As String)
     Dim lzCols As New List(Of DataStoreColumn)
     ' Op category types show the object spec as their first column.
-    If mzType.Category = ItemType.CategoryType.Op Then
+    If mzType.Category = ItemType.CategoryType.eCategoryNone Then
         lzCols.Add(New DataStoreColumn( _
                         "ObjectSpec", "Item"))
     End If
@@ -110,7 +110,7 @@ Private Sub Load(
                         lstrLabel = lzSection.Name & "-" & lstrLabel
                     End If
                     Select Case lzTmpFieldDef.Type
-                    Case FieldDef.FieldType.FDType_CIType, FieldDef.FieldType.FDType_CIVersionType
+                    Case FieldDef.FieldType.ItemType
                         ' not available in list view
                     Case Else
                         lzCols.Add(New DataStoreColumn( _
@@ -306,19 +306,19 @@ Public Overloads Sub UpdateHandler(
     ' Ids that do not start with "CI" are ignored.
     If rstrObjID.StartsWith("CI") = False Then Exit Sub
     Select Case reAction
-    Case Common.ObjectAction.ObjCreate
+    Case Common.ObjectAction.Create
         With DirectCast(rzAffectedObject, Common.CIObject)
             ' The row is built from the grid's current columns so it matches the existing layout.
             AddItem(BuildRow(Grid.DataStore.GetColumns, _
                     DirectCast(rzAffectedObject, Common.CIObject)))
         End With
-    Case Common.ObjectAction.ObjModify
+    Case Common.ObjectAction.Update
         With DirectCast(rzAffectedObject, Common.CIObject)
             UpdateItem(.ObjectID, _
                     BuildRow(Grid.DataStore.GetColumns, _
                     DirectCast(rzAffectedObject, Common.CIObject)))
         End With
-    Case Common.ObjectAction.ObjDelete
+    Case Common.ObjectAction.Delete
         RemoveItem(rstrObjID)
     End Select
 
@@ -473,7 +473,7 @@ Private Sub CIListView_ColumnsReconfigured(
         ' Column changes for the root type are not saved.
         If mzType.ObjectID = "TYP:$ROOT" Then
             ' no op
-        ElseIf meCIObjType = Common.CIObject.CIObjectType.CIOBJTYPE_Version Then
+        ElseIf meCIObjType = Common.CIObject.CIObjectType.CIVersion Then
             Settings_SetString(
                 "VersionList_Cols_" & mzType.ObjectID, rColConfig.ToString)
         Else

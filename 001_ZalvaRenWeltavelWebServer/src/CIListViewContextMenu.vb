@@ -358,7 +358,7 @@ Public Class CIListViewContextMenu
             If AssigneePossible AndAlso
                       ((zWeltavelObject.ObjType <> CIObject.CIObjectType.CIVersion) OrElse
                       Not Session.Cache.CITypes(zWeltavelObject.CIType).CIVFields.Exists("FLD:O$CIASSIGNEE")) AndAlso
-                       ((zWeltavelObject.ObjType <> CIObject.CIObjectType.CI) OrElse
+                       ((zWeltavelObject.ObjType <> CIObject.CIObjectType.NonVersionable) OrElse
                       Not Session.Cache.CITypes(zWeltavelObject.CIType).CIFields.Exists("FLD:O$CIASSIGNEE")) Then
               AssigneePossible = False
             End If
@@ -371,7 +371,7 @@ Public Class CIListViewContextMenu
         '  Copy
         '******************************
         If rzParentComponent <> ParentComponent.FormDisplayItem_CICreate Then
-          If zSelectedObjectType = CIObject.CIObjectType.CIStem OrElse zSelectedObjectType = CIObject.CIObjectType.CI Then
+          If zSelectedObjectType = CIObject.CIObjectType.CIStem OrElse zSelectedObjectType = CIObject.CIObjectType.NonVersionable Then
             ' Copy applies only to one CI or stem.
             Items(MenuItemEntry.ITEM_CREATECOPIEDCI).Visible = (rzSelectedItems.Count = 1)
           End If
@@ -402,7 +402,7 @@ Public Class CIListViewContextMenu
 
         ' Promote is offered only from the list view or the CI display form.
         If rzParentComponent = ParentComponent.FormDisplayItem_CIDisplay OrElse rzParentComponent = ParentComponent.ListView Then
-          If zSelectedObjectType = CIObject.CIObjectType.CI OrElse zSelectedObjectType = CIObject.CIObjectType.CIVersion Then
+          If zSelectedObjectType = CIObject.CIObjectType.NonVersionable OrElse zSelectedObjectType = CIObject.CIObjectType.CIVersion Then
             If SelectedItems.Count = 1 Then
               ' Show the promote to single state option
               Items(MenuItemEntry.ITEM_PROMOTE_SINGLE).Visible = True
@@ -425,7 +425,7 @@ Public Class CIListViewContextMenu
           Dim zMenuItem As WebMenuItem = CType(Items(MenuItemEntry.ITEM_BULKUPDATE_SUBMENU), WebMenuItem)
           zMenuItem.SubMenu.Items.Clear(True)
           ' add the buckets
-          If zSelectedCItype <> "" AndAlso (zSelectedObjectType And (CIObject.CIObjectType.CI Or CIObject.CIObjectType.CIStem)) > 0 Then
+          If zSelectedCItype <> "" AndAlso (zSelectedObjectType And (CIObject.CIObjectType.NonVersionable Or CIObject.CIObjectType.CIStem)) > 0 Then
             ' count the number of buckets
             If Session.Cache.Buckets.GetAllBucketsForType(zSelectedCItype).Count > 1 Then
 
@@ -465,7 +465,7 @@ Public Class CIListViewContextMenu
       End If
 
       'If user is read-only in case these operations are not allowed
-      If Session.User.AccessLevel = User.eAccessLevel.eAccessReadOnly Then
+      If Session.User.AccessLevel = User.eAccessLevel.ReadOnly Then
 
         Items(MenuItemEntry.ITEM_BULKUPDATE_SUBMENU).Visible = False
         Items(MenuItemEntry.ITEM_CREATE_SEP).Visible = False

@@ -171,7 +171,7 @@ Public Class ConfigExplorerContextMenu
                 Items.ElementAtOrDefault(MenuItemEntry.ITEM_CUSTOM_SEP).Visible = LoadCustomSubmenu(Items, rzItemNode.ItemObjSpec)
 
                 ' Access Level Permissions are for Item Owners only so set to false for Non Owners
-                If gzSession.User.AccessLevel = User.eAccessLevel.NonOwner Then
+                If gzSession.User.AccessLevel = User.eAccessLevel.ReadOnly Then
                     Items.ElementAtOrDefault(MenuItemEntry.ITEM_UPDATE_CI).Visible = False
                     Items.ElementAtOrDefault(MenuItemEntry.ITEM_DELETE_CI).Visible = False
                     Items.ElementAtOrDefault(MenuItemEntry.ITEM_PROMOTE_CI).Visible = False

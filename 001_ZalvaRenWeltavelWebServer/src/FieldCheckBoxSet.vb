@@ -113,10 +113,10 @@ Public Class FieldCheckBoxSet
     Select Case rzFieldDef.Type
       ' User fields become several reporting columns, one per suffix, each with its own checkbox
       ' id. Tree and user-only fields also get a _Group column.
-      Case FieldDef.FieldType.UserTreeList
+      Case FieldDef.FieldType.User
         AddFieldCheckBox(rzFieldDef.ID & "_Userid", lstrCaslName & "_Userid", rstrDescPrefix & lstrCaslName & "_Userid" & lstrLabel)
         AddFieldCheckBox(rzFieldDef.ID & "_UserName", lstrCaslName & "_UserName", rstrDescPrefix & lstrCaslName & "_UserName" & lstrLabel)
-      Case FieldDef.FieldType.UserTree, FieldDef.FieldType.UserOnly
+      Case FieldDef.FieldType.GroupUser
         AddFieldCheckBox(rzFieldDef.ID & "_Group", lstrCaslName & "_Group", rstrDescPrefix & lstrCaslName & "_Group" & lstrLabel)
         AddFieldCheckBox(rzFieldDef.ID & "_Userid", lstrCaslName & "_Userid", rstrDescPrefix & lstrCaslName & "_Userid" & lstrLabel)
         AddFieldCheckBox(rzFieldDef.ID & "_UserName", lstrCaslName & "_UserName", rstrDescPrefix & lstrCaslName & "_UserName" & lstrLabel)

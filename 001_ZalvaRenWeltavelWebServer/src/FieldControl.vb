@@ -113,7 +113,7 @@ Public Class FieldControl
                 Dim zFieldType As FieldDef.FieldType = zFieldDef.Type
 
                 Select Case zFieldType
-                    Case FieldDef.FieldType.CIOBjectType
+                    Case FieldDef.FieldType.CIReference
                         zFieldControl = New FieldControl_CiObject(MyBase.BrowserWindow)
 
                     Case FieldDef.FieldType.Alphanum
@@ -131,19 +131,19 @@ Public Class FieldControl
                             zFieldControl = New FieldControl_AlphanumSingleLine(MyBase.BrowserWindow)
                         End If
 
-                    Case FieldDef.FieldType.Closer, FieldDef.FieldType.Owner, FieldDef.FieldType.StageChangedBy, FieldDef.FieldType.ModBy, FieldDef.FieldType.GroupUser
+                    Case FieldDef.FieldType.User, FieldDef.FieldType.Group, FieldDef.FieldType.GroupUser
                         zFieldControl = New FieldControl_GroupUser(MyBase.BrowserWindow)
 
                     Case FieldDef.FieldType.Boolean
                         zFieldControl = New FieldControl_BooleanCombo(MyBase.BrowserWindow)
 
-                    Case FieldDef.FieldType.Files
+                    Case FieldDef.FieldType.FileAttachments
                         zFieldControl = New FieldControl_FileAttachments(MyBase.BrowserWindow)
 
-                    Case FieldDef.FieldType.List, FieldDef.FieldType.ListMulti
+                    Case FieldDef.FieldType.List
                         zFieldControl = New FieldControl_SelectionList(MyBase.BrowserWindow, True)
 
-                    Case FieldDef.FieldType.ListSys
+                    Case FieldDef.FieldType.Bucket, FieldDef.FieldType.Status
                         ' A system list can only be chosen from in Update mode. In every other
                         ' mode its value appears as plain single-line text.
                         If mItemDisplayInfo.Mode = DisplayMode.Update Then
@@ -152,10 +152,10 @@ Public Class FieldControl
                             zFieldControl = New FieldControl_AlphanumSingleLine(MyBase.BrowserWindow)
                         End If
 
-                    Case FieldDef.FieldType.Links
+                    Case FieldDef.FieldType.SelectionTypeIn
                         zFieldControl = New FieldControl_SelectionList(MyBase.BrowserWindow, False)
 
-                    Case FieldDef.FieldType.MUValue, FieldDef.FieldType.MUSeconds, FieldDef.FieldType.Balance
+                    Case FieldDef.FieldType.Integer, FieldDef.FieldType.Float, FieldDef.FieldType.Hex, FieldDef.FieldType.Binary
                         zFieldControl = New FieldControl_Numeric(MyBase.BrowserWindow)
 
                     Case FieldDef.FieldType.History
@@ -164,10 +164,10 @@ Public Class FieldControl
                     Case FieldDef.FieldType.DateTime
                         zFieldControl = New FieldControl_DateTime(MyBase.BrowserWindow)
 
-                    Case FieldDef.FieldType.MUDate
+                    Case FieldDef.FieldType.Date
                         zFieldControl = New FieldControl_Date(MyBase.BrowserWindow)
 
-                    Case FieldDef.FieldType.MUTime
+                    Case FieldDef.FieldType.Time
                         zFieldControl = New FieldControl_Time(MyBase.BrowserWindow)
 
                     Case Else

@@ -53,7 +53,7 @@ Partial Public Class FieldControl_AlphanumMultiLine
                         'Enforce a Max Length on Ungrouped Fields
                         Me.TextEditor.MaxLength = 255
                     End If
-                Case FieldDef.FieldType.TEXT
+                Case FieldDef.FieldType.AlphanumML
                     If mzFieldDef.TextLength > 0 Then
                         'Enforce a Max Length on Ungrouped Fields, only if the length was defined in the softtrack
                         Me.TextEditor.MaxLength = mzFieldDef.TextLength
@@ -67,7 +67,7 @@ Partial Public Class FieldControl_AlphanumMultiLine
 
             ' These types are displayed converted from the stored value (see SetDisplayValue),
             ' so editing them is blocked.
-            If mzFieldDef.Type = FieldDef.FieldType.NODEREF _
+            If mzFieldDef.Type = FieldDef.FieldType.CIReference _
                 Or mzFieldDef.Type = FieldDef.FieldType.DATETIME _
                 Or mzFieldDef.Type = FieldDef.FieldType.TIME Then
 
@@ -117,7 +117,7 @@ Partial Public Class FieldControl_AlphanumMultiLine
             'Set the Display Value, by type, based on the 'Value' from FieldData
             Select Case mzFieldDef.Type
 
-                Case FieldDef.FieldType.NODEREF
+                Case FieldDef.FieldType.CIReference
                     Me.TextEditor.WindowsFormatText = gzSession.Cache.ResolveObjectReferences(gzSession.Cache.GetObjectSpec(mzFieldData.Value).ToString)
                 Case FieldDef.FieldType.DATETIME, FieldDef.FieldType.TIME
                     Me.TextEditor.WindowsFormatText = gzSession.Cache.ToString(mzFieldData.Value)

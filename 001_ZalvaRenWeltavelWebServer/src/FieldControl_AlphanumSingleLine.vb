@@ -55,7 +55,7 @@ Partial Public Class FieldControl_AlphanumSingleLine
                         TextBox.MaxLength = 255
                     End If
 
-                Case ZalvaRen.Weltavel.Common.FieldDef.FieldType.STRING_LDAP
+                Case ZalvaRen.Weltavel.Common.FieldDef.FieldType.AlphanumFixed
                     If mzFieldDef.TextLength > 0 Then
                         TextBox.MaxLength = mzFieldDef.TextLength
                     End If
@@ -64,9 +64,9 @@ Partial Public Class FieldControl_AlphanumSingleLine
             SetDisplayValue()
 
             ' Ensure Authorisation and readonly is set
-            If mzFieldDef.Type = FieldDef.FieldType.CodeItem _
-                OrElse mzFieldDef.Type = FieldDef.FieldType.STRING_LOC _
-                OrElse mzFieldDef.Type = FieldDef.FieldType.PASSWORD _
+            If mzFieldDef.Type = FieldDef.FieldType.CIReference _
+                OrElse mzFieldDef.Type = FieldDef.FieldType.Bucket _
+                OrElse mzFieldDef.Type = FieldDef.FieldType.Status _
                 Then
                 ' These types display text resolved from the cache rather than the stored value,
                 ' and are always made read-only.
@@ -102,10 +102,10 @@ Partial Public Class FieldControl_AlphanumSingleLine
             TextBox.Text = ""
         Else
             Select Case mzFieldDef.Type
-                Case ZalvaRen.Weltavel.Common.FieldDef.FieldType.CodeItem
+                Case ZalvaRen.Weltavel.Common.FieldDef.FieldType.CIReference
                     TextBox.Text = gzSession.Cache.ResolveObjectReferences(gzSession.Cache.GetObjectSpec(mzFieldData.Value).ToString)
 
-                Case ZalvaRen.Weltavel.Common.FieldDef.FieldType.STRING_LOC, ZalvaRen.Weltavel.Common.FieldDef.FieldType.PASSWORD
+                Case ZalvaRen.Weltavel.Common.FieldDef.FieldType.Bucket, ZalvaRen.Weltavel.Common.FieldDef.FieldType.Status
                     TextBox.Text = gzSession.Cache.ToString(mzFieldData.Value)
 
                 Case Else

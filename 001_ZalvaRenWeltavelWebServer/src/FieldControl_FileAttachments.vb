@@ -179,7 +179,7 @@ Public Class FieldControl_FileAttachments
         arrValues.Add(String.Format("<img src='{0}' />&nbsp;&nbsp;{1}", WebUtility.HtmlEncode(FileManagement.GetFileExtensionIconUrl(rzFileAttachment.Name)), WebUtility.HtmlEncode(rzFileAttachment.Name)))
         ' Every space becomes "T" and "+00:00" is appended, so the value carries an explicit
         ' UTC offset.
-        arrValues.Add(rzFileAttachment.LastUpdated.ToString(WeltavelDateTime.TimeZoneMode.UTC).Replace(" ", "T") & "+00:00")
+        arrValues.Add(rzFileAttachment.LastUpdated.ToString(WeltavelDateTime.TimeZoneMode.Universal).Replace(" ", "T") & "+00:00")
 
         Dim strLogsize As String
         ' The thresholds are strict, so exactly 1024 bytes shows as "1024 Bytes", and 1048576
@@ -329,7 +329,7 @@ Public Class FieldControl_FileAttachments
                                                                                    "FIL:" + e.FileInfo.ServerName,
                                                                                    e.FileInfo.Name,
                                                                                    e.FileInfo.Size,
-                                                                                   New WeltavelDateTime(e.FileInfo.LastModified, WeltavelDateTime.TimeZoneMode.UTC))
+                                                                                   New WeltavelDateTime(e.FileInfo.LastModified, WeltavelDateTime.TimeZoneMode.Universal))
 
 
             Me.AttachmentsGrid.Grid.DataStore.AddRow(BuildRow(zFileAttachment))

@@ -95,7 +95,7 @@ Public Class FieldControl_GroupUser
                 ' item to match.
                 cboGroupUserList.SelectedItem = cboGroupUserList.AddItem("", "")
 
-                If (mzFieldDef.Type = FieldDef.FieldType.ftUser) Then
+                If (mzFieldDef.Type = FieldDef.FieldType.User) Then
                     For Each objUser As User In gzSession.Cache.Users
                         ' Disabled users are not listed, so a stored disabled user ID finds no
                         ' item in SetDisplayValue and is reported and cleared.
@@ -109,7 +109,7 @@ Public Class FieldControl_GroupUser
                     For Each objGroup As Group In gzSession.Cache.Groups
                         If (objGroup.IsWorkflow) Then
                             Dim strGroupSelectionValue = objGroup.ObjectID
-                            If (mzFieldDef.Type = FieldDef.FieldType.ftMember) Then
+                            If (mzFieldDef.Type = FieldDef.FieldType.GroupUser) Then
                                 'Append a slash to the Group ID if we're selecting a member because
                                 'the member value is a Group ID and User ID combination, e.g.:
                                 ' GROUP:9001/USER:100
@@ -121,7 +121,7 @@ Public Class FieldControl_GroupUser
                         End If
                     Next
 
-                    If (mzFieldDef.Type = FieldDef.FieldType.ftGroup) Then
+                    If (mzFieldDef.Type = FieldDef.FieldType.Group) Then
                         'If we're a Group only field, then only display the groups
                         'of which the current user is a member, removing the cmd Me's
                         Dim colGroupsOfWhichUserMember As New KeyList
@@ -220,14 +220,14 @@ Public Class FieldControl_GroupUser
 
             'Strip out all occurrences of [ME]
             Select Case mzFieldDef.Type
-                Case FieldDef.FieldType.ftUser
+                Case FieldDef.FieldType.User
                     ' Value must not be Nothing here. Calling Equals on it would throw and be
                     ' wrapped as an initialise exception.
                     If mzFieldData.Value.Equals("[ME]", StringComparison.OrdinalIgnoreCase) Then
                         mzFieldData.Value = gzSession.User.ObjectID
                     End If
 
-                Case FieldDef.FieldType.ftGroup
+                Case FieldDef.FieldType.Group
                     If mzFieldData.Value.Equals("[HOMEGROUP]", StringComparison.OrdinalIgnoreCase) Then
                         mzFieldData.Value = HomeGroupId
                     End If
@@ -367,9 +367,9 @@ Public Class FieldControl_GroupUser
     Private Sub cmdMe_Click(sender As Object, e As EventArgs) Handles cmdMe.Clicked, cmdMeDropDown.Clicked
         Try
             Select Case mzFieldDef.Type
-                Case FieldDef.FieldType.ftUser
+                Case FieldDef.FieldType.User
                     SelectItem(gzSession.User.ObjectID)
-                Case FieldDef.FieldType.ftGroup
+                Case FieldDef.FieldType.Group
                     SelectItem(HomeGroupId)
                 Case Else
                     SelectItem(String.Format("{0}/{1}", HomeGroupId, gzSession.User.ObjectID))

@@ -278,7 +278,7 @@ Public Class FieldControl_LinkBase
          '  then Hide the ShowFinalItems button. Otherise display it
          Dim lblnAllTargetsAreCIs As Boolean = True
          For Each lzVtc As ValidTypeCriteria In Me.mzTargetValidLinkPart.ValidLinkTypes
-            If Not lzVtc.CIObjType = CIObject.CIObjectType.CI Then
+            If Not lzVtc.CIObjType = CIObject.CIObjectType.CIStem Then
                lblnAllTargetsAreCIs = False
                Exit For
             End If
@@ -323,7 +323,7 @@ Public Class FieldControl_LinkBase
          ' On the reverse side of this link type the list holds child items. They can only be
          ' created here, not linked, pasted or unlinked.
          If mzValidLink.Type = ValidLink.LinkType.RootLinkedChildStemToVersion _
-            AndAlso mzValidLinkKey.Direction = ValidLink.Direction.Reverse Then
+            AndAlso mzValidLinkKey.Direction = ValidLink.Direction.Backward Then
             Me.AddNewButton.ToolTipText = "Create a new child item"
             Me.AddNewDropDownButton.ToolTipText = "Create a new child item"
             '*** Cannot paste a child link and cannot re-parent an orphaned child item
@@ -377,14 +377,14 @@ Public Class FieldControl_LinkBase
                ' The existing-item entry always uses the type name, with " version" added for
                ' version links. A new stem is only offered when the link is not to versions and no
                ' MatchingField is set.
-               If mzValidLink.InterTypeObjType = CIObject.CIObjectType.CI_Version Then
+               If mzValidLink.InterTypeObjType = CIObject.CIObjectType.CIVersion Then
                   lstrVersionItemName &= " version"
                End If
                'Add existing version
                Dim lzMenuItem As New WebMenuItem(MyBase.BrowserWindow, lstrVersionItemName, False, New WebMenuItem.ClickEventHandler(AddressOf Add_Click), "", "", "")
                lobjAddItemMenuItemList.Add(lzMenuItem)
                '*** Add new version
-               If mzValidLink.InterTypeObjType <> CIObject.CIObjectType.CI_Version Then 'Already done above
+               If mzValidLink.InterTypeObjType <> CIObject.CIObjectType.CIVersion Then 'Already done above
                   If mzValidLink.MatchingField = "" Then
                      'Need to work out the Bucket but KISS for nowm just always offer to add to the same bucket that the CI is in
                      Dim lClonedVtc As New ValidTypeCriteria(mzValidLink.InterTypeObjType, mzCI.CIType, New KeyList)
@@ -406,12 +406,12 @@ Public Class FieldControl_LinkBase
                      If lzItemType.IsCreatable Then
                         ' Passes live objects only for non-versionable types, and stems or
                         ' versions only for versionable types.
-                        If Not ((lzVtc.CIObjType <> CIObject.CIObjectType.LiveCIObject) OrElse (lzItemType.IsVersionable)) OrElse (Not (lzVtc.CIObjType = CIObject.CIObjectType.LiveCIObject) And lzItemType.IsVersionable) Then
+                        If Not ((lzVtc.CIObjType <> CIObject.CIObjectType.NonVersionable) OrElse (lzItemType.IsVersionable)) OrElse (Not (lzVtc.CIObjType = CIObject.CIObjectType.NonVersionable) And lzItemType.IsVersionable) Then
 
                            Dim lstrVersionItemName As String = lzItemType.Name
-                           If lzVtc.CIObjType = CIObject.CIObjectType.CI_Version Then
+                           If lzVtc.CIObjType = CIObject.CIObjectType.CIVersion Then
                               lstrVersionItemName &= " version"
-                           ElseIf lzVtc.CIObjType = CIObject.CIObjectType.CI Then
+                           ElseIf lzVtc.CIObjType = CIObject.CIObjectType.CIStem Then
                               lstrVersionItemName &= " stem"
                            End If
 
@@ -424,7 +424,7 @@ Public Class FieldControl_LinkBase
                               ' Versions are never offered as new items. A new item starts in its
                               ' lifecycle's initial status, so it is only offered when the
                               ' criteria allow any status or include that initial status.
-                              If lzVtc2.CIObjType <> CIObject.CIObjectType.CI_Version Then 'Dont add 'New version'
+                              If lzVtc2.CIObjType <> CIObject.CIObjectType.CIVersion Then 'Dont add 'New version'
                                  'Only process INITAL state-only
                                  Dim lzLifeCycle As LifeCycle = Globals.gzSession.Cache.LifeCycles(lzItemType.LifeCycleObjectId)
                                  Dim lbVtcHasNoStatusList = (lzVtc2.ValidStatusList.Count = 0) ' Vtc ValidStatusList is null
@@ -709,7 +709,7 @@ Public Class FieldControl_LinkBase
 
       If mzValidLink.Type = ValidLink.LinkType.LinkedChildStemToVersion Then
          '*** Specific Validlink Type query
-         Dim lvPriority As New QueryCondition("FLD:O$CITYPE", QueryCondition.QueryOperator.isEqTo, lValidTypeID)
+         Dim lvPriority As New QueryCondition("FLD:O$CITYPE", QueryCondition.QueryOperator.eqEqualTo, lValidTypeID)
 
          Dim lQB_Expression As New QueryAND(lvPriority)
 
@@ -722,7 +722,7 @@ Public Class FieldControl_LinkBase
             Dim lstrFields() As String = mzValidLink.MatchingField.Split(",")
             For Each lstrMatchingField As String In lstrFields
                If mzCI.Fields.Exists(lstrMatchingField) Then
-                  Dim lQC As New QueryCondition(lstrMatchingField, QueryCondition.QueryOperator.isEqTo, mzCI.Fields(lstrMatchingField).Value)
+                  Dim lQC As New QueryCondition(lstrMatchingField, QueryCondition.QueryOperator.eqEqualTo, mzCI.Fields(lstrMatchingField).Value)
                   lzQB_MatchingItems.QueryBlocks.Add(lQC)
                End If
             Next
@@ -731,7 +731,7 @@ Public Class FieldControl_LinkBase
             End If
          End If
 
-         If lValidTypeInterlinkObjType = CIObject.CIObjectType.CI_Version Then
+         If lValidTypeInterlinkObjType = CIObject.CIObjectType.CIVersion Then
             lCISelectMode = Form_CISelect.DisplayMode.Version
             lzQB_VersionExtra = lQB_Expression
 
@@ -767,9 +767,9 @@ Public Class FieldControl_LinkBase
             End Select
 
             Select Case rzVtc.CIObjType
-               Case CIObject.CIObjectType.LiveCIObject, CIObject.CIObjectType.CI
+               Case CIObject.CIObjectType.NonVersionable, CIObject.CIObjectType.CIStem
                   lCISelectMode = Form_CISelect.DisplayMode.CI
-               Case CIObject.CIObjectType.CI_Version
+               Case CIObject.CIObjectType.CIVersion
                   lCISelectMode = Form_CISelect.DisplayMode.Version
             End Select
          End If
@@ -779,7 +779,7 @@ Public Class FieldControl_LinkBase
              leCISelectListType = 0 Then 'Should not be true, but will do no harm
             '*** Opted for a Query scenario
             '*** Commmon Criteria for all Query builds
-            Dim lqcTypeSelectCriteria As New QueryCondition("FLD:O$CITYPE", QueryCondition.QueryOperator.isIn, lValidTypeID)
+            Dim lqcTypeSelectCriteria As New QueryCondition("FLD:O$CITYPE", QueryCondition.QueryOperator.eqIsIn, lValidTypeID)
             Dim lqcStatusSelectCriteria As QueryCondition = Nothing  'isIn rzVTC.ValidStatusList
             'build the ValidStatusList Condition
 
@@ -787,12 +787,12 @@ Public Class FieldControl_LinkBase
             'Sometimes only specific statuses are used, if vtc.validstatuslist has list
             'Sometimes not, no vtc.validstatusist = no statuses needed
             If rzVtc.ValidStatusList.Count > 0 Then
-               lqcStatusSelectCriteria = New QueryCondition("FLD:O$CISTATUS", QueryCondition.QueryOperator.isIn, rzVtc.ValidStatusList)
+               lqcStatusSelectCriteria = New QueryCondition("FLD:O$CISTATUS", QueryCondition.QueryOperator.eqIsIn, rzVtc.ValidStatusList)
             End If
 
             ' Versions are picked through their item. The type condition filters the items, the
             ' status condition filters their versions, and the dialog runs in CIAndVersion mode.
-            If lValidTypeInterlinkObjType = CIObject.CIObjectType.CI_Version Then
+            If lValidTypeInterlinkObjType = CIObject.CIObjectType.CIVersion Then
                lzQB_Query = lqcTypeSelectCriteria
                '*** If there is any more criteria, add it
                If lqcStatusSelectCriteria IsNot Nothing Then
@@ -825,7 +825,7 @@ Public Class FieldControl_LinkBase
          lexistingTargets.Add(mzCI.ObjectID) 'Stop Item Linking To Itself
       End If
       If lexistingTargets.Count > 0 Then
-         Dim lvQC_ObjID As New QueryCondition("FLD:A$CIOBJID", QueryCondition.QueryOperator.isIn,
+         Dim lvQC_ObjID As New QueryCondition("FLD:A$CIOBJID", QueryCondition.QueryOperator.eqIsIn,
                                                 lexistingTargets)
          lvQC_ObjID.NOT = True
          If lzQB_TargetCriteria Is Nothing Then
@@ -838,9 +838,9 @@ Public Class FieldControl_LinkBase
       ' Targets whose links were deleted in this session are ORed back in. QueryLinkedItems works
       ' on the stored links, which still point to these items, so without this they could not be
       ' picked again before saving.
-      Dim lNewLinkedCIOBJIDs As KeyList = mzLinkset.CILinks.GetChangedLinks(CILinkData.LinkChange.DELETED).GetTargetObjectIds
+      Dim lNewLinkedCIOBJIDs As KeyList = mzLinkset.CILinks.GetChangedLinks(CILinkData.LinkChange.MarkedForDeletion).GetTargetObjectIds
       If lNewLinkedCIOBJIDs.Count > 0 Then
-         Dim lvQC_ObjID As New QueryCondition("FLD:A$CIOBJID", QueryCondition.QueryOperator.isIn,
+         Dim lvQC_ObjID As New QueryCondition("FLD:A$CIOBJID", QueryCondition.QueryOperator.eqIsIn,
                                                 lNewLinkedCIOBJIDs)
          If lzQB_TargetCriteria Is Nothing Then
             lzQB_TargetCriteria = lvQC_ObjID
@@ -853,7 +853,7 @@ Public Class FieldControl_LinkBase
       If Not lzQB_TargetCriteria Is Nothing Then
          ' In version mode the exclusions go into the version query, and otherwise into the item
          ' query. This keeps the filter on the objects actually being picked.
-         If lValidTypeInterlinkObjType = CIObject.CIObjectType.CI_Version Then
+         If lValidTypeInterlinkObjType = CIObject.CIObjectType.CIVersion Then
             If lzQB_VersionExtra Is Nothing Then
                lzQB_VersionExtra = lzQB_TargetCriteria
             Else
@@ -962,11 +962,11 @@ Public Class FieldControl_LinkBase
                      If rzTargetRequiredValidTypeCriteria.ValidStatusList.Count > 0 Then
                         Dim lstrStatus As String = ""
                         Select Case lzCIO.ObjType
-                           Case CIObject.CIObjectType.LiveCIObject
+                           Case CIObject.CIObjectType.NonVersionable
                               lstrStatus = DirectCast(lzCIO, NonVersionableCI).CIStatus
-                           Case CIObject.CIObjectType.CI_Version
+                           Case CIObject.CIObjectType.CIVersion
                               lstrStatus = DirectCast(lzCIO, CIVersion).CIStatus
-                           Case CIObject.CIObjectType.CI
+                           Case CIObject.CIObjectType.CIStem
                               'Not Applicable
                         End Select
                         If lstrStatus <> "" AndAlso
@@ -1185,7 +1185,7 @@ Public Class FieldControl_LinkBase
             mCreateLinksErrors.AddError(WeltavelWebGuiError.CWG062(Globals.gzSession.Cache.ResolveObjectReferences(mObjectBeingLinkedTo.ToString)))
          Else
             mzLinkset.CILinks.Add(mLinkBeingCreated)
-            UpdateHandlerAddedLink(ObjectAction.Add, mObjectBeingLinkedTo.ObjectID, mObjectBeingLinkedTo)
+            UpdateHandlerAddedLink(ObjectAction.Create, mObjectBeingLinkedTo.ObjectID, mObjectBeingLinkedTo)
             mOneOrMoreLinksCreated = True
          End If
       Finally

@@ -183,9 +183,9 @@ Public Class FieldControl_LinkedItems
         Next
 
         ''Retrieve the data for the CIS
-        Dim lzQueryComponents As New CIQuery(CIObject.CIObjectType.ciFINALDOCUMENT, ge_CIDetail.ALL, ge_CIDetail.ALL, ge_CIDetail.IdentityOnly,
+        Dim lzQueryComponents As New CIQuery(CIObject.CIObjectType.anyCIType, ge_CIDetail.allAttributes, ge_CIDetail.allAttributes, ge_CIDetail.IdentityOnly,
                                              New QueryCondition("FLD:A$CIOBJID" _
-                                                                    , QueryCondition.QueryOperator.OneOfListOfStrings _
+                                                                    , QueryCondition.QueryOperator.eqIsIn _
                                                                     , lzItemS_IDsToRetrieve), False, False, Nothing, True)
         ' Fetches only the targets not already loaded, as final documents, with an identity-only
         ' level for the third detail setting.
@@ -252,7 +252,7 @@ Public Class FieldControl_LinkedItems
 
   Public Overrides Sub UpdateHandler(ByVal reAction As ObjectAction, ByVal rstrObjID As String, ByVal rzAffectedObject As WeltavelObject)
     Select Case reAction
-      Case ObjectAction.eAddedLink
+      Case ObjectAction.Create
         If mzCI.ObjectID = "" Then Exit Sub
         If Not TypeOf rzAffectedObject Is CIObject Then Exit Sub
         Dim lzAffectedCI As CIObject = DirectCast(rzAffectedObject, CIObject)
@@ -355,7 +355,7 @@ Public Class FieldControl_LinkedItems
         End If
       Next
       ' The display is told of the removal even when no link matched the item.
-      CIsTabbedByType.ScreenedUpdateHandler(ObjectAction.eRemovedLink, lzCI.ObjectID, lzCI)
+      CIsTabbedByType.ScreenedUpdateHandler(ObjectAction.Delete, lzCI.ObjectID, lzCI)
     Next
   End Sub
 

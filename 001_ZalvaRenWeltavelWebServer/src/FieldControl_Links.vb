@@ -425,11 +425,11 @@ Public Class FieldControl_Links
 		Dim lzTargetRow As DataStoreRow = LinksGrid.GetItemWithTargetIDIfExists(rstrObjID)
 
 		Select Case reAction
-			Case ObjectAction.Deleted
+			Case ObjectAction.Delete
 				LinksGrid.Grid.DataStore.RemoveRow(lzTargetRow)
 				LinksGrid.Grid.AutosizeColumns()
 
-			Case ObjectAction.Changed
+			Case ObjectAction.Update
 				' Replace the grid row with a new one as the Hint may have changed or potentially be a reserved CIName.
 				Dim lzCIObject As CIObject = DirectCast(rzAffectedObject, CIObject)
 				Dim lzValues As New List(Of String)

@@ -101,7 +101,7 @@ Public Class FieldControl_SelectionList
 
     If cboList.SelectedItem Is Nothing Then
       Select Case mzFieldDef.Type
-        Case FieldDef.FieldType.Char
+        Case FieldDef.FieldType.List
           ' A Char value missing from the list is added so it still shows.
           cboList.SelectedItem = cboList.AddItem(mzFieldData.Value, mzFieldData.Value, Nothing)
         Case FieldDef.FieldType.SelectionTypeIn 'Text is set in a drop down list as value

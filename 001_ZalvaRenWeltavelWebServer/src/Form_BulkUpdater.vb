@@ -335,7 +335,7 @@ Public Class Form_BulkUpdater
       lObjectId = Me.mItemObjSpecs(Me.mNextItemIx).ObjectID
       lExistingRow = Me.ItemsList.Grid.DataStore.GetRow(lObjectId)
 
-      lRtn = Globals.gzSession.GetCIForUpdate(lObjectId, lItem, lErrInfo, Common.ge_CIDetail.CI_Override, False, True, Nothing)
+      lRtn = Globals.gzSession.GetCIForUpdate(lObjectId, lItem, lErrInfo, Common.ge_CIDetail.allAttributes, False, True, Nothing)
 
       ' GetCIForUpdate codes: 4 or below counts as retrieved, above 4 the item is skipped as
       ' failed, and above 8 the whole run stops.

@@ -110,9 +110,9 @@ Public Class Form_CaptureQuerySymbolic
 
     Select Case rzSymbolic.Type
 
-      Case Common.QuerySymbolic.SymbolicType.kString,
-           Common.QuerySymbolic.SymbolicType.kInteger,
-           Common.QuerySymbolic.SymbolicType.kFloatingPoint
+      Case Common.QuerySymbolic.SymbolicType.Text,
+           Common.QuerySymbolic.SymbolicType.Flag,
+           Common.QuerySymbolic.SymbolicType.Decimal
 
       Dim lTextBox As WebTextBox
 
@@ -123,7 +123,7 @@ Public Class Form_CaptureQuerySymbolic
         lTextBox.EnterButton = Me.cmdOK
         Me.pnlQueryControl.Controls.Add(lTextBox)
 
-      Case Common.QuerySymbolic.SymbolicType.kDate,
+      Case Common.QuerySymbolic.SymbolicType.Date,
            Common.QuerySymbolic.SymbolicType.kDateTime
 
       Dim lQueryControl_DateTime As QueryControl_DateTime
@@ -131,18 +131,18 @@ Public Class Form_CaptureQuerySymbolic
         lQueryControl_DateTime = New QueryControl_DateTime(Me.BrowserWindow)
         lQueryControl_DateTime.Margins = New Margin(10, 5)
 
-        If rzSymbolic.Type = Common.QuerySymbolic.SymbolicType.kDate Then
-          lQueryControl_DateTime.Initialise("", "", Common.FieldDef.FieldType.kDate, Nothing)
+        If rzSymbolic.Type = Common.QuerySymbolic.SymbolicType.Date Then
+          lQueryControl_DateTime.Initialise("", "", Common.FieldDef.FieldType.Date, Nothing)
           ' Unlike the date-time branch, a value CDate cannot parse is not caught here and throws
           ' out of Initialise.
           If rstrValue <> "" Then lQueryControl_DateTime.Values = New Common.Strings(New Common.WeltavelDate(CDate(rstrValue)).ToString)
         Else
-          lQueryControl_DateTime.Initialise("", "", Common.FieldDef.FieldType.kDateTime, Nothing)
+          lQueryControl_DateTime.Initialise("", "", Common.FieldDef.FieldType.DateTime, Nothing)
           If rstrValue <> "" Then
             Try
               ' A date-time is held in the control as a UTC string; GetValue converts it back with
               ' ToLocalTime, so the caller gets local time.
-              lQueryControl_DateTime.Values = New Common.Strings(New Common.WeltavelDateTime(CDate(rstrValue)).ToString(Common.WeltavelDateTime.TimeZoneMode.Utc))
+              lQueryControl_DateTime.Values = New Common.Strings(New Common.WeltavelDateTime(CDate(rstrValue)).ToString(Common.WeltavelDateTime.TimeZoneMode.Universal))
             Catch ex As Exception
               'Do nowt
             End Try
@@ -163,22 +163,22 @@ Public Class Form_CaptureQuerySymbolic
 
     Select Case mzSymbolic.Type
 
-      Case Common.QuerySymbolic.SymbolicType.kString
+      Case Common.QuerySymbolic.SymbolicType.Text
         lTextBox = DirectCast(Me.pnlQueryControl.Controls(0), WebTextBox)
         ' Only text values are trimmed; numbers are normalised by conversion instead.
         Return lTextBox.Text.Trim
 
-      Case Common.QuerySymbolic.SymbolicType.kInteger
+      Case Common.QuerySymbolic.SymbolicType.Flag
         lTextBox = DirectCast(Me.pnlQueryControl.Controls(0), WebTextBox)
         ' CLng accepts a decimal entry and rounds it to even, so "2.5" returns "2" and " 42 "
         ' returns "42".
         Return CStr(CLng(lTextBox.Text))
 
-      Case Common.QuerySymbolic.SymbolicType.kFloatingPoint
+      Case Common.QuerySymbolic.SymbolicType.Decimal
         lTextBox = DirectCast(Me.pnlQueryControl.Controls(0), WebTextBox)
         Return CStr(CDbl(lTextBox.Text))
 
-      Case Common.QuerySymbolic.SymbolicType.kDate
+      Case Common.QuerySymbolic.SymbolicType.Date
         lQueryControl_DateTime = DirectCast(Me.pnlQueryControl.Controls(0), QueryControl_DateTime)
         Return CStr(CDate(lQueryControl_DateTime.Values(0)))
 
@@ -204,10 +204,10 @@ Public Class Form_CaptureQuerySymbolic
 
     Select Case mzSymbolic.Type
 
-      Case Common.QuerySymbolic.SymbolicType.kString
+      Case Common.QuerySymbolic.SymbolicType.Text
         'All strings are valid
 
-      Case Common.QuerySymbolic.SymbolicType.kInteger
+      Case Common.QuerySymbolic.SymbolicType.Flag
         lTextBox = DirectCast(Me.pnlQueryControl.Controls(0), WebTextBox)
         Try
           ' Only the parse matters. It uses the same conversion as GetValue, so an accepted entry
@@ -219,7 +219,7 @@ Public Class Form_CaptureQuerySymbolic
           Return False
         End Try
 
-      Case Common.QuerySymbolic.SymbolicType.kFloatingPoint
+      Case Common.QuerySymbolic.SymbolicType.Decimal
         lTextBox = DirectCast(Me.pnlQueryControl.Controls(0), WebTextBox)
         Try
           ldblValue = CDbl(lTextBox.Text)
@@ -229,7 +229,7 @@ Public Class Form_CaptureQuerySymbolic
           Return False
         End Try
 
-      Case Common.QuerySymbolic.SymbolicType.kDate,
+      Case Common.QuerySymbolic.SymbolicType.Date,
            Common.QuerySymbolic.SymbolicType.kDateTime
         lQueryControl_DateTime = DirectCast(Me.pnlQueryControl.Controls(0), QueryControl_DateTime)
         ' GetValue reads Values(0), so an empty selection must be stopped here.

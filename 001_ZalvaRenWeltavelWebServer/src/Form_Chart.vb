@@ -10,14 +10,14 @@ Partial Public Class Form_Chart
 
         ' The short overloads chart a count of items grouped by DEFAULT_GROUPFIELD, as a donut
         ' with yearly date grouping.
-        Return Display(rBrowserWindow, Nothing, rzCIQuery, rstrFormTitle, New ChartUserConfig(DEFAULT_GROUPFIELD, "", ChartUserConfig.ChartType.Donut, ChartUserConfig.ChartDataFormat.Count, ChartUserConfig.DateGroupingPeriod.Years, 0, 0, 0, 0))
+        Return Display(rBrowserWindow, Nothing, rzCIQuery, rstrFormTitle, New ChartUserConfig(DEFAULT_GROUPFIELD, "", ChartUserConfig.ChartType.DoughnutChart, ChartUserConfig.ChartDataFormat.Unsummarised, ChartUserConfig.DateGroupingPeriod.ByYear, 0, 0, 0, 0))
 
     End Function
 
     Public Shared Function Display(ByVal rBrowserWindow As WebBrowserWindow, rzCIs As LiveObjects,
                                     rstrFormTitle As String) As Form_Chart
 
-        Return Display(rBrowserWindow, rzCIs, Nothing, rstrFormTitle, New ChartUserConfig(DEFAULT_GROUPFIELD, "", ChartUserConfig.ChartType.Donut, ChartUserConfig.ChartDataFormat.Count, ChartUserConfig.DateGroupingPeriod.Years, 0, 0, 0, 0))
+        Return Display(rBrowserWindow, rzCIs, Nothing, rstrFormTitle, New ChartUserConfig(DEFAULT_GROUPFIELD, "", ChartUserConfig.ChartType.DoughnutChart, ChartUserConfig.ChartDataFormat.Unsummarised, ChartUserConfig.DateGroupingPeriod.ByYear, 0, 0, 0, 0))
 
     End Function
 

@@ -88,7 +88,7 @@ Public Class ConfigExplorerNode_Item
 		' The key is the parent key plus the object id, so the same item can appear under several
 		' branches with different keys. Example: a root key of "/CI1" gives a child key of
 		' "/CI1/CI2".
-		MyBase.New(rstrParentKey & "/" & rzItemObjSpec.ObjectID, rstrTextToDisplay, rzTreeview, If(rzItemObjSpec.ObjectID.IsWeltavelObjectType(WeltavelObjectType.CIVer), "weltavel-icon-itemVersion", "weltavel-icon-item"))
+		MyBase.New(rstrParentKey & "/" & rzItemObjSpec.ObjectID, rstrTextToDisplay, rzTreeview, If(rzItemObjSpec.ObjectID.IsWeltavelObjectType(WeltavelObjectType.CIVersion), "weltavel-icon-itemVersion", "weltavel-icon-item"))
 		ItemObjSpec = rzItemObjSpec
 
 		LinkId = rstrLinkObjId
@@ -105,7 +105,7 @@ Public Class ConfigExplorerNode_Item
 		Select Case ItemObjSpec.ObjectID.GetWeltavelObjectTypeFromObjectId()
 			Case WeltavelObjectType.CI
 				MyBase.AddChild(New ConfigExplorerNode_Versions(Key, ItemObjSpec.ObjectID, Treeview))
-			Case WeltavelObjectType.CIVer
+			Case WeltavelObjectType.CIVersion
 				MyBase.AddChild(New ConfigExplorerNode_VersionOf(Key, ItemObjSpec.ObjectID, Treeview))
 		End Select
 
@@ -196,11 +196,7 @@ Public Class ConfigExplorerNode_Link
 						Dim ls_FormattedLine As String = ""
 
 						Select Case ao_FieldDef.Type
-							' Password values are never shown in the tree text.
-							Case FieldDef.FieldType.Password
-								Continue For
-
-							Case FieldDef.FieldType.WeltavelObject
+							Case FieldDef.FieldType.CIReference
 								ls_FormattedLine = gzSession.Cache.ResolveObjectReferences(gzSession.Cache.GetWeltavelObject(ao_Field.Value).ToString)
 
 							Case Else
@@ -371,14 +367,14 @@ Public Class ConfigExplorerTreeView
 	Public Sub UpdateHandler(reAction As ObjectAction, rstrObjID As String, rzAffectedObject As WeltavelObject) Implements IUpdateHandler.UpdateHandler
 		Dim leObjectType As WeltavelObjectType = rstrObjID.GetWeltavelObjectTypeFromObjectId
 		' Only object types from zero up to CIVer affect the tree; others are ignored.
-		If leObjectType < 0 OrElse leObjectType > WeltavelObjectType.CIVer Then Exit Sub
+		If leObjectType < 0 OrElse leObjectType > WeltavelObjectType.CIVersion Then Exit Sub
 
 		' This assumes Explore has put the root item at Nodes(0).
 		Dim loRootNode As ConfigExplorerNode_Item = CType(MyBase.RootNode.Nodes(0), ConfigExplorerNode_Item)
 
 		Select Case reAction
 			' Save does nothing to the tree; only Delete prunes it.
-			Case ObjectAction.Save
+			Case ObjectAction.Update
 			Case ObjectAction.Delete
 				If reAction <> ObjectAction.Delete Then Exit Sub
 				If loRootNode.ItemObjSpec.ObjectID = rstrObjID Then
@@ -489,7 +485,7 @@ Public Class TabPanel_ConfigExplorer
 		Dim ao_ErrorInfo As New ErrorInfo
 		Dim ao_LiveObjects As LiveObjects = Nothing
 
-		Dim ai_ReturnVal As Integer = gzSession.GetCI(rObjectId, ao_CI, ao_ErrorInfo, ge_CIDetail.CI_DETAIL_ALLDETAIL_NO_AUDIT_NO_LINKS, False, True, ao_LiveObjects)
+		Dim ai_ReturnVal As Integer = gzSession.GetCI(rObjectId, ao_CI, ao_ErrorInfo, ge_CIDetail.basicAttributes, False, True, ao_LiveObjects)
 
 		If ai_ReturnVal > 0 Then
 			Form_ErrorDisplay.DisplayModal(MyBase.BrowserWindow, ao_ErrorInfo)

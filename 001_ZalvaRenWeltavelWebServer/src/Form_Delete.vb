@@ -113,7 +113,7 @@ Public Class Form_Delete
     Dim intRetVal As Integer
 
     Dim zCI As CIObject = Nothing
-    intRetVal = gzSession.GetCI(rstrCIObjID, zCI, zError, ge_CIDetail.ciAll, False, True, Nothing)
+    intRetVal = gzSession.GetCI(rstrCIObjID, zCI, zError, ge_CIDetail.allAttributes, False, True, Nothing)
     ' Any result above 0 is shown to the user, but only one above 4 stops initialisation.
     If intRetVal > 0 Then Form_ErrorDisplay.DisplayModal(BrowserWindow, zError)
     If intRetVal > 4 Then Return intRetVal

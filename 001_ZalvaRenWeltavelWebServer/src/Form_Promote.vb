@@ -78,7 +78,7 @@ Public Class Form_Promote
         ' get the CI again - we don't want our cached copy 
         Dim zCI As CIObject = Nothing
         Dim zErrorInfo As New ZalvaRen.Weltavel.Common.ErrorInfo
-        zResult = Globals.gzSession.GetCIForUpdate(rstrItemObjID, zCI, zErrorInfo, ge_CIDetail.AttributesAllStates, False, True, Nothing)
+        zResult = Globals.gzSession.GetCIForUpdate(rstrItemObjID, zCI, zErrorInfo, ge_CIDetail.allAttributes, False, True, Nothing)
         ' Results 1 to 4 show the errors and still open the dialog. Above 4 the dialog never opens
         ' and the callback gets Abort.
         If zResult > 0 Then

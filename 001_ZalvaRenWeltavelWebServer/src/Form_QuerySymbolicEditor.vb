@@ -150,7 +150,7 @@ Public Class Form_QuerySymbolicEditor
     For liItemTypeId As Integer = 1 To liMaxItemTypeId
       loItemType = Globals.gzSession.Cache.CITypes(liItemTypeId)
       ' Extension item types are never offered.
-      If loItemType.Category <> ItemType.CategoryType.Extension Then
+      If loItemType.Category <> ItemType.CategoryType.eCategoryNone Then
         Me.cboItemType.AddItem(loItemType.ObjectID, loItemType.Name)
 
         'FORMAT OF ITEM TYPE KEY IS "ITEMTYPE" OR "ITEMTYPE:V"

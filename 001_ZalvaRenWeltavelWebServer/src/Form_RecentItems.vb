@@ -86,7 +86,7 @@ Public Class Form_RecentItems
 	Public Sub UpdateHandler(ByVal reAction As WeltavelCommon.ObjectAction, ByVal rstrObjID As String, ByVal rzAffectedObject As WeltavelCommon.WeltavelObject) Implements IUpdateHandler.UpdateHandler
 		If Me.TabbedCIDisplay.LiveObjects Is Nothing Then Return
 		If Not rstrObjID.StartsWith("CI") Then Return
-		If reAction = WeltavelCommon.ObjectAction.NoAction Then Return
+		If reAction = WeltavelCommon.ObjectAction.Undefined Then Return
 
 		'Does this object appear in our list?
 		If Me.TabbedCIDisplay.LiveObjects.Exists(rstrObjID) Then

@@ -214,7 +214,7 @@ Public Class HistoryControl_EditableEntry
 
             ' The "FIL:" prefix is four characters long, matching the Substring(4) used when
             ' building the download link.
-            Dim lAttachment As New FileAttachmentsEntry(e.FileInfo.Name, "FIL:" & e.FileInfo.ServerName, e.FileInfo.Name, e.FileInfo.Size, New WeltavelDateTime(e.FileInfo.LastModified, WeltavelDateTime.TimeZoneMode.Utc))
+            Dim lAttachment As New FileAttachmentsEntry(e.FileInfo.Name, "FIL:" & e.FileInfo.ServerName, e.FileInfo.Name, e.FileInfo.Size, New WeltavelDateTime(e.FileInfo.LastModified, WeltavelDateTime.TimeZoneMode.Universal))
 
             Dim lThumbnailControl As New HistoryControl_FileAttachment(MyBase.BrowserWindow)
             lThumbnailControl.Initialize(lAttachment, True)

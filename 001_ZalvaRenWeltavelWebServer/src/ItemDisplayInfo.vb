@@ -618,7 +618,7 @@ Public Class UserControl_ItemDisplayStandard
 		If Cmp.Additions.Count = 0 Then Return 0
 
 		' Request any extra items from the database
-		Dim replRC = gzSession.GetItems(Cmp.Additions.ToKeylist, ge_CIDetail.KeyFieldsOnly, ge_CIDetail.KeyFieldsOnly, ge_CIDetail.Summary, zLinkedTargetTables, Nothing, rzErr)
+		Dim replRC = gzSession.GetItems(Cmp.Additions.ToKeylist, ge_CIDetail.SimpleWithFields, ge_CIDetail.SimpleWithFields, ge_CIDetail.SimpleWithFields, zLinkedTargetTables, Nothing, rzErr)
 		' The error is shown to the user. With a code of 4 or less, whatever was fetched is still
 		' added.
 		If replRC > 0 Then

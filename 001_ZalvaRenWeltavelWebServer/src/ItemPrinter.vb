@@ -31,9 +31,9 @@ Public Class ItemPrinter
         'CI Items
         If rItemObjIds.GetSubset_StartsWith("CI").Count > 0 Then
             Dim zQueryCondition As New QueryCondition("FLD:A$CIOBJID",
-                                                      QueryCondition.QueryOperator.EqualsList,
+                                                      QueryCondition.QueryOperator.eqIsIn,
                                                       rItemObjIds)
-            Dim zCIQuery As New CIQuery(CIObject.CIObjectType.CIObject, ge_CIDetail.Full, ge_CIDetail.Full, ge_CIDetail.Expanded, zQueryCondition, False, False, Nothing, False)
+            Dim zCIQuery As New CIQuery(CIObject.CIObjectType.anyCIType, ge_CIDetail.allAttributes, ge_CIDetail.allAttributes, ge_CIDetail.SimpleWithFields, zQueryCondition, False, False, Nothing, False)
             iReturnCode = gzSession.Query(zCIQuery, zResult, zError)
             If iReturnCode > 0 Then
                 Form_ErrorDisplay.DisplayModal(rBrowserWindow, zError)
@@ -82,7 +82,7 @@ Public Class ItemPrinter
             zOrderedItems.Add(zObject, zObject.ToString & zObject.ObjectID)
         Next
 
-        zOrderedItems.SortByKey(KeyedCollectionBase.ge_CollectionKeyType.Text, False)
+        zOrderedItems.SortByKey(KeyedCollectionBase.ge_CollectionKeyType.CaseInsensitive, False)
 
         Dim iItemCount As Integer = zOrderedItems.Count
         ' The collection is indexed from 1, so the loop runs from 1 to the count.
@@ -129,7 +129,7 @@ Public Class ItemPrinter
                 Dim zCIType As ItemType = gzSession.Cache.CITypes.Item(zCIObject.CIType)
                 ' Version objects use the CIV set of sections, display items and fields instead of
                 ' the CI set.
-                If zCIObject.ObjType = CIObject.CIObjectType.CIObjectVersion Then
+                If zCIObject.ObjType = CIObject.CIObjectType.CIVersion Then
                     zFormSectionDefs = zCIType.CIVSections
                     zFormDisplayItemDefs = zCIType.CIVDisplayItems
                     zFieldDefs = zCIType.CIVFields
@@ -177,7 +177,7 @@ Public Class ItemPrinter
                         rzHTML.Append(zFormDisplayItem.LabelText)
                         rzHTML.Append("</td>")
                         rzHTML.Append("<td class=FieldData>")
-                        If zFormDisplayItem.GetDisplayItemType = FormDisplayItem.DisplayItemType.FieldValue Then
+                        If zFormDisplayItem.GetDisplayItemType = FormDisplayItem.DisplayItemType.WeltavelField Then
                             ' A missing field or an empty value still writes the label, with an
                             ' empty data cell.
                             If zFieldDatas.Exists(zFormDisplayItem.ObjectID) Then
@@ -188,7 +188,7 @@ Public Class ItemPrinter
                                     ' A list-of-items value holds an object ID, so the referenced
                                     ' object's resolved display text is written instead of the raw
                                     ' value.
-                                    If zFieldDef.Type = FieldDef.FieldType.ciListOfItems Then
+                                    If zFieldDef.Type = FieldDef.FieldType.CIReference Then
                                         rzHTML.Append(gzSession.Cache.ResolveObjectReferences(gzSession.Cache.GetWeltavelObject(zFieldData.Value).ToString))
                                     Else
                                         rzHTML.Append(zFormDisplayItem.GetFormattedHTML(zFieldDef.Type, zFieldData.Value, gzSession.Cache))
@@ -213,7 +213,7 @@ Public Class ItemPrinter
                                 For Each zCILinkData As CILinkData In zCILinkDatas
                                     ' Links marked for deletion are left out, so only links that
                                     ' will remain are printed.
-                                    If zCILinkData.ChangeType <> CILinkData.LinkChange.Deleted Then
+                                    If zCILinkData.ChangeType <> CILinkData.LinkChange.MarkedForDeletion Then
                                         WriteLink(rzHTML, zCILinkData.CILink, zLink, gzSession)
                                     End If
                                 Next
@@ -272,7 +272,7 @@ Public Class ItemPrinter
                         'Get the data type of the Link Item in order to correctly
                         'substitute any required references
                         Dim zFieldDef As FieldDef = rzLink.Fields.Item(zLinkDisplayItem.ObjectID)
-                        If zFieldDef.Type = FieldDef.FieldType.ciListOfItems Then
+                        If zFieldDef.Type = FieldDef.FieldType.CIReference Then
                             zLinkFieldsHTML.Append(rSession.Cache.ResolveObjectReferences(rSession.Cache.GetWeltavelObject(zFieldData.Value).ToString))
                         Else
                             zLinkFieldsHTML.Append(zLinkDisplayItem.GetFormattedHTML(zFieldDef.Type, zFieldData.Value, rSession.Cache))

@@ -17,7 +17,7 @@ Public Class MenuItem_CreateReportingDbQuery
    ''' database.
    ''' </summary>
    Protected Overrides Sub Click_Handler(ByVal rzContextMenu As WeltavelContextMenu)
-      Globals.GetDesktop(BrowserWindow).DisplayQuery(UserQuery.QueryType.SQL)
+      Globals.GetDesktop(BrowserWindow).DisplayQuery(UserQuery.QueryType.ReportingDbSql)
 
    End Sub
 End Class

@@ -19,10 +19,10 @@ Public Class MenuItem_DisplayItem
          Dim lstrObjectId As String = lzWeltavelObject.ObjectID
 
          Select Case lzWeltavelObject.WeltavelObjectType
-            Case WeltavelObjectType.CI, WeltavelObjectType.CIStem, WeltavelObjectType.CIV
+            Case WeltavelObjectType.CI, WeltavelObjectType.CIStem, WeltavelObjectType.CIVersion
                Globals.GetDesktop(Me.BrowserWindow).DisplayItem(lstrObjectId)
 
-            Case WeltavelObjectType.Query
+            Case WeltavelObjectType.UserQuery
                Globals.GetDesktop(Me.BrowserWindow).DisplayQuery(CType(lzWeltavelObject, UserQuery), PublishableItemDisplayMode.Edit)
 
          End Select

@@ -24,7 +24,7 @@ Public Class MenuItem_DisplayPedigree
 
             ' A loaded CIVersion passes both its stem and its own ID. A bare ObjectSpec passes
             ' only the version ID. Any other class does nothing.
-            Case WeltavelObjectType.CIV
+            Case WeltavelObjectType.CIVersion
                If TypeOf lzThing Is CIVersion Then
                   Globals.GetDesktop(MyBase.BrowserWindow).DisplayPedigree(CType(lzThing, CIVersion).CIStem, CType(lzThing, CIVersion).ObjectID)
                ElseIf TypeOf lzThing Is ObjectSpec Then

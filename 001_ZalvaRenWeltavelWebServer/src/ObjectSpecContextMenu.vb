@@ -70,9 +70,9 @@ Public Class ObjectSpecContextMenu : Inherits WeltavelObjectListViewContextMenu
 				If mzOBS.ObjType <> mzObjType Then mzObjType = 0
 				If mzOBS.CIType <> mstrItemType Then mstrItemType = ""
 
-				If mzOBS.ObjType = CIObject.CIObjectType.ITEMVERSION Then blnCreateNewVersionFound = False
+				If mzOBS.ObjType = CIObject.CIObjectType.CIVersion Then blnCreateNewVersionFound = False
 				If mblnEditAssigneeFound = True Then
-					If Not (mzOBS.ObjType = CIObject.CIObjectType.ITEMVERSION AndAlso gzSession.Cache.CITypes(mzOBS.CIType).CIVFields.Exists("FLD:O$CIASSIGNEE")) AndAlso Not (mzOBS.ObjType = CIObject.CIObjectType.ITEM AndAlso gzSession.Cache.CITypes(mzOBS.CIType).CIFields.Exists("FLD:O$CIASSIGNEE")) Then
+					If Not (mzOBS.ObjType = CIObject.CIObjectType.CIVersion AndAlso gzSession.Cache.CITypes(mzOBS.CIType).CIVFields.Exists("FLD:O$CIASSIGNEE")) AndAlso Not (mzOBS.ObjType = CIObject.CIObjectType.NonVersionable AndAlso gzSession.Cache.CITypes(mzOBS.CIType).CIFields.Exists("FLD:O$CIASSIGNEE")) Then
 						mblnEditAssigneeFound = False
 					End If
 				End If
@@ -82,11 +82,11 @@ Public Class ObjectSpecContextMenu : Inherits WeltavelObjectListViewContextMenu
 
 		' The stem and version lookups need both a uniform object type and exactly one selected
 		' item.
-		If mzObjType = CIObject.CIObjectType.ITEMVERSION Then Items(MenuItemEntry.ITEM_DISPLAYSTEM).Visible = (rzSelectedItems.Count = 1)
+		If mzObjType = CIObject.CIObjectType.CIVersion Then Items(MenuItemEntry.ITEM_DISPLAYSTEM).Visible = (rzSelectedItems.Count = 1)
 
-		If mzObjType = CIObject.CIObjectType.ITEMSTEM Then Items(MenuItemEntry.ITEM_DISPLAYVERSIONSOFSTEM).Visible = (rzSelectedItems.Count = 1)
+		If mzObjType = CIObject.CIObjectType.CIStem Then Items(MenuItemEntry.ITEM_DISPLAYVERSIONSOFSTEM).Visible = (rzSelectedItems.Count = 1)
 
-		If mzObjType = CIObject.CIObjectType.ITEM OrElse mzObjType = CIObject.CIObjectType.ITEMVERSION Then
+		If mzObjType = CIObject.CIObjectType.NonVersionable OrElse mzObjType = CIObject.CIObjectType.CIVersion Then
 			If SelectedItems.Count = 1 Then
 				' Index 4 is ITEM_PROMOTE_SINGLE. Its submenu is filled from the single selected
 				' item.
@@ -114,13 +114,13 @@ Public Class ObjectSpecContextMenu : Inherits WeltavelObjectListViewContextMenu
 
 		' Index 6 is ITEM_PEDIGREE. It is shown only for stems or versions, and only for at most
 		' five items.
-		If mzObjType = CIObject.CIObjectType.ITEMSTEM OrElse mzObjType = CIObject.CIObjectType.ITEMVERSION Then Items(6).Visible = (rzSelectedItems.Count <= 5)
+		If mzObjType = CIObject.CIObjectType.CIStem OrElse mzObjType = CIObject.CIObjectType.CIVersion Then Items(6).Visible = (rzSelectedItems.Count <= 5)
 
 		' Add any custom items from our SessionData
 		Items(MenuItemEntry.ITEM_CUSTOM_SEP).Visible = Me.AddCustomItemsToMenu
 
 		'Readonly mode - Hide Non Readonly Functions
-		If gzSession.User.AccessLevel = User.eAccessLevel.eReadOnly Then
+		If gzSession.User.AccessLevel = User.eAccessLevel.ReadOnly Then
 			' This block runs after all the others, so for read-only users it overrides any
 			' visibility set above.
 			Items(MenuItemEntry.ITEM_DELETE).Visible = False

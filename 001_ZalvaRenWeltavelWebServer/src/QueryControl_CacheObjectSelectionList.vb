@@ -39,7 +39,7 @@ Public Class QueryControl_CacheObjectSelectionList
         Select Case FieldType
             Case FieldDef.FieldType.Bucket
                 Dim mzItems As BucketCollection = Nothing
-                If teTypeCategory = ItemType.CategoryType.EntityType Then
+                If teTypeCategory = ItemType.CategoryType.Item Then
                     mzItems = gzSession.Cache.Buckets.GetAllBucketsForType(mstrTypeObjID)
                 Else
                     mzItems = gzSession.Cache.Buckets
@@ -56,7 +56,7 @@ Public Class QueryControl_CacheObjectSelectionList
             Case FieldDef.FieldType.Status
                 Dim mzItems As StatusCollection = Nothing
 
-                If teTypeCategory = ItemType.CategoryType.EntityType Then
+                If teTypeCategory = ItemType.CategoryType.Item Then
                     mzItems = gzSession.Cache.CITypes(mstrTypeObjID).GetStatusesInLifecycle(gzSession.Cache)
                 Else
                     mzItems = gzSession.Cache.Statuses

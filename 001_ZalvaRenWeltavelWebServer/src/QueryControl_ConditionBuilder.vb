@@ -96,11 +96,11 @@ Public Class QueryControl_ConditionBuilder
       If lzItem.ID.StartsWith("FLD:") Then
         Select Case lzItem.FieldType
           'Don't show drawing, image, html
-          Case FieldDef.FieldType.Drawing, FieldDef.FieldType.Image, FieldDef.FieldType.HTML, FieldDef.FieldType.Multi_Answer
-          Case FieldDef.FieldType.Character, FieldDef.FieldType.Integer2, FieldDef.FieldType.Integer4, FieldDef.FieldType.Decimal4, FieldDef.FieldType.Decimal8, _
-                FieldDef.FieldType.Date1, FieldDef.FieldType.Date2, FieldDef.FieldType.Date3, FieldDef.FieldType.GUID, FieldDef.FieldType.BooleanTrueFalse, _
-                FieldDef.FieldType.GroupUser, FieldDef.FieldType.Project, FieldDef.FieldType.Person, FieldDef.FieldType.Organisation, _
-                FieldDef.FieldType.Category, FieldDef.FieldType.WebHyperLink, FieldDef.FieldType.Customer, FieldDef.FieldType.Supplier
+          Case FieldDef.FieldType.FileAttachments, FieldDef.FieldType.History, FieldDef.FieldType.Section, FieldDef.FieldType.CIReference
+          Case FieldDef.FieldType.Alphanum, FieldDef.FieldType.Integer, FieldDef.FieldType.Hex, FieldDef.FieldType.Float, FieldDef.FieldType.Binary, _
+                FieldDef.FieldType.Date, FieldDef.FieldType.Time, FieldDef.FieldType.DateTime, FieldDef.FieldType.AlphanumFixed, FieldDef.FieldType.Boolean, _
+                FieldDef.FieldType.GroupUser, FieldDef.FieldType.GroupUser, FieldDef.FieldType.User, FieldDef.FieldType.Group, _
+                FieldDef.FieldType.SelectionTypeIn, FieldDef.FieldType.AlphanumML, FieldDef.FieldType.Bucket, FieldDef.FieldType.Status
             cboSubject.AddItem(lzItem.ID, lzItem.DisplayText, lzItem)
         End Select
       End If
@@ -190,16 +190,16 @@ Public Class QueryControl_ConditionBuilder
   Private Sub SetOperator(ByVal reOperator As QueryCondition.QueryOperator)
     'The operator stays, but make changes to ensure its still relevant
     Select Case meSelectedFieldType
-      Case FieldDef.FieldType.GroupUser, FieldDef.FieldType.Project, FieldDef.FieldType.Multi_Answer, FieldDef.FieldType.Customer, FieldDef.FieldType.Supplier
+      Case FieldDef.FieldType.GroupUser, FieldDef.FieldType.CIReference, FieldDef.FieldType.Bucket, FieldDef.FieldType.Status
         If reOperator = QueryCondition.QueryOperator.eqEqualTo Then
           reOperator = QueryCondition.QueryOperator.eqIsIn
         ElseIf reOperator = QueryCondition.QueryOperator.eqNotEqualTo Then
           reOperator = QueryCondition.QueryOperator.eqIsNotIn
         End If
 
-      Case FieldDef.FieldType.Person, FieldDef.FieldType.Organisation
-        If reOperator = QueryCondition.QueryOperator.eqBitSet Then
-          reOperator = QueryCondition.QueryOperator.eqBetween
+      Case FieldDef.FieldType.User, FieldDef.FieldType.Group
+        If reOperator = QueryCondition.QueryOperator.Like Then
+          reOperator = QueryCondition.QueryOperator.ContainsOneOf
         End If
 
       Case Else
@@ -270,29 +270,29 @@ Public Class QueryControl_ConditionBuilder
 
     Select Case meSelectedFieldType
 
-      Case FieldDef.FieldType.Character, FieldDef.FieldType.GUID, FieldDef.FieldType.Category
+      Case FieldDef.FieldType.Alphanum, FieldDef.FieldType.AlphanumFixed, FieldDef.FieldType.SelectionTypeIn
         lblnEquality = True
         lblnGreaterLess = True
         lblnIsBlank = True
 
-      Case FieldDef.FieldType.Integer2, FieldDef.FieldType.Integer4, FieldDef.FieldType.Decimal4, FieldDef.FieldType.Decimal8
+      Case FieldDef.FieldType.Integer, FieldDef.FieldType.Hex, FieldDef.FieldType.Float, FieldDef.FieldType.Binary
         lblnEquality = True
         lblnGreaterLess = True
 
-      Case FieldDef.FieldType.Date1, FieldDef.FieldType.Date2, FieldDef.FieldType.Date3
+      Case FieldDef.FieldType.Date, FieldDef.FieldType.Time, FieldDef.FieldType.DateTime
         lblnEquality = True
         lblnGreaterLess = True
 
-      Case FieldDef.FieldType.BooleanTrueFalse
+      Case FieldDef.FieldType.Boolean
         lblnEquality = True
 
-      Case FieldDef.FieldType.Multi_Answer, FieldDef.FieldType.Customer, FieldDef.FieldType.Supplier
+      Case FieldDef.FieldType.CIReference, FieldDef.FieldType.Bucket, FieldDef.FieldType.Status
         lblnInIsIn = True
 
-      Case FieldDef.FieldType.GroupUser, FieldDef.FieldType.Project, FieldDef.FieldType.Person, FieldDef.FieldType.Organisation
+      Case FieldDef.FieldType.GroupUser, FieldDef.FieldType.User, FieldDef.FieldType.Group
         lblnContains = True
 
-      Case FieldDef.FieldType.WebHyperLink
+      Case FieldDef.FieldType.AlphanumML
         lblnIsBlank = True
 
     End Select
@@ -304,10 +304,10 @@ Public Class QueryControl_ConditionBuilder
     End If
 
     If lblnIsBlank Then
-      cboOperator.AddItem(QueryCondition.QueryOperator.eqOnOrBefore, QueryCondition.OperatorToString(QueryCondition.QueryOperator.eqOnOrBefore), Nothing)
+      cboOperator.AddItem(QueryCondition.QueryOperator.Begins, QueryCondition.OperatorToString(QueryCondition.QueryOperator.Begins), Nothing)
       cboOperator.AddItem(QueryCondition.QueryOperator.eqMatches, QueryCondition.OperatorToString(QueryCondition.QueryOperator.eqMatches), Nothing)
       cboOperator.AddItem(QueryCondition.QueryOperator.eqOnOrAfter, QueryCondition.OperatorToString(QueryCondition.QueryOperator.eqOnOrAfter), Nothing)
-      cboOperator.AddItem(QueryCondition.QueryOperator.eqBitSet, QueryCondition.OperatorToString(QueryCondition.QueryOperator.eqBitSet), Nothing)
+      cboOperator.AddItem(QueryCondition.QueryOperator.Like, QueryCondition.OperatorToString(QueryCondition.QueryOperator.Like), Nothing)
     End If
 
     If lblnEquality Then
@@ -321,7 +321,7 @@ Public Class QueryControl_ConditionBuilder
     End If
 
     If lblnBeforeAfter Then
-      cboOperator.AddItem(QueryCondition.QueryOperator.eqBetween, QueryCondition.OperatorToString(QueryCondition.QueryOperator.eqBetween), Nothing)
+      cboOperator.AddItem(QueryCondition.QueryOperator.ContainsOneOf, QueryCondition.OperatorToString(QueryCondition.QueryOperator.ContainsOneOf), Nothing)
       cboOperator.AddItem(QueryCondition.QueryOperator.eqIsNotBetween, QueryCondition.OperatorToString(QueryCondition.QueryOperator.eqIsNotBetween), Nothing)
     End If
 
@@ -364,49 +364,49 @@ Public Class QueryControl_ConditionBuilder
       ' Blank and not-blank operators need no value, so no control is created and the condition is
       ' complete at once.
       Select Case meSelectedFieldType
-        Case FieldDef.FieldType.Character, FieldDef.FieldType.GUID, FieldDef.FieldType.WebHyperLink, FieldDef.FieldType.Category
+        Case FieldDef.FieldType.Alphanum, FieldDef.FieldType.AlphanumFixed, FieldDef.FieldType.AlphanumML, FieldDef.FieldType.SelectionTypeIn
           Select Case leOperator
             Case QueryCondition.QueryOperator.eqIsBlank, QueryCondition.QueryOperator.eqIsNotBlank
             Case Else
               lzNewControl = New QueryControl_AlphaNum(MyBase.BrowserWindow)
           End Select
-        Case FieldDef.FieldType.Integer2, FieldDef.FieldType.Integer4, FieldDef.FieldType.Decimal4, FieldDef.FieldType.Decimal8
+        Case FieldDef.FieldType.Integer, FieldDef.FieldType.Hex, FieldDef.FieldType.Float, FieldDef.FieldType.Binary
           Select Case leOperator
             Case QueryCondition.QueryOperator.eqIsBlank, QueryCondition.QueryOperator.eqIsNotBlank
             Case Else
               lzNewControl = New QueryControl_Numeric(MyBase.BrowserWindow)
           End Select
-        Case FieldDef.FieldType.Multi_Answer, FieldDef.FieldType.Customer, FieldDef.FieldType.Supplier
+        Case FieldDef.FieldType.CIReference, FieldDef.FieldType.Bucket, FieldDef.FieldType.Status
           Select Case leOperator
             Case QueryCondition.QueryOperator.eqIsBlank, QueryCondition.QueryOperator.eqIsNotBlank
             Case Else
               lzNewControl = New QueryControl_CacheObjectSelectionList(MyBase.BrowserWindow)
           End Select
-        Case FieldDef.FieldType.GroupUser, FieldDef.FieldType.Project, FieldDef.FieldType.Person, FieldDef.FieldType.Organisation
+        Case FieldDef.FieldType.GroupUser, FieldDef.FieldType.User, FieldDef.FieldType.Group
           Select Case leOperator
             Case QueryCondition.QueryOperator.eqIsBlank, QueryCondition.QueryOperator.eqIsNotBlank
             Case Else
               lzNewControl = New QueryControl_GroupUser(MyBase.BrowserWindow)
           End Select
-        Case FieldDef.FieldType.Date1
+        Case FieldDef.FieldType.Date
           Select Case leOperator
             Case QueryCondition.QueryOperator.eqIsBlank, QueryCondition.QueryOperator.eqIsNotBlank
             Case Else
               lzNewControl = New QueryControl_Date(MyBase.BrowserWindow)
           End Select
-        Case FieldDef.FieldType.Date3
+        Case FieldDef.FieldType.DateTime
           Select Case leOperator
             Case QueryCondition.QueryOperator.eqIsBlank, QueryCondition.QueryOperator.eqIsNotBlank
             Case Else
               lzNewControl = New QueryControl_DateTime(MyBase.BrowserWindow)
           End Select
-        Case FieldDef.FieldType.Date2
+        Case FieldDef.FieldType.Time
           Select Case leOperator
             Case QueryCondition.QueryOperator.eqIsBlank, QueryCondition.QueryOperator.eqIsNotBlank
             Case Else
               lzNewControl = New QueryControl_Time(MyBase.BrowserWindow)
           End Select
-        Case FieldDef.FieldType.BooleanTrueFalse
+        Case FieldDef.FieldType.Boolean
           Select Case leOperator
             Case QueryCondition.QueryOperator.eqIsBlank, QueryCondition.QueryOperator.eqIsNotBlank
             Case Else
@@ -541,8 +541,8 @@ Public Class QueryControl_ConditionBuilder
             ' For group, user, project, person and organisation types the operator is always
             ' eqBetween, whatever was selected. The values come from the group-user control.
             Select Case mzQueryControl.FieldType
-              Case FieldDef.FieldType.GroupUser, FieldDef.FieldType.Project, FieldDef.FieldType.Person, FieldDef.FieldType.Organisation
-                lnewCondition = New QueryCondition(lzCI.ID, QueryCondition.QueryOperator.eqBetween, CType(mzQueryControl, QueryControl_GroupUser).MatchingGroupsAndUsers)
+              Case FieldDef.FieldType.GroupUser, FieldDef.FieldType.User, FieldDef.FieldType.Group
+                lnewCondition = New QueryCondition(lzCI.ID, QueryCondition.QueryOperator.ContainsOneOf, CType(mzQueryControl, QueryControl_GroupUser).MatchingGroupsAndUsers)
               Case Else
                 lnewCondition = New QueryCondition(lzCI.ID, leOperator, mzQueryControl.Values)
             End Select

@@ -652,7 +652,7 @@ Public Class TabPanel_FullTextSearch
 						Throw New KeywordParseException("No User matching name or userid '" & rstrValue & "' found.")
 					End If
 
-				Case FieldDef.FieldType.GroupUser, FieldDef.FieldType.GroupUser
+				Case FieldDef.FieldType.GroupUser
 
 					Dim lzGroup As Group = FindMatchingGroup(rstrValue)
 					If lzGroup IsNot Nothing Then

@@ -1376,7 +1376,7 @@ Public Class TabPanel_Query
                     If Not rzFieldDef.RangeLow.StartsWith("00") Then
                         strRange = rzFieldDef.RangeLow
                     End If
-                Case FieldDef.FieldType.List, FieldDef.FieldType.List
+                Case FieldDef.FieldType.List
                     ' Add values as links
                     For Each strValue As String In rzFieldDef.GetRangeSelectionList
                         ' List values become insertable links joined by commas, and the trailing

@@ -113,7 +113,7 @@ Public Class TabPanel_VersionPedigree
         Dim lzTargetNode As NetworkNode = Nothing
 
         Dim lzCond As New QueryCondition("FLD:A$CIVCIID", QueryCondition.QueryOperator.eqEqualTo, mObjectId)
-        Dim lzQuery As New Common.CIQuery(CIObject.CIObjectType.CIVer, ge_CIDetail.allAttributes, ge_CIDetail.basicAttributes, ge_CIDetail.None, lzCond, False, False, Nothing, False)
+        Dim lzQuery As New Common.CIQuery(CIObject.CIObjectType.CIVersion, ge_CIDetail.allAttributes, ge_CIDetail.basicAttributes, ge_CIDetail.None, lzCond, False, False, Nothing, False)
         Dim lzCIVs As LiveObjects = Nothing
         Dim lzErrInfo As New ErrorInfo
         lintResponse = Globals.gzSession.Query(lzQuery, lzCIVs, lzErrInfo)
@@ -148,7 +148,7 @@ Public Class TabPanel_VersionPedigree
         Next
         ' Versions are ordered by name as a string key, so "10" sorts next to "1" rather than
         ' after "9".
-        lcolCIStems.SortByKey(KeyedCollectionBase.ge_CollectionKeyType.StringKey, False)
+        lcolCIStems.SortByKey(KeyedCollectionBase.ge_CollectionKeyType.CaseSensitive, False)
         mzCIVs = New LiveObjects
         For lintIndex As Integer = 1 To lcolCIStems.Count
             mzCIVs.Add(CType(lcolCIStems(lintIndex), CIVersion))
@@ -225,7 +225,7 @@ Public Class TabPanel_VersionPedigree
     Public Sub UpdateHandler(reAction As ObjectAction, rstrObjID As String, rzAffectedObject As WeltavelObject) Implements IUpdateHandler.UpdateHandler
         ' Only version IDs can change this diagram.
         If rstrObjID.StartsWith("CIV:") Then
-            If reAction = ObjectAction.ObjectDeleted Then
+            If reAction = ObjectAction.Delete Then
                 ' A deleted version is no longer available as an object, so match its ID against
                 ' the versions currently shown.
                 For Each lzCIVersion As Common.LiveObject In mzCIVs

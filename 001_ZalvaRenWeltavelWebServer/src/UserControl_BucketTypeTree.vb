@@ -140,7 +140,7 @@ Partial Public Class UserControl_BucketTypeTree
 
       ' Only created buckets are handled here. A new type appears when an update to a bucket lists
       ' it in ValidItemTypes.
-      If reAction = Common.ObjectAction.Created Then
+      If reAction = Common.ObjectAction.Create Then
         If rstrObjID.StartsWith("BKT:") Then
           If Not Globals.gzSession.ReadPermittedBucketsAndItemTypes.IsUserAllowedToViewBucket(rstrObjID) Then
             Exit Sub
@@ -168,7 +168,7 @@ Partial Public Class UserControl_BucketTypeTree
             If CType(lzBucketNode.Tag, Bucket).ObjectID = rstrObjID Then
               'Found the correct bucket node. If updating, see if we have any child nodes to delete/add/update
 
-              If reAction = Common.ObjectAction.Deleted Then
+              If reAction = Common.ObjectAction.Delete Then
                 lzBucketNode.RemoveFromTree()
                 Exit Sub
               End If
@@ -220,7 +220,7 @@ Partial Public Class UserControl_BucketTypeTree
               If CType(lzChildNode.Tag, ItemType).ObjectID = rstrObjID Then
                 'Found the correct node
 
-                If reAction = Common.ObjectAction.Deleted Then
+                If reAction = Common.ObjectAction.Delete Then
                   lzChildNode.RemoveFromTree()
                 Else
                   lzItemType = CType(rzWeltavelObject, ItemType)

@@ -181,7 +181,7 @@ Public Class UserControl_CIsAndVersions
         ' Default search criteria to be limited to the specified Bucket:
         mstrItemTypeID = rstrItemTypeID
         mstrBucketID = rstrBucketObjID
-        mzCICriteria = New Common.QueryCondition("FLD:O$CIBUCKET", QueryCondition.QueryOperator.IsEqualTo, rstrBucketObjID)
+        mzCICriteria = New Common.QueryCondition("FLD:O$CIBUCKET", QueryCondition.QueryOperator.eqEqualTo, rstrBucketObjID)
         mzVersionCriteria = Nothing
 
 
@@ -301,14 +301,14 @@ Public Class UserControl_CIsAndVersions
         Try
 
             ' Form initial query condition
-            Dim z_typew As New Common.QueryCondition("FLD:O$CITYPE", QueryCondition.QueryOperator.IsEqualTo, mstrItemTypeID)
+            Dim z_typew As New Common.QueryCondition("FLD:O$CITYPE", QueryCondition.QueryOperator.eqEqualTo, mstrItemTypeID)
             Dim z_w As New QueryAND(z_typew)
 
             ' Add user requested condition
             If mzCICriteria IsNot Nothing Then
                 z_w.QueryBlocks.Add(mzCICriteria)
             End If
-            Dim z_Q As New CIQuery(Common.CIObject.CIObjectType.Stem, Common.ge_CIDetail.SimpleWithFields, Common.ge_CIDetail.None, Common.ge_CIDetail.None, z_w, CIListView.HideItemsInFinalState, False, Nothing, False)
+            Dim z_Q As New CIQuery(Common.CIObject.CIObjectType.CIStem, Common.ge_CIDetail.SimpleWithFields, Common.ge_CIDetail.None, Common.ge_CIDetail.None, z_w, CIListView.HideItemsInFinalState, False, Nothing, False)
 
             Dim zOutputObjects As LiveObjects = Nothing
             Dim zError As New ErrorInfo
@@ -382,7 +382,7 @@ Public Class UserControl_CIsAndVersions
             ' Work out query conditions
             Dim z_w As New QueryAND
             If mstrLastSelectedCIObjID <> "" Then
-                Dim z_whereVERSION As New QueryCondition("FLD:A$CIVCIID", QueryCondition.QueryOperator.IsEqualTo, mstrLastSelectedCIObjID)
+                Dim z_whereVERSION As New QueryCondition("FLD:A$CIVCIID", QueryCondition.QueryOperator.eqEqualTo, mstrLastSelectedCIObjID)
                 z_w.QueryBlocks.Add(z_whereVERSION)
             End If
 
@@ -390,7 +390,7 @@ Public Class UserControl_CIsAndVersions
             If Not mzVersionCriteria Is Nothing Then
                 z_w.QueryBlocks.Add(mzVersionCriteria)
             End If
-            Dim z_Q As New CIQuery(Common.CIObject.CIObjectType.Version, Common.ge_CIDetail.None, Common.ge_CIDetail.SimpleWithFields, Common.ge_CIDetail.Summary, z_w, VersionListView.HideItemsInFinalState, False, Nothing, False)
+            Dim z_Q As New CIQuery(Common.CIObject.CIObjectType.CIVersion, Common.ge_CIDetail.None, Common.ge_CIDetail.SimpleWithFields, Common.ge_CIDetail.SimpleWithFields, z_w, VersionListView.HideItemsInFinalState, False, Nothing, False)
 
             Dim zOutputObjects As LiveObjects = Nothing
             Dim zError As New ErrorInfo
@@ -705,7 +705,7 @@ Public Class UserControl_CIsAndVersions
             If meDisplayMode = DisplayMode.Versions Then Exit Sub
         End If
 
-        If reAction = Common.ObjectAction.Deleted Then
+        If reAction = Common.ObjectAction.Delete Then
             If rstrObjID.StartsWith("CIV:") AndAlso meDisplayMode <> DisplayMode.Mixed Then
                 VersionListView.UpdateHandler(reAction, rstrObjID, rzAffectedObject)
 
@@ -739,7 +739,7 @@ Public Class UserControl_CIsAndVersions
                 Select Case z_affectedCI.ObjType
                     Case Common.CIObject.CIObjectType.NonVersionable
                         If gzSession.Cache.Statuses.Item(CType(z_affectedCI, NonVersionableCI).CIStatus).IsFinal Then blnFinalState = True
-                    Case Common.CIObject.CIObjectType.Version
+                    Case Common.CIObject.CIObjectType.CIVersion
                         If gzSession.Cache.Statuses.Item(CType(z_affectedCI, CIVersion).CIStatus).IsFinal Then blnFinalState = True
                 End Select
             End If
@@ -762,7 +762,7 @@ Public Class UserControl_CIsAndVersions
                             End If
 
                         Case DisplayMode.CIsAndVersions
-                            If z_affectedCI.ObjType = Common.CIObject.CIObjectType.Version Then
+                            If z_affectedCI.ObjType = Common.CIObject.CIObjectType.CIVersion Then
                                 ' Force reload of either:
                                 '  - if it was the stem clicked
                                 If CType(z_affectedCI, CIVersion).CIStem = mstrLastSelectedCIObjID Then
@@ -792,19 +792,19 @@ Public Class UserControl_CIsAndVersions
             End If
 
 
-            If reAction = Common.ObjectAction.Updated Then
+            If reAction = Common.ObjectAction.Update Then
                 If Not blnDiplayed Then
                     ' If the item has been updated but is no longer to be shown, then remove it from the list it would appear in
                     Select Case z_affectedCI.ObjType
                         Case Common.CIObject.CIObjectType.NonVersionable
-                            CIListView.UpdateHandler(Common.ObjectAction.Deleted, rstrObjID, rzAffectedObject)
-                        Case Common.CIObject.CIObjectType.Root
-                            CIListView.UpdateHandler(Common.ObjectAction.Deleted, rstrObjID, rzAffectedObject)
-                        Case Common.CIObject.CIObjectType.Version
+                            CIListView.UpdateHandler(Common.ObjectAction.Delete, rstrObjID, rzAffectedObject)
+                        Case Common.CIObject.CIObjectType.CIStem
+                            CIListView.UpdateHandler(Common.ObjectAction.Delete, rstrObjID, rzAffectedObject)
+                        Case Common.CIObject.CIObjectType.CIVersion
                             If meDisplayMode = DisplayMode.Mixed Then
-                                CIListView.UpdateHandler(Common.ObjectAction.Deleted, rstrObjID, rzAffectedObject)
+                                CIListView.UpdateHandler(Common.ObjectAction.Delete, rstrObjID, rzAffectedObject)
                             Else
-                                VersionListView.UpdateHandler(Common.ObjectAction.Deleted, rstrObjID, rzAffectedObject)
+                                VersionListView.UpdateHandler(Common.ObjectAction.Delete, rstrObjID, rzAffectedObject)
                             End If
                     End Select
                 End If
@@ -813,13 +813,13 @@ Public Class UserControl_CIsAndVersions
             '
             ' Select the added object (if only in this mode and if the CI is in the last opened VCI Stem)
             '
-            If reAction = Common.ObjectAction.Added Then
+            If reAction = Common.ObjectAction.Create Then
                 Select Case z_affectedCI.ObjType
                     Case Common.CIObject.CIObjectType.NonVersionable
                         SelectAndEnsureVisible(CIListView, z_affectedCI.ObjectID)
-                    Case Common.CIObject.CIObjectType.Root
+                    Case Common.CIObject.CIObjectType.CIStem
                         SelectAndEnsureVisible(CIListView, z_affectedCI.ObjectID)
-                    Case Common.CIObject.CIObjectType.Version
+                    Case Common.CIObject.CIObjectType.CIVersion
                         SelectAndEnsureVisible(VersionListView, z_affectedCI.ObjectID)
                 End Select
             End If
@@ -844,18 +844,18 @@ Public Class UserControl_CIsAndVersions
     Public Sub ScreenedUpdateHandler(ByVal reAction As Common.ObjectAction, ByVal rstrObjID As String, ByRef rzAffectedObject As Common.CIObject)
         If mstrItemTypeID = "" Then Exit Sub
 
-        If reAction = Common.ObjectAction.Deleted Then
+        If reAction = Common.ObjectAction.Delete Then
             If rstrObjID.StartsWith("CIV:") Then
                 Select Case True
                     Case meDisplayMode = DisplayMode.CIsAndVersions, meDisplayMode = DisplayMode.Versions
-                        VersionListView.UpdateHandler(Common.ObjectAction.Deleted, rstrObjID, rzAffectedObject)
+                        VersionListView.UpdateHandler(Common.ObjectAction.Delete, rstrObjID, rzAffectedObject)
                     Case meDisplayMode = DisplayMode.Mixed
-                        CIListView.UpdateHandler(Common.ObjectAction.Deleted, rstrObjID, rzAffectedObject)
+                        CIListView.UpdateHandler(Common.ObjectAction.Delete, rstrObjID, rzAffectedObject)
                 End Select
 
             Else
                 ' If an CI was deleted then we need to update the lists of CIs (its version IDs are updated through the CI list)
-                If meDisplayMode <> DisplayMode.Versions Then CIListView.UpdateHandler(Common.ObjectAction.Deleted, rstrObjID, rzAffectedObject)
+                If meDisplayMode <> DisplayMode.Versions Then CIListView.UpdateHandler(Common.ObjectAction.Delete, rstrObjID, rzAffectedObject)
 
                 ' If the item/stem was purged then need to purge the version list
                 If meDisplayMode = DisplayMode.CIsAndVersions AndAlso rstrObjID = mstrLastSelectedCIObjID Then
@@ -879,7 +879,7 @@ Public Class UserControl_CIsAndVersions
                 Case DisplayMode.Versions
                     VersionListView.UpdateHandler(reAction, rstrObjID, rzAffectedObject)
                 Case DisplayMode.CIsAndVersions
-                    If z_affectedCI.ObjType = Common.CIObject.CIObjectType.Version Then
+                    If z_affectedCI.ObjType = Common.CIObject.CIObjectType.CIVersion Then
                         ' Force reload of either:
                         '  - If it was the stem clicked
                         ' The StemID from the version ID

@@ -173,7 +173,7 @@ Public Class UserControl_CisTabbedByType
       mzDisplayMode = GetDisplayModeFromObjectType(Me.meCIObjType)
       ' Stems with the version list suppressed are handled as stem-only objects and shown in plain
       ' CIs mode.
-      If (Me.meCIObjType = CIObject.CIObjectType.eCIStem AndAlso rblnWhenDisplayingStemsSuppressVersionList) Then
+      If (Me.meCIObjType = CIObject.CIObjectType.CIStem AndAlso rblnWhenDisplayingStemsSuppressVersionList) Then
         Me.meCIObjType = CIObject.CIObjectType.eCIStemOnly
         Me.mzDisplayMode = UserControl_CIsAndVersions.DisplayMode.CIs
       End If
@@ -256,11 +256,11 @@ Public Class UserControl_CisTabbedByType
 
   Private Function GetDisplayModeFromObjectType(reObjType As CIObject.CIObjectType) As UserControl_CIsAndVersions.DisplayMode
     Select Case reObjType
-      Case CIObject.CIObjectType.eCI
+      Case CIObject.CIObjectType.NonVersionable
         Return UserControl_CIsAndVersions.DisplayMode.CIs
-      Case CIObject.CIObjectType.eCIStem
+      Case CIObject.CIObjectType.CIStem
         Return UserControl_CIsAndVersions.DisplayMode.CIsAndVersions
-      Case CIObject.CIObjectType.eCIVersion
+      Case CIObject.CIObjectType.CIVersion
         Return UserControl_CIsAndVersions.DisplayMode.Versions
       Case Else
         Return UserControl_CIsAndVersions.DisplayMode.Mixed
@@ -316,28 +316,28 @@ Public Class UserControl_CisTabbedByType
   Public Sub ScreenedUpdateHandler(reAction As ObjectAction, rstrObjID As String, ByRef rzAffectedCI As CIObject)
     Try
       ' Screening for Versions and stems that are not in the list due to filtering - effectively add the stem
-      If reAction = ObjectAction.eUpdate AndAlso Not Me.mzCIObjects.Exists(rstrObjID) Then
+      If reAction = ObjectAction.Update AndAlso Not Me.mzCIObjects.Exists(rstrObjID) Then
         ' An update to a version whose stem is already listed stays an update. Any other update to
         ' an unlisted ID becomes an add.
         If Not (TypeOf rzAffectedCI Is CIVersion AndAlso Me.mzCIObjects.Exists(CType(rzAffectedCI, CIVersion).CIStem)) Then
           ' An update to an item that is not in the list is treated as an ADD
-          reAction = ObjectAction.eAdd
+          reAction = ObjectAction.Create
         End If
       End If
 
       Select Case reAction
-        Case ObjectAction.eDelete
-          Me.CIsAndVersionsList.ScreenedUpdateHandler(ObjectAction.eDelete, rstrObjID, rzAffectedCI)
+        Case ObjectAction.Delete
+          Me.CIsAndVersionsList.ScreenedUpdateHandler(ObjectAction.Delete, rstrObjID, rzAffectedCI)
           If Me.mzCIObjects.Exists(rstrObjID) Then
             Dim rzCIO As CIObject = Me.mzCIObjects.GetCIObject(rstrObjID)
             Me.mzCIObjects.Remove(rstrObjID)
             If Me.IsUsingTabs Then DeleteTabIfNoLongerNeeded(rzCIO)
           End If
-        Case ObjectAction.eAdd
+        Case ObjectAction.Create
           ' The stem is listed, so the version is not added to mzCIObjects.
           If TypeOf rzAffectedCI Is CIVersion AndAlso (Not Me.mzCIObjects.Exists(rstrObjID)) AndAlso Me.mzCIObjects.Exists(CType(rzAffectedCI, CIVersion).CIStem) Then
             ' The stem is already in the list, so only the list itself needs to know about the new version
-            Me.CIsAndVersionsList.ScreenedUpdateHandler(ObjectAction.eAdd, rstrObjID, rzAffectedCI)
+            Me.CIsAndVersionsList.ScreenedUpdateHandler(ObjectAction.Create, rstrObjID, rzAffectedCI)
           Else
             Me.mzCIObjects.Add(rzAffectedCI)
             If Me.IsUsingTabs Then
@@ -345,36 +345,36 @@ Public Class UserControl_CisTabbedByType
               If selTab Is Nothing Then
                 ' Do nothing
               ElseIf selTab Is Me.SummaryTabItem Then
-                Me.CIsAndVersionsList.ScreenedUpdateHandler(ObjectAction.eAdd, rstrObjID, rzAffectedCI)
+                Me.CIsAndVersionsList.ScreenedUpdateHandler(ObjectAction.Create, rstrObjID, rzAffectedCI)
               Else
                 ' The item is already in mzCIObjects. If the selected tab does not match it, the
                 ' item appears when its tab is selected and rebuilt.
-                If Me.GetTabkey(selTab).Matches(rzAffectedCI) Then Me.CIsAndVersionsList.ScreenedUpdateHandler(ObjectAction.eAdd, rstrObjID, rzAffectedCI)
+                If Me.GetTabkey(selTab).Matches(rzAffectedCI) Then Me.CIsAndVersionsList.ScreenedUpdateHandler(ObjectAction.Create, rstrObjID, rzAffectedCI)
               End If
               Me.AddNewTabIfNeeded(rzAffectedCI)
               ' This must run after AddNewTabIfNeeded, so the tab for the new item already exists
               ' when it is looked for.
               Me.EnsureItemVisible(rzAffectedCI)
             Else
-              Me.CIsAndVersionsList.ScreenedUpdateHandler(ObjectAction.eAdd, rstrObjID, rzAffectedCI)
+              Me.CIsAndVersionsList.ScreenedUpdateHandler(ObjectAction.Create, rstrObjID, rzAffectedCI)
             End If
           End If
-        Case ObjectAction.eUpdate
+        Case ObjectAction.Update
           If TypeOf rzAffectedCI Is CIVersion AndAlso (Not Me.mzCIObjects.Exists(rstrObjID)) AndAlso Me.mzCIObjects.Exists(CType(rzAffectedCI, CIVersion).CIStem) Then
             ' Was already filtered to display a stem with its versions and still is.  Treat it as an UPDATE
-            Me.CIsAndVersionsList.ScreenedUpdateHandler(ObjectAction.eUpdate, rstrObjID, rzAffectedCI)
+            Me.CIsAndVersionsList.ScreenedUpdateHandler(ObjectAction.Update, rstrObjID, rzAffectedCI)
           Else
             ' Remove then Add makes the stored instance the updated object.
             Me.mzCIObjects.Remove(rstrObjID)
             Me.mzCIObjects.Add(rzAffectedCI)
             If mzTypeCategory = ItemType.CategoryType.eCategoryNone Then
-              Me.CIsAndVersionsList.ScreenedUpdateHandler(ObjectAction.eUpdate, rstrObjID, rzAffectedCI)
+              Me.CIsAndVersionsList.ScreenedUpdateHandler(ObjectAction.Update, rstrObjID, rzAffectedCI)
             Else
               Dim selTab As WebTabItem = Me.TypesTab.SelectedTab
               If selTab Is Me.SummaryTabItem Then
-                Me.CIsAndVersionsList.ScreenedUpdateHandler(ObjectAction.eUpdate, rstrObjID, rzAffectedCI)
+                Me.CIsAndVersionsList.ScreenedUpdateHandler(ObjectAction.Update, rstrObjID, rzAffectedCI)
               Else
-                If Me.GetTabkey(selTab).Matches(rzAffectedCI) Then Me.CIsAndVersionsList.ScreenedUpdateHandler(ObjectAction.eUpdate, rstrObjID, rzAffectedCI)
+                If Me.GetTabkey(selTab).Matches(rzAffectedCI) Then Me.CIsAndVersionsList.ScreenedUpdateHandler(ObjectAction.Update, rstrObjID, rzAffectedCI)
               End If
             End If
           End If
@@ -419,7 +419,7 @@ Public Class UserControl_CisTabbedByType
       Dim ct As New WebTabItem(Me.BrowserWindow)
       ct.UI = "itemlist-tabs"
       ct.Text = gzSession.Cache.CITypes(rzTabKey.ItemTypeObjectID).Name
-      If rzTabKey.CIObjType = CIObject.CIObjectType.eCIVersion Then
+      If rzTabKey.CIObjType = CIObject.CIObjectType.CIVersion Then
         ct.Text &= " Version"
       End If
       ct.UserData("TabKey") = rzTabKey

@@ -259,10 +259,10 @@ Public Class UserControl_DisplayItem
 
 		Dim lItem As CIObject = Nothing
 		If rMode = DisplayMode.Display Then
-			Dim lReturnCode = gzSession.GetCI(rstrObjID, lItem, rzErr, ge_CIDetail.Summary, True, True, rLinkedItems)
+			Dim lReturnCode = gzSession.GetCI(rstrObjID, lItem, rzErr, ge_CIDetail.SimpleWithFields, True, True, rLinkedItems)
 			If lReturnCode > 4 Then Return lReturnCode
 		Else
-			Dim lReturnCode = gzSession.GetCIForUpdate(rstrObjID, lItem, rzErr, ge_CIDetail.Summary, True, True, rLinkedItems)
+			Dim lReturnCode = gzSession.GetCIForUpdate(rstrObjID, lItem, rzErr, ge_CIDetail.SimpleWithFields, True, True, rLinkedItems)
 			If lReturnCode > 4 Then Return lReturnCode
 		End If
 
@@ -285,7 +285,7 @@ Public Class UserControl_DisplayItem
 			Case DisplayMode.Display
 				MyBase.Title += " - Display " + lstrObjectOrVersion
 				' Read-only users never see Edit.
-				EditButton.Visible = TypeOf mItem Is CIObject AndAlso gzSession.User.AccessLevel <> User.eAccessLevel.RO
+				EditButton.Visible = TypeOf mItem Is CIObject AndAlso gzSession.User.AccessLevel <> User.eAccessLevel.ReadOnly
 
 				SaveButton.Visible = False
 				ApplyButton.Visible = False
@@ -627,13 +627,13 @@ Public Class UserControl_DisplayItem
 			Exit Sub
 		End If
 
-		If reAction = ObjectAction.Deleted Then
+		If reAction = ObjectAction.Delete Then
 			MyBase.Close()
 		End If
 
 		' Updates are applied live only in Display mode, so a concurrent change does not overwrite
 		' edits in progress.
-		If reAction = ObjectAction.Updated AndAlso meMode = DisplayMode.Display Then
+		If reAction = ObjectAction.Update AndAlso meMode = DisplayMode.Display Then
 			lzAffectedCI = rzAffectedObject
 
 			mItem = lzAffectedCI

@@ -253,7 +253,7 @@ Public Class UserControl_DisplayLink
         End If
         Dim lstrDirectionText As String = ""
 
-        If rzCILink.Direction = ValidLink.Direction.Forwards Then
+        If rzCILink.Direction = ValidLink.Direction.Forward Then
             lstrDirectionText = zLink.ForwardText
         Else
             lstrDirectionText = zLink.BackwardText

@@ -353,7 +353,7 @@ Public Class UserControl_Grid
 			Dim leType As WeltavelObjectType = lsStringedXo.GetWeltavelObjectTypeFromObjectId
 			' Only strings whose derived type falls between 0 and GridList count as item ids. This
 			' relies on the enum order, and any other cell value is skipped.
-			If leType >= 0 AndAlso leType <= WeltavelObjectType.GridList Then
+			If leType >= 0 AndAlso leType <= WeltavelObjectType.CIVersion Then
 				laItems.Add(lsStringedXo)
 			End If
 		Next

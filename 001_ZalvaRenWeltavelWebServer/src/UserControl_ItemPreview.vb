@@ -94,7 +94,7 @@ Public Class UserControl_ItemPreview
 
         Dim lItem As CIObject = Nothing
         Dim lError As New ErrorInfo()
-        Dim lResult As Integer = gzSession.GetCI(mItemIdToPreview, lItem, lError, ge_CIDetail.LatestRevCompleteWithLinks, False, Globals.IsHideItemsInFinalState, Nothing)
+        Dim lResult As Integer = gzSession.GetCI(mItemIdToPreview, lItem, lError, ge_CIDetail.AttributesAndLinks, False, Globals.IsHideItemsInFinalState, Nothing)
         If lResult > 0 Then
             Form_ErrorDisplay.DisplayModal(BrowserWindow, lError)
         End If
@@ -119,7 +119,7 @@ Public Class UserControl_ItemPreview
         Dim lSECTIONs As FormSectionCollection = lItemType.CISections
 
         ' Version-control objects use the CIV field, display item and section sets instead.
-        If rItem.ObjType = CIObject.CIObjectType.VersionControl Then
+        If rItem.ObjType = CIObject.CIObjectType.CIVersion Then
             lFields = lItemType.CIVFields
             lDISPLAYITEMs = lItemType.CIVDisplayItems
             lSECTIONs = lItemType.CIVSections
@@ -174,9 +174,9 @@ Public Class UserControl_ItemPreview
                 ' types unchanged.
                 If IsNumeric(rValue) Then
                     Select Case rField.Type
-                        Case FieldDef.FieldType.WholeNumber
+                        Case FieldDef.FieldType.Binary
                             Return Convert.ToString(Convert.ToInt64(rValue), 2)
-                        Case FieldDef.FieldType.LongInteger
+                        Case FieldDef.FieldType.Hex
                             Return Convert.ToInt64(rValue).ToString("X")
                         Case Else
                             Return rValue
@@ -190,7 +190,7 @@ Public Class UserControl_ItemPreview
                         ' treats as an item id.
                         Return PreviewHtml.CreateLink(gzSession.Cache.ResolveObjectReferences(gzSession.Cache.GetGeneralObjectCache.GetObjectSpec(rValue).ToString()), rValue, "ItemPreview-Link", "", "")
 
-                    Case FieldDef.FieldType.HistoryListing
+                    Case FieldDef.FieldType.History
                         If rValue = "" Then Return ""
 
                         Dim lHistoryEntryList As New HistoryEntryList(rValue)
@@ -227,13 +227,13 @@ Public Class UserControl_ItemPreview
 
                         Return lPreviewHtml.ToString()
 
-                    Case FieldDef.FieldType.DateList
+                    Case FieldDef.FieldType.Date
                         Return rFdi.GetFieldValueFormatted_Date(rValue, "d")
 
-                    Case FieldDef.FieldType.DateTimeList
+                    Case FieldDef.FieldType.DateTime
                         Return rFdi.GetFieldValueFormatted_DateTime(rValue, "g")
 
-                    Case FieldDef.FieldType.IntegerList, FieldDef.FieldType.BillionsList
+                    Case FieldDef.FieldType.Integer, FieldDef.FieldType.Float
                         Return rFdi.GetFormattedString(rField.Type, rValue, "", gzSession.Cache, 0, False)
 
                     Case FieldDef.FieldType.FileAttachments

@@ -74,11 +74,11 @@ Public Class UserControl_QueryResults
 		With Me.ResultsChart
 			.ChartType = ChartUserConfig.ChartType.RadarPlot
 			.CIQuery = Nothing
-			.DataFormat = ChartUserConfig.ChartDataFormat.Columns
+			.DataFormat = ChartUserConfig.ChartDataFormat.Unsummarised
 			.DataTable_Base = Nothing
 			.GroupBy_Field1 = ""
 			.GroupBy_Field2 = ""
-			.GroupingPeriod = ChartUserConfig.DateGroupingPeriod.Month_Calendar
+			.GroupingPeriod = ChartUserConfig.DateGroupingPeriod.ByMonth
 			.LiveObjects = Nothing
 			.Location = New System.Drawing.Point(0, 0)
 			.Name = "ResultsChart"

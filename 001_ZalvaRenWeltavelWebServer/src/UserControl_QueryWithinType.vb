@@ -173,7 +173,7 @@ Public Class UserControl_QueryWithinType
         End If
 
         ' An empty bucket ID means no bucket filter, so items from every bucket can match.
-        If mstrBucketObjID <> "" Then lzCIAndVersionCriteria = New QueryAND(lzCIAndVersionCriteria, New QueryCondition("FLD:O$CIBUCKET", QueryCondition.QueryOperator.EqualTo, mstrBucketObjID))
+        If mstrBucketObjID <> "" Then lzCIAndVersionCriteria = New QueryAND(lzCIAndVersionCriteria, New QueryCondition("FLD:O$CIBUCKET", QueryCondition.QueryOperator.eqEqualTo, mstrBucketObjID))
 
         CIsAndVersionsList.Initialise(Me.meDisplayMode, Me.meActionMode, mstrTypeObjID, mstrBucketObjID, "", lzCIAndVersionCriteria, mzVersionCriteria, mblnHideFinalState)
         CIsAndVersionsList.Visible = True

@@ -153,7 +153,7 @@ Public Class UserControl_ReportingAssistant
 				End If
 
 				' User can click on links to instances of this type, or anything higher on the tree
-				For Each rstrLink In gzSession.Cache.ValidLinks.GetAllValidLinksKeysReferencingItemTypes(New KeyList(rzItemType.ObjectID), ge_BasicObjectType.IsItem, gzSession.Cache, True)
+				For Each rstrLink In gzSession.Cache.ValidLinks.GetAllValidLinksKeysReferencingItemTypes(New KeyList(rzItemType.ObjectID), ge_BasicObjectType.Item, gzSession.Cache, True)
 					AddValidLinkNode(rstrLink, rzNode)
 				Next
 
@@ -164,7 +164,7 @@ Public Class UserControl_ReportingAssistant
 				' User can click on links to instances of this type, or anything higher on the tree ( but just not versions)
 				AddTypeNode(rzItemType, False, rzNode)
 
-				For Each rstrLink In gzSession.Cache.ValidLinks.GetAllValidLinksKeysReferencingItemTypes(New KeyList(rzItemType.ObjectID), ge_BasicObjectType.IsVersion, gzSession.Cache, True)
+				For Each rstrLink In gzSession.Cache.ValidLinks.GetAllValidLinksKeysReferencingItemTypes(New KeyList(rzItemType.ObjectID), ge_BasicObjectType.Version, gzSession.Cache, True)
 					AddValidLinkNode(rstrLink, rzNode)
 				Next
 
@@ -177,7 +177,7 @@ Public Class UserControl_ReportingAssistant
 				rzRelevantLinkPart = rzValidLinkAndDirection.ValidLink.Part1
 				' Part1 is used unless the direction is Forwards, in which case Part2 is used. The
 				' chosen part's types become the children.
-				If rzValidLinkAndDirection.Direction = ValidLink.Direction.Forwards Then rzRelevantLinkPart = rzValidLinkAndDirection.ValidLink.Part2
+				If rzValidLinkAndDirection.Direction = ValidLink.Direction.Forward Then rzRelevantLinkPart = rzValidLinkAndDirection.ValidLink.Part2
 
 				' Get all Relevant Valid Link Types for the Source in the ValidLink.
 				rzValidLinkTypes = New KeyedCollection
@@ -330,7 +330,7 @@ Public Class UserControl_ReportingAssistant
 		rzValidLinkAndDirection = gzSession.Cache.ValidLinks.GetValidLinkFromKey(rstrValidLinkKey)
 		rzRelevantLink = gzSession.Cache.Links.Item(rzValidLinkAndDirection.ValidLink.LinkObjectID)
 		rstrNodeText = rzRelevantLink.ForwardText
-		If rzValidLinkAndDirection.Direction = ValidLink.Direction.Backwards Then rstrNodeText = rzRelevantLink.BackwardText
+		If rzValidLinkAndDirection.Direction = ValidLink.Direction.Backward Then rstrNodeText = rzRelevantLink.BackwardText
 
 		rzChildNode = New ReportingTreeNode(rzToNode.Key & "|" & rstrValidLinkKey, rstrNodeText, False, False, "", "")
 		rzChildNode.Type = ReportingTreeNodeType.ValidLink

@@ -663,7 +663,7 @@ Partial Public Class UserControl_WeltavelDesktop
                     End If
                 End If
             Next
-            lzUserQueries.SortByKey(KeyedCollectionBase.ge_CollectionKeyType.Text, False)
+            lzUserQueries.SortByKey(KeyedCollectionBase.ge_CollectionKeyType.CaseInsensitive, False)
             lzQueryCategory = New KeyedCollection
             For Each lstrQuery As String In lzUserQueries.Keys
                 Dim lzUserQuery As UserQuery = lzUserQueries(lstrQuery)
@@ -723,7 +723,7 @@ Partial Public Class UserControl_WeltavelDesktop
 
     Private Sub Menu_Query_NewQueryReporting(sender As Object, e As EventArgs) Handles mnuQuery_NewQueryReporting.Click
         Try
-            GetDesktop(BrowserWindow).DisplayQuery(UserQuery.QueryType.SQL)
+            GetDesktop(BrowserWindow).DisplayQuery(UserQuery.QueryType.ReportingDbSql)
         Catch ex As Exception
             Form_ErrorDisplay.DisplayModal(BrowserWindow, Common.WeltavelError.CIM001(ex))
         End Try
@@ -859,7 +859,7 @@ Partial Public Class UserControl_WeltavelDesktop
             End Try
         Next
 
-        lzItems.SortByKey(KeyedCollectionBase.ge_CollectionKeyType.Text, False)
+        lzItems.SortByKey(KeyedCollectionBase.ge_CollectionKeyType.CaseInsensitive, False)
 
         ' Nothing here makes the button visible again.
         If lzItems.Count = 0 Then
@@ -1022,7 +1022,7 @@ Partial Public Class UserControl_WeltavelDesktop
     ''' </summary>
     Public Sub UpdateHandler(reAction As ObjectAction, rstrObjID As String, rzWeltavelObject As WeltavelObject) Implements IUpdateHandler.UpdateHandler
         ' Handles the changes to this form that can be pushed in as updates from the server
-        If rstrObjID.IsWeltavelObjectType(WeltavelObjectType.Item) OrElse rstrObjID.IsWeltavelObjectType(WeltavelObjectType.ItemVersion) Then
+        If rstrObjID.IsWeltavelObjectType(WeltavelObjectType.CI) OrElse rstrObjID.IsWeltavelObjectType(WeltavelObjectType.CIVersion) Then
             ' This is an item
             Try
                 ' An Update removes the entry and re-adds it only if it is still visible, so an

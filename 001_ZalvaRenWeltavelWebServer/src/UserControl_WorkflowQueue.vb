@@ -141,7 +141,7 @@ Public Class UserControl_WorkflowQueue
         If meMode = Mode.User Then
             ' Assignee values take the form "group/user", so user U7 in groups G1 and G2 matches
             ' "G1/U7" or "G2/U7" exactly.
-            zoWhereAssignee = New QueryCondition("FLD:O$CIASSIGNEE", QueryCondition.QueryOperator.Is)
+            zoWhereAssignee = New QueryCondition("FLD:O$CIASSIGNEE", QueryCondition.QueryOperator.eqEqualTo)
             For Each zcboItem As ComboBoxListItem In cboGroups.Items
                 zoWhereAssignee.AddValue(String.Format("{0}/{1}", zcboItem.Key, Globals.gzSession.User.ObjectID))
             Next
@@ -157,7 +157,7 @@ Public Class UserControl_WorkflowQueue
             End If
         End If
 
-        Dim zoWhereWFStatus As New QueryCondition("FLD:O$CISTATUS", QueryCondition.QueryOperator.Is)
+        Dim zoWhereWFStatus As New QueryCondition("FLD:O$CISTATUS", QueryCondition.QueryOperator.eqEqualTo)
         For Each zoStatus As Status In Globals.gzSession.Cache.Statuses()
             If zoStatus.IsWorkFlow = True Then
                 zoWhereWFStatus.AddValue(zoStatus.ObjectID())
@@ -170,7 +170,7 @@ Public Class UserControl_WorkflowQueue
         If zoWhereWFStatus.ValueCount() > 0 Then
             Dim zoAndSet As New QueryAND(zoWhereAssignee, zoWhereWFStatus)
 
-            Dim zoQuery As CIQuery = New CIQuery(CIObject.CIObjectType.CI, ge_CIDetail.KeyOnly, ge_CIDetail.KeyOnly, ge_CIDetail.All, zoAndSet, False, False, Nothing, False)
+            Dim zoQuery As CIQuery = New CIQuery(CIObject.CIObjectType.NonVersionable, ge_CIDetail.IdentityOnly, ge_CIDetail.IdentityOnly, ge_CIDetail.allAttributes, zoAndSet, False, False, Nothing, False)
 
             Dim zoError As ErrorInfo = New ErrorInfo
             Dim zintStatus As Integer = Globals.gzSession.Query(zoQuery, zoResultsList, zoError)
@@ -187,7 +187,7 @@ Public Class UserControl_WorkflowQueue
             zoResultsList = New LiveObjects()
         End If
 
-        QueueResults.Initialise("TYP:$ROOT", CIObject.CIObjectType.CI, zoResultsList, False)
+        QueueResults.Initialise("TYP:$ROOT", CIObject.CIObjectType.NonVersionable, zoResultsList, False)
     End Sub
 
     Private Sub cboGroups_SelectionChanged(sender As Object, e As EventArgs)

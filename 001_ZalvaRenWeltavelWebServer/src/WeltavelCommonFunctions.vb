@@ -86,13 +86,13 @@ Public Module WeltavelCommonFunctions
 #Region "Display Links"
 
   Public Function FindItemsByNameOrUid(rBrowserWindow As WebBrowserWindow, rNameOrUid As String) As LiveObjects
-    Dim nameCondition = New QueryCondition("FLD:A$CINAME", QueryCondition.QueryOperator.opIs, rNameOrUid)
-    Dim uidCondition = New QueryCondition("FLD:A$CIUID", QueryCondition.QueryOperator.opIs, rNameOrUid)
+    Dim nameCondition = New QueryCondition("FLD:A$CINAME", QueryCondition.QueryOperator.eqEqualTo, rNameOrUid)
+    Dim uidCondition = New QueryCondition("FLD:A$CIUID", QueryCondition.QueryOperator.eqEqualTo, rNameOrUid)
 
     Dim orBranch = New QueryOR(nameCondition, uidCondition)
 
     ' Items of any type are matched when either the name or the UID equals the given text exactly.
-    Dim query = New CIQuery(CIObject.CIObjectType.anyCIType, ge_CIDetail.allAttributes, ge_CIDetail.allAttributes, ge_CIDetail.idOnly, orBranch, False, False, Nothing, False)
+    Dim query = New CIQuery(CIObject.CIObjectType.anyCIType, ge_CIDetail.allAttributes, ge_CIDetail.allAttributes, ge_CIDetail.IdentityOnly, orBranch, False, False, Nothing, False)
 
     Dim rzErr = New ErrorInfo
 
@@ -121,7 +121,7 @@ Public Module WeltavelCommonFunctions
         WeltavelCommonFunctions.DisplayCI(rBrowserWindow, rstrItemObjID)
 
 
-      Case WeltavelObjectType.Q
+      Case WeltavelObjectType.UserQuery
         Dim desktop = GetDesktop(rBrowserWindow)
         desktop.DisplayQuery(rstrItemObjID, PublishableItemDisplayMode.Edit)
         Return
@@ -472,8 +472,8 @@ Public Module WeltavelCommonFunctions
 
       rzVersionsObjSpecs = New LiveObjects
 
-      Dim rzCondition1 = New QueryCondition("FLD:A$CIVCIID", QueryCondition.QueryOperator.opIsInList, rzStemObjIDs)
-      Dim rzCIQuery = New CIQuery(CIObject.CIObjectType.CIVersion, ge_CIDetail.idOnly, ge_CIDetail.basicAttributes, ge_CIDetail.idOnly, rzCondition1, rblnIgnoreItemsInFinalState, False, Nothing, False)
+      Dim rzCondition1 = New QueryCondition("FLD:A$CIVCIID", QueryCondition.QueryOperator.eqIsIn, rzStemObjIDs)
+      Dim rzCIQuery = New CIQuery(CIObject.CIObjectType.CIVersion, ge_CIDetail.IdentityOnly, ge_CIDetail.basicAttributes, ge_CIDetail.IdentityOnly, rzCondition1, rblnIgnoreItemsInFinalState, False, Nothing, False)
       ' Query returns its results through rzVersionsObjSpecs. Any exception is turned into a
       ' CWG059 error naming the stems, and the function returns 8.
       Dim nRC As Integer = gzSession.Query(rzCIQuery, rzVersionsObjSpecs, rzErr) : If nRC > 4 Then Return nRC
@@ -502,8 +502,8 @@ Public Module WeltavelCommonFunctions
     ' contents.
     rzStemObjIDs = New KeyList
     rzStemObjectSpecToStrings = New Strings
-    Dim rzCondition1 = New QueryCondition("FLD:A$CIOBJID", QueryCondition.QueryOperator.opIsInList, rzVersionObjIDs)
-    Dim rzCIQuery = New CIQuery(CIObject.CIObjectType.CIVersion, ge_CIDetail.idOnly, ge_CIDetail.coreAttributes, ge_CIDetail.basicAttributes, rzCondition1, False, False, Nothing, False)
+    Dim rzCondition1 = New QueryCondition("FLD:A$CIOBJID", QueryCondition.QueryOperator.eqIsIn, rzVersionObjIDs)
+    Dim rzCIQuery = New CIQuery(CIObject.CIObjectType.CIVersion, ge_CIDetail.IdentityOnly, ge_CIDetail.basicAttributes, ge_CIDetail.basicAttributes, rzCondition1, False, False, Nothing, False)
 
     Dim rzVersionCIs As LiveObjects = Nothing
     Dim nRC As Integer = gzSession.Query(rzCIQuery, rzVersionCIs, rzErr)
@@ -529,8 +529,8 @@ Public Module WeltavelCommonFunctions
   ' **************************************************************************************************
   Function Get_StemObjectSpec_ForVersion(rstrVersionObjID As String, ByRef rzStemObjSpec As ObjectSpec, ByRef rzErr As ErrorInfo) As Integer
 
-    Dim rzCondition1 = New QueryCondition("FLD:A$CIOBJID", QueryCondition.QueryOperator.opIs, rstrVersionObjID)
-    Dim rzCIQuery = New CIQuery(CIObject.CIObjectType.CIVersion, ge_CIDetail.idOnly, ge_CIDetail.coreAttributes, ge_CIDetail.basicAttributes, rzCondition1, False, False, Nothing, False)
+    Dim rzCondition1 = New QueryCondition("FLD:A$CIOBJID", QueryCondition.QueryOperator.eqEqualTo, rstrVersionObjID)
+    Dim rzCIQuery = New CIQuery(CIObject.CIObjectType.CIVersion, ge_CIDetail.IdentityOnly, ge_CIDetail.basicAttributes, ge_CIDetail.basicAttributes, rzCondition1, False, False, Nothing, False)
 
     Dim rzVersionCIs As LiveObjects = Nothing
     Dim nRC As Integer = gzSession.Query(rzCIQuery, rzVersionCIs, rzErr)
@@ -561,11 +561,11 @@ Public Module WeltavelCommonFunctions
                                               ByRef rzCILinkDataCollection As CILinkDataCollection,
                                               ByRef rzErr As ErrorInfo) As Integer
 
-    Dim condition1 = New QueryCondition("FLD:A$OLKOBJ1ID", QueryCondition.QueryOperator.opIs, rstrParentItemObjectID)
-    Dim condition2 = New QueryCondition("FLD:A$OLKVLKID", QueryCondition.QueryOperator.opIs, rzValidLinkKey.Id)
+    Dim condition1 = New QueryCondition("FLD:A$OLKOBJ1ID", QueryCondition.QueryOperator.eqEqualTo, rstrParentItemObjectID)
+    Dim condition2 = New QueryCondition("FLD:A$OLKVLKID", QueryCondition.QueryOperator.eqEqualTo, rzValidLinkKey.Id)
     ' Links are matched on parent, valid link and direction together. The direction is compared as
     ' the enum member's name.
-    Dim condition3 = New QueryCondition("FLD:A$OLKDIR", QueryCondition.QueryOperator.opIs, rzValidLinkKey.Direction.ToString)
+    Dim condition3 = New QueryCondition("FLD:A$OLKDIR", QueryCondition.QueryOperator.eqEqualTo, rzValidLinkKey.Direction.ToString)
     Dim rzANDQuery = New QueryAND(condition1, condition2, condition3)
     Dim rzLinkQuery = New CILinkQuery(ge_CILinkDetail.coreAttributes, rzANDQuery, False, rblnIgnoreItemsInFinalState)
     Dim rzConnLOs As LiveObjects = Nothing
@@ -600,8 +600,8 @@ Public Module WeltavelCommonFunctions
 
     Dim rzOrBlock As New QueryOR
     Dim rzQueryCIForTargets = New CIQuery(CIObject.CIObjectType.anyCIType,
-                                          ge_CIDetail.objectSpec,
-                                          ge_CIDetail.objectSpec,
+                                          ge_CIDetail.IdentityOnly,
+                                          ge_CIDetail.IdentityOnly,
                                           ge_CIDetail.basicAttributes,
                                           rzOrBlock,
                                           False,
@@ -610,7 +610,7 @@ Public Module WeltavelCommonFunctions
                                           False)
 
     Dim rzConditionLinks = New QueryCondition("FLD:A$OLKOBJ1ID",
-                                              QueryCondition.QueryOperator.opIsInList,
+                                              QueryCondition.QueryOperator.eqIsIn,
                                               rzSourceItemObjectIDs)
 
     Dim rzLinkQuery = New CILinkQuery(ge_CILinkDetail.idOnly,
@@ -621,13 +621,13 @@ Public Module WeltavelCommonFunctions
     ' The query was built around rzOrBlock before it held any conditions. The conditions are added
     ' here and below, so the query must keep this same block rather than a copy of it.
     rzOrBlock.QueryBlocks.Add(New QueryCondition("FLD:A$CIOBJID",
-                                               QueryCondition.QueryOperator.opIsInList,
+                                               QueryCondition.QueryOperator.eqIsIn,
                                                rzLinkQuery))
 
     If rblnIncludeSourceInTarget Then
 
       Dim rzConditionAddFrom = New QueryCondition("FLD:A$CIOBJID",
-                                                QueryCondition.QueryOperator.opIsInList,
+                                                QueryCondition.QueryOperator.eqIsIn,
                                                 rzSourceItemObjectIDs)
 
       rzOrBlock.QueryBlocks.Add(rzConditionAddFrom)
@@ -655,7 +655,7 @@ Public Module WeltavelCommonFunctions
 
       If zlStemObjectIDs.Count > 0 Then
         rzOrBlock.QueryBlocks.Add(New QueryCondition("FLD:A$CIVCIID",
-                                                   QueryCondition.QueryOperator.opIsInList,
+                                                   QueryCondition.QueryOperator.eqIsIn,
                                                    zlStemObjectIDs))
       End If
 
@@ -746,7 +746,7 @@ Public Module WeltavelCommonFunctions
       rzKeyedCollection.Add(rzCILinkData, rstrTargetName & rzCILinkData.CILink.TargetObjectID)
     Next
 
-    rzKeyedCollection.SortByKey(KeyedCollectionBase.ge_CollectionKeyType.stringKey, False)
+    rzKeyedCollection.SortByKey(KeyedCollectionBase.ge_CollectionKeyType.CaseSensitive, False)
     ' The result is rebuilt from each entry's CILink alone. Any other data held on the incoming
     ' CILinkData is not carried over.
     SortCILinkDataCollection = New CILinkDataCollection

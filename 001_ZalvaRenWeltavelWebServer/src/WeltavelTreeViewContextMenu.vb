@@ -70,7 +70,7 @@ Public Class MenuItem_UpdateItem
                      WeltavelObjectType.ChangeRequests,
                      WeltavelObjectType.KnownError
 
-                Case WeltavelObjectType.ConfigItem,
+                Case WeltavelObjectType.CI,
                      WeltavelObjectType.Person,
                      WeltavelObjectType.Location
                     WeltavelCommonFunctions.UpdateCI(BrowserWindow, objectID)
@@ -104,19 +104,19 @@ Public Class MenuItem_UserQuery
     ''' </summary>
     Private Shared Function GetIconCls(ByVal rQuery As UserQuery) As String
         Select Case rQuery.Type
-            Case Common.UserQuery.QueryType.CRML
+            Case Common.UserQuery.QueryType.CQL
                 If rQuery.PublishingOptions.IsPrivate Then
                     Return "weltavel-icon-cqlPrivate"
                 Else
                     Return "weltavel-icon-cqlPublic"
                 End If
-            Case Common.UserQuery.QueryType.SQL
+            Case Common.UserQuery.QueryType.ReportingDbSql
                 If rQuery.PublishingOptions.IsPrivate Then
                     Return "weltavel-icon-sqlPrivate"
                 Else
                     Return "weltavel-icon-sqlPublic"
                 End If
-            Case Common.UserQuery.QueryType.SystemDefined
+            Case Common.UserQuery.QueryType.Find
         End Select
 
         Return ""
