@@ -1,23 +1,20 @@
 Imports ZalvaRen.Wasp
 
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>Log on, the desktop and its routes, sign out (J01-J03).</summary>
 Public Class SessionTests
 
     <Fact>
-    Public Sub LogonShowsDesktopAndWrongPasswordShowsMessage()
+    Public Sub LogonPageWrongPasswordAndDesktop()
         TestServer.EnsureStarted()
-        Dim lClient As New WaspClient(TestServer.BASEURL)
         Dim lStatus As Integer
-        Dim lPage As String = lClient.GetPage("/item/display/CI:1", lStatus)
+        Dim lPage As String = New WaspClient(TestServer.BASEURL).GetPage("/item/display/CI:1", lStatus)
         Assert.Contains("WELTAVEL - Weltavel", lPage)
         Assert.Contains("/item/display/CI:1", lPage)
+        Assert.Contains("wrong password", TestServer.WrongPasswordPage)
 
-        Dim lBody As String = Nothing
-        Assert.Equal(200, lClient.Logon("admin", "wrong", lBody))
-        Assert.Contains("form", lBody)
-        Assert.DoesNotContain("$$MSG$$", lBody)
-
-        Assert.Equal(303, lClient.Logon("admin", "admin", lBody))
+        Dim lClient As WaspClient = TestServer.LoggedOn()
         lClient.OpenWindow("")
         Assert.NotEqual("", lClient.WindowId)
         Assert.NotEmpty(lClient.FindAll("TabPanel", "type", "TabPanel"))

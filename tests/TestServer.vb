@@ -4,30 +4,40 @@ Imports ZalvaRen.Weltavel.WebServer
 
 ''' <summary>
 ''' Test helper: starts the web application once for the whole run, as Global_asax does, on a local port,
-''' with the test output as its bin folder and a fresh data folder.
+''' with the test output as its bin folder and a fresh data folder, and logs on the seed users.
 ''' </summary>
 Public Module TestServer
     Public Const BASEURL As String = "http://localhost:8097"
     Private mApp As WebApplication
+    Private ReadOnly mClients As New Dictionary(Of String, WaspClient)
+
+    ''' <summary>The page a wrong password brings back.</summary>
+    Public Property WrongPasswordPage As String
 
     Public Sub EnsureStarted()
-        SyncLock GetType(TestServer)
+        SyncLock mClients
             If mApp IsNot Nothing Then Return
             Dim lRoot As String = Path.Combine(Path.GetTempPath, "weltavel-tests-" & Guid.NewGuid.ToString("N"))
             Directory.CreateDirectory(lRoot)
             mApp = New WebApplication("localhost:8097", False, New WeltavelAppManager("WELTAVEL", False),
                                       Path.Combine(lRoot, "library"), AppDomain.CurrentDomain.BaseDirectory, Path.Combine(lRoot, "data"), 25000000)
             mApp.Start()
+            ' Under Mono the first use of System.Web's encoders switches ConfigurationManager to web.config
+            ' reading, which a test process lacks, so every session connects (reads the settings) first.
+            Dim lBody As String = Nothing
+            Dim lClient As New WaspClient(BASEURL)
+            If lClient.Logon("admin", "wrong", lBody) = 200 Then WrongPasswordPage = lBody
+            For Each strUser As String In {"admin", "user"}
+                lClient = New WaspClient(BASEURL)
+                If lClient.Logon(strUser, strUser, lBody) <> 303 Then Throw New InvalidOperationException("logon failed: " & lBody)
+                mClients(strUser) = lClient
+            Next
         End SyncLock
     End Sub
 
-    ''' <summary>A client logged on over HTTP with the seed's user and password.</summary>
-    Public Function LoggedOn(Optional rUser As String = "admin", Optional rPassword As String = "admin") As WaspClient
+    ''' <summary>The client logged on over HTTP as a seed user ("admin" or "user").</summary>
+    Public Function LoggedOn(Optional rUser As String = "admin") As WaspClient
         EnsureStarted()
-        Dim lClient As New WaspClient(BASEURL)
-        Dim lBody As String = Nothing
-        Dim lStatus As Integer = lClient.Logon(rUser, rPassword, lBody)
-        If lStatus <> 303 Then Throw New InvalidOperationException("logon failed: " & lStatus & " " & lBody)
-        Return lClient
+        Return mClients(rUser)
     End Function
 End Module

@@ -67,7 +67,12 @@ Public Class WaspClient
     End Function
 
     Private Sub Apply(rCmd As String, rId As String, rName As String, rValue As String)
-        Dim lValue As Object = mJson.DeserializeObject(rValue)
+        Dim lValue As Object
+        Try
+            lValue = If(rValue = "null", Nothing, mJson.DeserializeObject(rValue))
+        Catch ex As ArgumentException
+            Throw New ArgumentException(rCmd & " " & rId & " " & rName & ": " & rValue, ex)
+        End Try
         Select Case rCmd
             Case "create"
                 Components(rId) = New Dictionary(Of String, Object) From {{"type", rName}, {"children", New List(Of String)}}
