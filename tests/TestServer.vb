@@ -7,7 +7,8 @@ Imports ZalvaRen.Weltavel.WebServer
 ''' with the test output as its bin folder and a fresh data folder, and logs on the seed users.
 ''' </summary>
 Public Module TestServer
-    Public Const BASEURL As String = "http://localhost:8097"
+    Public ReadOnly PORT As String = If(Environment.GetEnvironmentVariable("WELTAVEL_TEST_PORT"), "8097")
+    Public ReadOnly BASEURL As String = "http://localhost:" & PORT
     Private mApp As WebApplication
     Private ReadOnly mClients As New Dictionary(Of String, WaspClient)
 
@@ -19,7 +20,7 @@ Public Module TestServer
             If mApp IsNot Nothing Then Return
             Dim lRoot As String = Path.Combine(Path.GetTempPath, "weltavel-tests-" & Guid.NewGuid.ToString("N"))
             Directory.CreateDirectory(lRoot)
-            mApp = New WebApplication("localhost:8097", False, New WeltavelAppManager("WELTAVEL", False),
+            mApp = New WebApplication("localhost:" & PORT, False, New WeltavelAppManager("WELTAVEL", False),
                                       Path.Combine(lRoot, "library"), AppDomain.CurrentDomain.BaseDirectory, Path.Combine(lRoot, "data"), 25000000)
             mApp.Start()
             ' Under Mono the first use of System.Web's encoders switches ConfigurationManager to web.config
