@@ -1,8 +1,9 @@
 #!/bin/bash
-# Builds every project (Wasp, stand-in, application, host, tests) and runs the xunit tests under Mono.
+# Builds every project (Wasp, stand-in, application, example plug-ins, host, tests) and runs the xunit tests under Mono.
 set -e
 cd "$(dirname "$0")"
 export MONO_IOMAP=all
+dotnet build examples/ExamplePlugIns/ExamplePlugIns.vbproj -nologo -v q
 dotnet build tests/Tests.vbproj -nologo -v q
 dotnet build 003_WeltavelWebServerASP/src/WeltavelWebServerASP.vbproj -nologo -v q
 RUNNER=$(ls -d ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48)/xunit.console.exe

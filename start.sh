@@ -1,7 +1,8 @@
 #!/bin/bash
 # Builds the site and starts it: nginx (port 8080) passes every request to fastcgi-mono-server4, which
 # hosts 003 (Global.asax, Web.config, bin/, data/). The first request runs Application_Start, which starts
-# the Wasp web application on Web.config's Url:Port (http://localhost:8090/).
+# the Wasp web application on Web.config's Url:Port (http://localhost:8090/). The example plug-ins
+# (examples/ExamplePlugIns) are built and their DLL alone copied into data/Plugins, where the host loads them.
 set -e
 cd "$(dirname "$0")"
 export MONO_IOMAP=all
@@ -9,6 +10,9 @@ SITE=$PWD/003_WeltavelWebServerASP/src
 RUN=$PWD/.run
 mkdir -p "$RUN"
 dotnet build "$SITE/WeltavelWebServerASP.vbproj" -nologo -v q
+dotnet build examples/ExamplePlugIns/ExamplePlugIns.vbproj -nologo -v q
+mkdir -p "$SITE/data/Plugins"
+cp examples/ExamplePlugIns/bin/ExamplePlugIns.dll "$SITE/data/Plugins/"
 cat > "$RUN/nginx.conf" <<CONF
 worker_processes 1;
 pid $RUN/nginx.pid;

@@ -174,6 +174,8 @@ Public MustInherit Class WeltavelTreeViewContextMenu
         Dim blnFound As Boolean = False
         Dim colWeltavelObjects As New WeltavelObjects
         colWeltavelObjects.Add(rzSelectedObject)
+        ' MenuItem_PlugIn hands the plug-in the menu's SelectedItems when clicked.
+        SelectedItems = New ArrayList From {rzSelectedObject}
         For Each zPlugInObjectAction As WeltavelWebPlugIn In Globals.gzPlugInManager.PlugIns.Values
             If TypeOf zPlugInObjectAction Is WeltavelWebPlugInObjectAction Then
                 Dim zPlugIn As WeltavelWebPlugInObjectAction = zPlugInObjectAction
