@@ -42,6 +42,7 @@ Public Class WaspClient
     Public Function OpenWindow(rPath As String) As List(Of Dictionary(Of String, Object))
         Components.Clear()
         WindowCalls.Clear()
+        ComponentCalls.Clear()
         WindowId = ""
         Return Send("", EventType.Start, rPath)
     End Function

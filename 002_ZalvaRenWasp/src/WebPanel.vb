@@ -228,7 +228,7 @@ Public Class WebPanel : Inherits WebContainer
     End Property
 
     ''' <summary>
-    ''' Raises Closing; unless a handler cancels, removes the panel (tab, form) and raises Closed.
+    ''' Raises Closing; unless a handler cancels, raises Closed and removes the panel (tab, form).
     ''' </summary>
     Public Sub Close()
         Close(False)
@@ -245,9 +245,11 @@ Public Class WebPanel : Inherits WebContainer
             If lzArgs.Cancel Then Exit Sub
         End If
         mClosed = True
-        Dispose()
+        ' Closed handlers and the dialog callback still read the panel's controls (a dialog's
+        ' entered values), so they run before the panel and its children are disposed.
         RaiseEvent Closed(Me, EventArgs.Empty)
         OnClosed()
+        Dispose()
     End Sub
 
     ''' <summary>
