@@ -44,6 +44,31 @@ Public Class QueryTests
         Assert.Contains("History of Link: Server <font color='#5ABDB4'>[srv-web-01]</font> - Runs on - Server <font color='#5ABDB4'>[srv-host-01]</font>", Shown(lClient))
     End Sub
 
+    ''' <summary>J44: a non-admin without read access to the item gets the error and no history tab.</summary>
+    <Fact>
+    Public Sub HistoryNeedsReadAccessForNonAdmin()
+        Dim lClient As WaspClient = TestServer.LoggedOn("user")
+        lClient.OpenWindow("item/history/CI:999")
+        Assert.Contains("Object CI:999 does not exist or may not be read", Shown(lClient))
+        Dim lMainTabs As String = lClient.Find("TabPanel", "ui", "main-tabs")
+        Assert.DoesNotContain(CType(lClient.Components(lMainTabs)("children"), List(Of String)),
+                              Function(id) lClient.Components(id).ContainsKey("iconCls") AndAlso CStr(lClient.Components(id)("iconCls")) = "weltavel-icon-history")
+    End Sub
+
+    ''' <summary>J46: Run reuses the symbolic values given; Run (reset symbolics) asks again, offering the last value.</summary>
+    <Fact>
+    Public Sub RunAgainKeepsSymbolicsUntilReset()
+        Dim lClient As WaspClient = TestServer.LoggedOn()
+        lClient.OpenWindow("query/run/Q:201")
+        AnswerSymbolic(lClient, "Production")
+        lClient.Send(lClient.Find("SplitButton", "text", "Run"), EventType.Click, "")
+        Assert.Empty(lClient.FindAll("Form", "iconCls", "weltavel-icon-querySymbolic"))
+
+        lClient.Send(lClient.Find("MenuItem", "text", "Run (reset symbolics)"), EventType.Click, "")
+        Dim lForm As String = lClient.Find("Form", "iconCls", "weltavel-icon-querySymbolic")
+        Assert.Contains(lClient.FindAll("Textbox", "text", "Production"), Function(id) CInt(id.Substring(1)) > CInt(lForm.Substring(1)))
+    End Sub
+
     ''' <summary>J45: Audit › My activities today lists a change made today; selecting it shows its actions, its menu opens the history.</summary>
     <Fact>
     Public Sub MyActivitiesToday()

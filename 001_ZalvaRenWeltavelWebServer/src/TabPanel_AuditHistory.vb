@@ -37,7 +37,7 @@ Partial Public Class TabPanel_AuditHistory
                     lResult = gzSession.GetCI(rObjectId, lzCI, lPredictedErrors, ge_CIDetail.AttributesAndLinks, False, True, Nothing)
                     If lResult > 0 Then
                         Form_ErrorDisplay.DisplayModal(MyBase.BrowserWindow, lPredictedErrors)
-                        If lResult > 4 Then Return 0
+                        If lResult > 4 Then Return lResult
                     End If
                 Case "OLK"
             End Select
