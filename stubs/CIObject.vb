@@ -309,7 +309,7 @@ Namespace ZalvaRen.Weltavel.Common
         End Property
 
         Friend Overrides Function GetQueryValue(ByVal rstrFieldID As String) As Object
-            If String.Equals(rstrFieldID, FLD_STEM, StringComparison.OrdinalIgnoreCase) Then Return ObjectID
+            If ObjType = CIObjectType.CIStem AndAlso String.Equals(rstrFieldID, FLD_STEM, StringComparison.OrdinalIgnoreCase) Then Return ObjectID
             Return MyBase.GetQueryValue(rstrFieldID)
         End Function
 
@@ -391,10 +391,11 @@ Namespace ZalvaRen.Weltavel.Common
     End Class
 
     ''' <summary>
-    ''' A CI of a non-versionable item type.
+    ''' A CI of a non-versionable item type. The callers treat every CI that is not a version as a CIStem
+    ''' (they cast "CI:" items to CIStem for CIType, CIBucket, CIName, CIObjID), so it is one, with a status.
     ''' </summary>
     Public Class NonVersionableCI
-        Inherits CIObject
+        Inherits CIStem
 
         Friend Sub New(ByVal rstrObjectID As String)
             MyBase.New(rstrObjectID)
@@ -406,21 +407,15 @@ Namespace ZalvaRen.Weltavel.Common
             End Get
         End Property
 
-        Public ReadOnly Property CIName As String
-            Get
-                Return Fields.GetValue(FLD_NAME)
-            End Get
-        End Property
-
         Public ReadOnly Property CIStatus As String
             Get
                 Return Fields.GetValue(FLD_STATUS)
             End Get
         End Property
 
-        Friend Overrides ReadOnly Property DisplayName As String
+        Friend Overrides ReadOnly Property StatusID As String
             Get
-                Return CIName
+                Return Fields.GetValue(FLD_STATUS)
             End Get
         End Property
 

@@ -292,7 +292,7 @@ Namespace ZalvaRen.Weltavel.UI
                     If Not CanWrite() Then Return AddItemError(lintRC, rzErr, ErrReadOnlyUser())
                     Dim lzStem As CIStem = Nothing
                     If IsReadPermitted(rstrStemID) Then lzStem = TryCast(Store.Objects(rstrStemID), CIStem)
-                    If lzStem Is Nothing Then Return AddItemError(lintRC, rzErr, ErrNotFound(rstrStemID))
+                    If lzStem Is Nothing OrElse lzStem.ObjType <> CIObject.CIObjectType.CIStem Then Return AddItemError(lintRC, rzErr, ErrNotFound(rstrStemID))
                     Dim lzType As ItemType = Cache.CITypes(lzStem.CIType)
                     Dim lzVersions As List(Of CIVersion) = Store.GetVersions(lzStem.ObjectID)
                     Dim lzLatest As CIVersion = lzVersions.LastOrDefault
@@ -393,10 +393,21 @@ Namespace ZalvaRen.Weltavel.UI
             Next
             lzItem.Fields(CIObject.FLD_TYPE).Value = rzType.ObjectID
             lzItem.Fields(CIObject.FLD_BUCKET).Value = rstrBucketID
-            lzItem.Fields(CIObject.FLD_OWNER).Value = User.ObjectID
+            lzItem.Fields(CIObject.FLD_OWNER).Value = CreatorValue()
             If lzItem.Fields.Exists(CIObject.FLD_STATUS) Then lzItem.Fields(CIObject.FLD_STATUS).Value = GetInitialStatus(rzType)
             AcceptFieldValues(lzItem)
             Return lzItem
+        End Function
+
+        ''' <summary>
+        ''' A new item's owner: the user as a member of the first workflow group they belong to
+        ''' ("GRP:x/USR:y", the form of GroupUser values), "" when they belong to none.
+        ''' </summary>
+        Private Function CreatorValue() As String
+            For Each lzGroup As Group In Cache.Groups
+                If lzGroup.IsWorkflow AndAlso lzGroup.Members.ContainsKey(User.ObjectID) Then Return lzGroup.ObjectID & "/" & User.ObjectID
+            Next
+            Return ""
         End Function
 
         Private Function GetInitialStatus(ByVal rzType As ItemType) As String
@@ -505,7 +516,7 @@ Namespace ZalvaRen.Weltavel.UI
                     If Not Cache.CITypes.Exists(rzCI.CIType) OrElse Not Cache.CITypes(rzCI.CIType).IsCreatable Then Return AddItemError(lintRC, rzErr, ErrNotCreatable(rzCI.CIType))
                     If rzCI.ObjType = CIObject.CIObjectType.CIVersion Then
                         Dim lzStem As LiveObject = Nothing
-                        If Not Store.Objects.TryGetValue(DirectCast(rzCI, CIVersion).CIStem, lzStem) OrElse Not TypeOf lzStem Is CIStem Then Return AddItemError(lintRC, rzErr, ErrNotFound(DirectCast(rzCI, CIVersion).CIStem))
+                        If Not Store.Objects.TryGetValue(DirectCast(rzCI, CIVersion).CIStem, lzStem) OrElse Not TypeOf lzStem Is CIStem OrElse DirectCast(lzStem, CIStem).ObjType <> CIObject.CIObjectType.CIStem Then Return AddItemError(lintRC, rzErr, ErrNotFound(DirectCast(rzCI, CIVersion).CIStem))
                     End If
                     If Not ValidateItem(rzCI, Nothing, lintRC, rzErr) Then Return lintRC
                     If Not ValidateLinks(rzCI, lintRC, rzErr) Then Return lintRC

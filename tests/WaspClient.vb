@@ -30,6 +30,13 @@ Public Class WaspClient
         Return Request("GET", rPath, Nothing, Nothing, rStatus)
     End Function
 
+    ''' <summary>POSTs a file's bytes to /upload?fileref= as the browser does after an "upload" call; returns the status.</summary>
+    Public Function Upload(rServerName As String, rBytes As Byte()) As Integer
+        Dim lStatus As Integer
+        Request("POST", "/upload?fileref=" & Uri.EscapeDataString(rServerName), rBytes, "application/octet-stream", lStatus)
+        Return lStatus
+    End Function
+
     ''' <summary>Posts the logon form; returns the status (303 = logged on) and fills rBody.</summary>
     Public Function Logon(rUser As String, rPassword As String, ByRef rBody As String, Optional rNextUrl As String = "/") As Integer
         Dim lStatus As Integer
