@@ -147,6 +147,51 @@ Public Class FieldTests
         Assert.Equal("[""http://srv-j43.example.org/"",""_blank""]", c.WindowCalls.Last(Function(k) k.Key = "openWindow").Value)
     End Sub
 
+    <Fact>
+    Public Sub CrossFieldRuleBlocksSave()
+        Dim lId = NewServer("srv-cross")
+        Dim c = OpenForm("item/edit/" & lId)
+        c.Send(Field(c, "Purchased", "Datebox"), EventType.PropertyChange, "2024-02-01")
+        c.Send(Field(c, "Last boot", "DateTimeBox"), EventType.PropertyChange, "2024-01-01T10:00:00")
+        Assert.Equal("The last boot cannot be before the purchase date", Prop(c, Field(c, "Last boot", "ErrorIndicator"), "errorMessage"))
+        c.Send(c.Find("Button", "toolTipText", "Save & close"), EventType.Click, "")
+        Assert.Equal("[""Error"",""One or more fields has an invalid value""]", c.WindowCalls.Last.Value)
+        Assert.Equal("", ReadCI(lId).Fields("FLD:U$PURCHASED").Value)
+    End Sub
+
+    <Fact>
+    Public Sub ConditionalReadOnlyRevertsAndRestoresEntry()
+        Dim lId = NewServer("srv-readonly")
+        Dim c = OpenForm("item/edit/" & lId)
+        Dim lBackup = Field(c, "Backup time", "Timebox")
+        c.Send(lBackup, EventType.PropertyChange, "02:30:00")
+        Dim lVirtual = Field(c, "Virtual", "ComboBox")
+        c.Send(lVirtual, EventType.Selection_Changed, "[""1""]")
+        c.Send(lVirtual, EventType.Leave, "")
+        Assert.Equal("True", Prop(c, lBackup, "readOnly"))
+        Assert.Equal("", Prop(c, lBackup, "value"))
+        c.Send(lVirtual, EventType.Selection_Changed, "[""0""]")
+        c.Send(lVirtual, EventType.Leave, "")
+        Assert.Equal("False", Prop(c, lBackup, "readOnly"))
+        Assert.Equal("02:30:00", Prop(c, lBackup, "value"))
+    End Sub
+
+    <Fact>
+    Public Sub LinksAboveMaximumBlockSave()
+        Dim lId = NewServer("srv-max", NewServer("srv-max-host"))
+        Dim lOther = NewServer("srv-max-other")
+        Dim c = OpenForm("item/edit/" & lId)
+        c.Send(Field(c, "Runs on", "Button", "Link"), EventType.Click, "")
+        Dim lPicker = c.Find("Form", "titleHtml", "Select Server(s)")
+        c.Send(GridWithRow(c, lOther, lPicker), EventType.Selection_Changed, mJson.Serialize({lOther}))
+        c.Send(c.FindAll("Button", "text", "Select").First(Function(id) Under(c, id, lPicker)), EventType.Click, "")
+        c.Send(c.Find("Button", "toolTipText", "Save & Close"), EventType.Click, "")
+        Assert.StartsWith("There are 2 links which is more than the maximum", Prop(c, Field(c, "Runs on", "ErrorIndicator"), "errorMessage"))
+        c.Send(c.Find("Button", "toolTipText", "Save & close"), EventType.Click, "")
+        Assert.Equal("msgBox", c.WindowCalls.Last.Key)
+        Assert.Single(RunsOn(lId))
+    End Sub
+
 #Region " Helpers "
 
     ''' <summary>A session of the stand-in (the store the web application uses), logged on as admin.</summary>
