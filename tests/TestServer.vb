@@ -18,6 +18,7 @@ Public Module TestServer
     Public Sub EnsureStarted()
         SyncLock mClients
             If mApp IsNot Nothing Then Return
+            KeepClientConfiguration()
             Dim lRoot As String = Path.Combine(Path.GetTempPath, "weltavel-tests-" & Guid.NewGuid.ToString("N"))
             Directory.CreateDirectory(lRoot)
             mApp = New WebApplication("localhost:" & PORT, False, New WeltavelAppManager("WELTAVEL", False),
@@ -34,6 +35,19 @@ Public Module TestServer
                 mClients(strUser) = lClient
             Next
         End SyncLock
+    End Sub
+
+    ''' <summary>
+    ''' Under Mono the first use of System.Web's encoders replaces ConfigurationManager's reader by a web one that
+    ''' reads the runner's .config, not this test's, so later logons find no server settings: the switch is made
+    ''' here and the client reader put back, so that every logon (also in tests) reads the settings.
+    ''' </summary>
+    Private Sub KeepClientConfiguration()
+        Dim lField = GetType(Configuration.ConfigurationManager).GetField("configSystem", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Static)
+        If lField Is Nothing OrElse Configuration.ConfigurationManager.AppSettings Is Nothing Then Return
+        Dim lClientSystem As Object = lField.GetValue(Nothing)
+        System.Web.HttpUtility.HtmlEncode("")
+        lField.SetValue(Nothing, lClientSystem)
     End Sub
 
     ''' <summary>The client logged on over HTTP as a seed user ("admin" or "user").</summary>

@@ -30,8 +30,9 @@ Partial Public Class Form_WebServerStatus
             ' Dates are shown day first, using a 24-hour clock.
             strb.Append(String.Format("Session: {0}<BR>Last call: {1}", zWebSession.Id, zWebSession.LastCall.ToString("dd/MM/yyyy HH:mm:ss")))
 
-            ' Sessions without a Weltavel session entry list only their ID and last call.
-            If zWebSession.UserData.ContainsKey("CIMERASESSION") Then
+            ' Sessions without a Weltavel session entry, or whose Weltavel session has no user
+            ' (a failed logon or a sign-out leaves the entry), list only their ID and last call.
+            If zWebSession.UserData.ContainsKey("CIMERASESSION") AndAlso CType(zWebSession.UserData.Item("CIMERASESSION"), UI.Session).User IsNot Nothing Then
                 Dim zWeltavelSession As UI.Session = zWebSession.UserData.Item("CIMERASESSION")
                 strb.Append(String.Format("<BR>User: {0} ({1})", zWeltavelSession.User.FullName, zWeltavelSession.User.Userid))
 

@@ -186,6 +186,8 @@ Public Class UserControl_ItemPreview
             Case Else
                 Select Case rField.Type
                     Case FieldDef.FieldType.CIReference
+                        ' An empty reference has no item to look up or link to.
+                        If rValue = "" Then Return ""
                         ' The link target is the raw reference value, which the click handler
                         ' treats as an item id.
                         Return PreviewHtml.CreateLink(gzSession.Cache.ResolveObjectReferences(gzSession.Cache.GetGeneralObjectCache.GetObjectSpec(rValue).ToString()), rValue, "ItemPreview-Link", "", "")
