@@ -21,11 +21,14 @@ Public Class SessionTests
         Assert.NotEmpty(lClient.FindAll("TabPanel", "type", "TabPanel"))
     End Sub
 
-    ''' <summary>J03: Settings › Log out asks first; Yes ends the logon, so the browser gets the logon page again.</summary>
+    ''' <summary>J03: Settings › Log out asks first; No keeps the logon, Yes ends the logon, so the browser gets the logon page again.</summary>
     <Fact>
     Public Sub SignOut()
         Dim lClient As WaspClient = NewSession("user")
         lClient.OpenWindow("")
+        lClient.Send(lClient.Find("MenuItem", "text", "Log out"), EventType.Click, "")
+        lClient.Send("", EventType.No_Pressed, CStr(LastCall(lClient, "confirm")(3)))
+        Assert.Null(LastCall(lClient, "logout"))
         lClient.Send(lClient.Find("MenuItem", "text", "Log out"), EventType.Click, "")
         Dim lConfirm As Object() = LastCall(lClient, "confirm")
         Assert.Equal("Are you sure you want to sign out?", lConfirm(1))
@@ -191,6 +194,51 @@ Public Class SessionTests
         lClient.ComponentCalls.Clear()
         lClient.Send(lClient.Find("ComboBox", "label", "Number of items to list"), EventType.Selection_Changed, "[""25""]")
         Assert.Contains("""srv-web-01""", String.Join("", lClient.ComponentCalls.Where(Function(c) c(1) = "setRows").Select(Function(c) c(2))))
+    End Sub
+
+    ''' <summary>Changing the password: new and confirm must match, and a wrong old password keeps the dialog open and the password.</summary>
+    <Fact>
+    Public Sub ChangePasswordRejected()
+        Dim lClient As WaspClient = NewSession("user")
+        lClient.OpenWindow("")
+        lClient.Send(lClient.Find("MenuItem", "text", "Change Password..."), EventType.Click, "")
+        lClient.Send(lClient.Find("Textbox", "label", "Old password"), EventType.Input, "wrong")
+        lClient.Send(lClient.Find("Textbox", "label", "New password"), EventType.Input, "abc")
+        lClient.Send(lClient.Find("Textbox", "label", "Confirm password"), EventType.Input, "abd")
+        lClient.Send(lClient.Find("Button", "text", "Change"), EventType.Click, "")
+        Assert.Equal("New passwords do not match", CStr(LastCall(lClient, "msgBox")(1)))
+
+        lClient.Send(lClient.Find("Textbox", "label", "Confirm password"), EventType.Input, "abc")
+        lClient.Send(lClient.Find("Button", "text", "Change"), EventType.Click, "")
+        Assert.Contains("The current password is not correct", lClient.AllText())
+        Assert.NotEmpty(lClient.FindAll("Textbox", "label", "Old password"))
+        Assert.True(BackEnd("user", "user").IsLoggedIn)
+    End Sub
+
+    ''' <summary>Route USER/&lt;unknown&gt; shows error CWG130 and opens no user tab.</summary>
+    <Fact>
+    Public Sub UnknownUserRoute()
+        Dim lClient As WaspClient = TestServer.LoggedOn("user")
+        lClient.OpenWindow("user/nobody")
+        Assert.Contains("CWG130E", lClient.AllText())
+        Assert.Empty(lClient.FindAll("Textbox", "label", "Userid"))
+    End Sub
+
+    ''' <summary>Closing one's own details tab with unsaved edits asks first; Yes saves them and closes the tab.</summary>
+    <Fact>
+    Public Sub CloseEditedDetailsSaves()
+        Dim lClient As WaspClient = TestServer.LoggedOn("user")
+        lClient.OpenWindow("user/user")
+        lClient.Send(lClient.Find("Button", "text", "Edit"), EventType.Click, "")
+        lClient.Send(lClient.Find("Textbox", "label", "Phone 2"), EventType.Input, "0800 123")
+        Dim strTab As String = lClient.Find("Panel", "titleHtml", "Uma User")
+        lClient.Send(strTab, EventType.Close_Requested, "")
+        Dim lConfirm As Object() = LastCall(lClient, "confirm")
+        Assert.Equal("Unsaved Changes", lConfirm(0))
+        Assert.True(lClient.Components.ContainsKey(strTab))
+        lClient.Send("", EventType.Yes_Pressed, CStr(lConfirm(3)))
+        Assert.False(lClient.Components.ContainsKey(strTab))
+        Assert.Equal("0800 123", BackEnd("user", "user").Cache.Users("USR:2").Phone2)
     End Sub
 
     ''' <summary>A new client logged on over HTTP as a seed user (for jobs that change the session or its settings).</summary>
