@@ -166,11 +166,11 @@ Public Class Form_QuerySymbolicEditor
 
     If rzSymbolic Is Nothing Then
       txtName.Text = ""
-      cboType.Select(QuerySymbolic.SymbolicType.Text)	'	Default to a text symbolic
+      cboType.Select(CStr(QuerySymbolic.SymbolicType.Text))	'	Default to a text symbolic (by key: an enum would pick the position)
       txtPrompt.Text = ""
     Else
       txtName.Text = rzSymbolic.Name
-      Me.cboType.Select(rzSymbolic.Type)
+      Me.cboType.Select(CStr(rzSymbolic.Type))
       txtPrompt.Text = rzSymbolic.UserPrompt
       ' Item type, context menu and criteria are only loaded for the item-based types; other types
       ' leave them blank.

@@ -1,0 +1,112 @@
+Imports ZalvaRen.Wasp
+Imports ZalvaRen.Weltavel.Common
+
+''' <summary>Saved queries: save with publishing options, symbolics, manage, edit, delete, grid and chart (J51-J57).</summary>
+Public Class SavedQueryTests
+
+    Private Shared Sub Dump(rClient As WaspClient)
+        For Each lPair In rClient.Components
+            Dim lProps = lPair.Value
+            Dim lDesc As String = lPair.Key & " " & CStr(lProps("type"))
+            For Each strName In {"text", "label", "titleHtml", "html", "visible", "enabled"}
+                If lProps.ContainsKey(strName) Then lDesc &= " " & strName & "=" & Convert.ToString(lProps(strName))
+            Next
+            Console.WriteLine(lDesc)
+        Next
+        For Each lCall In rClient.WindowCalls
+            Console.WriteLine("WIN " & lCall.Key & " " & lCall.Value)
+        Next
+    End Sub
+
+    ''' <summary>The saved query of that name as the stand-in holds it (Nothing when there is none).</summary>
+    Private Shared Function StoredQuery(rstrName As String) As UserQuery
+        Dim lzError As New ErrorInfo
+        Dim lzSession As New ZalvaRen.Weltavel.UI.Session
+        lzSession.Connect("localhost", 1, "localhost", 1, "localhost", 1, "localhost", 1, lzError)
+        lzSession.Logon("WELTAVEL", "admin", "admin", "INMEMORY", lzError)
+        Dim lzItems As PublishableItemCollection = Nothing
+        lzSession.GetPublishableItemsByOwner(PublishableItemTypeFlags.UserQuery, New KeyList, lzItems, lzError)
+        Return lzItems.OfType(Of UserQuery).FirstOrDefault(Function(q) q.PublishingOptions.Name = rstrName)
+    End Function
+
+    ''' <summary>J51: File > Save As on a new CQL query, published to a group with one permitted group.</summary>
+    <Fact>
+    Public Sub SaveAsPublishesQueryToGroup()
+        Dim lClient As WaspClient = TestServer.LoggedOn()
+        lClient.OpenWindow("query/new/cql")
+        lClient.Send(lClient.Find("Textarea", "type", "Textarea"), EventType.PropertyChange, "FIND Server")
+        lClient.Send(lClient.Find("MenuItem", "text", "Save As..."), EventType.Click, "")
+        lClient.Send(lClient.Find("Textbox", "label", "Name"), EventType.PropertyChange, "J51 servers")
+        lClient.Send(lClient.Find("ComboBox", "label", "Category"), EventType.PropertyChange, "Inventory")
+        lClient.Send(lClient.Find("RadioButtonSet", "type", "RadioButtonSet"), EventType.Selection_Changed, "[""PUBLIC""]")
+        lClient.Send(lClient.Find("ComboBox", "label", "Owning Group"), EventType.Selection_Changed, "[""GRP:2""]")
+        lClient.Send(lClient.Find("CheckBox", "text", "Service Desk"), EventType.Check, "true")
+        lClient.Send(lClient.Find("Button", "text", "Create"), EventType.Click, "")
+        Dump(lClient)
+
+        Dim lzQuery As UserQuery = StoredQuery("J51 servers")
+        Assert.NotNull(lzQuery)
+        Assert.Equal("FIND Server", lzQuery.QueryString)
+        Assert.Equal("Inventory", lzQuery.PublishingOptions.ShortcutCategory)
+        Assert.Equal("GRP:2", lzQuery.PublishingOptions.Owner)
+        Assert.Equal({"GRP:1"}, lzQuery.PublishingOptions.PermittedGroups.ToArray)
+        Assert.Contains("/query/edit/" & lzQuery.ObjectID.ToLower, lClient.AllText())
+    End Sub
+
+    ''' <summary>J52: Manage Symbolics > New defines the symbolic the query text uses; Apply, then Save As stores it.</summary>
+    <Fact>
+    Public Sub NewSymbolicIsSavedWithQuery()
+        Dim lClient As WaspClient = TestServer.LoggedOn()
+        lClient.OpenWindow("query/new/cql")
+        lClient.Send(lClient.Find("Textarea", "type", "Textarea"), EventType.PropertyChange, "FIND Server WHERE Name = '$$SRV$$'")
+        lClient.Send(lClient.Find("MenuItem", "text", "Manage Symbolics..."), EventType.Click, "")
+        lClient.Send(lClient.Find("Button", "text", "New"), EventType.Click, "")
+        Dump(lClient)
+        lClient.Send(lClient.Find("Textbox", "label", "Name"), EventType.PropertyChange, "SRV")
+        lClient.Send(lClient.Find("ComboBox", "label", "Type"), EventType.Selection_Changed, "[""1""]")
+        lClient.Send(lClient.Find("ComboBox", "label", "Item Type"), EventType.Selection_Changed, "[""TYP:2""]")
+        lClient.Send(lClient.Find("Textarea", "label", "'Where' Criteria (CQL)"), EventType.PropertyChange, "Status = 'In Service'")
+        lClient.Send(lClient.Find("Button", "text", "Save"), EventType.Click, "")
+        lClient.Send(lClient.Find("Button", "text", "Apply"), EventType.Click, "")
+        lClient.Send(lClient.Find("MenuItem", "text", "Save As..."), EventType.Click, "")
+        lClient.Send(lClient.Find("Textbox", "label", "Name"), EventType.PropertyChange, "J52 one server")
+        lClient.Send(lClient.Find("Button", "text", "Create"), EventType.Click, "")
+        Dump(lClient)
+
+        Dim lzSymbolic As QuerySymbolic = StoredQuery("J52 one server").Symbolics.Item("SRV")
+        Assert.Equal(QuerySymbolic.SymbolicType.ItemID, lzSymbolic.Type)
+        Assert.Equal("FIND [TYP:2] WHERE Status = 'In Service'", lzSymbolic.GetItemSelectCql)
+    End Sub
+
+    ''' <summary>Right-clicks the selected rows of a grid and clicks the entry of its row menu.</summary>
+    Private Shared Sub RowMenu(rClient As WaspClient, rstrGridId As String, rstrEntry As String)
+        Dim strMenu As String = CStr(rClient.Components(rstrGridId)("contextMenu"))
+        rClient.Send(strMenu, EventType.Before_Dropdown, "")
+        Dim lzItems = CType(rClient.Components(strMenu)("children"), List(Of String))
+        rClient.Send(lzItems.First(Function(i) CStr(rClient.Components(i)("text")) = rstrEntry), EventType.Click, "")
+    End Sub
+
+    ''' <summary>J52: Manage Symbolics > Edit keeps a text symbolic's type; its new prompt is stored with the query.</summary>
+    <Fact>
+    Public Sub EditedSymbolicKeepsItsType()
+        Dim lClient As WaspClient = TestServer.LoggedOn()
+        lClient.OpenWindow("query/edit/Q:201")
+        lClient.Send(lClient.Find("MenuItem", "text", "Manage Symbolics..."), EventType.Click, "")
+        Dump(lClient)
+        Dim strGrid As String = lClient.FindAll(Nothing, "type", "FilterGrid").Last(Function(g) lClient.Components(g).ContainsKey("contextMenu"))
+        lClient.Send(strGrid, EventType.Selection_Changed, "[""ENVIRONMENT""]")
+        RowMenu(lClient, strGrid, "Edit")
+        lClient.Send(lClient.Find("Textbox", "label", "User Prompt"), EventType.PropertyChange, "Which environment?")
+        lClient.Send(lClient.Find("Button", "text", "Save"), EventType.Click, "")
+        lClient.Send(lClient.Find("Button", "text", "Apply"), EventType.Click, "")
+        lClient.Send(lClient.Find("MenuItem", "text", "Save As..."), EventType.Click, "")
+        lClient.Send(lClient.Find("Textbox", "label", "Name"), EventType.PropertyChange, "J52 environment copy")
+        lClient.Send(lClient.Find("Button", "text", "Create"), EventType.Click, "")
+        Dump(lClient)
+
+        Dim lzSymbolic As QuerySymbolic = StoredQuery("J52 environment copy").Symbolics.Item("ENVIRONMENT")
+        Assert.Equal(QuerySymbolic.SymbolicType.Text, lzSymbolic.Type)
+        Assert.Equal("Which environment?", lzSymbolic.UserPrompt)
+    End Sub
+
+End Class
