@@ -34,7 +34,7 @@ Namespace ZalvaRen.Weltavel.Common
             If lzOptions.Owner.Equals(rstrUserObjID, StringComparison.OrdinalIgnoreCase) Then Return True
             If lzOptions.Owner.Equals(PublishingOptions.SYSTEM_OWNER, StringComparison.OrdinalIgnoreCase) Then Return True
             If lzOptions.IsPrivate Then Return False
-            If lzOptions.IsPublic Then Return True
+            If lzOptions.PermittedGroups.Count = 0 Then Return True
             If rzGroupIDs Is Nothing Then Return False
             If rzGroupIDs.Contains(lzOptions.Owner) Then Return True
             For Each lstrGroupID As String In lzOptions.PermittedGroups
@@ -215,12 +215,12 @@ Namespace ZalvaRen.Weltavel.Common
         End Property
 
         ''' <summary>
-        ''' Visible to everyone: a system item, or group-owned without permitted groups.
+        ''' Published: owned by a group (possibly restricted to permitted groups) or the system, as the
+        ''' publishing form's Public option.
         ''' </summary>
         Public ReadOnly Property IsPublic As Boolean
             Get
-                If mstrOwner.Equals(SYSTEM_OWNER, StringComparison.OrdinalIgnoreCase) Then Return True
-                Return Not IsPrivate AndAlso mzPermittedGroups.Count = 0
+                Return Not IsPrivate
             End Get
         End Property
 

@@ -1,3 +1,4 @@
+Imports System.Collections
 Imports ZalvaRen.Wasp
 Imports ZalvaRen.Weltavel.Common
 
@@ -27,6 +28,16 @@ Public Class SavedQueryTests
         Dim lzItems As PublishableItemCollection = Nothing
         lzSession.GetPublishableItemsByOwner(PublishableItemTypeFlags.UserQuery, New KeyList, lzItems, lzError)
         Return lzItems.OfType(Of UserQuery).FirstOrDefault(Function(q) q.PublishingOptions.Name = rstrName)
+    End Function
+
+    ''' <summary>Saves a new query through the stand-in as a seed user (test data); returns its ID.</summary>
+    Private Shared Function SaveQuery(rstrUser As String, rzQuery As UserQuery) As String
+        Dim lzError As New ErrorInfo
+        Dim lzSession As New ZalvaRen.Weltavel.UI.Session
+        lzSession.Connect("localhost", 1, "localhost", 1, "localhost", 1, "localhost", 1, lzError)
+        lzSession.Logon("WELTAVEL", rstrUser, rstrUser, "INMEMORY", lzError)
+        Assert.Equal(0, lzSession.CreatePublishableItem(rzQuery, Nothing, lzError))
+        Return rzQuery.ObjectID
     End Function
 
     ''' <summary>J51: File > Save As on a new CQL query, published to a group with one permitted group.</summary>
@@ -107,6 +118,54 @@ Public Class SavedQueryTests
         Dim lzSymbolic As QuerySymbolic = StoredQuery("J52 environment copy").Symbolics.Item("ENVIRONMENT")
         Assert.Equal(QuerySymbolic.SymbolicType.Text, lzSymbolic.Type)
         Assert.Equal("Which environment?", lzSymbolic.UserPrompt)
+    End Sub
+
+    ''' <summary>The rows a grid shows now (key -> values), replayed from the calls the browser got.</summary>
+    Private Shared Function GridRows(rClient As WaspClient, rstrGridId As String) As Dictionary(Of String, String())
+        Dim lzJson As New System.Web.Script.Serialization.JavaScriptSerializer With {.MaxJsonLength = Integer.MaxValue}
+        Dim lzRows As New Dictionary(Of String, String())
+        Dim lzRow = Function(rRow As Object) As KeyValuePair(Of String, String())
+                        Dim lzDict = CType(rRow, Dictionary(Of String, Object))
+                        Return New KeyValuePair(Of String, String())(CStr(lzDict("key")), CType(lzDict("values"), IEnumerable).Cast(Of Object).Select(Function(v) Convert.ToString(v)).ToArray)
+                    End Function
+        For Each lCall In rClient.ComponentCalls.Where(Function(c) c(0) = rstrGridId)
+            Dim lzArgs = CType(lzJson.DeserializeObject(lCall(2)), IEnumerable).Cast(Of Object).ToArray
+            Select Case lCall(1)
+                Case "setStore", "setRows"
+                    lzRows.Clear()
+                    Dim lzList = If(lCall(1) = "setStore", CType(lzArgs(0), Dictionary(Of String, Object))("rows"), lzArgs(0))
+                    For Each lzItem In CType(lzList, IEnumerable)
+                        Dim lzPair = lzRow(lzItem)
+                        lzRows(lzPair.Key) = lzPair.Value
+                    Next
+                Case "addRow", "updateRow"
+                    Dim lzPair = lzRow(lzArgs(If(lCall(1) = "addRow", 0, 1)))
+                    lzRows(lzPair.Key) = lzPair.Value
+                Case "removeRow"
+                    lzRows.Remove(CStr(lzArgs(0)))
+            End Select
+        Next
+        Return lzRows
+    End Function
+
+    ''' <summary>J53: Manage Queries lists the queries of the user's groups; the admin's "show all" adds the others' private ones.</summary>
+    <Fact>
+    Public Sub ManageQueriesListsOwnAndAll()
+        Dim strUserQuery As String = SaveQuery("user", New UserQuery(New PublishingOptions("J53 private of user", "", "", "USR:2", Nothing), UserQuery.QueryType.CQL, "FIND Laptop", Nothing, "", UserQuery.ViewType.Grid))
+
+        Dim lClient As WaspClient = TestServer.LoggedOn("user")
+        lClient.OpenWindow("queries")
+        Dim strGrid As String = lClient.FindAll(Nothing, "type", "FilterGrid").Last
+        Assert.Equal({"J53 private of user", "CQL", "Private", "Uma User"}, GridRows(lClient, strGrid)(strUserQuery).Take(4).ToArray)
+        Assert.False(GridRows(lClient, strGrid).ContainsKey("Q:201"))
+
+        lClient = TestServer.LoggedOn()
+        lClient.OpenWindow("queries")
+        strGrid = lClient.FindAll(Nothing, "type", "FilterGrid").Last
+        Assert.Equal({"Servers by environment", "CQL", "Public", "Service Desk"}, GridRows(lClient, strGrid)("Q:201").Take(4).ToArray)
+        Assert.False(GridRows(lClient, strGrid).ContainsKey(strUserQuery))
+        lClient.Send(lClient.Find("CheckBox", "label", "Show all private and public queries"), EventType.Check, "true")
+        Assert.True(GridRows(lClient, strGrid).ContainsKey(strUserQuery))
     End Sub
 
 End Class
