@@ -168,4 +168,55 @@ Public Class SavedQueryTests
         Assert.True(GridRows(lClient, strGrid).ContainsKey(strUserQuery))
     End Sub
 
+    ''' <summary>J54: Manage Queries > Edit opens the saved query in an editable tab at its edit URL.</summary>
+    <Fact>
+    Public Sub EditFromManageQueriesOpensEditableTab()
+        Dim lClient As WaspClient = TestServer.LoggedOn()
+        lClient.OpenWindow("queries")
+        Dim strGrid As String = lClient.FindAll(Nothing, "type", "FilterGrid").Last
+        lClient.Send(strGrid, EventType.Selection_Changed, "[""Q:201""]")
+        RowMenu(lClient, strGrid, "Edit")
+
+        Assert.Equal("Servers by environment", lClient.Components(lClient.FindAll("Panel", "type", "Panel").Last(Function(p) lClient.Components(p).ContainsKey("tabTooltip")))("tabTooltip"))
+        Assert.Equal("FIND Server WHERE Environment = '$$ENVIRONMENT$$' AND NOT Status = 'Retired'", lClient.Components(lClient.Find("Textarea", "type", "Textarea"))("text"))
+        Assert.Equal("setUrl", lClient.WindowCalls.Last.Key)
+        Assert.Equal("[""/query/edit/q:201""]", lClient.WindowCalls.Last.Value)
+        Assert.Equal(True, lClient.Components(lClient.Find("MenuItem", "text", "Save"))("enabled"))
+    End Sub
+
+    ''' <summary>J54: a query owned by a group the user may not publish to opens read-only: Save is off, Save As stays.</summary>
+    <Fact>
+    Public Sub EditOfOthersQueryIsReadOnly()
+        Dim lClient As WaspClient = TestServer.LoggedOn("user")
+        lClient.OpenWindow("query/edit/Q:201")
+        Assert.Equal(False, lClient.Components(lClient.Find("MenuItem", "text", "Save"))("enabled"))
+        Assert.Equal(True, lClient.Components(lClient.Find("MenuItem", "text", "Save As..."))("enabled"))
+    End Sub
+
+    ''' <summary>J55: Manage Queries > Delete asks first; No keeps the query, Yes deletes it and drops its row.</summary>
+    <Fact>
+    Public Sub DeleteAsksThenDeletes()
+        Dim strQuery As String = SaveQuery("admin", New UserQuery(New PublishingOptions("J55 to delete", "", "", "USR:1", Nothing), UserQuery.QueryType.CQL, "FIND Server", Nothing, "", UserQuery.ViewType.Grid))
+        Dim lClient As WaspClient = TestServer.LoggedOn()
+        lClient.OpenWindow("queries")
+        Dim strGrid As String = lClient.FindAll(Nothing, "type", "FilterGrid").Last
+        lClient.Send(strGrid, EventType.Selection_Changed, "[""" & strQuery & """]")
+
+        RowMenu(lClient, strGrid, "Delete")
+        lClient.Send("", EventType.No_Pressed, ConfirmId(lClient))
+        Assert.NotNull(StoredQuery("J55 to delete"))
+
+        RowMenu(lClient, strGrid, "Delete")
+        lClient.Send("", EventType.Yes_Pressed, ConfirmId(lClient))
+        Assert.Null(StoredQuery("J55 to delete"))
+        Assert.False(GridRows(lClient, strGrid).ContainsKey(strQuery))
+    End Sub
+
+    ''' <summary>The id of the last confirm box the browser was told to show.</summary>
+    Private Shared Function ConfirmId(rClient As WaspClient) As String
+        Dim lzJson As New System.Web.Script.Serialization.JavaScriptSerializer
+        Dim lzArgs = CType(lzJson.DeserializeObject(rClient.WindowCalls.Last(Function(c) c.Key = "confirm").Value), IEnumerable).Cast(Of Object).ToArray
+        Return CStr(lzArgs(3))
+    End Function
+
 End Class

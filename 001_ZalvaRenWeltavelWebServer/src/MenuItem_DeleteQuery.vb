@@ -26,6 +26,8 @@ Public Class MenuItem_DeleteQuery
    ''' remaining deletions and shows a single error.
    ''' </summary>
    Public Sub ConfirmDelete(ByVal rResult As Wasp.WebBrowserWindow.ConfirmButton)
+      ' Only Yes deletes; No leaves the queries as they are.
+      If rResult <> Wasp.WebBrowserWindow.ConfirmButton.Yes Then Return
       Try
          For Each lzPublishableItem As UserQuery In CType(MyBase.Parent, WeltavelContextMenu).SelectedItems
             WeltavelCommonFunctions.DeletePublishableItem(MyBase.BrowserWindow, lzPublishableItem.ObjectID)
