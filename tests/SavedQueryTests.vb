@@ -91,10 +91,10 @@ Public Class SavedQueryTests
 
     ''' <summary>Right-clicks the selected rows of a grid and clicks the entry of its row menu.</summary>
     Private Shared Sub RowMenu(rClient As WaspClient, rstrGridId As String, rstrEntry As String)
-        Dim strMenu As String = CStr(rClient.Components(rstrGridId)("contextMenu"))
+        Dim strMenu As String = Prop(rClient, rstrGridId, "contextMenu")
         rClient.Send(strMenu, EventType.Before_Dropdown, "")
         Dim lzItems = CType(rClient.Components(strMenu)("children"), List(Of String))
-        rClient.Send(lzItems.First(Function(i) CStr(rClient.Components(i)("text")) = rstrEntry), EventType.Click, "")
+        rClient.Send(lzItems.First(Function(i) Prop(rClient, i, "text") = rstrEntry), EventType.Click, "")
     End Sub
 
     ''' <summary>J52: Manage Symbolics > Edit keeps a text symbolic's type; its new prompt is stored with the query.</summary>
@@ -217,6 +217,49 @@ Public Class SavedQueryTests
         Dim lzJson As New System.Web.Script.Serialization.JavaScriptSerializer
         Dim lzArgs = CType(lzJson.DeserializeObject(rClient.WindowCalls.Last(Function(c) c.Key = "confirm").Value), IEnumerable).Cast(Of Object).ToArray
         Return CStr(lzArgs(3))
+    End Function
+
+    ''' <summary>J56: the results grid of a run query; a hidden column is left out of the CSV export, XLS exports too.</summary>
+    <Fact>
+    Public Sub GridExportsVisibleColumns()
+        Dim lClient As WaspClient = TestServer.LoggedOn()
+        lClient.OpenWindow("query/new/cql")
+        lClient.Send(lClient.Find("Textarea", "type", "Textarea"), EventType.PropertyChange, "FIND Server")
+        lClient.Send(lClient.Find("SplitButton", "text", "Run"), EventType.Click, "")
+        Dim strGrid As String = lClient.Find("SuperGrid", "type", "SuperGrid")
+        Dim strToolbar As String = Children(lClient, Parent(lClient, strGrid)).First(Function(c) Prop(lClient, c, "type") = "Toolbar")
+        Dim strColumns As String = CStr(lClient.Components(Children(lClient, strToolbar).First(Function(c) Prop(lClient, c, "text") = "Select Columns"))("menu"))
+        lClient.Send(Children(lClient, strColumns).First(Function(c) Prop(lClient, c, "text") = "Unique ID"), EventType.Uncheck, "false")
+
+        Dim lzExport = Function(rstrTip As String) As String
+                           lClient.Send(Children(lClient, strToolbar).First(Function(c) Prop(lClient, c, "toolTipText") = rstrTip), EventType.Click, "")
+                           Assert.Equal("download", lClient.WindowCalls.Last.Key)
+                           Dim intStatus As Integer
+                           Dim strFile As String = lClient.GetPage(CStr(CType(New System.Web.Script.Serialization.JavaScriptSerializer().DeserializeObject(lClient.WindowCalls.Last.Value), Object())(0)), intStatus)
+                           Assert.Equal(200, intStatus)
+                           Return strFile
+                       End Function
+        Dim lzLines As String() = lzExport("Export to CSV").Trim(ChrW(&HFEFF)).Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
+        Assert.StartsWith("ID,Item,Type,Bucket,Owner,Created,Updated,Name,Status,", lzLines(0))
+        Assert.Equal({"CI:101", "Server [srv-web-01]"}, lzLines(1).Split(","c).Take(2).ToArray)
+        Assert.Equal(3, lzLines.Length)
+        Assert.Contains("<Data ss:Type=""String"">srv-host-01</Data>", lzExport("Export to Excel"))
+
+    End Sub
+
+    ''' <summary>A property the browser was given for a component, as text ("" when never set).</summary>
+    Private Shared Function Prop(rClient As WaspClient, rstrId As String, rstrName As String) As String
+        Dim lValue As Object = Nothing
+        rClient.Components(rstrId).TryGetValue(rstrName, lValue)
+        Return Convert.ToString(lValue)
+    End Function
+
+    Private Shared Function Children(rClient As WaspClient, rstrId As String) As List(Of String)
+        Return CType(rClient.Components(rstrId)("children"), List(Of String))
+    End Function
+
+    Private Shared Function Parent(rClient As WaspClient, rstrId As String) As String
+        Return rClient.Components.First(Function(c) CType(c.Value("children"), List(Of String)).Contains(rstrId)).Key
     End Function
 
 End Class
