@@ -262,4 +262,46 @@ Public Class SavedQueryTests
         Return rClient.Components.First(Function(c) CType(c.Value("children"), List(Of String)).Contains(rstrId)).Key
     End Function
 
+    ''' <summary>The last (or first) combo box offering an entry with that text, and that entry's key.</summary>
+    Private Shared Function ComboEntry(rClient As WaspClient, rstrText As String, ByRef rstrKey As String, Optional rblnFirst As Boolean = False) As String
+        Dim lzCombos As IEnumerable(Of String) = rClient.FindAll("ComboBox", "type", "ComboBox")
+        For Each strId As String In If(rblnFirst, lzCombos, lzCombos.Reverse)
+            Dim lItems As Object = Nothing
+            If Not rClient.Components(strId).TryGetValue("items", lItems) OrElse lItems Is Nothing Then Continue For
+            For Each lzItem As Dictionary(Of String, Object) In CType(lItems, IEnumerable)
+                If CStr(lzItem("text")) = rstrText Then
+                    rstrKey = CStr(lzItem("key"))
+                    Return strId
+                End If
+            Next
+        Next
+        Throw New KeyNotFoundException("combo entry " & rstrText)
+    End Function
+
+    ''' <summary>Picks the entry with that text in the last (or first) combo box offering it.</summary>
+    Private Shared Sub Choose(rClient As WaspClient, rstrText As String, Optional rblnFirst As Boolean = False)
+        Dim strKey As String = Nothing
+        Dim strCombo As String = ComboEntry(rClient, rstrText, strKey, rblnFirst)
+        rClient.Send(strCombo, EventType.Selection_Changed, "[""" & strKey & """]")
+    End Sub
+
+    ''' <summary>J57: a pie chart of the results grouped on a field; a double-clicked segment lists its items.</summary>
+    <Fact>
+    Public Sub ChartGroupsAndDrillsDown()
+        Dim lClient As WaspClient = TestServer.LoggedOn()
+        lClient.OpenWindow("query/new/cql")
+        lClient.Send(lClient.Find("Textarea", "type", "Textarea"), EventType.PropertyChange, "FIND Server")
+        lClient.Send(lClient.Find("SplitButton", "text", "Run"), EventType.Click, "")
+        Choose(lClient, "Pie Chart")
+        Choose(lClient, "Virtual", True)
+        Dim strChart As String = lClient.Find("Chart", "type", "Chart")
+        Assert.Equal("Pie", Prop(lClient, strChart, "chartType"))
+        Assert.Contains("""rows"":[[""Physical"",""1""],[""Virtual"",""1""]]", New System.Web.Script.Serialization.JavaScriptSerializer().Serialize(lClient.Components(strChart)("data")))
+
+        lClient.Send(strChart, EventType.Double_Click, "Physical")
+        Assert.Equal("List generated from Chart", Prop(lClient, lClient.Find("Panel", "tabTooltip", "List generated from Chart"), "tabTooltip"))
+        Dim strList As String = lClient.FindAll("FilterGrid", "type", "FilterGrid").Last(Function(g) GridRows(lClient, g).Count > 0)
+        Assert.Equal({"CI:102"}, GridRows(lClient, strList).Keys.ToArray)
+    End Sub
+
 End Class
