@@ -5,41 +5,6 @@ Imports ZalvaRen.Weltavel.Common
 ''' <summary>Saved queries: save with publishing options, symbolics, manage, edit, delete, grid and chart (J51-J57).</summary>
 Public Class SavedQueryTests
 
-    Private Shared Sub Dump(rClient As WaspClient)
-        For Each lPair In rClient.Components
-            Dim lProps = lPair.Value
-            Dim lDesc As String = lPair.Key & " " & CStr(lProps("type"))
-            For Each strName In {"text", "label", "titleHtml", "html", "visible", "enabled"}
-                If lProps.ContainsKey(strName) Then lDesc &= " " & strName & "=" & Convert.ToString(lProps(strName))
-            Next
-            Console.WriteLine(lDesc)
-        Next
-        For Each lCall In rClient.WindowCalls
-            Console.WriteLine("WIN " & lCall.Key & " " & lCall.Value)
-        Next
-    End Sub
-
-    ''' <summary>The saved query of that name as the stand-in holds it (Nothing when there is none).</summary>
-    Private Shared Function StoredQuery(rstrName As String) As UserQuery
-        Dim lzError As New ErrorInfo
-        Dim lzSession As New ZalvaRen.Weltavel.UI.Session
-        lzSession.Connect("localhost", 1, "localhost", 1, "localhost", 1, "localhost", 1, lzError)
-        lzSession.Logon("WELTAVEL", "admin", "admin", "INMEMORY", lzError)
-        Dim lzItems As PublishableItemCollection = Nothing
-        lzSession.GetPublishableItemsByOwner(PublishableItemTypeFlags.UserQuery, New KeyList, lzItems, lzError)
-        Return lzItems.OfType(Of UserQuery).FirstOrDefault(Function(q) q.PublishingOptions.Name = rstrName)
-    End Function
-
-    ''' <summary>Saves a new query through the stand-in as a seed user (test data); returns its ID.</summary>
-    Private Shared Function SaveQuery(rstrUser As String, rzQuery As UserQuery) As String
-        Dim lzError As New ErrorInfo
-        Dim lzSession As New ZalvaRen.Weltavel.UI.Session
-        lzSession.Connect("localhost", 1, "localhost", 1, "localhost", 1, "localhost", 1, lzError)
-        lzSession.Logon("WELTAVEL", rstrUser, rstrUser, "INMEMORY", lzError)
-        Assert.Equal(0, lzSession.CreatePublishableItem(rzQuery, Nothing, lzError))
-        Return rzQuery.ObjectID
-    End Function
-
     ''' <summary>J51: File > Save As on a new CQL query, published to a group with one permitted group.</summary>
     <Fact>
     Public Sub SaveAsPublishesQueryToGroup()
@@ -53,7 +18,6 @@ Public Class SavedQueryTests
         lClient.Send(lClient.Find("ComboBox", "label", "Owning Group"), EventType.Selection_Changed, "[""GRP:2""]")
         lClient.Send(lClient.Find("CheckBox", "text", "Service Desk"), EventType.Check, "true")
         lClient.Send(lClient.Find("Button", "text", "Create"), EventType.Click, "")
-        Dump(lClient)
 
         Dim lzQuery As UserQuery = StoredQuery("J51 servers")
         Assert.NotNull(lzQuery)
@@ -64,6 +28,59 @@ Public Class SavedQueryTests
         Assert.Contains("/query/edit/" & lzQuery.ObjectID.ToLower, lClient.AllText())
     End Sub
 
+    ''' <summary>J51: File > Properties renames the open query, File > Save updates it in place.</summary>
+    <Fact>
+    Public Sub PropertiesThenSaveUpdatesQuery()
+        Dim strQuery As String = SaveQuery("admin", New UserQuery(New PublishingOptions("J51 before rename", "", "", "USR:1", Nothing), UserQuery.QueryType.CQL, "FIND Server", Nothing, "", UserQuery.ViewType.Grid))
+        Dim lClient As WaspClient = TestServer.LoggedOn()
+        lClient.OpenWindow("query/edit/" & strQuery)
+        lClient.Send(lClient.Find("Textarea", "type", "Textarea"), EventType.PropertyChange, "FIND Laptop")
+        lClient.Send(lClient.Find("MenuItem", "text", "Properties..."), EventType.Click, "")
+        lClient.Send(lClient.Find("Textbox", "label", "Description"), EventType.PropertyChange, "All laptops")
+        lClient.Send(lClient.Find("Textbox", "label", "Name"), EventType.PropertyChange, "J51 after rename")
+        lClient.Send(lClient.Find("Button", "text", "Set"), EventType.Click, "")
+        lClient.Send(lClient.Find("MenuItem", "text", "Save"), EventType.Click, "")
+
+        Dim lzQuery As UserQuery = StoredQuery("J51 after rename")
+        Assert.Equal(strQuery, lzQuery.ObjectID)
+        Assert.Equal("FIND Laptop", lzQuery.QueryString)
+        Assert.Equal("All laptops", lzQuery.PublishingOptions.Description)
+        Assert.Equal("[""Query Saved"",""Updated 'J51 after rename'"",2000]", lClient.WindowCalls.Last.Value)
+    End Sub
+
+    ''' <summary>J51: closing a changed query asks to save; Yes saves it and closes the tab.</summary>
+    <Fact>
+    Public Sub ClosePromptSavesChanges()
+        Dim strQuery As String = SaveQuery("admin", New UserQuery(New PublishingOptions("J51 close prompt", "", "", "USR:1", Nothing), UserQuery.QueryType.CQL, "FIND Server", Nothing, "", UserQuery.ViewType.Grid))
+        Dim lClient As WaspClient = TestServer.LoggedOn()
+        lClient.OpenWindow("query/edit/" & strQuery)
+        lClient.Send(lClient.Find("Textarea", "type", "Textarea"), EventType.PropertyChange, "FIND Document")
+        Dim strTab As String = lClient.Find("Panel", "tabTooltip", "J51 close prompt")
+        lClient.Send(strTab, EventType.Close_Requested, "")
+        lClient.Send("", EventType.Yes_Pressed, ConfirmId(lClient))
+
+        Assert.Equal("FIND Document", StoredQuery("J51 close prompt").QueryString)
+        Assert.False(lClient.Components.ContainsKey(strTab))
+    End Sub
+
+    ''' <summary>J51: saving a query deleted meanwhile (CIS003E) shows the error and offers Save As, which creates it anew.</summary>
+    <Fact>
+    Public Sub SaveOfDeletedQueryOffersSaveAs()
+        Dim strQuery As String = SaveQuery("admin", New UserQuery(New PublishingOptions("J51 deleted meanwhile", "", "", "USR:1", Nothing), UserQuery.QueryType.CQL, "FIND Server", Nothing, "", UserQuery.ViewType.Grid))
+        Dim lClient As WaspClient = TestServer.LoggedOn()
+        lClient.OpenWindow("query/edit/" & strQuery)
+        StandIn("admin").DeletePublishableItem(strQuery, Nothing, New ErrorInfo)
+
+        lClient.Send(lClient.Find("Textarea", "type", "Textarea"), EventType.PropertyChange, "FIND Laptop")
+        lClient.Send(lClient.Find("MenuItem", "text", "Save"), EventType.Click, "")
+        Assert.Contains("CIS003E", lClient.AllText)
+        lClient.Send(lClient.Find("Button", "text", "Create"), EventType.Click, "")
+
+        Dim lzQuery As UserQuery = StoredQuery("J51 deleted meanwhile")
+        Assert.NotEqual(strQuery, lzQuery.ObjectID)
+        Assert.Equal("FIND Laptop", lzQuery.QueryString)
+    End Sub
+
     ''' <summary>J52: Manage Symbolics > New defines the symbolic the query text uses; Apply, then Save As stores it.</summary>
     <Fact>
     Public Sub NewSymbolicIsSavedWithQuery()
@@ -72,7 +89,6 @@ Public Class SavedQueryTests
         lClient.Send(lClient.Find("Textarea", "type", "Textarea"), EventType.PropertyChange, "FIND Server WHERE Name = '$$SRV$$'")
         lClient.Send(lClient.Find("MenuItem", "text", "Manage Symbolics..."), EventType.Click, "")
         lClient.Send(lClient.Find("Button", "text", "New"), EventType.Click, "")
-        Dump(lClient)
         lClient.Send(lClient.Find("Textbox", "label", "Name"), EventType.PropertyChange, "SRV")
         lClient.Send(lClient.Find("ComboBox", "label", "Type"), EventType.Selection_Changed, "[""1""]")
         lClient.Send(lClient.Find("ComboBox", "label", "Item Type"), EventType.Selection_Changed, "[""TYP:2""]")
@@ -82,19 +98,10 @@ Public Class SavedQueryTests
         lClient.Send(lClient.Find("MenuItem", "text", "Save As..."), EventType.Click, "")
         lClient.Send(lClient.Find("Textbox", "label", "Name"), EventType.PropertyChange, "J52 one server")
         lClient.Send(lClient.Find("Button", "text", "Create"), EventType.Click, "")
-        Dump(lClient)
 
         Dim lzSymbolic As QuerySymbolic = StoredQuery("J52 one server").Symbolics.Item("SRV")
         Assert.Equal(QuerySymbolic.SymbolicType.ItemID, lzSymbolic.Type)
         Assert.Equal("FIND [TYP:2] WHERE Status = 'In Service'", lzSymbolic.GetItemSelectCql)
-    End Sub
-
-    ''' <summary>Right-clicks the selected rows of a grid and clicks the entry of its row menu.</summary>
-    Private Shared Sub RowMenu(rClient As WaspClient, rstrGridId As String, rstrEntry As String)
-        Dim strMenu As String = Prop(rClient, rstrGridId, "contextMenu")
-        rClient.Send(strMenu, EventType.Before_Dropdown, "")
-        Dim lzItems = CType(rClient.Components(strMenu)("children"), List(Of String))
-        rClient.Send(lzItems.First(Function(i) Prop(rClient, i, "text") = rstrEntry), EventType.Click, "")
     End Sub
 
     ''' <summary>J52: Manage Symbolics > Edit keeps a text symbolic's type; its new prompt is stored with the query.</summary>
@@ -103,7 +110,6 @@ Public Class SavedQueryTests
         Dim lClient As WaspClient = TestServer.LoggedOn()
         lClient.OpenWindow("query/edit/Q:201")
         lClient.Send(lClient.Find("MenuItem", "text", "Manage Symbolics..."), EventType.Click, "")
-        Dump(lClient)
         Dim strGrid As String = lClient.FindAll(Nothing, "type", "FilterGrid").Last(Function(g) lClient.Components(g).ContainsKey("contextMenu"))
         lClient.Send(strGrid, EventType.Selection_Changed, "[""ENVIRONMENT""]")
         RowMenu(lClient, strGrid, "Edit")
@@ -113,40 +119,11 @@ Public Class SavedQueryTests
         lClient.Send(lClient.Find("MenuItem", "text", "Save As..."), EventType.Click, "")
         lClient.Send(lClient.Find("Textbox", "label", "Name"), EventType.PropertyChange, "J52 environment copy")
         lClient.Send(lClient.Find("Button", "text", "Create"), EventType.Click, "")
-        Dump(lClient)
 
         Dim lzSymbolic As QuerySymbolic = StoredQuery("J52 environment copy").Symbolics.Item("ENVIRONMENT")
         Assert.Equal(QuerySymbolic.SymbolicType.Text, lzSymbolic.Type)
         Assert.Equal("Which environment?", lzSymbolic.UserPrompt)
     End Sub
-
-    ''' <summary>The rows a grid shows now (key -> values), replayed from the calls the browser got.</summary>
-    Private Shared Function GridRows(rClient As WaspClient, rstrGridId As String) As Dictionary(Of String, String())
-        Dim lzJson As New System.Web.Script.Serialization.JavaScriptSerializer With {.MaxJsonLength = Integer.MaxValue}
-        Dim lzRows As New Dictionary(Of String, String())
-        Dim lzRow = Function(rRow As Object) As KeyValuePair(Of String, String())
-                        Dim lzDict = CType(rRow, Dictionary(Of String, Object))
-                        Return New KeyValuePair(Of String, String())(CStr(lzDict("key")), CType(lzDict("values"), IEnumerable).Cast(Of Object).Select(Function(v) Convert.ToString(v)).ToArray)
-                    End Function
-        For Each lCall In rClient.ComponentCalls.Where(Function(c) c(0) = rstrGridId)
-            Dim lzArgs = CType(lzJson.DeserializeObject(lCall(2)), IEnumerable).Cast(Of Object).ToArray
-            Select Case lCall(1)
-                Case "setStore", "setRows"
-                    lzRows.Clear()
-                    Dim lzList = If(lCall(1) = "setStore", CType(lzArgs(0), Dictionary(Of String, Object))("rows"), lzArgs(0))
-                    For Each lzItem In CType(lzList, IEnumerable)
-                        Dim lzPair = lzRow(lzItem)
-                        lzRows(lzPair.Key) = lzPair.Value
-                    Next
-                Case "addRow", "updateRow"
-                    Dim lzPair = lzRow(lzArgs(If(lCall(1) = "addRow", 0, 1)))
-                    lzRows(lzPair.Key) = lzPair.Value
-                Case "removeRow"
-                    lzRows.Remove(CStr(lzArgs(0)))
-            End Select
-        Next
-        Return lzRows
-    End Function
 
     ''' <summary>J53: Manage Queries lists the queries of the user's groups; the admin's "show all" adds the others' private ones.</summary>
     <Fact>
@@ -212,14 +189,7 @@ Public Class SavedQueryTests
         Assert.False(GridRows(lClient, strGrid).ContainsKey(strQuery))
     End Sub
 
-    ''' <summary>The id of the last confirm box the browser was told to show.</summary>
-    Private Shared Function ConfirmId(rClient As WaspClient) As String
-        Dim lzJson As New System.Web.Script.Serialization.JavaScriptSerializer
-        Dim lzArgs = CType(lzJson.DeserializeObject(rClient.WindowCalls.Last(Function(c) c.Key = "confirm").Value), IEnumerable).Cast(Of Object).ToArray
-        Return CStr(lzArgs(3))
-    End Function
-
-    ''' <summary>J56: the results grid of a run query; a hidden column is left out of the CSV export, XLS exports too.</summary>
+    ''' <summary>J56: the results grid of a run query exports as shown (pinned column first, hidden one left out) to CSV and XLS.</summary>
     <Fact>
     Public Sub GridExportsVisibleColumns()
         Dim lClient As WaspClient = TestServer.LoggedOn()
@@ -228,8 +198,10 @@ Public Class SavedQueryTests
         lClient.Send(lClient.Find("SplitButton", "text", "Run"), EventType.Click, "")
         Dim strGrid As String = lClient.Find("SuperGrid", "type", "SuperGrid")
         Dim strToolbar As String = Children(lClient, Parent(lClient, strGrid)).First(Function(c) Prop(lClient, c, "type") = "Toolbar")
-        Dim strColumns As String = CStr(lClient.Components(Children(lClient, strToolbar).First(Function(c) Prop(lClient, c, "text") = "Select Columns"))("menu"))
+        Dim strColumns As String = Prop(lClient, Children(lClient, strToolbar).First(Function(c) Prop(lClient, c, "text") = "Select Columns"), "menu")
         lClient.Send(Children(lClient, strColumns).First(Function(c) Prop(lClient, c, "text") = "Unique ID"), EventType.Uncheck, "false")
+        Dim strPins As String = Prop(lClient, Children(lClient, strToolbar).First(Function(c) Prop(lClient, c, "text") = "Pin Columns"), "menu")
+        lClient.Send(Children(lClient, strPins).First(Function(c) Prop(lClient, c, "text") = "Name"), EventType.Check, "true")
 
         Dim lzExport = Function(rstrTip As String) As String
                            lClient.Send(Children(lClient, strToolbar).First(Function(c) Prop(lClient, c, "toolTipText") = rstrTip), EventType.Click, "")
@@ -240,12 +212,123 @@ Public Class SavedQueryTests
                            Return strFile
                        End Function
         Dim lzLines As String() = lzExport("Export to CSV").Trim(ChrW(&HFEFF)).Split({vbCrLf}, StringSplitOptions.RemoveEmptyEntries)
-        Assert.StartsWith("ID,Item,Type,Bucket,Owner,Created,Updated,Name,Status,", lzLines(0))
-        Assert.Equal({"CI:101", "Server [srv-web-01]"}, lzLines(1).Split(","c).Take(2).ToArray)
+        Assert.StartsWith("Name,ID,Item,Type,Bucket,Owner,Created,Updated,Status,", lzLines(0))
+        Assert.Equal({"srv-web-01", "CI:101", "Server [srv-web-01]"}, lzLines(1).Split(","c).Take(3).ToArray)
         Assert.Equal(3, lzLines.Length)
         Assert.Contains("<Data ss:Type=""String"">srv-host-01</Data>", lzExport("Export to Excel"))
-
     End Sub
+
+    ''' <summary>J57: a pie chart of the results grouped on a field; a double-clicked segment lists its items.</summary>
+    <Fact>
+    Public Sub ChartGroupsAndDrillsDown()
+        Dim lClient As WaspClient = TestServer.LoggedOn()
+        lClient.OpenWindow("query/new/cql")
+        lClient.Send(lClient.Find("Textarea", "type", "Textarea"), EventType.PropertyChange, "FIND Server")
+        lClient.Send(lClient.Find("SplitButton", "text", "Run"), EventType.Click, "")
+        Choose(lClient, "Pie Chart")
+        Choose(lClient, "Virtual", True)
+        Dim strChart As String = lClient.Find("Chart", "type", "Chart")
+        Assert.Equal("Pie", Prop(lClient, strChart, "chartType"))
+        Assert.Contains("""rows"":[[""Physical"",""1""],[""Virtual"",""1""]]", New System.Web.Script.Serialization.JavaScriptSerializer().Serialize(lClient.Components(strChart)("data")))
+
+        lClient.Send(strChart, EventType.Double_Click, "Physical")
+        Assert.Equal("List generated from Chart", Prop(lClient, lClient.Find("Panel", "tabTooltip", "List generated from Chart"), "tabTooltip"))
+        Dim strList As String = lClient.FindAll("FilterGrid", "type", "FilterGrid").Last(Function(g) GridRows(lClient, g).Count > 0)
+        Assert.Equal({"CI:102"}, GridRows(lClient, strList).Keys.ToArray)
+    End Sub
+
+    ''' <summary>J57 with J51: the chart settings and the chart view are saved with the query and come back when it runs.</summary>
+    <Fact>
+    Public Sub ChartSettingsAreSavedWithQuery()
+        Dim lClient As WaspClient = TestServer.LoggedOn()
+        lClient.OpenWindow("query/new/cql")
+        lClient.Send(lClient.Find("Textarea", "type", "Textarea"), EventType.PropertyChange, "FIND Server")
+        lClient.Send(lClient.Find("SplitButton", "text", "Run"), EventType.Click, "")
+        Dim strChartPanel As String = lClient.Find("Panel", "titleHtml", "Chart")
+        lClient.Send(Parent(lClient, strChartPanel), EventType.Tab_Selected, strChartPanel)
+        Choose(lClient, "Bar Chart")
+        Choose(lClient, "Virtual", True)
+        lClient.Send(lClient.Find("MenuItem", "text", "Save As..."), EventType.Click, "")
+        lClient.Send(lClient.Find("Textbox", "label", "Name"), EventType.PropertyChange, "J57 servers chart")
+        lClient.Send(lClient.Find("Button", "text", "Create"), EventType.Click, "")
+
+        Dim lzQuery As UserQuery = StoredQuery("J57 servers chart")
+        Assert.Equal(UserQuery.ViewType.Chart, lzQuery.DefaultView)
+        Assert.Equal(ChartUserConfig.ChartType.BarChart, lzQuery.ChartConfig.Type)
+        Assert.Equal("FLD:U$VIRTUAL", lzQuery.ChartConfig.GroupByField1)
+
+        lClient.OpenWindow("query/run/" & lzQuery.ObjectID)
+        Dim strChart As String = lClient.Find("Chart", "type", "Chart")
+        Assert.Equal("Bar", Prop(lClient, strChart, "chartType"))
+        Assert.Contains("""name"":""FLD:U$VIRTUAL""", New System.Web.Script.Serialization.JavaScriptSerializer().Serialize(lClient.Components(strChart)("data")))
+    End Sub
+
+#Region " Helpers "
+
+    ''' <summary>A stand-in session logged on as a seed user (its store is the running application's).</summary>
+    Private Shared Function StandIn(rstrUser As String) As ZalvaRen.Weltavel.UI.Session
+        Dim lzError As New ErrorInfo
+        Dim lzSession As New ZalvaRen.Weltavel.UI.Session
+        lzSession.Connect("localhost", 1, "localhost", 1, "localhost", 1, "localhost", 1, lzError)
+        lzSession.Logon("WELTAVEL", rstrUser, rstrUser, "INMEMORY", lzError)
+        Return lzSession
+    End Function
+
+    ''' <summary>The saved query of that name as the stand-in holds it (Nothing when there is none).</summary>
+    Private Shared Function StoredQuery(rstrName As String) As UserQuery
+        Dim lzItems As PublishableItemCollection = Nothing
+        StandIn("admin").GetPublishableItemsByOwner(PublishableItemTypeFlags.UserQuery, New KeyList, lzItems, New ErrorInfo)
+        Return lzItems.OfType(Of UserQuery).FirstOrDefault(Function(q) q.PublishingOptions.Name = rstrName)
+    End Function
+
+    ''' <summary>Saves a new query through the stand-in as a seed user (test data); returns its ID.</summary>
+    Private Shared Function SaveQuery(rstrUser As String, rzQuery As UserQuery) As String
+        Assert.Equal(0, StandIn(rstrUser).CreatePublishableItem(rzQuery, Nothing, New ErrorInfo))
+        Return rzQuery.ObjectID
+    End Function
+
+    ''' <summary>Right-clicks the selected rows of a grid and clicks the entry of its row menu.</summary>
+    Private Shared Sub RowMenu(rClient As WaspClient, rstrGridId As String, rstrEntry As String)
+        Dim strMenu As String = Prop(rClient, rstrGridId, "contextMenu")
+        rClient.Send(strMenu, EventType.Before_Dropdown, "")
+        Dim lzItems = CType(rClient.Components(strMenu)("children"), List(Of String))
+        rClient.Send(lzItems.First(Function(i) Prop(rClient, i, "text") = rstrEntry), EventType.Click, "")
+    End Sub
+
+    ''' <summary>The rows a grid shows now (key -> values), replayed from the calls the browser got.</summary>
+    Private Shared Function GridRows(rClient As WaspClient, rstrGridId As String) As Dictionary(Of String, String())
+        Dim lzJson As New System.Web.Script.Serialization.JavaScriptSerializer With {.MaxJsonLength = Integer.MaxValue}
+        Dim lzRows As New Dictionary(Of String, String())
+        Dim lzRow = Function(rRow As Object) As KeyValuePair(Of String, String())
+                        Dim lzDict = CType(rRow, Dictionary(Of String, Object))
+                        Return New KeyValuePair(Of String, String())(CStr(lzDict("key")), CType(lzDict("values"), IEnumerable).Cast(Of Object).Select(Function(v) Convert.ToString(v)).ToArray)
+                    End Function
+        For Each lCall In rClient.ComponentCalls.Where(Function(c) c(0) = rstrGridId)
+            Dim lzArgs = CType(lzJson.DeserializeObject(lCall(2)), IEnumerable).Cast(Of Object).ToArray
+            Select Case lCall(1)
+                Case "setStore", "setRows"
+                    lzRows.Clear()
+                    Dim lzList = If(lCall(1) = "setStore", CType(lzArgs(0), Dictionary(Of String, Object))("rows"), lzArgs(0))
+                    For Each lzItem In CType(lzList, IEnumerable)
+                        Dim lzPair = lzRow(lzItem)
+                        lzRows(lzPair.Key) = lzPair.Value
+                    Next
+                Case "addRow", "updateRow"
+                    Dim lzPair = lzRow(lzArgs(If(lCall(1) = "addRow", 0, 1)))
+                    lzRows(lzPair.Key) = lzPair.Value
+                Case "removeRow"
+                    lzRows.Remove(CStr(lzArgs(0)))
+            End Select
+        Next
+        Return lzRows
+    End Function
+
+    ''' <summary>The id of the last confirm box the browser was told to show.</summary>
+    Private Shared Function ConfirmId(rClient As WaspClient) As String
+        Dim lzJson As New System.Web.Script.Serialization.JavaScriptSerializer
+        Dim lzArgs = CType(lzJson.DeserializeObject(rClient.WindowCalls.Last(Function(c) c.Key = "confirm").Value), IEnumerable).Cast(Of Object).ToArray
+        Return CStr(lzArgs(3))
+    End Function
 
     ''' <summary>A property the browser was given for a component, as text ("" when never set).</summary>
     Private Shared Function Prop(rClient As WaspClient, rstrId As String, rstrName As String) As String
@@ -254,10 +337,12 @@ Public Class SavedQueryTests
         Return Convert.ToString(lValue)
     End Function
 
+    ''' <summary>The ids of a component's children.</summary>
     Private Shared Function Children(rClient As WaspClient, rstrId As String) As List(Of String)
         Return CType(rClient.Components(rstrId)("children"), List(Of String))
     End Function
 
+    ''' <summary>The id of the component holding that one.</summary>
     Private Shared Function Parent(rClient As WaspClient, rstrId As String) As String
         Return rClient.Components.First(Function(c) CType(c.Value("children"), List(Of String)).Contains(rstrId)).Key
     End Function
@@ -285,23 +370,6 @@ Public Class SavedQueryTests
         rClient.Send(strCombo, EventType.Selection_Changed, "[""" & strKey & """]")
     End Sub
 
-    ''' <summary>J57: a pie chart of the results grouped on a field; a double-clicked segment lists its items.</summary>
-    <Fact>
-    Public Sub ChartGroupsAndDrillsDown()
-        Dim lClient As WaspClient = TestServer.LoggedOn()
-        lClient.OpenWindow("query/new/cql")
-        lClient.Send(lClient.Find("Textarea", "type", "Textarea"), EventType.PropertyChange, "FIND Server")
-        lClient.Send(lClient.Find("SplitButton", "text", "Run"), EventType.Click, "")
-        Choose(lClient, "Pie Chart")
-        Choose(lClient, "Virtual", True)
-        Dim strChart As String = lClient.Find("Chart", "type", "Chart")
-        Assert.Equal("Pie", Prop(lClient, strChart, "chartType"))
-        Assert.Contains("""rows"":[[""Physical"",""1""],[""Virtual"",""1""]]", New System.Web.Script.Serialization.JavaScriptSerializer().Serialize(lClient.Components(strChart)("data")))
-
-        lClient.Send(strChart, EventType.Double_Click, "Physical")
-        Assert.Equal("List generated from Chart", Prop(lClient, lClient.Find("Panel", "tabTooltip", "List generated from Chart"), "tabTooltip"))
-        Dim strList As String = lClient.FindAll("FilterGrid", "type", "FilterGrid").Last(Function(g) GridRows(lClient, g).Count > 0)
-        Assert.Equal({"CI:102"}, GridRows(lClient, strList).Keys.ToArray)
-    End Sub
+#End Region
 
 End Class
