@@ -30,9 +30,10 @@ http {
 CONF
 nohup fastcgi-mono-server4 /applications=/:"$SITE" /socket=tcp:127.0.0.1:9000 > "$RUN/fastcgi.log" 2>&1 &
 nginx -c "$RUN/nginx.conf"
+# Until fastcgi-mono-server4 listens nginx answers 502; only a request that reaches the site runs
+# Application_Start.
 for i in $(seq 1 60); do
-    curl -s -o /dev/null http://127.0.0.1:8080/ && break
-    sleep 1
+    case "$(curl -s -o /dev/null -w '%{http_code}' http://127.0.0.1:8080/)" in 000|502) sleep 1 ;; *) break ;; esac
 done
 for i in $(seq 1 30); do
     curl -s -o /dev/null http://localhost:8090/test && break

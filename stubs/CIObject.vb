@@ -302,14 +302,18 @@ Namespace ZalvaRen.Weltavel.Common
             End Get
         End Property
 
+        ''' <summary>
+        ''' A stem has no status of its own; a non-versionable CI has.
+        ''' </summary>
         Friend Overrides ReadOnly Property StatusID As String
             Get
-                Return ""
+                If ObjType = CIObjectType.CIStem Then Return ""
+                Return MyBase.StatusID
             End Get
         End Property
 
         Friend Overrides Function GetQueryValue(ByVal rstrFieldID As String) As Object
-            If String.Equals(rstrFieldID, FLD_STEM, StringComparison.OrdinalIgnoreCase) Then Return ObjectID
+            If ObjType = CIObjectType.CIStem AndAlso String.Equals(rstrFieldID, FLD_STEM, StringComparison.OrdinalIgnoreCase) Then Return ObjectID
             Return MyBase.GetQueryValue(rstrFieldID)
         End Function
 
@@ -391,10 +395,11 @@ Namespace ZalvaRen.Weltavel.Common
     End Class
 
     ''' <summary>
-    ''' A CI of a non-versionable item type.
+    ''' A CI of a non-versionable item type: a stem without versions (callers treat every item that
+    ''' is not a CIVersion as a CIStem), with a status of its own.
     ''' </summary>
     Public Class NonVersionableCI
-        Inherits CIObject
+        Inherits CIStem
 
         Friend Sub New(ByVal rstrObjectID As String)
             MyBase.New(rstrObjectID)
@@ -406,21 +411,9 @@ Namespace ZalvaRen.Weltavel.Common
             End Get
         End Property
 
-        Public ReadOnly Property CIName As String
-            Get
-                Return Fields.GetValue(FLD_NAME)
-            End Get
-        End Property
-
         Public ReadOnly Property CIStatus As String
             Get
                 Return Fields.GetValue(FLD_STATUS)
-            End Get
-        End Property
-
-        Friend Overrides ReadOnly Property DisplayName As String
-            Get
-                Return CIName
             End Get
         End Property
 

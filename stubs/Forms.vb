@@ -217,50 +217,48 @@ Namespace ZalvaRen.Weltavel.Common
 #Region " Value formatting "
 
         ''' <summary>
-        ''' A raw value as text for display: rstrDefault when empty; with rblnFormat the value is converted by type
+        ''' A raw value as text for display: rstrDefault when empty; the value is converted by type
         ''' (yes/no labels, dates in the user's time zone, names of buckets, statuses, types, users and groups, item specs,
-        ''' attachment names); rintMaxLength above 0 shortens it with an ellipsis.
+        ''' attachment names); with rblnTruncate, rintMaxLength above 0 shortens it with an ellipsis.
         ''' </summary>
         Public Function GetFormattedString(ByVal reType As FieldDef.FieldType, ByVal rstrRawValue As String, ByVal rstrDefault As String, ByVal rzCache As SessionCache,
-                                           ByVal rintMaxLength As Integer, ByVal rblnFormat As Boolean) As String
+                                           ByVal rintMaxLength As Integer, ByVal rblnTruncate As Boolean) As String
             If rstrRawValue Is Nothing OrElse rstrRawValue = "" Then Return rstrDefault
             Dim lstrText As String = rstrRawValue
-            If rblnFormat Then
-                Select Case reType
-                    Case FieldDef.FieldType.Boolean
-                        Dim lzLabels As New Strings(mstrControlFormat, {","c}, True, False)
-                        Dim lstrYes As String = If(lzLabels.Count > 0 AndAlso lzLabels(0) <> "", lzLabels(0), "Yes")
-                        Dim lstrNo As String = If(lzLabels.Count > 1 AndAlso lzLabels(1) <> "", lzLabels(1), "No")
-                        lstrText = If(rstrRawValue = "1", lstrYes, If(rstrRawValue = "0", lstrNo, rstrRawValue))
-                    Case FieldDef.FieldType.Date
-                        lstrText = GetFieldValueFormatted_Date(rstrRawValue, "")
-                    Case FieldDef.FieldType.DateTime
-                        lstrText = GetFieldValueFormatted_DateTime(rstrRawValue, "")
-                    Case FieldDef.FieldType.Time
-                        Dim ldtTime As Date
-                        If FieldValues.TryParse(reType, rstrRawValue, ldtTime) Then lstrText = ldtTime.ToString("T")
-                    Case FieldDef.FieldType.Integer
-                        lstrText = GetFieldValueFormatted_Integer(rstrRawValue, "")
-                    Case FieldDef.FieldType.Float
-                        lstrText = GetFieldValueFormatted_Float(rstrRawValue, "")
-                    Case FieldDef.FieldType.Hex
-                        lstrText = GetFieldValueFormatted_Hex(rstrRawValue, "")
-                    Case FieldDef.FieldType.Binary
-                        lstrText = GetFieldValueFormatted_Binary(rstrRawValue)
-                    Case FieldDef.FieldType.Bucket, FieldDef.FieldType.Status, FieldDef.FieldType.ItemType, FieldDef.FieldType.User,
-                         FieldDef.FieldType.Group, FieldDef.FieldType.GroupUser
-                        lstrText = rzCache.ToString(rstrRawValue)
-                    Case FieldDef.FieldType.CIReference
-                        Dim lzSpec As ObjectSpec = rzCache.GetObjectSpec(rstrRawValue)
-                        If lzSpec IsNot Nothing Then lstrText = rzCache.ResolveObjectReferences(lzSpec.ToString)
-                    Case FieldDef.FieldType.FileAttachments
-                        lstrText = String.Join(", ", New FileAttachmentCollection(New SerializedData(rstrRawValue)).Select(Function(f) f.Name))
-                    Case FieldDef.FieldType.History
-                        Dim lzHistory As New HistoryEntryList(rstrRawValue)
-                        lstrText = If(lzHistory.Count = 0, "", lzHistory(lzHistory.Count - 1).Text)
-                End Select
-            End If
-            If rintMaxLength > 0 Then lstrText = lstrText.TruncateWithEllipses(rintMaxLength)
+            Select Case reType
+                Case FieldDef.FieldType.Boolean
+                    Dim lzLabels As New Strings(mstrControlFormat, {","c}, True, False)
+                    Dim lstrYes As String = If(lzLabels.Count > 0 AndAlso lzLabels(0) <> "", lzLabels(0), "Yes")
+                    Dim lstrNo As String = If(lzLabels.Count > 1 AndAlso lzLabels(1) <> "", lzLabels(1), "No")
+                    lstrText = If(rstrRawValue = "1", lstrYes, If(rstrRawValue = "0", lstrNo, rstrRawValue))
+                Case FieldDef.FieldType.Date
+                    lstrText = GetFieldValueFormatted_Date(rstrRawValue, "")
+                Case FieldDef.FieldType.DateTime
+                    lstrText = GetFieldValueFormatted_DateTime(rstrRawValue, "")
+                Case FieldDef.FieldType.Time
+                    Dim ldtTime As Date
+                    If FieldValues.TryParse(reType, rstrRawValue, ldtTime) Then lstrText = ldtTime.ToString("T")
+                Case FieldDef.FieldType.Integer
+                    lstrText = GetFieldValueFormatted_Integer(rstrRawValue, "")
+                Case FieldDef.FieldType.Float
+                    lstrText = GetFieldValueFormatted_Float(rstrRawValue, "")
+                Case FieldDef.FieldType.Hex
+                    lstrText = GetFieldValueFormatted_Hex(rstrRawValue, "")
+                Case FieldDef.FieldType.Binary
+                    lstrText = GetFieldValueFormatted_Binary(rstrRawValue)
+                Case FieldDef.FieldType.Bucket, FieldDef.FieldType.Status, FieldDef.FieldType.ItemType, FieldDef.FieldType.User,
+                     FieldDef.FieldType.Group, FieldDef.FieldType.GroupUser
+                    lstrText = rzCache.ToString(rstrRawValue)
+                Case FieldDef.FieldType.CIReference
+                    Dim lzSpec As ObjectSpec = rzCache.GetObjectSpec(rstrRawValue)
+                    If lzSpec IsNot Nothing Then lstrText = rzCache.ResolveObjectReferences(lzSpec.ToString)
+                Case FieldDef.FieldType.FileAttachments
+                    lstrText = String.Join(", ", New FileAttachmentCollection(New SerializedData(rstrRawValue)).Select(Function(f) f.Name))
+                Case FieldDef.FieldType.History
+                    Dim lzHistory As New HistoryEntryList(rstrRawValue)
+                    lstrText = If(lzHistory.Count = 0, "", lzHistory(lzHistory.Count - 1).Text)
+            End Select
+            If rblnTruncate AndAlso rintMaxLength > 0 Then lstrText = lstrText.TruncateWithEllipses(rintMaxLength)
             Return lstrText
         End Function
 

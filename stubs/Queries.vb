@@ -745,11 +745,12 @@ Namespace ZalvaRen.Weltavel.Common
 
         ''' <summary>
         ''' The detail level results of a kind are read at: versions at the version level, every other item
-        ''' at the CI level (None reads basic attributes).
+        ''' at the CI level. A query always gives items (callers read its results with GetCIObject /
+        ''' GetCIVersion), so None and IdentityOnly read basic attributes.
         ''' </summary>
         Friend Function DetailFor(ByVal reKind As CIObject.CIObjectType) As ge_CIDetail
             Dim leDetail As ge_CIDetail = If(reKind = CIObject.CIObjectType.CIVersion, meCIVDetail, meCIDetail)
-            If leDetail = ge_CIDetail.None Then leDetail = ge_CIDetail.basicAttributes
+            If leDetail <= ge_CIDetail.IdentityOnly Then leDetail = ge_CIDetail.basicAttributes
             Return leDetail
         End Function
 

@@ -19,13 +19,14 @@ Public Class Margin : Implements IClientValue
     ''' CSS two-value shorthand: rVertical for top and bottom, rHorizontal for right and left.
     ''' </summary>
     Public Sub New(rVertical As Integer, rHorizontal As Integer)
-        Me.New(rVertical, rHorizontal, rVertical, rHorizontal)
+        Me.New(rHorizontal, rVertical, rHorizontal, rVertical)
     End Sub
 
     ''' <summary>
-    ''' Each side in CSS order.
+    ''' Each side, left first and then clockwise (the callers' order: New Margin(80, 3, 3, 3) puts
+    ''' 80 on the left); the CSS text still goes top right bottom left.
     ''' </summary>
-    Public Sub New(rTop As Integer, rRight As Integer, rBottom As Integer, rLeft As Integer)
+    Public Sub New(rLeft As Integer, rTop As Integer, rRight As Integer, rBottom As Integer)
         mTop = rTop
         mRight = rRight
         mBottom = rBottom

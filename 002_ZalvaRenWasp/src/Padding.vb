@@ -16,9 +16,10 @@ Public Class Padding : Implements IClientValue
     End Sub
 
     ''' <summary>
-    ''' Each side in CSS order.
+    ''' Each side, left first and then clockwise (the callers' order: New Padding(0, 5, 0, 0) puts
+    ''' 5 on top); the CSS text still goes top right bottom left.
     ''' </summary>
-    Public Sub New(rTop As Integer, rRight As Integer, rBottom As Integer, rLeft As Integer)
+    Public Sub New(rLeft As Integer, rTop As Integer, rRight As Integer, rBottom As Integer)
         mTop = rTop
         mRight = rRight
         mBottom = rBottom

@@ -13,7 +13,7 @@ Public Class WebToolbar : Inherits WebContainer
     End Sub
 
     ''' <summary>
-    ''' Text shown at the start of the toolbar.
+    ''' HTML shown at the start of the toolbar (callers break lines with &lt;br&gt;).
     ''' </summary>
     Public Property Title As String
         Get

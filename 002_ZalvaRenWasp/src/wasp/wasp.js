@@ -213,13 +213,18 @@
             var s = comps[p.kids[j]];
             if (s && s.el.parentNode === r) next = s.el;
         }
+        var old = k.el.parentNode;
         r.insertBefore(k.el, next);
+        if (old && old !== r && old.classList && old.classList.contains('w-dock')) SIZES.forEach(function (n) { old.style[n] = ''; });
+        if (k.sizes) sizes(k);
     }
     function unplace(p, k) {
         var i = p.kids ? p.kids.indexOf(k.id) : -1;
         if (i >= 0) p.kids.splice(i, 1);
         if (p.unplaceKid) p.unplaceKid(p, k);
         k.parent = null;
+        var r = k.el && k.el.parentNode;
+        if (r && r.classList && r.classList.contains('w-dock')) SIZES.forEach(function (n) { r.style[n] = ''; });
         if (k.el) k.el.remove();
     }
     function addKid(p, kidId, index) {
@@ -243,6 +248,28 @@
 
     function css(name) { return function (c, v) { c.el.style[name] = str(v); }; }
 
+    // Sizes. A docked region wraps its control, so a percentage across the dock (a left panel's
+    // width "30%" or max width "50%") goes on the region, where it is a share of the container.
+    var SIZES = ['width', 'minWidth', 'maxWidth', 'height', 'minHeight', 'maxHeight'];
+    function size(name) {
+        return function (c, v) {
+            c.sizes = c.sizes || {};
+            c.sizes[name] = str(v);
+            sizes(c);
+        };
+    }
+    function sizes(c) {
+        var s = c.sizes || {}, r = c.el.parentNode, side = '';
+        if (r && r.classList && r.classList.contains('w-dock')) {
+            side = r.classList.contains('w-dock-left') || r.classList.contains('w-dock-right') ? 'idth' : 'eight';
+        }
+        SIZES.forEach(function (n) {
+            var v = s[n] || '', onRegion = side && /%$/.test(v) && n.slice(-side.length) === side;
+            if (side && n.slice(-side.length) === side) r.style[n] = onRegion ? v : '';
+            c.el.style[n] = onRegion ? (n === 'width' || n === 'height' ? '100%' : '') : v;
+        });
+    }
+
     def('Control', null, function (c) { c.el = mk('div', 'w-ctl'); }, {
         visible: function (c, v) {
             c.el.classList.toggle('w-hidden', v === false);
@@ -253,8 +280,8 @@
             c.el.classList.toggle('w-disabled', v === false);
             if (c.input) c.input.disabled = v === false;
         },
-        width: css('width'), height: css('height'), minWidth: css('minWidth'), maxWidth: css('maxWidth'),
-        minHeight: css('minHeight'), maxHeight: css('maxHeight'), margin: css('margin'),
+        width: size('width'), height: size('height'), minWidth: size('minWidth'), maxWidth: size('maxWidth'),
+        minHeight: size('minHeight'), maxHeight: size('maxHeight'), margin: css('margin'),
         padding: function (c, v) { (c.body || c.el).style.padding = str(v); },
         flex: function (c, v) {
             c.el.style.flex = v > 0 ? v + ' 1 0px' : '';
@@ -464,7 +491,7 @@
         layout: function (c, v) { setLayout(c, !v || v === 'auto' ? 'hbox' : v); },
         title: function (c, v) {
             if (!c.titleEl) { c.titleEl = mk('span', 'w-tb-title'); c.body.insertBefore(c.titleEl, c.body.firstChild); }
-            c.titleEl.textContent = str(v);
+            c.titleEl.innerHTML = str(v);
             c.titleEl.classList.toggle('w-hidden', !v);
         }
     });
@@ -1038,6 +1065,15 @@
             .filter(function (x) { return !x.hidden; });
     }
     function cellText(r, col) { return plain(r.values[col.idx]).trim(); }
+    // Date and DateTime columns carry ISO text (which sorts as it is); they show in the browser's locale.
+    function cellHtml(col, v) {
+        v = str(v);
+        var m = (col.type === 'Date' || col.type === 'DateTime') && /^(\d{4})-(\d\d)-(\d\d)(T.*)?$/.exec(v);
+        if (!m) return v;
+        var d = m[4] ? new Date(v) : new Date(+m[1], +m[2] - 1, +m[3]);
+        if (isNaN(d.getTime())) return v;
+        return col.type === 'Date' || !m[4] ? d.toLocaleDateString() : d.toLocaleString(undefined, { dateStyle: 'short', timeStyle: 'short' });
+    }
     function gridRender(c) {
         var vis = gridCols(c), rows = c.rows;
         var sc = c.userSort && c.cols.filter(function (x) { return x.name === c.sortCol; })[0];
@@ -1067,7 +1103,7 @@
             tr.setAttribute('data-key', str(r.key));
             if (r.color) tr.style.color = r.color;
             if (c.sel.indexOf(str(r.key)) >= 0) tr.classList.add('w-sel');
-            vis.forEach(function (col) { mk('td', null, tr).innerHTML = str(r.values[col.idx]); });
+            vis.forEach(function (col) { mk('td', null, tr).innerHTML = cellHtml(col, r.values[col.idx]); });
         });
         // Pinned columns stay at the left while the rest scrolls.
         var left = 0;
