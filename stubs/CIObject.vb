@@ -302,9 +302,13 @@ Namespace ZalvaRen.Weltavel.Common
             End Get
         End Property
 
+        ''' <summary>
+        ''' A stem has no status of its own; a non-versionable CI has.
+        ''' </summary>
         Friend Overrides ReadOnly Property StatusID As String
             Get
-                Return ""
+                If ObjType = CIObjectType.CIStem Then Return ""
+                Return MyBase.StatusID
             End Get
         End Property
 

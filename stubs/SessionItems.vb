@@ -266,6 +266,9 @@ Namespace ZalvaRen.Weltavel.UI
                 SyncLock Store.SyncRoot
                     If Not CanWrite() Then Return AddItemError(lintRC, rzErr, ErrReadOnlyUser())
                     If Not Cache.CITypes.Exists(rstrItemTypeID) OrElse Not Cache.CITypes(rstrItemTypeID).IsCreatable Then Return AddItemError(lintRC, rzErr, ErrNotCreatable(rstrItemTypeID))
+                    ' IDs match in any case (a create address comes back lower-cased); the item keeps the stored forms.
+                    rstrItemTypeID = Cache.CITypes(rstrItemTypeID).ObjectID
+                    If Cache.Buckets.Exists(rstrBucketID) Then rstrBucketID = Cache.Buckets(rstrBucketID).ObjectID
                     If Not IsBucketValid(rstrBucketID, rstrItemTypeID) Then Return AddItemError(lintRC, rzErr, ErrBucket(rstrBucketID, rstrItemTypeID))
                     Dim lzType As ItemType = Cache.CITypes(rstrItemTypeID)
                     Dim lzItem As CIObject = NewItem(If(lzType.IsVersionable, CIObject.CIObjectType.CIStem, CIObject.CIObjectType.NonVersionable), lzType, rstrBucketID)
