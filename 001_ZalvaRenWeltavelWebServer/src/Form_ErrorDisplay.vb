@@ -63,6 +63,7 @@ Public Class Form_ErrorDisplay
     Private Sub Initialise(ByVal rErrorInfo As ErrorInfo)
 
         mErrInfo = rErrorInfo
+        mCachedSystemInfo = GetSystemInfo()
 
         Dim lHighestRC As Integer = 0
         For Each lError As WeltavelError In rErrorInfo.Errors
