@@ -302,8 +302,8 @@ Namespace ZalvaRen.Weltavel.Common
     End Class
 
     ''' <summary>
-    ''' A valid link used in one direction. The key text is the valid link ID with ":F" or ":B" ("VLK:1:F");
-    ''' a bare ID means Forward.
+    ''' A valid link used in one direction. The key text is the valid link ID with ":F" (forward) or ":R" (reversed,
+    ''' also read as ":B"), e.g. "VLK:1:F"; a bare ID means Forward. The Reporting DB Assistant reads the last letter.
     ''' </summary>
     Public Class ValidLinkKey
 
@@ -316,7 +316,7 @@ Namespace ZalvaRen.Weltavel.Common
             If rstrKey.Count(Function(c) c = ":"c) >= 2 Then
                 If rstrKey.EndsWith(":F", StringComparison.OrdinalIgnoreCase) Then
                     mstrId = rstrKey.Substring(0, rstrKey.Length - 2)
-                ElseIf rstrKey.EndsWith(":B", StringComparison.OrdinalIgnoreCase) Then
+                ElseIf rstrKey.EndsWith(":R", StringComparison.OrdinalIgnoreCase) OrElse rstrKey.EndsWith(":B", StringComparison.OrdinalIgnoreCase) Then
                     mstrId = rstrKey.Substring(0, rstrKey.Length - 2)
                     meDirection = ValidLink.Direction.Backward
                 End If
@@ -349,7 +349,7 @@ Namespace ZalvaRen.Weltavel.Common
         End Function
 
         Public Overrides Function ToString() As String
-            Return mstrId & If(meDirection = ValidLink.Direction.Forward, ":F", ":B")
+            Return mstrId & If(meDirection = ValidLink.Direction.Forward, ":F", ":R")
         End Function
 
     End Class

@@ -62,6 +62,8 @@ Namespace ZalvaRen.Weltavel.UI
             mintIndexingPort = rintIndexingPort
             mstrReportingServer = If(rstrReportingServer, "")
             mintReportingPort = rintReportingPort
+            ' The reporting database server runs in the process once a session has connected with its host and port.
+            ReportingServer.Start(mstrReportingServer, mintReportingPort, mzStore)
             Return rzErr.RC
         End Function
 
@@ -287,7 +289,7 @@ Namespace ZalvaRen.Weltavel.UI
         Public ReadOnly Property ReportingServerDisplayName As String
             Get
                 If mstrReportingServer = "" Then Return "No reporting server"
-                Return $"Reporting server {mstrReportingServer}:{mintReportingPort} (no reporting database in the stand-in)"
+                Return $"Reporting server {mstrReportingServer}:{mintReportingPort} ({If(ReportingServer.Current Is Nothing, "not running", "in-process stand-in")})"
             End Get
         End Property
 
@@ -434,17 +436,20 @@ Namespace ZalvaRen.Weltavel.Common
 
     ''' <summary>
     ''' The connected database: its ID and description from the seed, the item library folder, the main database
-    ''' (the in-memory store) and no reporting database. Full-text search runs in the process, so the database is indexed.
+    ''' (the in-memory store) and the reporting database when the stand-in's reporting server runs. Full-text search
+    ''' runs in the process, so the database is indexed.
     ''' </summary>
     Public Class WeltavelDb
 
         Private mzStore As Store
         Private mzMainDb As DbConnectionInfo
+        Private mzReportingDb As DbConnectionInfo
         Private mzCalendar As New WorkingCalendar
 
         Friend Sub New(ByVal rzStore As Store)
             mzStore = rzStore
             mzMainDb = New DbConnectionInfo("seed=" & rzStore.SeedPath, "InProcess", "InMemory")
+            If ReportingServer.Current IsNot Nothing Then mzReportingDb = New DbConnectionInfo(ReportingServer.Current.ConnectionString, "SqlClient", "SqlServer")
         End Sub
 
         Public ReadOnly Property DBID As String
@@ -481,13 +486,16 @@ Namespace ZalvaRen.Weltavel.Common
 
         Public ReadOnly Property IsReportingDbEnabled As Boolean
             Get
-                Return False
+                Return mzReportingDb IsNot Nothing
             End Get
         End Property
 
+        ''' <summary>
+        ''' The reporting database (SqlClient connection string of the stand-in's reporting server), Nothing when none runs.
+        ''' </summary>
         Public ReadOnly Property ReportingDb As DbConnectionInfo
             Get
-                Return Nothing
+                Return mzReportingDb
             End Get
         End Property
 
@@ -555,7 +563,7 @@ Namespace ZalvaRen.Weltavel.Common
     End Class
 
     ''' <summary>
-    ''' Direct SQL access to the reporting database (none in the stand-in: Connect fails).
+    ''' Direct SQL access to the reporting database through SqlClient (Connect fails when there is none).
     ''' </summary>
     Public Class DBAccessor
 
@@ -723,7 +731,7 @@ Namespace ZalvaRen.Weltavel.Common
 
     ''' <summary>
     ''' Status and configuration of the servers for the diagnostics page. In the stand-in the indexing server is the
-    ''' in-process full-text search; there is no reporting database, messaging or scheduler.
+    ''' in-process full-text search and the reporting server the in-process one; there is no messaging or scheduler.
     ''' </summary>
     Public Class WeltavelSystemInfo
 
@@ -737,12 +745,12 @@ Namespace ZalvaRen.Weltavel.Common
             SchedulerConfig = New SchedulerConfigInfo
             IndexingServerStatus = If(rblnIndexing, "Running (in process)", "Not configured")
             IndexingManagerStatus = IndexingServerStatus
-            ReportingServerStatus = "Not configured"
-            ReportingManagerStatus = "Not configured"
+            ReportingServerStatus = If(ReportingServer.Current Is Nothing, "Not configured", "Running (in process)")
+            ReportingManagerStatus = ReportingServerStatus
             MessagingStatus = "Not configured"
             SchedulerStatus = "Not configured"
             IndexingManagerError = If(rblnIndexing, "", "No indexing server is configured")
-            ReportingManagerError = "No reporting database is configured"
+            ReportingManagerError = If(ReportingServer.Current Is Nothing, "No reporting database is configured", "")
         End Sub
 
         Public ReadOnly Property DBInfo_ConfigFilePath As String
