@@ -460,9 +460,12 @@ Namespace ZalvaRen.Weltavel.Common
             AddItem(rzGroup)
         End Sub
 
-        Default Public ReadOnly Property Item(ByVal rstrGroupID As String) As Group
+        ''' <summary>
+        ''' The group by ID, or by 1-based position when given a number.
+        ''' </summary>
+        Default Public ReadOnly Property Item(ByVal rKey As Object) As Group
             Get
-                Return GetByKey(rstrGroupID)
+                Return GetByKey(rKey)
             End Get
         End Property
 

@@ -291,7 +291,7 @@ Namespace ZalvaRen.Weltavel.UI
                 SyncLock Store.SyncRoot
                     If Not CanWrite() Then Return AddItemError(lintRC, rzErr, ErrReadOnlyUser())
                     Dim lzStem As CIStem = Nothing
-                    If IsReadPermitted(rstrStemID) Then lzStem = TryCast(Store.Objects(rstrStemID), CIStem)
+                    If IsReadPermitted(rstrStemID) AndAlso CIObject.KindOfID(rstrStemID) = CIObject.CIObjectType.CIStem Then lzStem = TryCast(Store.Objects(rstrStemID), CIStem)
                     If lzStem Is Nothing Then Return AddItemError(lintRC, rzErr, ErrNotFound(rstrStemID))
                     Dim lzType As ItemType = Cache.CITypes(lzStem.CIType)
                     Dim lzVersions As List(Of CIVersion) = Store.GetVersions(lzStem.ObjectID)
@@ -505,7 +505,7 @@ Namespace ZalvaRen.Weltavel.UI
                     If Not Cache.CITypes.Exists(rzCI.CIType) OrElse Not Cache.CITypes(rzCI.CIType).IsCreatable Then Return AddItemError(lintRC, rzErr, ErrNotCreatable(rzCI.CIType))
                     If rzCI.ObjType = CIObject.CIObjectType.CIVersion Then
                         Dim lzStem As LiveObject = Nothing
-                        If Not Store.Objects.TryGetValue(DirectCast(rzCI, CIVersion).CIStem, lzStem) OrElse Not TypeOf lzStem Is CIStem Then Return AddItemError(lintRC, rzErr, ErrNotFound(DirectCast(rzCI, CIVersion).CIStem))
+                        If Not Store.Objects.TryGetValue(DirectCast(rzCI, CIVersion).CIStem, lzStem) OrElse DirectCast(lzStem, CIObject).ObjType <> CIObject.CIObjectType.CIStem Then Return AddItemError(lintRC, rzErr, ErrNotFound(DirectCast(rzCI, CIVersion).CIStem))
                     End If
                     If Not ValidateItem(rzCI, Nothing, lintRC, rzErr) Then Return lintRC
                     If Not ValidateLinks(rzCI, lintRC, rzErr) Then Return lintRC

@@ -7,7 +7,7 @@ Public Class WebCheckBox : Inherits WebFormControl
     Private mText As String = ""
 
     ''' <summary>
-    ''' The tick changed (by the user or by setting Checked).
+    ''' The user changed the tick (not raised when Checked is set in code).
     ''' </summary>
     Public Event CheckChanged(sender As Object, e As EventArgs)
 
@@ -19,15 +19,16 @@ Public Class WebCheckBox : Inherits WebFormControl
     End Sub
 
     ''' <summary>
-    ''' True when ticked; setting a different value raises CheckChanged.
+    ''' True when ticked; setting it in code raises no CheckChanged (handlers that set it back
+    ''' would loop).
     ''' </summary>
     Public Property Checked As Boolean
         Get
             Return mChecked
         End Get
         Set(value As Boolean)
+            mChecked = value
             SetProperty("checked", value)
-            ChangeChecked(value)
         End Set
     End Property
 
