@@ -236,7 +236,8 @@ Namespace ZalvaRen.Weltavel.Common
             Else
                 leKind = CIObject.CIObjectType.NonVersionable
             End If
-            Return New CIQuery(leKind, ge_CIDetail.allAttributes, ge_CIDetail.allAttributes, ge_CIDetail.allAttributes, lzWhere, False, False, Nothing, False)
+            ' A version query gives the versions alone (CI detail IdentityOnly: no stems with them).
+            Return New CIQuery(leKind, If(lblnVersion, ge_CIDetail.IdentityOnly, ge_CIDetail.allAttributes), ge_CIDetail.allAttributes, ge_CIDetail.allAttributes, lzWhere, False, False, Nothing, False)
         End Function
 
         Private Function ParseOr(ByVal rzItemType As ItemType, ByVal rblnVersion As Boolean) As QueryBlock

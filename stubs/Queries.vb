@@ -530,12 +530,14 @@ Namespace ZalvaRen.Weltavel.Common
 
         ''' <summary>
         ''' IsLike for group/user values: against a "group/user" pattern a bare group ID counts as "group/"
-        ''' and a bare user ID as "/user".
+        ''' and a bare user ID as "/user" or as that user in any group ("group/user" with no wildcard).
         ''' </summary>
         Private Shared Function IsGroupUserLike(ByVal rstrValue As String, ByVal rstrPattern As String) As Boolean
             If IsLike(rstrValue, rstrPattern) Then Return True
             If rstrPattern.IndexOf("/"c) < 0 OrElse rstrValue.IndexOf("/"c) >= 0 OrElse rstrValue = "" Then Return False
-            Return IsLike(rstrValue & "/", rstrPattern) OrElse IsLike("/" & rstrValue, rstrPattern)
+            If IsLike(rstrValue & "/", rstrPattern) OrElse IsLike("/" & rstrValue, rstrPattern) Then Return True
+            ' A user on their own (no group) is that user in any group.
+            Return rstrValue.StartsWith("USR:", StringComparison.OrdinalIgnoreCase) AndAlso String.Equals(rstrValue, rstrPattern.Substring(rstrPattern.IndexOf("/"c) + 1), StringComparison.OrdinalIgnoreCase)
         End Function
 
         ''' <summary>
@@ -744,11 +746,24 @@ Namespace ZalvaRen.Weltavel.Common
         End Property
 
         ''' <summary>
+        ''' A query for versions only that reads items above identity (CI detail basic or more) also
+        ''' returns the stems of the versions it finds, at that level, after the versions.
+        ''' </summary>
+        Friend ReadOnly Property IncludesStemsOfVersions As Boolean
+            Get
+                Return meObjType = CIObject.CIObjectType.CIVersion AndAlso meCIDetail >= ge_CIDetail.basicAttributes
+            End Get
+        End Property
+
+        ''' <summary>
         ''' The detail level results of a kind are read at: versions at the version level, every other item
-        ''' at the CI level (None reads basic attributes).
+        ''' at the CI level (None reads basic attributes). In a query that also gives the stems of its
+        ''' versions (IncludesStemsOfVersions) the CI level covers the versions' item part too: they are
+        ''' read at the higher of the two levels.
         ''' </summary>
         Friend Function DetailFor(ByVal reKind As CIObject.CIObjectType) As ge_CIDetail
             Dim leDetail As ge_CIDetail = If(reKind = CIObject.CIObjectType.CIVersion, meCIVDetail, meCIDetail)
+            If reKind = CIObject.CIObjectType.CIVersion AndAlso IncludesStemsOfVersions AndAlso meCIDetail > leDetail Then leDetail = meCIDetail
             If leDetail = ge_CIDetail.None Then leDetail = ge_CIDetail.basicAttributes
             Return leDetail
         End Function

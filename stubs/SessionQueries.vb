@@ -9,7 +9,7 @@ Namespace ZalvaRen.Weltavel.UI
 
         ''' <summary>
         ''' Runs an item query: the items of the query's kinds the user may read that match its where block,
-        ''' read at the query's detail levels.
+        ''' read at the query's detail levels (and, for some version queries, their stems: IncludesStemsOfVersions).
         ''' </summary>
         Public Function Query(ByVal rzQuery As CIQuery, ByRef rzResults As LiveObjects, ByRef rzErr As ErrorInfo) As Integer
             If rzErr Is Nothing Then rzErr = New ErrorInfo
@@ -25,6 +25,13 @@ Namespace ZalvaRen.Weltavel.UI
                         Dim lzCopy As LiveObject = ReadItem(lzItem.ObjectID, leDetail, rzQuery.IgnoreItemsInFinalState)
                         If lzCopy IsNot Nothing Then rzResults.AddIfNotPresent(lzCopy)
                     Next
+                    If rzQuery.IncludesStemsOfVersions Then
+                        For Each lzVersion As CIVersion In rzResults.OfType(Of CIVersion).ToList
+                            If rzResults.Exists(lzVersion.CIStem) Then Continue For
+                            Dim lzStem As LiveObject = ReadItem(lzVersion.CIStem, rzQuery.DetailFor(CIObject.CIObjectType.CIStem), rzQuery.IgnoreItemsInFinalState)
+                            If lzStem IsNot Nothing Then rzResults.Add(lzStem)
+                        Next
+                    End If
                 End SyncLock
             Catch ex As Exception
                 rzResults = New LiveObjects

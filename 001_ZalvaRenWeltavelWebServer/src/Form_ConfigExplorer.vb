@@ -103,7 +103,7 @@ Public Class ConfigExplorerNode_Item
 		Dim ao_ErrorInfo As New ErrorInfo
 
 		Select Case ItemObjSpec.ObjectID.GetWeltavelObjectTypeFromObjectId()
-			Case WeltavelObjectType.CI
+			Case WeltavelObjectType.CIStem
 				MyBase.AddChild(New ConfigExplorerNode_Versions(Key, ItemObjSpec.ObjectID, Treeview))
 			Case WeltavelObjectType.CIVersion
 				MyBase.AddChild(New ConfigExplorerNode_VersionOf(Key, ItemObjSpec.ObjectID, Treeview))

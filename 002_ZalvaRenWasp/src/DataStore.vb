@@ -17,6 +17,7 @@ Public Class DataStore : Implements IClientValue
     Private mSortColumn As String = ""
     Private mSortOrder As SortOrder = SortOrder.ASC
     Private mGrid As WebGrid
+    Private mLastRowNumber As Integer
 
     ''' <summary>
     ''' Creates an empty store with rColumns; rKeyColumn names the column whose values identify
@@ -57,6 +58,8 @@ Public Class DataStore : Implements IClientValue
         If mRows.Contains(rRow) Then Return
         mRows.Add(rRow)
         rRow.Store = Me
+        mLastRowNumber += 1
+        rRow.RowNumber = mLastRowNumber
         If mGrid IsNot Nothing Then mGrid.OnRowAdded(rRow, mRows.Count - 1)
     End Sub
 
@@ -101,8 +104,7 @@ Public Class DataStore : Implements IClientValue
     ''' The first row whose key-column value is rKey; Nothing when there is none.
     ''' </summary>
     Public Function GetRow(rKey As String) As DataStoreRow
-        If mKeyColumnIndex < 0 Then Return Nothing
-        Return mRows.FirstOrDefault(Function(r) r.GetValue(mKeyColumnIndex) = rKey)
+        Return mRows.FirstOrDefault(Function(r) r.Key = rKey)
     End Function
 
     ''' <summary>

@@ -74,11 +74,18 @@ Public Class DataStoreRow : Implements IClientValue
     End Property
 
     ''' <summary>
-    ''' The value of the store's key column ("" outside a store or without a key column).
+    ''' The row's number in its store (given when it was added; 1 for the first).
+    ''' </summary>
+    Friend Property RowNumber As Integer
+
+    ''' <summary>
+    ''' The value of the store's key column ("" outside a store); a store without a key column
+    ''' keys its rows "#" and their RowNumber, so a grid can still tell them apart.
     ''' </summary>
     Friend ReadOnly Property Key As String
         Get
             If mStore Is Nothing Then Return ""
+            If mStore.KeyColumnIndex < 0 Then Return "#" & RowNumber
             Return GetValue(mStore.KeyColumnIndex)
         End Get
     End Property
