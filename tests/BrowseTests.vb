@@ -5,10 +5,10 @@ Imports ZalvaRen.Wasp
 ''' <summary>Find and browse (J13-J24).</summary>
 Public Class BrowseTests
 
-    Friend Shared ReadOnly mJson As New JavaScriptSerializer With {.MaxJsonLength = Integer.MaxValue}
+    Private Shared ReadOnly mJson As New JavaScriptSerializer With {.MaxJsonLength = Integer.MaxValue}
 
     ''' <summary>The browser id of a tree node (or a diagram node) the server sent with this key.</summary>
-    Friend Shared Function NodeId(rClient As WaspClient, rKey As String) As String
+    Private Shared Function NodeId(rClient As WaspClient, rKey As String) As String
         For intCall As Integer = rClient.ComponentCalls.Count - 1 To 0 Step -1
             Dim strId As String = FindKeyed(mJson.DeserializeObject(rClient.ComponentCalls(intCall)(2)), rKey)
             If strId IsNot Nothing Then Return strId
@@ -16,7 +16,7 @@ Public Class BrowseTests
         Throw New KeyNotFoundException("node " & rKey)
     End Function
 
-    Friend Shared Function FindKeyed(rValue As Object, rKey As String) As String
+    Private Shared Function FindKeyed(rValue As Object, rKey As String) As String
         If TypeOf rValue Is Dictionary(Of String, Object) Then
             Dim lDict = CType(rValue, Dictionary(Of String, Object))
             If lDict.ContainsKey("key") AndAlso lDict.ContainsKey("id") AndAlso String.Equals(CStr(lDict("key")), rKey, StringComparison.OrdinalIgnoreCase) Then Return CStr(lDict("id"))
@@ -34,7 +34,7 @@ Public Class BrowseTests
     End Function
 
     ''' <summary>The row keys a grid shows (its last setStore / setRows, then addRow / removeRow).</summary>
-    Friend Shared Function GridKeys(rClient As WaspClient, rGridId As String) As List(Of String)
+    Private Shared Function GridKeys(rClient As WaspClient, rGridId As String) As List(Of String)
         Dim lKeys As New List(Of String)
         For Each lCall In rClient.ComponentCalls
             If lCall(0) <> rGridId Then Continue For
@@ -54,7 +54,7 @@ Public Class BrowseTests
     End Function
 
     ''' <summary>The error dialogs' texts (message and details) the server has shown.</summary>
-    Friend Shared Function Errors(rClient As WaspClient) As String
+    Private Shared Function Errors(rClient As WaspClient) As String
         Dim lText As New System.Text.StringBuilder
         For Each lPair In rClient.Components
             If lPair.Value.ContainsKey("html") AndAlso CStr(lPair.Value("html")).Contains("Message ID") Then
@@ -64,34 +64,11 @@ Public Class BrowseTests
         Return lText.ToString
     End Function
 
-    Friend Shared Sub Tree(rClient As WaspClient, rId As String, rDepth As Integer)
-        If Not rClient.Components.ContainsKey(rId) Then Return
-        Dim lC = rClient.Components(rId)
-        Dim lProps As New List(Of String)
-        For Each lP In lC
-            If {"text", "title", "titleHtml", "html", "cue", "value", "visible", "selectedTab"}.Contains(lP.Key) Then
-                Dim lS As String = mJson.Serialize(lP.Value)
-                lProps.Add(lP.Key & "=" & If(lS.Length > 200, lS.Substring(0, 200), lS))
-            End If
-        Next
-        Console.WriteLine(New String(" "c, rDepth * 2) & rId & " " & CStr(lC("type")) & " " & String.Join(" ", lProps))
-        For Each lChild In CType(lC("children"), List(Of String))
-            Tree(rClient, lChild, rDepth + 1)
-        Next
-    End Sub
-
-    Friend Shared Sub Calls(rClient As WaspClient, rFrom As Integer)
-        For i = rFrom To rClient.ComponentCalls.Count - 1
-            Dim lCall = rClient.ComponentCalls(i)
-            Console.WriteLine("C " & lCall(0) & " " & lCall(1) & " " & If(lCall(2).Length > 400, lCall(2).Substring(0, 400), lCall(2)))
-        Next
-    End Sub
-
     ''' <summary>Opens a context menu on a row / node key and clicks the entry with this text.</summary>
-    Friend Shared Sub ClickMenu(rClient As WaspClient, rMenuId As String, rKey As String, rText As String)
+    Private Shared Sub ClickMenu(rClient As WaspClient, rMenuId As String, rKey As String, rText As String)
         rClient.Send(rMenuId, EventType.Before_Dropdown, rKey)
         Dim strItem As String = CType(rClient.Components(rMenuId)("children"), List(Of String)).First(
-            Function(i) rClient.Components.ContainsKey(i) AndAlso Equals(rClient.Components(i).ContainsKey("text") AndAlso CStr(rClient.Components(i)("text")) = rText, True))
+            Function(i) rClient.Components.ContainsKey(i) AndAlso rClient.Components(i).ContainsKey("text") AndAlso CStr(rClient.Components(i)("text")) = rText)
         rClient.Send(strItem, EventType.Click, "")
     End Sub
 
@@ -110,10 +87,17 @@ Public Class BrowseTests
         Return rClient.FindAll("FilterGrid", "type", "FilterGrid").Last(Function(g) GridKeys(rClient, g).Contains(rKey))
     End Function
 
+    ''' <summary>Opens a new window of a seed user's session on a route (the calls of earlier windows forgotten).</summary>
+    Private Shared Function Open(rUser As String, rPath As String) As WaspClient
+        Dim lClient As WaspClient = TestServer.LoggedOn(rUser)
+        lClient.ComponentCalls.Clear()
+        lClient.OpenWindow(rPath)
+        Return lClient
+    End Function
+
     ''' <summary>Opens the Item Explorer with a bucket's item type selected.</summary>
     Private Shared Function OpenExplorer(rUser As String, rBucketType As String) As WaspClient
-        Dim lClient As WaspClient = TestServer.LoggedOn(rUser)
-        lClient.OpenWindow("itemexplorer")
+        Dim lClient As WaspClient = Open(rUser, "itemexplorer")
         lClient.Send(lClient.FindAll("FilterTree", "type", "FilterTree").First, EventType.Selection_Changed, "[""" & NodeId(lClient, rBucketType) & """]")
         Return lClient
     End Function
@@ -128,8 +112,7 @@ Public Class BrowseTests
     ''' <summary>J13: the toolbar search opens an item by ID or UID, lists several matches, else searches full text.</summary>
     <Fact>
     Public Sub QuickSearch()
-        Dim lClient As WaspClient = TestServer.LoggedOn()
-        lClient.OpenWindow("")
+        Dim lClient As WaspClient = Open("admin", "")
         Dim strSearch As String = lClient.Find("Textbox", "cue", "Search for...")
         lClient.Send(strSearch, EventType.Enter_Pressed, "SRV-0001")
         Assert.Equal("/item/display/ci:101", LastUrl(lClient))
@@ -156,8 +139,7 @@ Public Class BrowseTests
     ''' <summary>J15: tree menu "Simple query" on a type, a condition on the name, Enter.</summary>
     <Fact>
     Public Sub SimpleQueryWithinType()
-        Dim lClient As WaspClient = TestServer.LoggedOn()
-        lClient.OpenWindow("itemexplorer")
+        Dim lClient As WaspClient = Open("admin", "itemexplorer")
         Dim strTree As String = lClient.FindAll("FilterTree", "type", "FilterTree").First
         ClickMenu(lClient, CStr(lClient.Components(strTree)("nodeContextMenu")), "BKT:1/TYP:2", "Simple query")
         Dim strValue As String = lClient.FindAll("Textbox", "changeEventEnabled", "true").Last
@@ -171,8 +153,7 @@ Public Class BrowseTests
     ''' <summary>J16: SEARCH/ route shows the hits as links; a link displays the item.</summary>
     <Fact>
     Public Sub FullTextSearch()
-        Dim lClient As WaspClient = TestServer.LoggedOn()
-        lClient.OpenWindow("search/srv-web-01")
+        Dim lClient As WaspClient = Open("admin", "search/srv-web-01")
         Dim strResults As String = lClient.FindAll("HtmlArea", "type", "HtmlArea").Last(Function(h) lClient.Components(h).ContainsKey("html") AndAlso CStr(lClient.Components(h)("html")).Contains("data-link=""DISPLAY|"))
         Dim strHtml As String = CStr(lClient.Components(strResults)("html"))
         Assert.Contains("DISPLAY|CI:101", strHtml)
@@ -183,13 +164,14 @@ Public Class BrowseTests
         Assert.Equal("", Errors(lClient))
     End Sub
 
-    ''' <summary>J17: QUERY/RUN/everything... lists what the user owns (also as a bare user) or is assigned.</summary>
+    ''' <summary>J17: Query menu / QUERY/RUN/everything... lists what the user owns (also as a bare user) or is assigned.</summary>
     <Fact>
     Public Sub OwnedByAndAssignedToMe()
-        Dim lClient As WaspClient = TestServer.LoggedOn("user")
-        lClient.OpenWindow("query/run/everythingownedbyme")
+        Dim lClient As WaspClient = Open("user", "")
+        lClient.Send(lClient.Find("MenuItem", "text", "Find everything owned by me"), EventType.Click, "")
+        Assert.Equal("/query/run/everythingownedbyme", LastUrl(lClient))
         Assert.Contains("CI:103", AllGridKeys(lClient))
-        lClient.OpenWindow("query/run/everythingassignedtome")
+        Open("user", "query/run/everythingassignedtome")
         Assert.Contains("CI:103", AllGridKeys(lClient))
         Assert.Equal("", Errors(lClient))
     End Sub
@@ -197,11 +179,13 @@ Public Class BrowseTests
     ''' <summary>J18: the Home tab's queues list workflow items assigned to the user / the group; a row previews.</summary>
     <Fact>
     Public Sub WorkflowQueues()
-        Dim lClient As WaspClient = TestServer.LoggedOn("user")
-        lClient.OpenWindow("")
+        Dim lClient As WaspClient = Open("user", "")
         Dim lQueues = lClient.FindAll("FilterGrid", "type", "FilterGrid").Where(Function(g) GridKeys(lClient, g).Count = 1).ToList
         Assert.Equal(2, lQueues.Count)
         lClient.Send(lQueues(0), EventType.Selection_Changed, mJson.Serialize(GridKeys(lClient, lQueues(0))))
+        Dim strPreview As String = lClient.Find("Panel", "titleHtml", "Preview")
+        lClient.Send(strPreview, EventType.Expand, "")
+        lClient.Send(strPreview, EventType.Collapse, "")
         Assert.Contains("ThinkPad T14", lClient.AllText)
         Assert.Equal("", Errors(lClient))
     End Sub
@@ -212,7 +196,7 @@ Public Class BrowseTests
         Dim lClient As WaspClient = OpenExplorer("admin", "BKT:1/TYP:2")
         Dim strGrid As String = GridWith(lClient, "CI:101")
         RowMenu(lClient, strGrid, {"CI:101", "CI:102"}, "List")
-        Assert.NotEqual(strGrid, GridWith(lClient, "CI:102"))
+        Assert.Equal(2, AllGridKeys(lClient).Where(Function(k) k = "CI:102,CI:101").Count)
         Assert.Equal("", Errors(lClient))
     End Sub
 
@@ -220,8 +204,8 @@ Public Class BrowseTests
     <Fact>
     Public Sub ListRelated()
         Dim lClient As WaspClient = OpenExplorer("admin", "BKT:1/TYP:2")
-        RowMenu(lClient, GridWith(lClient, "CI:102"), {"CI:102"}, "List related Items")
-        Assert.Contains("CI:102,CI:101", AllGridKeys(lClient).Skip(1))
+        RowMenu(lClient, GridWith(lClient, "CI:101"), {"CI:101"}, "List related Items")
+        Assert.Contains("CIV:105,CIV:106,CI:102,CI:101", AllGridKeys(lClient))
         Assert.Contains("Items related to Server", lClient.AllText)
         Assert.Equal("", Errors(lClient))
     End Sub
@@ -249,8 +233,7 @@ Public Class BrowseTests
     ''' <summary>J23: ITEM/EXPLORE/ on a stem: its versions, their links; Set Root moves the tree.</summary>
     <Fact>
     Public Sub ExploreRelationships()
-        Dim lClient As WaspClient = TestServer.LoggedOn()
-        lClient.OpenWindow("item/explore/cis:104")
+        Dim lClient As WaspClient = Open("admin", "item/explore/cis:104")
         Dim strTree As String = lClient.FindAll("FilterTree", "type", "FilterTree").Last
         lClient.Send(strTree, EventType.Expand, NodeId(lClient, "/CIS:104/VERSIONS"))
         lClient.Send(strTree, EventType.Expand, NodeId(lClient, "/CIS:104/VERSIONS/CIV:106"))
@@ -266,14 +249,30 @@ Public Class BrowseTests
     ''' <summary>J24: ITEM/PEDIGREE/ draws the versions with their succession; double-click displays one.</summary>
     <Fact>
     Public Sub VersionPedigree()
-        Dim lClient As WaspClient = TestServer.LoggedOn()
-        lClient.OpenWindow("item/pedigree/cis:104/civ:106")
+        Dim lClient As WaspClient = Open("admin", "item/pedigree/cis:104/civ:106")
         Dim strDiagram As String = lClient.FindAll("DrawingSurface", "type", "DrawingSurface").Last
         Dim strDraw As String = lClient.ComponentCalls.Last(Function(c) c(0) = strDiagram AndAlso c(1) = "draw")(2)
         Assert.Contains("""from"":""CIV:105"",""to"":""CIV:106""", strDraw)
         lClient.Send(strDiagram, EventType.Double_Click, "CIV:105")
         Assert.Equal("/item/display/civ:105", LastUrl(lClient))
         Assert.Equal("", Errors(lClient))
+    End Sub
+
+    ''' <summary>J16 rule: a "within" part like status(Draft) is resolved to the status and narrows the hits.</summary>
+    <Fact>
+    Public Sub FullTextSearchWithinStatus()
+        Dim lClient As WaspClient = Open("admin", "search/procedure/status(Draft)")
+        Dim strText As String = lClient.AllText
+        Assert.Contains("DISPLAY|CIV:106", strText)
+        Assert.DoesNotContain("DISPLAY|CIV:105", strText)
+    End Sub
+
+    ''' <summary>J24 error path: a pedigree of an item that is no stem reports CWG131E and opens no tab.</summary>
+    <Fact>
+    Public Sub VersionPedigreeOfNoStem()
+        Dim lClient As WaspClient = Open("admin", "item/pedigree/ci:101")
+        Assert.Contains("CWG131E", Errors(lClient))
+        Assert.DoesNotContain(lClient.ComponentCalls, Function(c) c(1) = "draw")
     End Sub
 
 End Class
