@@ -106,7 +106,7 @@ Namespace ZalvaRen.Weltavel.Common
         End Property
 
         ''' <summary>
-        ''' "spec|ID||spec|ID" from the stem down to the hit (versions); "" when none.
+        ''' "text|ID||text|ID" from the stem down to the hit (versions; text as shown, references resolved); "" when none.
         ''' </summary>
         Public ReadOnly Property Path As String
             Get

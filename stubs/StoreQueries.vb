@@ -208,7 +208,7 @@ Namespace ZalvaRen.Weltavel.Common
             Dim lstrPath As String = ""
             If TypeOf lzItem Is CIVersion Then
                 Dim lstrStem As String = DirectCast(lzItem, CIVersion).CIStem
-                lstrPath = ObjectText(lstrStem) & "|" & lstrStem & "||" & lzItem.ToString & "|" & lzItem.ObjectID
+                lstrPath = Cache.ResolveObjectReferences(ObjectText(lstrStem)) & "|" & lstrStem & "||" & Cache.ResolveObjectReferences(lzItem.ToString) & "|" & lzItem.ObjectID
             End If
             Return New IndexQueryResult_Item(lzItem.ObjectID, lzMatches, lzItem.CIType, lzItem.ToString, lstrPath)
         End Function
