@@ -423,6 +423,11 @@ Namespace ZalvaRen.Weltavel.Common
             End Get
         End Property
 
+        Friend Overrides Function GetQueryValue(ByVal rstrFieldID As String) As Object
+            If String.Equals(rstrFieldID, FLD_STEM, StringComparison.OrdinalIgnoreCase) Then Return Nothing
+            Return MyBase.GetQueryValue(rstrFieldID)
+        End Function
+
     End Class
 
 End Namespace

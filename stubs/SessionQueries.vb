@@ -9,7 +9,7 @@ Namespace ZalvaRen.Weltavel.UI
 
         ''' <summary>
         ''' Runs an item query: the items of the query's kinds the user may read that match its where block,
-        ''' read at the query's detail levels.
+        ''' read at the query's detail levels (and, for some version queries, their stems: IncludesStemsOfVersions).
         ''' </summary>
         Public Function Query(ByVal rzQuery As CIQuery, ByRef rzResults As LiveObjects, ByRef rzErr As ErrorInfo) As Integer
             If rzErr Is Nothing Then rzErr = New ErrorInfo
@@ -18,9 +18,20 @@ Namespace ZalvaRen.Weltavel.UI
             Try
                 SyncLock Store.SyncRoot
                     For Each lzItem As CIObject In Store.RunCIQuery(rzQuery, New QueryContext(Store, Me, True))
-                        Dim lzCopy As LiveObject = ReadItem(lzItem.ObjectID, rzQuery.DetailFor(lzItem.ObjType), rzQuery.IgnoreItemsInFinalState)
+                        ' A query gives items, never bare object specs (callers list them as CIObjects), so
+                        ' IdentityOnly reads the item at its basic attributes.
+                        Dim leDetail As ge_CIDetail = rzQuery.DetailFor(lzItem.ObjType)
+                        If leDetail = ge_CIDetail.IdentityOnly Then leDetail = ge_CIDetail.basicAttributes
+                        Dim lzCopy As LiveObject = ReadItem(lzItem.ObjectID, leDetail, rzQuery.IgnoreItemsInFinalState)
                         If lzCopy IsNot Nothing Then rzResults.AddIfNotPresent(lzCopy)
                     Next
+                    If rzQuery.IncludesStemsOfVersions Then
+                        For Each lzVersion As CIVersion In rzResults.OfType(Of CIVersion).ToList
+                            If rzResults.Exists(lzVersion.CIStem) Then Continue For
+                            Dim lzStem As LiveObject = ReadItem(lzVersion.CIStem, rzQuery.DetailFor(CIObject.CIObjectType.CIStem), rzQuery.IgnoreItemsInFinalState)
+                            If lzStem IsNot Nothing Then rzResults.Add(lzStem)
+                        Next
+                    End If
                 End SyncLock
             Catch ex As Exception
                 rzResults = New LiveObjects
