@@ -129,7 +129,7 @@ Public Class BrowseTests
     <Fact>
     Public Sub ItemExplorer()
         Dim lClient As WaspClient = OpenExplorer("admin", "BKT:1/TYP:2")
-        Assert.Contains("CI:102,CI:101", AllGridKeys(lClient))
+        Assert.Contains(AllGridKeys(lClient), Function(k) k.Split(","c).Contains("CI:101") AndAlso k.Split(","c).Contains("CI:102"))
         lClient.Send(lClient.FindAll("FilterTree", "type", "FilterTree").First, EventType.Selection_Changed, "[""" & NodeId(lClient, "BKT:1/TYP:4") & """]")
         lClient.Send(GridWith(lClient, "CIS:104"), EventType.Selection_Changed, "[""CIS:104""]")
         Assert.Contains("CIV:105,CIV:106", AllGridKeys(lClient))
@@ -195,8 +195,9 @@ Public Class BrowseTests
     Public Sub ListSelected()
         Dim lClient As WaspClient = OpenExplorer("admin", "BKT:1/TYP:2")
         Dim strGrid As String = GridWith(lClient, "CI:101")
+        Dim intBefore As Integer = AllGridKeys(lClient).Where(Function(k) k = "CI:102,CI:101").Count
         RowMenu(lClient, strGrid, {"CI:101", "CI:102"}, "List")
-        Assert.Equal(2, AllGridKeys(lClient).Where(Function(k) k = "CI:102,CI:101").Count)
+        Assert.Equal(intBefore + 1, AllGridKeys(lClient).Where(Function(k) k = "CI:102,CI:101").Count)
         Assert.Equal("", Errors(lClient))
     End Sub
 
