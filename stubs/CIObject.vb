@@ -391,10 +391,11 @@ Namespace ZalvaRen.Weltavel.Common
     End Class
 
     ''' <summary>
-    ''' A CI of a non-versionable item type.
+    ''' A CI of a non-versionable item type: the client library makes it a kind of stem (an item with its
+    ''' own name and no versions) that holds a status as a version does.
     ''' </summary>
     Public Class NonVersionableCI
-        Inherits CIObject
+        Inherits CIStem
 
         Friend Sub New(ByVal rstrObjectID As String)
             MyBase.New(rstrObjectID)
@@ -406,23 +407,25 @@ Namespace ZalvaRen.Weltavel.Common
             End Get
         End Property
 
-        Public ReadOnly Property CIName As String
-            Get
-                Return Fields.GetValue(FLD_NAME)
-            End Get
-        End Property
-
         Public ReadOnly Property CIStatus As String
             Get
                 Return Fields.GetValue(FLD_STATUS)
             End Get
         End Property
 
-        Friend Overrides ReadOnly Property DisplayName As String
+        Friend Overrides ReadOnly Property StatusID As String
             Get
-                Return CIName
+                Return CIStatus
             End Get
         End Property
+
+        ''' <summary>
+        ''' No stem: it is an item of its own.
+        ''' </summary>
+        Friend Overrides Function GetQueryValue(ByVal rstrFieldID As String) As Object
+            If String.Equals(rstrFieldID, FLD_STEM, StringComparison.OrdinalIgnoreCase) Then Return Nothing
+            Return MyBase.GetQueryValue(rstrFieldID)
+        End Function
 
     End Class
 

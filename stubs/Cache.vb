@@ -460,9 +460,9 @@ Namespace ZalvaRen.Weltavel.Common
             AddItem(rzGroup)
         End Sub
 
-        Default Public ReadOnly Property Item(ByVal rstrGroupID As String) As Group
+        Default Public ReadOnly Property Item(ByVal rKey As Object) As Group
             Get
-                Return GetByKey(rstrGroupID)
+                Return GetByKey(rKey)
             End Get
         End Property
 

@@ -265,7 +265,10 @@ Namespace ZalvaRen.Weltavel.UI
             Try
                 SyncLock Store.SyncRoot
                     If Not CanWrite() Then Return AddItemError(lintRC, rzErr, ErrReadOnlyUser())
+                    ' IDs are matched without case (routes carry them lower-cased) and kept in their stored form.
+                    If Cache.Buckets.Exists(rstrBucketID) Then rstrBucketID = Cache.Buckets(rstrBucketID).ObjectID
                     If Not Cache.CITypes.Exists(rstrItemTypeID) OrElse Not Cache.CITypes(rstrItemTypeID).IsCreatable Then Return AddItemError(lintRC, rzErr, ErrNotCreatable(rstrItemTypeID))
+                    rstrItemTypeID = Cache.CITypes(rstrItemTypeID).ObjectID
                     If Not IsBucketValid(rstrBucketID, rstrItemTypeID) Then Return AddItemError(lintRC, rzErr, ErrBucket(rstrBucketID, rstrItemTypeID))
                     Dim lzType As ItemType = Cache.CITypes(rstrItemTypeID)
                     Dim lzItem As CIObject = NewItem(If(lzType.IsVersionable, CIObject.CIObjectType.CIStem, CIObject.CIObjectType.NonVersionable), lzType, rstrBucketID)
@@ -292,7 +295,7 @@ Namespace ZalvaRen.Weltavel.UI
                     If Not CanWrite() Then Return AddItemError(lintRC, rzErr, ErrReadOnlyUser())
                     Dim lzStem As CIStem = Nothing
                     If IsReadPermitted(rstrStemID) Then lzStem = TryCast(Store.Objects(rstrStemID), CIStem)
-                    If lzStem Is Nothing Then Return AddItemError(lintRC, rzErr, ErrNotFound(rstrStemID))
+                    If lzStem Is Nothing OrElse lzStem.ObjType <> CIObject.CIObjectType.CIStem Then Return AddItemError(lintRC, rzErr, ErrNotFound(rstrStemID))
                     Dim lzType As ItemType = Cache.CITypes(lzStem.CIType)
                     Dim lzVersions As List(Of CIVersion) = Store.GetVersions(lzStem.ObjectID)
                     Dim lzLatest As CIVersion = lzVersions.LastOrDefault
@@ -393,7 +396,9 @@ Namespace ZalvaRen.Weltavel.UI
             Next
             lzItem.Fields(CIObject.FLD_TYPE).Value = rzType.ObjectID
             lzItem.Fields(CIObject.FLD_BUCKET).Value = rstrBucketID
-            lzItem.Fields(CIObject.FLD_OWNER).Value = User.ObjectID
+            ' The owner is the "[ME]" default: the item form's group/user field makes it "home group/user"
+            ' (the home group is the client's setting), the form in which owners are stored and queried.
+            lzItem.Fields(CIObject.FLD_OWNER).Value = "[ME]"
             If lzItem.Fields.Exists(CIObject.FLD_STATUS) Then lzItem.Fields(CIObject.FLD_STATUS).Value = GetInitialStatus(rzType)
             AcceptFieldValues(lzItem)
             Return lzItem
@@ -505,7 +510,7 @@ Namespace ZalvaRen.Weltavel.UI
                     If Not Cache.CITypes.Exists(rzCI.CIType) OrElse Not Cache.CITypes(rzCI.CIType).IsCreatable Then Return AddItemError(lintRC, rzErr, ErrNotCreatable(rzCI.CIType))
                     If rzCI.ObjType = CIObject.CIObjectType.CIVersion Then
                         Dim lzStem As LiveObject = Nothing
-                        If Not Store.Objects.TryGetValue(DirectCast(rzCI, CIVersion).CIStem, lzStem) OrElse Not TypeOf lzStem Is CIStem Then Return AddItemError(lintRC, rzErr, ErrNotFound(DirectCast(rzCI, CIVersion).CIStem))
+                        If Not Store.Objects.TryGetValue(DirectCast(rzCI, CIVersion).CIStem, lzStem) OrElse DirectCast(lzStem, CIObject).ObjType <> CIObject.CIObjectType.CIStem Then Return AddItemError(lintRC, rzErr, ErrNotFound(DirectCast(rzCI, CIVersion).CIStem))
                     End If
                     If Not ValidateItem(rzCI, Nothing, lintRC, rzErr) Then Return lintRC
                     If Not ValidateLinks(rzCI, lintRC, rzErr) Then Return lintRC

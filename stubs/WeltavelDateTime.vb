@@ -109,11 +109,11 @@ Namespace ZalvaRen.Weltavel.Common
     End Class
 
     ''' <summary>
-    ''' A date as Weltavel stores it: "yyyy-MM-dd", "" when empty.
+    ''' A date as Weltavel stores it: "yyyy-MM-dd", "" when empty. A value type: Nothing is the empty date.
     ''' </summary>
-    Public Class WeltavelDate
+    Public Structure WeltavelDate
 
-        Private mblnIsNull As Boolean = True
+        Private mblnHasValue As Boolean
         Private mdtDate As Date
 
         Public Sub New(ByVal rstrRawValue As String)
@@ -121,18 +121,18 @@ Namespace ZalvaRen.Weltavel.Common
             If Not String.IsNullOrWhiteSpace(rstrRawValue) AndAlso
                Date.TryParseExact(rstrRawValue.Trim, New String() {"yyyy-MM-dd", WeltavelDateTime.STORAGE_FORMAT}, CultureInfo.InvariantCulture, DateTimeStyles.None, ldtValue) Then
                 mdtDate = ldtValue.Date
-                mblnIsNull = False
+                mblnHasValue = True
             End If
         End Sub
 
         Public Sub New(ByVal rdtValue As Date)
             mdtDate = rdtValue.Date
-            mblnIsNull = False
+            mblnHasValue = True
         End Sub
 
         Public ReadOnly Property IsNull As Boolean
             Get
-                Return mblnIsNull
+                Return Not mblnHasValue
             End Get
         End Property
 
@@ -140,16 +140,16 @@ Namespace ZalvaRen.Weltavel.Common
         ''' The date (Date.MinValue when empty).
         ''' </summary>
         Public Function ToDate() As Date
-            If mblnIsNull Then Return Date.MinValue
+            If Not mblnHasValue Then Return Date.MinValue
             Return mdtDate
         End Function
 
         Public Overrides Function ToString() As String
-            If mblnIsNull Then Return ""
+            If Not mblnHasValue Then Return ""
             Return mdtDate.ToString("yyyy-MM-dd", CultureInfo.InvariantCulture)
         End Function
 
-    End Class
+    End Structure
 
     ''' <summary>
     ''' A time of day as Weltavel stores it: "HH:mm:ss", "" when empty.

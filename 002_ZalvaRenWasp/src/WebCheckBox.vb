@@ -7,7 +7,8 @@ Public Class WebCheckBox : Inherits WebFormControl
     Private mText As String = ""
 
     ''' <summary>
-    ''' The tick changed (by the user or by setting Checked).
+    ''' The user changed the tick (setting Checked from code raises nothing: callers set it during
+    ''' set-up, before or inside their own handlers).
     ''' </summary>
     Public Event CheckChanged(sender As Object, e As EventArgs)
 
@@ -19,7 +20,7 @@ Public Class WebCheckBox : Inherits WebFormControl
     End Sub
 
     ''' <summary>
-    ''' True when ticked; setting a different value raises CheckChanged.
+    ''' True when ticked.
     ''' </summary>
     Public Property Checked As Boolean
         Get
@@ -27,7 +28,7 @@ Public Class WebCheckBox : Inherits WebFormControl
         End Get
         Set(value As Boolean)
             SetProperty("checked", value)
-            ChangeChecked(value)
+            mChecked = value
         End Set
     End Property
 

@@ -159,10 +159,11 @@ Public Class WebComboBox : Inherits WebFormControl
     End Sub
 
     ''' <summary>
-    ''' Selects the entry with key rKey (none when absent).
+    ''' Selects the entry with key rKey; an absent key leaves the selection as it is.
     ''' </summary>
     Public Sub [Select](rKey As String)
-        SelectedItem = FindItem(rKey)
+        Dim lzItem As ComboBoxListItem = FindItem(rKey)
+        If lzItem IsNot Nothing Then SelectedItem = lzItem
     End Sub
 
     ''' <summary>

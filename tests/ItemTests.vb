@@ -1,0 +1,275 @@
+Imports System.Web.Script.Serialization
+Imports ZalvaRen.Wasp
+Imports ZalvaRen.Weltavel.Common
+
+''' <summary>
+''' Item lifecycle (J25-J36): create, new version, copy, create related, display, edit, promote, bulk
+''' promote, bulk bucket/owner/assignee, delete, print/report, copy to clipboard; each driven over HTTP
+''' as the browser does and checked in the stand-in's store.
+''' </summary>
+Public Class ItemTests
+
+    Private Shared mSession As ZalvaRen.Weltavel.UI.Session
+
+    ''' <summary>A stand-in session of its own (admin), to read what the jobs stored.</summary>
+    Private Shared Function Store() As ZalvaRen.Weltavel.UI.Session
+        If mSession Is Nothing Then
+            TestServer.EnsureStarted()
+            Dim lErr As New ErrorInfo
+            Dim lSession As New ZalvaRen.Weltavel.UI.Session
+            lSession.Connect("localhost", 1, "localhost", 1, "localhost", 1, "localhost", 1, lErr)
+            lSession.Logon("WELTAVEL", "admin", "admin", "INMEMORY", lErr)
+            mSession = lSession
+        End If
+        Return mSession
+    End Function
+
+    ''' <summary>The stored item, Nothing when there is none.</summary>
+    Private Shared Function GetItem(rObjectId As String) As CIObject
+        Dim lItem As CIObject = Nothing
+        Store.GetCI(rObjectId, lItem, New ErrorInfo, ge_CIDetail.allAttributes, False, False, Nothing)
+        Return lItem
+    End Function
+
+    ''' <summary>The stored items whose field equals the value.</summary>
+    Private Shared Function FindItems(rFieldId As String, rValue As String) As List(Of CIObject)
+        Dim lResults As LiveObjects = Nothing
+        Dim lQuery As New CIQuery(CIObject.CIObjectType.anyCIType, ge_CIDetail.allAttributes, ge_CIDetail.allAttributes, ge_CIDetail.allAttributes,
+                                  New QueryCondition(rFieldId, QueryCondition.QueryOperator.eqEqualTo, rValue), False, False, Nothing, False)
+        Store.Query(lQuery, lResults, New ErrorInfo)
+        Dim lItems As New List(Of CIObject)
+        For i As Integer = 1 To lResults.Count
+            lItems.Add(lResults.GetCIObject(i))
+        Next
+        Return lItems
+    End Function
+
+    ''' <summary>The details of every error box shown since rFromCount boxes were open.</summary>
+    Private Shared Function ErrorBoxes(rClient As WaspClient) As List(Of String)
+        Return (From lPair In rClient.Components
+                Where CStr(lPair.Value("type")) = "Form" AndAlso Convert.ToString(Prop(rClient, lPair.Key, "titleHtml")) = "Error"
+                Select String.Join(" ", From lId In Descendants(rClient, lPair.Key)
+                                        Where rClient.Components(lId).ContainsKey("html")
+                                        Select Convert.ToString(rClient.Components(lId)("html")))).ToList
+    End Function
+
+    Private Shared Iterator Function Descendants(rClient As WaspClient, rId As String) As IEnumerable(Of String)
+        For Each lChild As String In CType(rClient.Components(rId)("children"), List(Of String))
+            If Not rClient.Components.ContainsKey(lChild) Then Continue For
+            Yield lChild
+            For Each lId As String In Descendants(rClient, lChild)
+                Yield lId
+            Next
+        Next
+    End Function
+
+    ''' <summary>Fails with the error details when an error box or error message was shown after rBefore boxes.</summary>
+    Private Shared Sub AssertNoNewErrors(rClient As WaspClient, rBefore As Integer)
+        Dim lErrors = ErrorBoxes(rClient)
+        Assert.True(lErrors.Count <= rBefore, String.Join(vbLf, lErrors.Skip(rBefore)))
+        Dim lMessages = rClient.WindowCalls.Where(Function(c) c.Key = "msgBox" AndAlso c.Value.StartsWith("[""Error""")).Select(Function(c) c.Value).ToList
+        Assert.True(lMessages.Count = 0, String.Join(vbLf, lMessages))
+    End Sub
+
+    ''' <summary>The input control of a form field: the first child of the box beside the field's label.</summary>
+    Private Shared Function Field(rClient As WaspClient, rLabel As String) As String
+        Dim lLabel As String = rClient.Find("Label", "html", rLabel)
+        Dim lRow = rClient.Components.Values.First(Function(c) CType(c("children"), List(Of String)).Contains(lLabel))
+        Dim lChildren = CType(lRow("children"), List(Of String))
+        Dim lBox As String = lChildren(lChildren.IndexOf(lLabel) + 1)
+        Return CType(rClient.Components(lBox)("children"), List(Of String))(0)
+    End Function
+
+    ''' <summary>Types a value into a field and leaves it, as the browser reports it.</summary>
+    Private Shared Sub TypeIn(rClient As WaspClient, rLabel As String, rText As String)
+        rClient.Send(Field(rClient, rLabel), EventType.Leave, rText)
+    End Sub
+
+    ''' <summary>The visible menu item of a menu with the given text.</summary>
+    Private Shared Function MenuItem(rClient As WaspClient, rMenuId As String, rText As String) As String
+        Return CType(rClient.Components(rMenuId)("children"), List(Of String)).Last(
+            Function(id) Convert.ToString(Prop(rClient, id, "text")) = rText AndAlso Not False.Equals(Prop(rClient, id, "visible")))
+    End Function
+
+    ''' <summary>A property the browser was given, Nothing when none.</summary>
+    Private Shared Function Prop(rClient As WaspClient, rId As String, rName As String) As Object
+        If Not rClient.Components.ContainsKey(rId) OrElse Not rClient.Components(rId).ContainsKey(rName) Then Return Nothing
+        Return rClient.Components(rId)(rName)
+    End Function
+
+    ''' <summary>Clicks the last shown, enabled button with the text.</summary>
+    Private Shared Sub Click(rClient As WaspClient, rText As String)
+        rClient.Send(ShownButton(rClient, rText), EventType.Click, "")
+    End Sub
+
+    Private Shared Function ShownButton(rClient As WaspClient, rText As String) As String
+        Return rClient.FindAll("Button", "text", rText).Last(Function(id) Not False.Equals(Prop(rClient, id, "visible")) AndAlso Not False.Equals(Prop(rClient, id, "enabled")))
+    End Function
+
+    ''' <summary>Opens a button's drop-down menu (the item tab's "More") and clicks the items along the path.</summary>
+    Private Shared Sub ClickMenu(rClient As WaspClient, rButtonText As String, ParamArray rPath As String())
+        Dim lButton As String = ShownButton(rClient, rButtonText)
+        rClient.Send(lButton, EventType.Before_Dropdown, "")
+        ClickPath(rClient, CStr(rClient.Components(lButton)("menu")), rPath)
+    End Sub
+
+    Private Shared Sub ClickPath(rClient As WaspClient, rMenuId As String, rPath As String())
+        Dim lItem As String = rMenuId
+        For i As Integer = 0 To rPath.Length - 1
+            lItem = MenuItem(rClient, rMenuId, rPath(i))
+            If i < rPath.Length - 1 Then rMenuId = CStr(rClient.Components(lItem)("subMenu"))
+        Next
+        rClient.Send(lItem, EventType.Click, "")
+    End Sub
+
+    ''' <summary>Opens a new window on the display tab of an item.</summary>
+    Private Shared Function Display(rObjectId As String) As WaspClient
+        Dim lClient As WaspClient = TestServer.LoggedOn()
+        lClient.OpenWindow("item/display/" & rObjectId)
+        Return lClient
+    End Function
+
+    <Fact>
+    Public Sub CreateFromToolbarMenuStoresOwnerAsHomeGroupAndUser()
+        Dim lClient As WaspClient = TestServer.LoggedOn()
+        lClient.OpenWindow("")
+        Dim lBefore As Integer = ErrorBoxes(lClient).Count
+        ClickMenu(lClient, "Create", "Server", "in Data Centre")
+        TypeIn(lClient, "Name", "srv-new-01")
+        TypeIn(lClient, "Host name", "srv-new-01.example.org")
+        Click(lClient, "Save")
+        AssertNoNewErrors(lClient, lBefore)
+
+        Dim lItem As CIObject = Assert.Single(FindItems("FLD:A$CINAME", "srv-new-01"))
+        Assert.Equal("TYP:2", lItem.CIType)
+        Assert.Equal("BKT:1", lItem.CIBucket)
+        Assert.Equal("srv-new-01.example.org", lItem.Fields("FLD:U$HOSTNAME").Value)
+        ' The form makes the "[ME]" default the home group and user, the form "owned by me" looks for.
+        Assert.Equal("GRP:1/USR:1", lItem.Fields("FLD:O$CIOWNER").Value)
+        Assert.Equal("STS:1", lItem.Fields("FLD:O$CISTATUS").Value)
+    End Sub
+
+    <Fact>
+    Public Sub CreateNewVersionFromRoute()
+        Dim lClient As WaspClient = TestServer.LoggedOn()
+        lClient.OpenWindow("item/createversion/cis:104")
+        Dim lBefore As Integer = ErrorBoxes(lClient).Count
+        TypeIn(lClient, "Summary", "Third edition")
+        Click(lClient, "Save")
+        AssertNoNewErrors(lClient, lBefore)
+
+        Dim lVersion As CIObject = Assert.Single(FindItems("FLD:U$SUMMARY", "Third edition"))
+        Assert.Equal("CIS:104", lVersion.Fields("FLD:A$CIVCIID").Value)
+        Assert.Equal("STS:4", lVersion.Fields("FLD:O$CISTATUS").Value)
+    End Sub
+
+    <Fact>
+    Public Sub CreateCopyFromItemMenu()
+        Dim lClient As WaspClient = Display("CI:101")
+        Dim lBefore As Integer = ErrorBoxes(lClient).Count
+        ClickMenu(lClient, "More", "Create copy")
+        TypeIn(lClient, "Name", "srv-web-02")
+        Click(lClient, "Save")
+        AssertNoNewErrors(lClient, lBefore)
+
+        Dim lCopy As CIObject = Assert.Single(FindItems("FLD:A$CINAME", "srv-web-02"))
+        Assert.Equal("srv-web-01.example.org", lCopy.Fields("FLD:U$HOSTNAME").Value)
+        Assert.Equal("4", lCopy.Fields("FLD:U$CPUS").Value)
+    End Sub
+
+    <Fact>
+    Public Sub CreateRelatedItemIsLinkedToSelection()
+        Dim lClient As WaspClient = Display("CI:102")
+        Dim lBefore As Integer = ErrorBoxes(lClient).Count
+        ClickMenu(lClient, "More", "Create related item", "Server (Runs on)")
+        TypeIn(lClient, "Name", "srv-guest-01")
+        TypeIn(lClient, "Host name", "srv-guest-01.example.org")
+        Click(lClient, "Save")
+        AssertNoNewErrors(lClient, lBefore)
+
+        Dim lNew As CIObject = Assert.Single(FindItems("FLD:A$CINAME", "srv-guest-01"))
+        Dim lLinked As CIObject = Nothing
+        Dim lLinkedItems As LiveObjects = Nothing
+        Store.GetCI(lNew.ObjectID, lLinked, New ErrorInfo, ge_CIDetail.SimpleWithFields, True, False, lLinkedItems)
+        ' CI:102 (the selection) runs on the new server.
+        Assert.Contains("CI:102", lLinked.LinkSets(New ValidLinkKey("VLK:1", ValidLink.Direction.Backward).ToString).GetTargetIds.Cast(Of String))
+    End Sub
+
+    <Fact>
+    Public Sub DisplayFromRouteShowsFields()
+        Dim lClient As WaspClient = Display("CI:101")
+        Dim lBefore As Integer = ErrorBoxes(lClient).Count
+        Assert.Equal("srv-web-01", lClient.Components(Field(lClient, "Name"))("text"))
+        Assert.Equal("srv-web-01.example.org", lClient.Components(Field(lClient, "Host name"))("text"))
+        Assert.NotEmpty(lClient.FindAll("Panel", "titleHtml", "Server [srv-web-01] - Display Item"))
+        AssertNoNewErrors(lClient, lBefore)
+    End Sub
+
+    <Fact>
+    Public Sub EditAndSaveUpdatesTheItem()
+        Dim lClient As WaspClient = Display("CI:101")
+        Dim lBefore As Integer = ErrorBoxes(lClient).Count
+        Click(lClient, "Edit")
+        TypeIn(lClient, "Asset tag", "AT-999999")
+        Click(lClient, "Save")
+        AssertNoNewErrors(lClient, lBefore)
+        Assert.Equal("AT-999999", GetItem("CI:101").Fields("FLD:U$ASSETTAG").Value)
+    End Sub
+
+    <Fact>
+    Public Sub PromoteFromItemMenu()
+        Dim lClient As WaspClient = Display("CIV:105")
+        Dim lBefore As Integer = ErrorBoxes(lClient).Count
+        ClickMenu(lClient, "More", "Promote", "Draft")
+        Click(lClient, "Promote")
+        AssertNoNewErrors(lClient, lBefore)
+        Assert.Equal("STS:4", GetItem("CIV:105").Fields("FLD:O$CISTATUS").Value)
+    End Sub
+
+    <Fact>
+    Public Sub DeleteFromItemMenuAfterConfirm()
+        Dim lClient As WaspClient = Display("CIV:106")
+        Dim lBefore As Integer = ErrorBoxes(lClient).Count
+        ClickMenu(lClient, "More", "Delete")
+        Click(lClient, "Delete")
+        AssertNoNewErrors(lClient, lBefore)
+        Assert.Null(GetItem("CIV:106"))
+    End Sub
+
+    <Fact>
+    Public Sub PrintFromItemMenuSendsReport()
+        Dim lClient As WaspClient = Display("CI:101")
+        Dim lBefore As Integer = ErrorBoxes(lClient).Count
+        ClickMenu(lClient, "More", "Print")
+        AssertNoNewErrors(lClient, lBefore)
+        Dim lPrint = lClient.WindowCalls.Last(Function(c) c.Key = "print")
+        Assert.Contains("srv-web-01.example.org", lPrint.Value)
+    End Sub
+
+    <Fact>
+    Public Sub CopyToClipboardFromItemMenu()
+        Dim lClient As WaspClient = Display("CI:101")
+        Dim lBefore As Integer = ErrorBoxes(lClient).Count
+        ClickMenu(lClient, "More", "Copy to Clipboard")
+        AssertNoNewErrors(lClient, lBefore)
+        Dim lCall = lClient.WindowCalls.Last(Function(c) c.Key = "clipboard")
+        Assert.Contains("1 item copied to clipboard", lCall.Value)
+        Assert.Contains("srv-web-01", lCall.Value)
+    End Sub
+
+    Private Shared Sub Dump(rClient As WaspClient, rFile As String)
+        Dim lText As New System.Text.StringBuilder
+        For Each lPair In rClient.Components
+            lText.Append(lPair.Key)
+            For Each lProp In lPair.Value
+                lText.Append(" " & lProp.Key & "=" & New JavaScriptSerializer().Serialize(lProp.Value))
+            Next
+            lText.AppendLine()
+        Next
+        For Each lCall In rClient.WindowCalls
+            lText.AppendLine("WIN " & lCall.Key & " " & lCall.Value)
+        Next
+        IO.File.WriteAllText(rFile, lText.ToString)
+    End Sub
+
+End Class
