@@ -106,6 +106,13 @@ Public Class ItemTests
         Return rClient.FindAll("Button", "text", rText).Last(Function(id) Not False.Equals(Prop(rClient, id, "visible")) AndAlso Not False.Equals(Prop(rClient, id, "enabled")))
     End Function
 
+    ''' <summary>Chooses an entry in the last combo box that lists it, as the browser reports a pick.</summary>
+    Private Shared Sub Choose(rClient As WaspClient, rKey As String)
+        Dim lCombo As String = rClient.FindAll("ComboBox", "type", "ComboBox").Last(
+            Function(id) New JavaScriptSerializer().Serialize(Prop(rClient, id, "items")).Contains("""key"":""" & rKey & """"))
+        rClient.Send(lCombo, EventType.Selection_Changed, "[""" & rKey & """]")
+    End Sub
+
     ''' <summary>Opens a button's drop-down menu (the item tab's "More") and clicks the items along the path.</summary>
     Private Shared Sub ClickMenu(rClient As WaspClient, rButtonText As String, ParamArray rPath As String())
         Dim lButton As String = ShownButton(rClient, rButtonText)
@@ -255,6 +262,93 @@ Public Class ItemTests
         Dim lCall = lClient.WindowCalls.Last(Function(c) c.Key = "clipboard")
         Assert.Contains("1 item copied to clipboard", lCall.Value)
         Assert.Contains("srv-web-01", lCall.Value)
+    End Sub
+
+    ''' <summary>Two new servers in Data Centre, status New, stored through the stand-in.</summary>
+    Private Shared Function NewServers(rName As String) As String()
+        Dim lIds As New List(Of String)
+        For i As Integer = 1 To 2
+            Dim lItem As CIObject = Nothing
+            Dim lErr As New ErrorInfo
+            Store.GetNewCI("TYP:2", "BKT:1", lItem, lErr)
+            lItem.Fields("FLD:A$CINAME").Value = rName & i
+            lItem.Fields("FLD:U$HOSTNAME").Value = rName & i & ".example.org"
+            lItem.Fields("FLD:O$CIOWNER").Value = "GRP:1/"
+            Assert.True(Store.CreateCI(lItem, Nothing, lErr) <= 4, lErr.ToString)
+            lIds.Add(lItem.ObjectID)
+        Next
+        Return lIds.ToArray
+    End Function
+
+    ''' <summary>
+    ''' Displays the items (so they are recent), opens the Recent window, selects them in its list and
+    ''' opens the list's context menu on them; returns the menu's id.
+    ''' </summary>
+    Private Shared Function RecentListMenu(rClient As WaspClient, rIds As String()) As String
+        For Each lId As String In rIds
+            rClient.OpenWindow("item/display/" & lId)
+        Next
+        Click(rClient, "Recent")
+        Dim lGrid As String = rClient.ComponentCalls.Last(Function(c) c(1) = "setStore" AndAlso rIds.All(Function(id) c(2).Contains("""key"":""" & id & """")))(0)
+        rClient.Send(lGrid, EventType.Selection_Changed, New JavaScriptSerializer().Serialize(rIds))
+        Dim lMenu As String = CStr(rClient.Components(lGrid)("contextMenu"))
+        rClient.Send(lMenu, EventType.Before_Dropdown, rIds(0))
+        Return lMenu
+    End Function
+
+    ''' <summary>Answers the bulk updater's progress bar until the run reports its summary; returns it.</summary>
+    Private Shared Function RunBulkUpdate(rClient As WaspClient) As String
+        Click(rClient, "Update")
+        Dim lBar As String = rClient.FindAll("ProgressBar", "type", "ProgressBar").Last
+        For i As Integer = 1 To 10
+            Dim lSummary = rClient.WindowCalls.Where(Function(c) c.Key = "msgBox" AndAlso c.Value.StartsWith("[""Bulk Update""")).ToList
+            If lSummary.Count > 0 Then Return lSummary(0).Value
+            rClient.Send(lBar, EventType.Progress_Set, "")
+        Next
+        Return ""
+    End Function
+
+    ''' <summary>Runs the bulk update and checks both items succeeded (else shows the rows' results).</summary>
+    Private Shared Sub AssertBulkUpdated(rClient As WaspClient)
+        Dim lSummary As String = RunBulkUpdate(rClient)
+        Assert.True(lSummary.Contains("2 succeeded"), lSummary & vbLf & String.Join(vbLf, rClient.ComponentCalls.Where(Function(c) c(1) = "addRow").Select(Function(c) c(2))))
+    End Sub
+
+    <Fact>
+    Public Sub BulkPromoteFromListMenu()
+        Dim lIds As String() = NewServers("srv-bulk-p")
+        Dim lClient As WaspClient = TestServer.LoggedOn()
+        Dim lMenu As String = RecentListMenu(lClient, lIds)
+        Dim lBefore As Integer = ErrorBoxes(lClient).Count
+        ClickPath(lClient, lMenu, {"Promote"})
+        AssertBulkUpdated(lClient)
+        AssertNoNewErrors(lClient, lBefore)
+        Assert.All(lIds, Sub(id) Assert.Equal("STS:2", GetItem(id).Fields("FLD:O$CISTATUS").Value))
+    End Sub
+
+    <Fact>
+    Public Sub BulkUpdateBucketOwnerAndAssignee()
+        Dim lIds As String() = NewServers("srv-bulk-u")
+        Dim lClient As WaspClient = TestServer.LoggedOn()
+        Dim lMenu As String = RecentListMenu(lClient, lIds)
+        Dim lBefore As Integer = ErrorBoxes(lClient).Count
+        ClickPath(lClient, lMenu, {"Bulk update", "Update Bucket"})
+        Choose(lClient, "BKT:3")
+        AssertBulkUpdated(lClient)
+
+        For Each lJob In {"Update Owner", "Update Assignee"}
+            lMenu = RecentListMenu(lClient, lIds)
+            ClickPath(lClient, lMenu, {"Bulk update", lJob})
+            Choose(lClient, "GRP:1/USR:2")
+            AssertBulkUpdated(lClient)
+        Next
+        AssertNoNewErrors(lClient, lBefore)
+        For Each lId As String In lIds
+            Dim lItem As CIObject = GetItem(lId)
+            Assert.Equal("BKT:3", lItem.CIBucket)
+            Assert.Equal("GRP:1/USR:2", lItem.Fields("FLD:O$CIOWNER").Value)
+            Assert.Equal("GRP:1/USR:2", lItem.Fields("FLD:O$CIASSIGNEE").Value)
+        Next
     End Sub
 
     Private Shared Sub Dump(rClient As WaspClient, rFile As String)
