@@ -31,6 +31,23 @@ Public Class ItemTests
         Return lItem
     End Function
 
+    ''' <summary>A new item (server: status New) in Data Centre named rName, stored through the stand-in.</summary>
+    Private Shared Function NewItem(rTypeId As String, rName As String) As String
+        Dim lItem As CIObject = Nothing
+        Dim lErr As New ErrorInfo
+        Store.GetNewCI(rTypeId, "BKT:1", lItem, lErr)
+        lItem.Fields("FLD:A$CINAME").Value = rName
+        If rTypeId = "TYP:2" Then lItem.Fields("FLD:U$HOSTNAME").Value = rName & ".example.org"
+        lItem.Fields("FLD:O$CIOWNER").Value = "GRP:1/"
+        Assert.True(Store.CreateCI(lItem, Nothing, lErr) <= 4, lErr.ToString)
+        Return lItem.ObjectID
+    End Function
+
+    ''' <summary>Two new servers.</summary>
+    Private Shared Function NewServers(rName As String) As String()
+        Return {NewItem("TYP:2", rName & "1"), NewItem("TYP:2", rName & "2")}
+    End Function
+
     ''' <summary>The stored items whose field equals the value.</summary>
     Private Shared Function FindItems(rFieldId As String, rValue As String) As List(Of CIObject)
         Dim lResults As LiveObjects = Nothing
@@ -154,52 +171,58 @@ Public Class ItemTests
         ' The form makes the "[ME]" default the home group and user, the form "owned by me" looks for.
         Assert.Equal("GRP:1/USR:1", lItem.Fields("FLD:O$CIOWNER").Value)
         Assert.Equal("STS:1", lItem.Fields("FLD:O$CISTATUS").Value)
+
+        ' So "Find everything owned by me" lists it.
+        Dim lCalls As Integer = lClient.ComponentCalls.Count
+        ClickPath(lClient, CStr(lClient.Components(ShownButton(lClient, "Query"))("menu")), {"Find everything owned by me"})
+        Assert.Contains(lClient.ComponentCalls.Skip(lCalls), Function(c) c(1) = "setStore" AndAlso c(2).Contains(lItem.ObjectID))
     End Sub
 
     <Fact>
     Public Sub CreateNewVersionFromRoute()
+        Dim lStem As String = NewItem("TYP:4", "doc-version")
         Dim lClient As WaspClient = TestServer.LoggedOn()
-        lClient.OpenWindow("item/createversion/cis:104")
+        lClient.OpenWindow("item/createversion/" & lStem.ToLower)
         Dim lBefore As Integer = ErrorBoxes(lClient).Count
-        TypeIn(lClient, "Summary", "Third edition")
+        TypeIn(lClient, "Summary", "First edition of " & lStem)
         Click(lClient, "Save")
         AssertNoNewErrors(lClient, lBefore)
 
-        Dim lVersion As CIObject = Assert.Single(FindItems("FLD:U$SUMMARY", "Third edition"))
-        Assert.Equal("CIS:104", lVersion.Fields("FLD:A$CIVCIID").Value)
-        Assert.Equal("STS:4", lVersion.Fields("FLD:O$CISTATUS").Value)
+        Dim lVersion As CIVersion = Assert.IsType(Of CIVersion)(Assert.Single(FindItems("FLD:U$SUMMARY", "First edition of " & lStem)))
+        Assert.Equal(lStem, lVersion.CIStem)
+        Assert.Equal("1", lVersion.CIVersionName)
+        Assert.Equal("STS:4", lVersion.CIStatus)
     End Sub
 
     <Fact>
     Public Sub CreateCopyFromItemMenu()
-        Dim lClient As WaspClient = Display("CI:101")
+        Dim lClient As WaspClient = Display(NewItem("TYP:2", "srv-copied"))
         Dim lBefore As Integer = ErrorBoxes(lClient).Count
         ClickMenu(lClient, "More", "Create copy")
-        TypeIn(lClient, "Name", "srv-web-02")
+        TypeIn(lClient, "Name", "srv-copy")
         Click(lClient, "Save")
         AssertNoNewErrors(lClient, lBefore)
 
-        Dim lCopy As CIObject = Assert.Single(FindItems("FLD:A$CINAME", "srv-web-02"))
-        Assert.Equal("srv-web-01.example.org", lCopy.Fields("FLD:U$HOSTNAME").Value)
-        Assert.Equal("4", lCopy.Fields("FLD:U$CPUS").Value)
+        Dim lCopy As CIObject = Assert.Single(FindItems("FLD:A$CINAME", "srv-copy"))
+        Assert.Equal("srv-copied.example.org", lCopy.Fields("FLD:U$HOSTNAME").Value)
     End Sub
 
     <Fact>
     Public Sub CreateRelatedItemIsLinkedToSelection()
-        Dim lClient As WaspClient = Display("CI:102")
+        Dim lGuest As String = NewItem("TYP:2", "srv-guest")
+        Dim lClient As WaspClient = Display(lGuest)
         Dim lBefore As Integer = ErrorBoxes(lClient).Count
         ClickMenu(lClient, "More", "Create related item", "Server (Runs on)")
-        TypeIn(lClient, "Name", "srv-guest-01")
-        TypeIn(lClient, "Host name", "srv-guest-01.example.org")
+        TypeIn(lClient, "Name", "srv-guest-host")
+        TypeIn(lClient, "Host name", "srv-guest-host.example.org")
         Click(lClient, "Save")
         AssertNoNewErrors(lClient, lBefore)
 
-        Dim lNew As CIObject = Assert.Single(FindItems("FLD:A$CINAME", "srv-guest-01"))
+        ' The selection runs on the new server.
+        Dim lHost As CIObject = Assert.Single(FindItems("FLD:A$CINAME", "srv-guest-host"))
         Dim lLinked As CIObject = Nothing
-        Dim lLinkedItems As LiveObjects = Nothing
-        Store.GetCI(lNew.ObjectID, lLinked, New ErrorInfo, ge_CIDetail.SimpleWithFields, True, False, lLinkedItems)
-        ' CI:102 (the selection) runs on the new server.
-        Assert.Contains("CI:102", lLinked.LinkSets(New ValidLinkKey("VLK:1", ValidLink.Direction.Backward).ToString).GetTargetIds.Cast(Of String))
+        Store.GetCI(lHost.ObjectID, lLinked, New ErrorInfo, ge_CIDetail.SimpleWithFields, True, False, Nothing)
+        Assert.Contains(lGuest, lLinked.LinkSets(New ValidLinkKey("VLK:1", ValidLink.Direction.Backward).ToString).GetTargetIds.Cast(Of String))
     End Sub
 
     <Fact>
@@ -214,33 +237,36 @@ Public Class ItemTests
 
     <Fact>
     Public Sub EditAndSaveUpdatesTheItem()
-        Dim lClient As WaspClient = Display("CI:101")
+        Dim lId As String = NewItem("TYP:2", "srv-edited")
+        Dim lClient As WaspClient = Display(lId)
         Dim lBefore As Integer = ErrorBoxes(lClient).Count
         Click(lClient, "Edit")
         TypeIn(lClient, "Asset tag", "AT-999999")
         Click(lClient, "Save")
         AssertNoNewErrors(lClient, lBefore)
-        Assert.Equal("AT-999999", GetItem("CI:101").Fields("FLD:U$ASSETTAG").Value)
+        Assert.Equal("AT-999999", GetItem(lId).Fields("FLD:U$ASSETTAG").Value)
     End Sub
 
     <Fact>
     Public Sub PromoteFromItemMenu()
-        Dim lClient As WaspClient = Display("CIV:105")
+        Dim lId As String = NewItem("TYP:2", "srv-promoted")
+        Dim lClient As WaspClient = Display(lId)
         Dim lBefore As Integer = ErrorBoxes(lClient).Count
-        ClickMenu(lClient, "More", "Promote", "Draft")
+        ClickMenu(lClient, "More", "Promote", "In Service")
         Click(lClient, "Promote")
         AssertNoNewErrors(lClient, lBefore)
-        Assert.Equal("STS:4", GetItem("CIV:105").Fields("FLD:O$CISTATUS").Value)
+        Assert.Equal("STS:2", GetItem(lId).Fields("FLD:O$CISTATUS").Value)
     End Sub
 
     <Fact>
     Public Sub DeleteFromItemMenuAfterConfirm()
-        Dim lClient As WaspClient = Display("CIV:106")
+        Dim lId As String = NewItem("TYP:2", "srv-deleted")
+        Dim lClient As WaspClient = Display(lId)
         Dim lBefore As Integer = ErrorBoxes(lClient).Count
         ClickMenu(lClient, "More", "Delete")
         Click(lClient, "Delete")
         AssertNoNewErrors(lClient, lBefore)
-        Assert.Null(GetItem("CIV:106"))
+        Assert.Null(GetItem(lId))
     End Sub
 
     <Fact>
@@ -263,22 +289,6 @@ Public Class ItemTests
         Assert.Contains("1 item copied to clipboard", lCall.Value)
         Assert.Contains("srv-web-01", lCall.Value)
     End Sub
-
-    ''' <summary>Two new servers in Data Centre, status New, stored through the stand-in.</summary>
-    Private Shared Function NewServers(rName As String) As String()
-        Dim lIds As New List(Of String)
-        For i As Integer = 1 To 2
-            Dim lItem As CIObject = Nothing
-            Dim lErr As New ErrorInfo
-            Store.GetNewCI("TYP:2", "BKT:1", lItem, lErr)
-            lItem.Fields("FLD:A$CINAME").Value = rName & i
-            lItem.Fields("FLD:U$HOSTNAME").Value = rName & i & ".example.org"
-            lItem.Fields("FLD:O$CIOWNER").Value = "GRP:1/"
-            Assert.True(Store.CreateCI(lItem, Nothing, lErr) <= 4, lErr.ToString)
-            lIds.Add(lItem.ObjectID)
-        Next
-        Return lIds.ToArray
-    End Function
 
     ''' <summary>
     ''' Displays the items (so they are recent), opens the Recent window, selects them in its list and
