@@ -321,7 +321,7 @@ Namespace ZalvaRen.Weltavel.UI
         End Function
 
         ''' <summary>
-        ''' An unsaved copy of a CI or stem: its fields (initial status, the user as owner) and, with
+        ''' An unsaved copy of a CI or stem: its fields (initial status, the "[ME]" owner) and, with
         ''' rblnCopyLinks, copies of its links; rzConnectedItems receives the linked items.
         ''' </summary>
         Public Function GetNewCopiedCI(ByVal rstrCIObjIDToCopy As String, ByRef rzNewCI As CIObject, ByVal rblnCopyLinks As Boolean, ByRef rzConnectedItems As LiveObjects, ByRef rzErr As ErrorInfo) As Integer

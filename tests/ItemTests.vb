@@ -61,7 +61,7 @@ Public Class ItemTests
         Return lItems
     End Function
 
-    ''' <summary>The details of every error box shown since rFromCount boxes were open.</summary>
+    ''' <summary>The details (all HTML inside) of each error box the window shows.</summary>
     Private Shared Function ErrorBoxes(rClient As WaspClient) As List(Of String)
         Return (From lPair In rClient.Components
                 Where CStr(lPair.Value("type")) = "Form" AndAlso Convert.ToString(Prop(rClient, lPair.Key, "titleHtml")) = "Error"
@@ -361,19 +361,73 @@ Public Class ItemTests
         Next
     End Sub
 
-    Private Shared Sub Dump(rClient As WaspClient, rFile As String)
-        Dim lText As New System.Text.StringBuilder
-        For Each lPair In rClient.Components
-            lText.Append(lPair.Key)
-            For Each lProp In lPair.Value
-                lText.Append(" " & lProp.Key & "=" & New JavaScriptSerializer().Serialize(lProp.Value))
-            Next
-            lText.AppendLine()
+    <Fact>
+    Public Sub CreateFromLowerCasedRouteKeepsStoredIds()
+        ' The create tab writes its URL lower-cased; opening that URL again must give the form.
+        Dim lClient As WaspClient = TestServer.LoggedOn()
+        lClient.OpenWindow("item/create/bkt:1/typ:2")
+        Dim lBefore As Integer = ErrorBoxes(lClient).Count
+        TypeIn(lClient, "Name", "srv-from-route")
+        TypeIn(lClient, "Host name", "srv-from-route.example.org")
+        Click(lClient, "Save")
+        AssertNoNewErrors(lClient, lBefore)
+        Dim lItem As CIObject = Assert.Single(FindItems("FLD:A$CINAME", "srv-from-route"))
+        Assert.Equal("BKT:1", lItem.CIBucket)
+        Assert.Equal("TYP:2", lItem.CIType)
+    End Sub
+
+    <Fact>
+    Public Sub SaveWithoutMandatoryFieldIsRefused()
+        Dim lClient As WaspClient = TestServer.LoggedOn()
+        lClient.OpenWindow("item/create/BKT:1/TYP:2")
+        TypeIn(lClient, "Name", "srv-no-host")
+        Click(lClient, "Save")
+        Assert.Contains(lClient.WindowCalls, Function(c) c.Key = "msgBox" AndAlso c.Value.Contains("mandatory fields have not been completed"))
+        Assert.Empty(FindItems("FLD:A$CINAME", "srv-no-host"))
+    End Sub
+
+    <Fact>
+    Public Sub BulkPromoteFailsItemsNotInTheFirstItemsState()
+        Dim lIds As String() = NewServers("srv-bulk-mixed")
+        Dim lSecond As CIObject = Nothing
+        Store.GetCIForUpdate(lIds(1), lSecond, New ErrorInfo, ge_CIDetail.allAttributes, False, True, Nothing)
+        lSecond.Fields("FLD:O$CISTATUS").Value = "STS:2"
+        Store.UpdateCI(lSecond, Nothing, New ErrorInfo)
+        Dim lClient As WaspClient = TestServer.LoggedOn()
+        ClickPath(lClient, RecentListMenu(lClient, lIds), {"Promote"})
+        ' The choice comes from the first item (New: In Service), which the second already has.
+        Assert.Contains("1 succeeded\r\n1 failed", RunBulkUpdate(lClient))
+        Assert.Equal("STS:2", GetItem(lIds(0)).Fields("FLD:O$CISTATUS").Value)
+        Assert.Contains(lClient.ComponentCalls, Function(c) c(1) = "addRow" AndAlso c(2).Contains("Failed: Cannot be promoted to In Service"))
+    End Sub
+
+    <Fact>
+    Public Sub DeleteSeveralFromListRunsThroughProgress()
+        Dim lIds As String() = NewServers("srv-bulk-del")
+        Dim lClient As WaspClient = TestServer.LoggedOn()
+        ClickPath(lClient, RecentListMenu(lClient, lIds), {"Delete"})
+        Dim lBefore As Integer = ErrorBoxes(lClient).Count
+        Click(lClient, "Delete")
+        Dim lBar As String = lClient.FindAll("ProgressBar", "type", "ProgressBar").Last
+        For i As Integer = 1 To 3
+            lClient.Send(lBar, EventType.Progress_Set, "")
         Next
-        For Each lCall In rClient.WindowCalls
-            lText.AppendLine("WIN " & lCall.Key & " " & lCall.Value)
-        Next
-        IO.File.WriteAllText(rFile, lText.ToString)
+        AssertNoNewErrors(lClient, lBefore)
+        Assert.All(lIds, Sub(id) Assert.Null(GetItem(id)))
+    End Sub
+
+    <Fact>
+    Public Sub EditOpensWhenAGroupUserValueIsNotOffered()
+        ' Contact holds a member of a group that is no workflow group, so the edit list lacks it.
+        Dim lId As String = NewItem("TYP:2", "srv-contact")
+        Dim lItem As CIObject = Nothing
+        Store.GetCIForUpdate(lId, lItem, New ErrorInfo, ge_CIDetail.allAttributes, False, True, Nothing)
+        lItem.Fields("FLD:U$CONTACT").Value = "GRP:2/USR:1"
+        Store.UpdateCI(lItem, Nothing, New ErrorInfo)
+        Dim lClient As WaspClient = TestServer.LoggedOn()
+        lClient.OpenWindow("item/edit/" & lId)
+        Assert.DoesNotContain(ErrorBoxes(lClient), Function(e) e.Contains("CWG012"))
+        Assert.Equal("", lClient.Components(Field(lClient, "Contact"))("value"))
     End Sub
 
 End Class
