@@ -270,13 +270,17 @@ Public Class ItemTests
     End Sub
 
     <Fact>
-    Public Sub PrintFromItemMenuSendsReport()
+    Public Sub PrintAndReportFromItemMenu()
         Dim lClient As WaspClient = Display("CI:101")
         Dim lBefore As Integer = ErrorBoxes(lClient).Count
         ClickMenu(lClient, "More", "Print")
+        ClickMenu(lClient, "More", "Report")
         AssertNoNewErrors(lClient, lBefore)
-        Dim lPrint = lClient.WindowCalls.Last(Function(c) c.Key = "print")
-        Assert.Contains("srv-web-01.example.org", lPrint.Value)
+        Dim lOutputs = lClient.WindowCalls.Where(Function(c) c.Key = "print").Select(Function(c) c.Value).ToList
+        Assert.Equal(2, lOutputs.Count)
+        Assert.All(lOutputs, Sub(v) Assert.Contains("srv-web-01.example.org", v))
+        Assert.EndsWith(",""Printer""]", lOutputs(0))
+        Assert.EndsWith(",""Screen""]", lOutputs(1))
     End Sub
 
     <Fact>
