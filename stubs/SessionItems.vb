@@ -510,7 +510,7 @@ Namespace ZalvaRen.Weltavel.UI
                     If Not Cache.CITypes.Exists(rzCI.CIType) OrElse Not Cache.CITypes(rzCI.CIType).IsCreatable Then Return AddItemError(lintRC, rzErr, ErrNotCreatable(rzCI.CIType))
                     If rzCI.ObjType = CIObject.CIObjectType.CIVersion Then
                         Dim lzStem As LiveObject = Nothing
-                        If Not Store.Objects.TryGetValue(DirectCast(rzCI, CIVersion).CIStem, lzStem) OrElse DirectCast(lzStem, CIObject).ObjType <> CIObject.CIObjectType.CIStem Then Return AddItemError(lintRC, rzErr, ErrNotFound(DirectCast(rzCI, CIVersion).CIStem))
+                        If Not Store.Objects.TryGetValue(DirectCast(rzCI, CIVersion).CIStem, lzStem) OrElse Not TypeOf lzStem Is CIStem OrElse DirectCast(lzStem, CIStem).ObjType <> CIObject.CIObjectType.CIStem Then Return AddItemError(lintRC, rzErr, ErrNotFound(DirectCast(rzCI, CIVersion).CIStem))
                     End If
                     If Not ValidateItem(rzCI, Nothing, lintRC, rzErr) Then Return lintRC
                     If Not ValidateLinks(rzCI, lintRC, rzErr) Then Return lintRC
