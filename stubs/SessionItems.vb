@@ -265,6 +265,8 @@ Namespace ZalvaRen.Weltavel.UI
             Try
                 SyncLock Store.SyncRoot
                     If Not CanWrite() Then Return AddItemError(lintRC, rzErr, ErrReadOnlyUser())
+                    ' IDs are matched without case (routes carry them lower-cased) and kept in their stored form.
+                    If Cache.Buckets.Exists(rstrBucketID) Then rstrBucketID = Cache.Buckets(rstrBucketID).ObjectID
                     If Not Cache.CITypes.Exists(rstrItemTypeID) OrElse Not Cache.CITypes(rstrItemTypeID).IsCreatable Then Return AddItemError(lintRC, rzErr, ErrNotCreatable(rstrItemTypeID))
                     ' IDs match in any case (a create address comes back lower-cased); the item keeps the stored forms.
                     rstrItemTypeID = Cache.CITypes(rstrItemTypeID).ObjectID
@@ -321,7 +323,7 @@ Namespace ZalvaRen.Weltavel.UI
         End Function
 
         ''' <summary>
-        ''' An unsaved copy of a CI or stem: its fields (initial status, the user as owner) and, with
+        ''' An unsaved copy of a CI or stem: its fields (initial status, the "[ME]" owner) and, with
         ''' rblnCopyLinks, copies of its links; rzConnectedItems receives the linked items.
         ''' </summary>
         Public Function GetNewCopiedCI(ByVal rstrCIObjIDToCopy As String, ByRef rzNewCI As CIObject, ByVal rblnCopyLinks As Boolean, ByRef rzConnectedItems As LiveObjects, ByRef rzErr As ErrorInfo) As Integer
