@@ -7,14 +7,14 @@ Public Module Dimensions
     ''' A size in pixels, assignable to a Width or a Height property.
     ''' </summary>
     Public Function Absolute(rPixels As Integer) As Dimension
-        Return New Dimension(rPixels.ToString(Globalization.CultureInfo.InvariantCulture) & "px")
+        Return New Dimension(CssSize.PixelsCss(rPixels))
     End Function
 
     ''' <summary>
     ''' A size in percent, assignable to a Width or a Height property.
     ''' </summary>
     Public Function Percentage(rPercent As Integer) As Dimension
-        Return New Dimension(rPercent.ToString(Globalization.CultureInfo.InvariantCulture) & "%")
+        Return New Dimension(CssSize.PercentCss(rPercent))
     End Function
 
 End Module

@@ -1,9 +1,7 @@
 ''' <summary>
 ''' A list of WebCheckBoxItem, added through Controls.
 ''' </summary>
-Public Class WebCheckBoxSet : Inherits WebFormControl
-
-    Private mControls As WebControlCollection
+Public Class WebCheckBoxSet : Inherits WebItemSet
 
     ''' <summary>
     ''' One of the items' tick changed; e.Item is that item.
@@ -15,23 +13,13 @@ Public Class WebCheckBoxSet : Inherits WebFormControl
     ''' </summary>
     Public Sub New(rBrowserWindow As WebBrowserWindow)
         MyBase.New(rBrowserWindow, "CheckBoxSet")
-        mControls = New WebControlCollection(Me)
     End Sub
-
-    ''' <summary>
-    ''' The items (WebCheckBoxItem), in display order.
-    ''' </summary>
-    Public ReadOnly Property Controls As WebControlCollection
-        Get
-            Return mControls
-        End Get
-    End Property
 
     ''' <summary>
     ''' The item with key rKey, Nothing when absent.
     ''' </summary>
     Public Function FindItem(rKey As String) As WebCheckBoxItem
-        For Each lzControl As WebControl In mControls
+        For Each lzControl As WebControl In Controls
             If TypeOf lzControl Is WebCheckBoxItem AndAlso DirectCast(lzControl, WebCheckBoxItem).Key = rKey Then Return DirectCast(lzControl, WebCheckBoxItem)
         Next
         Return Nothing
@@ -42,7 +30,7 @@ Public Class WebCheckBoxSet : Inherits WebFormControl
     ''' </summary>
     Public ReadOnly Property CheckedItems As List(Of WebCheckBoxItem)
         Get
-            Return mControls.OfType(Of WebCheckBoxItem).Where(Function(i) i.Checked).ToList
+            Return Controls.OfType(Of WebCheckBoxItem).Where(Function(i) i.Checked).ToList
         End Get
     End Property
 
@@ -51,16 +39,6 @@ Public Class WebCheckBoxSet : Inherits WebFormControl
     ''' </summary>
     Friend Sub OnItemCheckChanged(rItem As WebCheckBoxItem)
         RaiseEvent ItemCheckChanged(Me, New CheckBoxSetEventArgs(rItem))
-    End Sub
-
-    ''' <summary>
-    ''' Disposes the items first, then the set.
-    ''' </summary>
-    Public Overrides Sub Dispose()
-        For Each lzControl As WebControl In mControls.ToArray
-            lzControl.Dispose()
-        Next
-        MyBase.Dispose()
     End Sub
 
 End Class

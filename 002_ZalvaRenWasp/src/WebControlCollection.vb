@@ -102,8 +102,7 @@ Public Class WebControlCollection : Inherits List(Of WebControl)
     Friend Shared Function CollectionOf(rControl As WebControl) As WebControlCollection
         Dim lzParent As WebComponent = rControl.Parent
         If TypeOf lzParent Is WebContainer Then Return DirectCast(lzParent, WebContainer).Controls
-        If TypeOf lzParent Is WebCheckBoxSet Then Return DirectCast(lzParent, WebCheckBoxSet).Controls
-        If TypeOf lzParent Is WebRadioButtonSet Then Return DirectCast(lzParent, WebRadioButtonSet).Controls
+        If TypeOf lzParent Is WebItemSet Then Return DirectCast(lzParent, WebItemSet).Controls
         If lzParent Is Nothing AndAlso rControl.BrowserWindow IsNot Nothing AndAlso rControl.BrowserWindow.Controls.Contains(rControl) Then
             Return rControl.BrowserWindow.Controls
         End If

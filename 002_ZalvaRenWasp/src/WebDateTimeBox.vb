@@ -2,9 +2,7 @@
 ''' Input for a date and time. Value is Nothing when empty; it is exchanged with the browser
 ''' as "yyyy-MM-ddTHH:mm:ss" ("" = empty).
 ''' </summary>
-Public Class WebDateTimeBox : Inherits WebFormControl
-
-    Private mValue As Date?
+Public Class WebDateTimeBox : Inherits WebDateControl
 
     ''' <summary>
     ''' The date and time changed (by the user or by setting Value).
@@ -15,43 +13,14 @@ Public Class WebDateTimeBox : Inherits WebFormControl
     ''' An empty box.
     ''' </summary>
     Public Sub New(rBrowserWindow As WebBrowserWindow)
-        MyBase.New(rBrowserWindow, "DateTimeBox")
+        MyBase.New(rBrowserWindow, "DateTimeBox", "yyyy-MM-ddTHH:mm:ss")
     End Sub
 
     ''' <summary>
-    ''' The date and time shown, Nothing when empty; setting a different value raises DateTimeChanged.
+    ''' Raises DateTimeChanged.
     ''' </summary>
-    Public Property Value As Date?
-        Get
-            Return mValue
-        End Get
-        Set(value As Date?)
-            SetProperty("value", DateText.Format(value, "yyyy-MM-ddTHH:mm:ss"))
-            ChangeValue(value)
-        End Set
-    End Property
-
-    ''' <summary>
-    ''' Stores a new value and raises DateTimeChanged when it differs.
-    ''' </summary>
-    Private Sub ChangeValue(rValue As Date?)
-        If Nullable.Equals(rValue, mValue) Then Exit Sub
-        mValue = rValue
+    Protected Overrides Sub OnValueChanged()
         RaiseEvent DateTimeChanged(Me, EventArgs.Empty)
-    End Sub
-
-    ''' <summary>
-    ''' Reads PropertyChange (evtData = the new value as "yyyy-MM-ddTHH:mm:ss", "" = empty; raises
-    ''' DateTimeChanged);
-    ''' Enter / Leave (evtData ignored) go to WebFormControl.
-    ''' </summary>
-    Protected Friend Overrides Sub HandleEvent(rEvent As EventType, rData As String)
-        Select Case rEvent
-            Case EventType.PropertyChange
-                ChangeValue(DateText.Parse(rData))
-            Case Else
-                MyBase.HandleEvent(rEvent, rData)
-        End Select
     End Sub
 
 End Class

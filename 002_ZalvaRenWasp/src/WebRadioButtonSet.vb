@@ -2,9 +2,8 @@
 ''' A group of radio options (WebRadioButtonItem in Controls); the browser shows the option whose
 ''' key is "value" as selected.
 ''' </summary>
-Public Class WebRadioButtonSet : Inherits WebFormControl
+Public Class WebRadioButtonSet : Inherits WebItemSet
 
-    Private mControls As WebControlCollection
     Private mSelectedItem As WebRadioButtonItem
 
     ''' <summary>
@@ -17,24 +16,14 @@ Public Class WebRadioButtonSet : Inherits WebFormControl
     ''' </summary>
     Public Sub New(rBrowserWindow As WebBrowserWindow)
         MyBase.New(rBrowserWindow, "RadioButtonSet")
-        mControls = New WebControlCollection(Me)
     End Sub
-
-    ''' <summary>
-    ''' The options, in display order.
-    ''' </summary>
-    Public ReadOnly Property Controls As WebControlCollection
-        Get
-            Return mControls
-        End Get
-    End Property
 
     ''' <summary>
     ''' The options as WebRadioButtonItem, in display order (a new list each call).
     ''' </summary>
     Public ReadOnly Property Items As List(Of WebRadioButtonItem)
         Get
-            Return mControls.OfType(Of WebRadioButtonItem).ToList
+            Return Controls.OfType(Of WebRadioButtonItem).ToList
         End Get
     End Property
 
@@ -43,7 +32,7 @@ Public Class WebRadioButtonSet : Inherits WebFormControl
     ''' </summary>
     Public Property SelectedItem As WebRadioButtonItem
         Get
-            If mSelectedItem IsNot Nothing AndAlso Not mControls.Contains(mSelectedItem) Then mSelectedItem = Nothing
+            If mSelectedItem IsNot Nothing AndAlso Not Controls.Contains(mSelectedItem) Then mSelectedItem = Nothing
             Return mSelectedItem
         End Get
         Set(value As WebRadioButtonItem)
@@ -66,7 +55,7 @@ Public Class WebRadioButtonSet : Inherits WebFormControl
     ''' </summary>
     Public Function AddItem(rGroupName As String, rKey As String, rText As String) As WebRadioButtonItem
         Dim lzItem As New WebRadioButtonItem(BrowserWindow, rGroupName, rKey, rText)
-        mControls.Add(lzItem)
+        Controls.Add(lzItem)
         Return lzItem
     End Function
 
@@ -106,16 +95,6 @@ Public Class WebRadioButtonSet : Inherits WebFormControl
             Case Else
                 MyBase.HandleEvent(rEvent, rData)
         End Select
-    End Sub
-
-    ''' <summary>
-    ''' Disposes the options first, then the set.
-    ''' </summary>
-    Public Overrides Sub Dispose()
-        For Each lzControl As WebControl In mControls.ToArray
-            lzControl.Dispose()
-        Next
-        MyBase.Dispose()
     End Sub
 
 End Class

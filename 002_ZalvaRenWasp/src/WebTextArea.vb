@@ -2,13 +2,10 @@
 ''' Multi-line text input. Text uses LF line ends (as the browser does); WindowsFormatText gives
 ''' CRLF. While a TextChanged handler is attached the browser sends the text as the user types.
 ''' </summary>
-Public Class WebTextArea : Inherits WebFormControl
+Public Class WebTextArea : Inherits WebTextControl
 
-    Private mText As String = ""
     Private mGrow As Boolean
     Private mSpellCheck As Boolean = True
-    Private mSelectionStart As Integer
-    Private mSelectionLength As Integer
     Private mTextChangedHandlers As EventHandler
 
     ''' <summary>
@@ -36,26 +33,11 @@ Public Class WebTextArea : Inherits WebFormControl
     End Sub
 
     ''' <summary>
-    ''' The text with LF line ends; setting a different text raises TextChanged.
-    ''' </summary>
-    Public Property Text As String
-        Get
-            Return mText
-        End Get
-        Set(value As String)
-            If value Is Nothing Then value = ""
-            value = value.Replace(vbCrLf, vbLf)
-            SetProperty("text", value)
-            ChangeText(value)
-        End Set
-    End Property
-
-    ''' <summary>
     ''' The text with CRLF line ends.
     ''' </summary>
     Public Property WindowsFormatText As String
         Get
-            Return mText.Replace(vbLf, vbCrLf)
+            Return Text.Replace(vbLf, vbCrLf)
         End Get
         Set(value As String)
             Text = value
@@ -63,13 +45,16 @@ Public Class WebTextArea : Inherits WebFormControl
     End Property
 
     ''' <summary>
-    ''' Stores a new text (LF line ends) and raises TextChanged when it differs.
+    ''' Text keeps LF line ends.
     ''' </summary>
-    Private Sub ChangeText(rText As String)
-        If rText Is Nothing Then rText = ""
-        rText = rText.Replace(vbCrLf, vbLf)
-        If rText = mText Then Exit Sub
-        mText = rText
+    Protected Overrides Function CleanText(rText As String) As String
+        Return MyBase.CleanText(rText).Replace(vbCrLf, vbLf)
+    End Function
+
+    ''' <summary>
+    ''' Raises TextChanged.
+    ''' </summary>
+    Protected Overrides Sub OnTextChanged()
         RaiseEvent TextChanged(Me, EventArgs.Empty)
     End Sub
 
@@ -102,9 +87,9 @@ Public Class WebTextArea : Inherits WebFormControl
     ''' <summary>
     ''' Start of the selection (caret position) as last reported by the browser.
     ''' </summary>
-    Public ReadOnly Property SelectionStart As Integer
+    Public Overrides ReadOnly Property SelectionStart As Integer
         Get
-            Return Math.Min(mSelectionStart, mText.Length)
+            Return Math.Min(MyBase.SelectionStart, Text.Length)
         End Get
     End Property
 
@@ -113,7 +98,7 @@ Public Class WebTextArea : Inherits WebFormControl
     ''' </summary>
     Public ReadOnly Property SelectionLength As Integer
         Get
-            Return Math.Max(0, Math.Min(mSelectionLength, mText.Length - SelectionStart))
+            Return Math.Max(0, Math.Min(ReportedSelectionLength, Text.Length - SelectionStart))
         End Get
     End Property
 
@@ -122,40 +107,8 @@ Public Class WebTextArea : Inherits WebFormControl
     ''' </summary>
     Public ReadOnly Property SelectedText As String
         Get
-            Return mText.Substring(SelectionStart, SelectionLength)
+            Return Text.Substring(SelectionStart, SelectionLength)
         End Get
     End Property
-
-    ''' <summary>
-    ''' Selects rLength characters from rStart (0 = just place the caret).
-    ''' </summary>
-    Public Sub SetSelection(rStart As Integer, rLength As Integer)
-        mSelectionStart = rStart
-        mSelectionLength = rLength
-        CallMethod("setSelection", rStart, rLength)
-    End Sub
-
-    ''' <summary>
-    ''' Reads Input (evtData = whole text, while typing when changeEventEnabled), PropertyChange
-    ''' (whole text, on change), Leave (whole text; raises Leave) and Selection_Changed (evtData =
-    ''' JSON [selectionStart, selectionLength], sent before Input/Leave when the caret moved).
-    ''' </summary>
-    Protected Friend Overrides Sub HandleEvent(rEvent As EventType, rData As String)
-        Select Case rEvent
-            Case EventType.Input, EventType.PropertyChange
-                ChangeText(rData)
-            Case EventType.Leave
-                ChangeText(rData)
-                MyBase.HandleEvent(rEvent, rData)
-            Case EventType.Selection_Changed
-                Dim lzRange As List(Of Object) = TryCast(Json.Decode(rData), List(Of Object))
-                If lzRange IsNot Nothing AndAlso lzRange.Count >= 2 Then
-                    mSelectionStart = CInt(lzRange(0))
-                    mSelectionLength = CInt(lzRange(1))
-                End If
-            Case Else
-                MyBase.HandleEvent(rEvent, rData)
-        End Select
-    End Sub
 
 End Class
