@@ -549,24 +549,16 @@ Namespace ZalvaRen.Weltavel.Common
     ''' </summary>
     Public Class MemberPrivileges
 
-        Private mstrMemberID As String
         Private mzMemberships As New List(Of GroupMembership)
 
         ''' <summary>
         ''' The memberships of rstrMemberID in the groups of the cache.
         ''' </summary>
         Friend Sub New(ByVal rstrMemberID As String, ByVal rzGroups As GroupCollection)
-            mstrMemberID = rstrMemberID
             For Each lzGroup As Group In rzGroups
                 If lzGroup.Members.ContainsKey(rstrMemberID) Then mzMemberships.Add(New GroupMembership(lzGroup.ObjectID, lzGroup.Members(rstrMemberID)))
             Next
         End Sub
-
-        Friend ReadOnly Property MemberID As String
-            Get
-                Return mstrMemberID
-            End Get
-        End Property
 
         Public ReadOnly Property GroupMemberships As List(Of GroupMembership)
             Get

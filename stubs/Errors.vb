@@ -49,7 +49,7 @@ Namespace ZalvaRen.Weltavel.Common
             For Each lzFrame As System.Diagnostics.StackFrame In lzTrace.GetFrames
                 Dim lzMethod = lzFrame.GetMethod
                 If lzMethod Is Nothing OrElse lzMethod.DeclaringType Is Nothing Then Continue For
-                If GetType(WeltavelError).IsAssignableFrom(lzMethod.DeclaringType) OrElse lzMethod.DeclaringType Is GetType(CommonErrorFunctions) Then Continue For
+                If GetType(WeltavelError).IsAssignableFrom(lzMethod.DeclaringType) Then Continue For
                 mstrClassName = lzMethod.DeclaringType.FullName
                 mstrMethodName = lzMethod.Name
                 Exit For
@@ -276,17 +276,6 @@ Namespace ZalvaRen.Weltavel.Common
         End Function
 
     End Class
-
-    ''' <summary>
-    ''' Message functions callable without the class name.
-    ''' </summary>
-    Public Module CommonErrorFunctions
-
-        Public Function CIM001(ByVal rzEx As Exception) As WeltavelError
-            Return WeltavelError.CIM001(rzEx)
-        End Function
-
-    End Module
 
     ''' <summary>
     ''' Thrown where a Select Case meets an enum value it does not handle.

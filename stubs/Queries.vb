@@ -340,12 +340,6 @@ Namespace ZalvaRen.Weltavel.Common
             End Select
         End Function
 
-        Friend ReadOnly Property SubQuery As Object
-            Get
-                Return mzSubQuery
-            End Get
-        End Property
-
         Friend Overrides Function Test(ByVal rzTarget As QueryTarget, ByVal rzContext As QueryContext) As Boolean
             Dim lzFieldValues As List(Of String) = QueryTarget.ToStrings(rzTarget.GetValue(mstrFieldID))
             Dim lzValues As IEnumerable(Of String) = mzValues
@@ -829,12 +823,6 @@ Namespace ZalvaRen.Weltavel.Common
             mblnFlag = rblnFlag
             mblnIgnoreItemsInFinalState = rblnIgnoreItemsInFinalState
         End Sub
-
-        Friend ReadOnly Property Detail As ge_CILinkDetail
-            Get
-                Return meDetail
-            End Get
-        End Property
 
         Friend ReadOnly Property Where As QueryBlock
             Get
