@@ -231,12 +231,10 @@ Namespace ZalvaRen.Weltavel.Common
     End Class
 
     ''' <summary>
-    ''' The links of a link set (1-based), with their pending changes.
+    ''' The links of a link set (1-based), with their pending changes; Count includes those marked for deletion.
     ''' </summary>
     Public Class CILinkDataCollection
-        Implements IEnumerable(Of CILinkData)
-
-        Private ReadOnly mzList As New List(Of CILinkData)
+        Inherits ListCollectionBase(Of CILinkData)
 
         Public Sub New()
         End Sub
@@ -258,15 +256,6 @@ Namespace ZalvaRen.Weltavel.Common
         Default Public ReadOnly Property Item(ByVal rintIndex As Integer) As CILinkData
             Get
                 Return mzList(rintIndex - 1)
-            End Get
-        End Property
-
-        ''' <summary>
-        ''' All links, those marked for deletion too.
-        ''' </summary>
-        Public ReadOnly Property Count As Integer
-            Get
-                Return mzList.Count
             End Get
         End Property
 
@@ -349,14 +338,6 @@ Namespace ZalvaRen.Weltavel.Common
             Next
         End Sub
 
-        Public Function GetEnumerator() As IEnumerator(Of CILinkData) Implements IEnumerable(Of CILinkData).GetEnumerator
-            Return mzList.GetEnumerator
-        End Function
-
-        Private Function GetEnumerator1() As System.Collections.IEnumerator Implements System.Collections.IEnumerable.GetEnumerator
-            Return mzList.GetEnumerator
-        End Function
-
     End Class
 
     ''' <summary>
@@ -422,9 +403,7 @@ Namespace ZalvaRen.Weltavel.Common
     ''' The link sets of an item, keyed by valid link key text.
     ''' </summary>
     Public Class LinkSetCollection
-        Implements IEnumerable(Of LinkSet)
-
-        Private ReadOnly mzList As New List(Of LinkSet)
+        Inherits ListCollectionBase(Of LinkSet)
 
         Public Sub New()
         End Sub
@@ -480,14 +459,6 @@ Namespace ZalvaRen.Weltavel.Common
         Public Function GetLinkTargets(ByVal rstrValidLinkKey As String) As KeyList
             If Not Exists(rstrValidLinkKey) Then Return New KeyList
             Return Item(rstrValidLinkKey).GetTargetIds
-        End Function
-
-        Public Function GetEnumerator() As IEnumerator(Of LinkSet) Implements IEnumerable(Of LinkSet).GetEnumerator
-            Return mzList.GetEnumerator
-        End Function
-
-        Private Function GetEnumerator1() As System.Collections.IEnumerator Implements System.Collections.IEnumerable.GetEnumerator
-            Return mzList.GetEnumerator
         End Function
 
     End Class

@@ -11,9 +11,8 @@ Namespace ZalvaRen.Weltavel.Common
     ''' A missing ID gives Nothing.
     ''' </summary>
     Public MustInherit Class IdCollection(Of T As Class)
-        Implements IEnumerable(Of T)
+        Inherits ListCollectionBase(Of T)
 
-        Private mzList As New List(Of T)
         Private mzIndex As New Dictionary(Of String, T)(StringComparer.OrdinalIgnoreCase)
 
         Protected MustOverride Function KeyOf(ByVal rzItem As T) As String
@@ -40,12 +39,6 @@ Namespace ZalvaRen.Weltavel.Common
             Return mzList(CInt(rKey) - 1)
         End Function
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return mzList.Count
-            End Get
-        End Property
-
         Public Function Exists(ByVal rstrKey As String) As Boolean
             Return rstrKey IsNot Nothing AndAlso mzIndex.ContainsKey(rstrKey)
         End Function
@@ -64,14 +57,6 @@ Namespace ZalvaRen.Weltavel.Common
                 Return mzList.Select(Function(i) KeyOf(i)).ToList
             End Get
         End Property
-
-        Public Function GetEnumerator() As IEnumerator(Of T) Implements IEnumerable(Of T).GetEnumerator
-            Return mzList.GetEnumerator
-        End Function
-
-        Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return mzList.GetEnumerator
-        End Function
 
     End Class
 
@@ -499,21 +484,11 @@ Namespace ZalvaRen.Weltavel.Common
     End Class
 
     Public Class GroupMemberListCollection
-        Implements IEnumerable(Of GroupMemberList)
-
-        Private mzList As New List(Of GroupMemberList)
+        Inherits ListCollectionBase(Of GroupMemberList)
 
         Friend Sub Add(ByVal rzList As GroupMemberList)
             mzList.Add(rzList)
         End Sub
-
-        Public Function GetEnumerator() As IEnumerator(Of GroupMemberList) Implements IEnumerable(Of GroupMemberList).GetEnumerator
-            Return mzList.GetEnumerator
-        End Function
-
-        Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return mzList.GetEnumerator
-        End Function
 
     End Class
 
@@ -974,19 +949,11 @@ Namespace ZalvaRen.Weltavel.Common
     ''' Transitions from one status, 1-based.
     ''' </summary>
     Public Class LifeCycleTransitionCollection
-        Implements IEnumerable(Of LifeCycleTransition)
-
-        Private mzList As New List(Of LifeCycleTransition)
+        Inherits ListCollectionBase(Of LifeCycleTransition)
 
         Friend Sub Add(ByVal rzTransition As LifeCycleTransition)
             mzList.Add(rzTransition)
         End Sub
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return mzList.Count
-            End Get
-        End Property
 
         Default Public ReadOnly Property Item(ByVal rintIndex As Integer) As LifeCycleTransition
             Get
@@ -1002,14 +969,6 @@ Namespace ZalvaRen.Weltavel.Common
                 Return New KeyList(mzList.Select(Function(t) t.ToStatusObjectID))
             End Get
         End Property
-
-        Public Function GetEnumerator() As IEnumerator(Of LifeCycleTransition) Implements IEnumerable(Of LifeCycleTransition).GetEnumerator
-            Return mzList.GetEnumerator
-        End Function
-
-        Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return mzList.GetEnumerator
-        End Function
 
     End Class
 

@@ -206,6 +206,31 @@ Namespace ZalvaRen.Weltavel.Common
     End Class
 
     ''' <summary>
+    ''' Base of the list collections: the items in order, their number and For Each over them. Finding an
+    ''' item (0- or 1-based position, ID) is each collection's own.
+    ''' </summary>
+    Public MustInherit Class ListCollectionBase(Of T)
+        Implements IEnumerable(Of T)
+
+        Protected ReadOnly mzList As New List(Of T)
+
+        Public ReadOnly Property Count As Integer
+            Get
+                Return mzList.Count
+            End Get
+        End Property
+
+        Public Function GetEnumerator() As IEnumerator(Of T) Implements IEnumerable(Of T).GetEnumerator
+            Return mzList.GetEnumerator
+        End Function
+
+        Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
+            Return mzList.GetEnumerator
+        End Function
+
+    End Class
+
+    ''' <summary>
     ''' Base of keyed collections: objects in insertion order, each with a unique key; positions are 1-based.
     ''' </summary>
     Public Class KeyedCollectionBase

@@ -239,9 +239,7 @@ Namespace ZalvaRen.Weltavel.Common
     ''' The errors of an ErrorInfo, 0-based.
     ''' </summary>
     Public Class WeltavelErrorCollection
-        Implements IEnumerable(Of WeltavelError)
-
-        Private mzList As New List(Of WeltavelError)
+        Inherits ListCollectionBase(Of WeltavelError)
 
         Friend Sub Add(ByVal rzError As WeltavelError)
             mzList.Add(rzError)
@@ -253,26 +251,12 @@ Namespace ZalvaRen.Weltavel.Common
             End Get
         End Property
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return mzList.Count
-            End Get
-        End Property
-
         ''' <summary>
         ''' The error added last, Nothing when there is none.
         ''' </summary>
         Public Function GetLastError() As WeltavelError
             If mzList.Count = 0 Then Return Nothing
             Return mzList(mzList.Count - 1)
-        End Function
-
-        Public Function GetEnumerator() As IEnumerator(Of WeltavelError) Implements IEnumerable(Of WeltavelError).GetEnumerator
-            Return mzList.GetEnumerator
-        End Function
-
-        Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return mzList.GetEnumerator
         End Function
 
     End Class

@@ -73,9 +73,7 @@ Namespace ZalvaRen.Weltavel.Common
     ''' &lt;Files&gt;&lt;File Name ILM Path Size Updated/&gt;...&lt;/Files&gt;.
     ''' </summary>
     Public Class FileAttachmentCollection
-        Implements IEnumerable(Of FileAttachmentsEntry)
-
-        Private mzList As New List(Of FileAttachmentsEntry)
+        Inherits ListCollectionBase(Of FileAttachmentsEntry)
 
         Public Sub New()
         End Sub
@@ -94,12 +92,6 @@ Namespace ZalvaRen.Weltavel.Common
         Public Sub Add(ByVal rzEntry As FileAttachmentsEntry)
             mzList.Add(rzEntry)
         End Sub
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return mzList.Count
-            End Get
-        End Property
 
         ''' <summary>
         ''' By 1-based position or by item library ID (Nothing when absent).
@@ -123,14 +115,6 @@ Namespace ZalvaRen.Weltavel.Common
             Return New SerializedData(New XElement("Files", mzList.Select(Function(e) New XElement("File",
                 New XAttribute("Name", If(e.Name, "")), New XAttribute("ILM", If(e.ItemLibraryID, "")), New XAttribute("Path", If(e.FilePath, "")),
                 New XAttribute("Size", e.FileSize), New XAttribute("Updated", If(e.LastUpdated Is Nothing, "", e.LastUpdated.ToString))))).ToString(SaveOptions.DisableFormatting))
-        End Function
-
-        Public Function GetEnumerator() As IEnumerator(Of FileAttachmentsEntry) Implements IEnumerable(Of FileAttachmentsEntry).GetEnumerator
-            Return mzList.GetEnumerator
-        End Function
-
-        Private Function GetEnumerator1() As System.Collections.IEnumerator Implements System.Collections.IEnumerable.GetEnumerator
-            Return mzList.GetEnumerator
         End Function
 
     End Class

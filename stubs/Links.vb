@@ -478,9 +478,7 @@ Namespace ZalvaRen.Weltavel.Common
     ''' The type criteria of a valid-link part, 0-based.
     ''' </summary>
     Public Class ValidLinkTypes
-        Implements IEnumerable(Of ValidTypeCriteria)
-
-        Private mzList As New List(Of ValidTypeCriteria)
+        Inherits ListCollectionBase(Of ValidTypeCriteria)
 
         Friend Sub Add(ByVal rzCriteria As ValidTypeCriteria)
             mzList.Add(rzCriteria)
@@ -492,26 +490,12 @@ Namespace ZalvaRen.Weltavel.Common
             End Get
         End Property
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return mzList.Count
-            End Get
-        End Property
-
         Public Function GetAllItemTypeIDs() As KeyList
             Dim lzResult As New KeyList
             For Each lzCriteria As ValidTypeCriteria In mzList
                 lzResult.AddIfNotPresent(lzCriteria.CITypeID)
             Next
             Return lzResult
-        End Function
-
-        Public Function GetEnumerator() As IEnumerator(Of ValidTypeCriteria) Implements IEnumerable(Of ValidTypeCriteria).GetEnumerator
-            Return mzList.GetEnumerator
-        End Function
-
-        Private Function GetEnumerator1() As System.Collections.IEnumerator Implements System.Collections.IEnumerable.GetEnumerator
-            Return mzList.GetEnumerator
         End Function
 
     End Class

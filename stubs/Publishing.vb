@@ -83,20 +83,18 @@ Namespace ZalvaRen.Weltavel.Common
     ''' Publishable items keyed by ObjectID.
     ''' </summary>
     Public Class PublishableItemCollection
-        Implements IEnumerable(Of PublishableItem)
-
-        Private ReadOnly mzItems As New List(Of PublishableItem)
+        Inherits ListCollectionBase(Of PublishableItem)
 
         Public Sub New()
         End Sub
 
         Public Sub Add(ByVal rzItem As PublishableItem)
             Remove(rzItem.ObjectID)
-            mzItems.Add(rzItem)
+            mzList.Add(rzItem)
         End Sub
 
         Public Function Exists(ByVal rstrObjID As String) As Boolean
-            Return mzItems.Any(Function(i) i.ObjectID.Equals(rstrObjID, StringComparison.OrdinalIgnoreCase))
+            Return mzList.Any(Function(i) i.ObjectID.Equals(rstrObjID, StringComparison.OrdinalIgnoreCase))
         End Function
 
         ''' <summary>
@@ -104,28 +102,20 @@ Namespace ZalvaRen.Weltavel.Common
         ''' </summary>
         Default Public ReadOnly Property Item(ByVal rKey As Object) As PublishableItem
             Get
-                If TypeOf rKey Is String Then Return mzItems.First(Function(i) i.ObjectID.Equals(CStr(rKey), StringComparison.OrdinalIgnoreCase))
-                Return mzItems(CInt(rKey) - 1)
+                If TypeOf rKey Is String Then Return mzList.First(Function(i) i.ObjectID.Equals(CStr(rKey), StringComparison.OrdinalIgnoreCase))
+                Return mzList(CInt(rKey) - 1)
             End Get
         End Property
 
         Public ReadOnly Property KeyList As KeyList
             Get
-                Return New KeyList(mzItems.Select(Function(i) i.ObjectID))
+                Return New KeyList(mzList.Select(Function(i) i.ObjectID))
             End Get
         End Property
 
         Public Sub Remove(ByVal rstrObjID As String)
-            mzItems.RemoveAll(Function(i) i.ObjectID.Equals(rstrObjID, StringComparison.OrdinalIgnoreCase))
+            mzList.RemoveAll(Function(i) i.ObjectID.Equals(rstrObjID, StringComparison.OrdinalIgnoreCase))
         End Sub
-
-        Public Function GetEnumerator() As IEnumerator(Of PublishableItem) Implements IEnumerable(Of PublishableItem).GetEnumerator
-            Return mzItems.GetEnumerator
-        End Function
-
-        Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return mzItems.GetEnumerator
-        End Function
 
     End Class
 

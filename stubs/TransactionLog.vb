@@ -170,19 +170,11 @@ Namespace ZalvaRen.Weltavel.Common
     ''' Activities keyed by activity ID; Item takes a 1-based index or an activity ID.
     ''' </summary>
     Public Class ActivityCollection
-        Implements IEnumerable(Of Activity)
-
-        Private ReadOnly mzList As New List(Of Activity)
+        Inherits ListCollectionBase(Of Activity)
 
         Friend Sub Add(ByVal rzActivity As Activity)
             mzList.Add(rzActivity)
         End Sub
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return mzList.Count
-            End Get
-        End Property
 
         Default Public ReadOnly Property Item(ByVal rKey As Object) As Activity
             Get
@@ -194,14 +186,6 @@ Namespace ZalvaRen.Weltavel.Common
                 Return mzList(CInt(rKey) - 1)
             End Get
         End Property
-
-        Public Function GetEnumerator() As IEnumerator(Of Activity) Implements IEnumerable(Of Activity).GetEnumerator
-            Return mzList.GetEnumerator
-        End Function
-
-        Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return mzList.GetEnumerator
-        End Function
 
     End Class
 

@@ -283,9 +283,7 @@ Namespace ZalvaRen.Weltavel.Common
     ''' The symbolics of a query keyed by upper-case name, in the order added.
     ''' </summary>
     Public Class QuerySymbolicCollection
-        Implements IEnumerable(Of QuerySymbolic)
-
-        Private ReadOnly mzList As New List(Of QuerySymbolic)
+        Inherits ListCollectionBase(Of QuerySymbolic)
 
         Public Sub New()
         End Sub
@@ -305,12 +303,6 @@ Namespace ZalvaRen.Weltavel.Common
             Next
             Return lzClone
         End Function
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return mzList.Count
-            End Get
-        End Property
 
         Public Function Exists(ByVal rstrName As String) As Boolean
             Return mzList.Any(Function(s) s.Name.Equals(rstrName, StringComparison.OrdinalIgnoreCase))
@@ -346,14 +338,6 @@ Namespace ZalvaRen.Weltavel.Common
         Public Sub Remove(ByVal rstrName As String)
             mzList.RemoveAll(Function(s) s.Name.Equals(rstrName, StringComparison.OrdinalIgnoreCase))
         End Sub
-
-        Public Function GetEnumerator() As IEnumerator(Of QuerySymbolic) Implements IEnumerable(Of QuerySymbolic).GetEnumerator
-            Return mzList.GetEnumerator
-        End Function
-
-        Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return mzList.GetEnumerator
-        End Function
 
     End Class
 

@@ -150,9 +150,7 @@ Namespace ZalvaRen.Weltavel.Common
     ''' A selection of objects (1-based), handed to plug-ins and context menus.
     ''' </summary>
     Public Class WeltavelObjects
-        Implements IEnumerable(Of WeltavelObject)
-
-        Private ReadOnly mzList As New List(Of WeltavelObject)
+        Inherits ListCollectionBase(Of WeltavelObject)
 
         Public Sub New()
         End Sub
@@ -160,12 +158,6 @@ Namespace ZalvaRen.Weltavel.Common
         Public Sub Add(ByVal rzObject As WeltavelObject)
             mzList.Add(rzObject)
         End Sub
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return mzList.Count
-            End Get
-        End Property
 
         Public ReadOnly Property KeyList As KeyList
             Get
@@ -182,14 +174,6 @@ Namespace ZalvaRen.Weltavel.Common
                 Return mzList(rintIndex - 1)
             End Get
         End Property
-
-        Public Function GetEnumerator() As IEnumerator(Of WeltavelObject) Implements IEnumerable(Of WeltavelObject).GetEnumerator
-            Return mzList.GetEnumerator
-        End Function
-
-        Private Function GetEnumerator1() As System.Collections.IEnumerator Implements System.Collections.IEnumerable.GetEnumerator
-            Return mzList.GetEnumerator
-        End Function
 
     End Class
 
