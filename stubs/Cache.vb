@@ -7,8 +7,8 @@ Imports System.Xml.Linq
 Namespace ZalvaRen.Weltavel.Common
 
     ''' <summary>
-    ''' Base of the keyed metadata collections: items in load order, found by ID (without case) or 1-based position.
-    ''' A missing ID gives Nothing.
+    ''' Base of the keyed collections (metadata, live objects, field values): items in the order added, found by ID
+    ''' (without case) or 1-based position. A missing ID gives Nothing.
     ''' </summary>
     Public MustInherit Class IdCollection(Of T As Class)
         Inherits ListCollectionBase(Of T)
@@ -38,6 +38,18 @@ Namespace ZalvaRen.Weltavel.Common
             End If
             Return mzList(CInt(rKey) - 1)
         End Function
+
+        Friend Function TryGetItem(ByVal rstrKey As String, ByRef rzItem As T) As Boolean
+            Return mzIndex.TryGetValue(rstrKey, rzItem)
+        End Function
+
+        Friend Sub RemoveItem(ByVal rstrKey As String)
+            Dim lzItem As T = Nothing
+            If mzIndex.TryGetValue(rstrKey, lzItem) Then
+                mzList.Remove(lzItem)
+                mzIndex.Remove(rstrKey)
+            End If
+        End Sub
 
         Public Function Exists(ByVal rstrKey As String) As Boolean
             Return rstrKey IsNot Nothing AndAlso mzIndex.ContainsKey(rstrKey)

@@ -98,48 +98,28 @@ Namespace ZalvaRen.Weltavel.Common
     ''' The field values of an item or link, in order, keyed by field ID.
     ''' </summary>
     Public Class FieldDataCollection
-        Implements IEnumerable(Of FieldData)
-
-        Private ReadOnly mzList As New List(Of FieldData)
-        Private ReadOnly mzByID As New Dictionary(Of String, FieldData)(StringComparer.OrdinalIgnoreCase)
+        Inherits IdCollection(Of FieldData)
 
         Public Sub New()
         End Sub
+
+        Protected Overrides Function KeyOf(ByVal rzItem As FieldData) As String
+            Return rzItem.FieldObjectID
+        End Function
 
         ''' <summary>
         ''' Adds a field; a field with the same ID is replaced in its place.
         ''' </summary>
         Public Sub Add(ByVal rzFieldData As FieldData)
-            Dim lzOld As FieldData = Nothing
-            If mzByID.TryGetValue(rzFieldData.FieldObjectID, lzOld) Then
-                mzList(mzList.IndexOf(lzOld)) = rzFieldData
-            Else
-                mzList.Add(rzFieldData)
-            End If
-            mzByID(rzFieldData.FieldObjectID) = rzFieldData
+            AddItem(rzFieldData)
         End Sub
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return mzList.Count
-            End Get
-        End Property
-
-        Public Function Exists(ByVal rstrFieldID As String) As Boolean
-            Return rstrFieldID IsNot Nothing AndAlso mzByID.ContainsKey(rstrFieldID)
-        End Function
 
         ''' <summary>
         ''' A field by ID, or by 1-based position; Nothing when there is none.
         ''' </summary>
         Default Public ReadOnly Property Item(ByVal rKey As Object) As FieldData
             Get
-                If TypeOf rKey Is String Then
-                    Dim lzField As FieldData = Nothing
-                    mzByID.TryGetValue(CStr(rKey), lzField)
-                    Return lzField
-                End If
-                Return mzList(CInt(rKey) - 1)
+                Return GetByKey(rKey)
             End Get
         End Property
 
@@ -148,7 +128,7 @@ Namespace ZalvaRen.Weltavel.Common
         ''' </summary>
         Friend Function GetValue(ByVal rstrFieldID As String) As String
             Dim lzField As FieldData = Nothing
-            If mzByID.TryGetValue(rstrFieldID, lzField) Then Return lzField.Value
+            If TryGetItem(rstrFieldID, lzField) Then Return lzField.Value
             Return ""
         End Function
 
@@ -157,20 +137,12 @@ Namespace ZalvaRen.Weltavel.Common
         ''' </summary>
         Friend Sub SetValue(ByVal rstrFieldID As String, ByVal rstrValue As String, ByVal reAccess As ge_AccessLevel)
             Dim lzField As FieldData = Nothing
-            If mzByID.TryGetValue(rstrFieldID, lzField) Then
+            If TryGetItem(rstrFieldID, lzField) Then
                 lzField.Value = rstrValue
             Else
                 Add(New FieldData(rstrFieldID, rstrValue, reAccess, Nothing))
             End If
         End Sub
-
-        Public Function GetEnumerator() As IEnumerator(Of FieldData) Implements IEnumerable(Of FieldData).GetEnumerator
-            Return mzList.GetEnumerator
-        End Function
-
-        Private Function GetEnumerator1() As System.Collections.IEnumerator Implements System.Collections.IEnumerable.GetEnumerator
-            Return mzList.GetEnumerator
-        End Function
 
     End Class
 

@@ -7,25 +7,20 @@ Namespace ZalvaRen.Weltavel.Common
     ''' An ordered collection of live objects keyed by ObjectID; index access is 1-based.
     ''' </summary>
     Public Class LiveObjects
-        Implements IEnumerable(Of LiveObject)
-
-        Private ReadOnly mzList As New List(Of LiveObject)
-        Private ReadOnly mzByID As New Dictionary(Of String, LiveObject)(StringComparer.OrdinalIgnoreCase)
+        Inherits IdCollection(Of LiveObject)
 
         Public Sub New()
         End Sub
+
+        Protected Overrides Function KeyOf(ByVal rzItem As LiveObject) As String
+            Return rzItem.ObjectID
+        End Function
 
         ''' <summary>
         ''' Adds an object; one with the same ObjectID is replaced in its place.
         ''' </summary>
         Public Sub Add(ByVal rzObject As LiveObject)
-            Dim lzOld As LiveObject = Nothing
-            If mzByID.TryGetValue(rzObject.ObjectID, lzOld) Then
-                mzList(mzList.IndexOf(lzOld)) = rzObject
-            Else
-                mzList.Add(rzObject)
-            End If
-            mzByID(rzObject.ObjectID) = rzObject
+            AddItem(rzObject)
         End Sub
 
         ''' <summary>
@@ -49,16 +44,6 @@ Namespace ZalvaRen.Weltavel.Common
             Add(DirectCast(rzObject, LiveObject))
         End Sub
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return mzList.Count
-            End Get
-        End Property
-
-        Public Function Exists(ByVal rstrObjectID As String) As Boolean
-            Return rstrObjectID IsNot Nothing AndAlso mzByID.ContainsKey(rstrObjectID)
-        End Function
-
         Public Function GetLiveObject(ByVal rintIndex As Integer) As LiveObject
             Return mzList(rintIndex - 1)
         End Function
@@ -68,7 +53,7 @@ Namespace ZalvaRen.Weltavel.Common
         ''' </summary>
         Public Function GetLiveObject(ByVal rstrObjectID As String) As LiveObject
             Dim lzObject As LiveObject = Nothing
-            mzByID.TryGetValue(rstrObjectID, lzObject)
+            TryGetItem(rstrObjectID, lzObject)
             Return lzObject
         End Function
 
@@ -139,21 +124,8 @@ Namespace ZalvaRen.Weltavel.Common
             Return lzSubset
         End Function
 
-        ''' <summary>
-        ''' The ObjectIDs in order.
-        ''' </summary>
-        Public ReadOnly Property KeyList As KeyList
-            Get
-                Return New KeyList(mzList.Select(Function(o) o.ObjectID))
-            End Get
-        End Property
-
         Public Sub Remove(ByVal rstrObjectID As String)
-            Dim lzObject As LiveObject = Nothing
-            If mzByID.TryGetValue(rstrObjectID, lzObject) Then
-                mzList.Remove(lzObject)
-                mzByID.Remove(rstrObjectID)
-            End If
+            RemoveItem(rstrObjectID)
         End Sub
 
         Public Sub Remove(ByVal rzObjectIDs As KeyList)
@@ -165,14 +137,6 @@ Namespace ZalvaRen.Weltavel.Common
         Public Sub RemoveIfExists(ByVal rzObjectIDs As KeyList)
             Remove(rzObjectIDs)
         End Sub
-
-        Public Function GetEnumerator() As IEnumerator(Of LiveObject) Implements IEnumerable(Of LiveObject).GetEnumerator
-            Return mzList.GetEnumerator
-        End Function
-
-        Private Function GetEnumerator1() As System.Collections.IEnumerator Implements System.Collections.IEnumerable.GetEnumerator
-            Return mzList.GetEnumerator
-        End Function
 
 #Region " Tables "
 
