@@ -555,17 +555,16 @@ Namespace ZalvaRen.Weltavel.Common
     End Class
 
     ''' <summary>
-    ''' AND of query blocks (an empty AND matches everything).
+    ''' Base of QueryAND and QueryOR: the blocks they join, serialized under the kind's name.
     ''' </summary>
-    Public Class QueryAND
+    Public MustInherit Class QueryBlockList
         Inherits QueryBlock
 
+        Private ReadOnly mstrKind As String
         Private ReadOnly mzBlocks As New List(Of QueryBlock)
 
-        Public Sub New()
-        End Sub
-
-        Public Sub New(ByVal ParamArray rzBlocks() As QueryBlock)
+        Protected Sub New(ByVal rstrKind As String, ByVal rzBlocks() As QueryBlock)
+            mstrKind = rstrKind
             mzBlocks.AddRange(rzBlocks.Where(Function(b) b IsNot Nothing))
         End Sub
 
@@ -575,13 +574,9 @@ Namespace ZalvaRen.Weltavel.Common
             End Get
         End Property
 
-        Friend Overrides Function Test(ByVal rzTarget As QueryTarget, ByVal rzContext As QueryContext) As Boolean
-            Return mzBlocks.All(Function(b) b.Matches(rzTarget, rzContext))
-        End Function
-
         Friend Overrides Sub Serialize(ByVal rzOut As StringBuilder)
             rzOut.Append("["c)
-            WriteHeader(rzOut, "QueryAND")
+            WriteHeader(rzOut, mstrKind)
             For Each lzBlock As QueryBlock In mzBlocks
                 lzBlock.Serialize(rzOut)
             Next
@@ -591,38 +586,34 @@ Namespace ZalvaRen.Weltavel.Common
     End Class
 
     ''' <summary>
+    ''' AND of query blocks (an empty AND matches everything).
+    ''' </summary>
+    Public Class QueryAND
+        Inherits QueryBlockList
+
+        Public Sub New(ByVal ParamArray rzBlocks() As QueryBlock)
+            MyBase.New("QueryAND", rzBlocks)
+        End Sub
+
+        Friend Overrides Function Test(ByVal rzTarget As QueryTarget, ByVal rzContext As QueryContext) As Boolean
+            Return QueryBlocks.All(Function(b) b.Matches(rzTarget, rzContext))
+        End Function
+
+    End Class
+
+    ''' <summary>
     ''' OR of query blocks (an empty OR matches nothing).
     ''' </summary>
     Public Class QueryOR
-        Inherits QueryBlock
-
-        Private ReadOnly mzBlocks As New List(Of QueryBlock)
-
-        Public Sub New()
-        End Sub
+        Inherits QueryBlockList
 
         Public Sub New(ByVal ParamArray rzBlocks() As QueryBlock)
-            mzBlocks.AddRange(rzBlocks.Where(Function(b) b IsNot Nothing))
+            MyBase.New("QueryOR", rzBlocks)
         End Sub
-
-        Public ReadOnly Property QueryBlocks As List(Of QueryBlock)
-            Get
-                Return mzBlocks
-            End Get
-        End Property
 
         Friend Overrides Function Test(ByVal rzTarget As QueryTarget, ByVal rzContext As QueryContext) As Boolean
-            Return mzBlocks.Any(Function(b) b.Matches(rzTarget, rzContext))
+            Return QueryBlocks.Any(Function(b) b.Matches(rzTarget, rzContext))
         End Function
-
-        Friend Overrides Sub Serialize(ByVal rzOut As StringBuilder)
-            rzOut.Append("["c)
-            WriteHeader(rzOut, "QueryOR")
-            For Each lzBlock As QueryBlock In mzBlocks
-                lzBlock.Serialize(rzOut)
-            Next
-            rzOut.Append("]"c)
-        End Sub
 
     End Class
 
