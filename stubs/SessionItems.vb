@@ -53,33 +53,29 @@ Namespace ZalvaRen.Weltavel.UI
         ''' Reads one link (seen from its source).
         ''' </summary>
         Public Function GetCILink(ByVal rstrLinkObjID As String, ByRef rzCILink As CILink, ByRef rzErr As ErrorInfo) As Integer
-            If rzErr Is Nothing Then rzErr = New ErrorInfo
-            Dim lintRC As Integer = 0
-            If Not IsLoggedIn Then Return AddItemError(lintRC, rzErr, WeltavelError.CIS001("GetCILink"))
-            Try
-                SyncLock Store.SyncRoot
-                    Dim lzLink As CILink = TryCast(ReadItem(rstrLinkObjID, ge_CIDetail.allAttributes, False), CILink)
-                    If lzLink Is Nothing Then Return AddItemError(lintRC, rzErr, ErrNotFound(rstrLinkObjID))
-                    rzCILink = lzLink
-                End SyncLock
-                Return lintRC
-            Catch ex As Exception
-                Return AddItemError(lintRC, rzErr, WeltavelError.CIM001(ex))
-            End Try
+            Return ReadOne("GetCILink", rstrLinkObjID, ge_CIDetail.allAttributes, rzCILink, rzErr)
         End Function
 
         ''' <summary>
         ''' The identity (type, kind, status, display text) of an item.
         ''' </summary>
         Public Function GetObjectSpec(ByVal rstrObjID As String, ByRef rzObjectSpec As ObjectSpec, ByRef rzErr As ErrorInfo) As Integer
+            Return ReadOne("GetObjectSpec", rstrObjID, ge_CIDetail.IdentityOnly, rzObjectSpec, rzErr)
+        End Function
+
+        ''' <summary>
+        ''' Reads one object at a detail level as a T (the call rstrCall of GetCILink, GetObjectSpec); not found when
+        ''' there is none the user may read, or it is no T.
+        ''' </summary>
+        Private Function ReadOne(Of T As LiveObject)(ByVal rstrCall As String, ByVal rstrObjID As String, ByVal reDetail As ge_CIDetail, ByRef rzObject As T, ByRef rzErr As ErrorInfo) As Integer
             If rzErr Is Nothing Then rzErr = New ErrorInfo
             Dim lintRC As Integer = 0
-            If Not IsLoggedIn Then Return AddItemError(lintRC, rzErr, WeltavelError.CIS001("GetObjectSpec"))
+            If Not IsLoggedIn Then Return AddItemError(lintRC, rzErr, WeltavelError.CIS001(rstrCall))
             Try
                 SyncLock Store.SyncRoot
-                    Dim lzSpec As ObjectSpec = TryCast(ReadItem(rstrObjID, ge_CIDetail.IdentityOnly, False), ObjectSpec)
-                    If lzSpec Is Nothing Then Return AddItemError(lintRC, rzErr, ErrNotFound(rstrObjID))
-                    rzObjectSpec = lzSpec
+                    Dim lzObject As T = TryCast(ReadItem(rstrObjID, reDetail, False), T)
+                    If lzObject Is Nothing Then Return AddItemError(lintRC, rzErr, ErrNotFound(rstrObjID))
+                    rzObject = lzObject
                 End SyncLock
                 Return lintRC
             Catch ex As Exception
@@ -178,6 +174,14 @@ Namespace ZalvaRen.Weltavel.UI
             End If
             Dim lzItem As CIObject = DirectCast(rzStored, CIObject)
             Return ReadPermittedBucketsAndItemTypes.IsUserAllowedToViewBucket(lzItem.CIBucket) AndAlso ReadPermittedBucketsAndItemTypes.IsUserAllowedToViewItemType(lzItem.CIType)
+        End Function
+
+        ''' <summary>
+        ''' The stored item (CI, stem or version) itself when it exists and the user may read it, else Nothing.
+        ''' </summary>
+        Private Function GetReadableItem(ByVal rstrObjectID As String) As CIObject
+            If Not IsReadPermitted(rstrObjectID) Then Return Nothing
+            Return TryCast(Store.Objects(rstrObjectID), CIObject)
         End Function
 
         ''' <summary>
@@ -295,8 +299,7 @@ Namespace ZalvaRen.Weltavel.UI
             Try
                 SyncLock Store.SyncRoot
                     If Not CanWrite() Then Return AddItemError(lintRC, rzErr, ErrReadOnlyUser())
-                    Dim lzStem As CIStem = Nothing
-                    If IsReadPermitted(rstrStemID) Then lzStem = TryCast(Store.Objects(rstrStemID), CIStem)
+                    Dim lzStem As CIStem = TryCast(GetReadableItem(rstrStemID), CIStem)
                     If lzStem Is Nothing OrElse lzStem.ObjType <> CIObject.CIObjectType.CIStem Then Return AddItemError(lintRC, rzErr, ErrNotFound(rstrStemID))
                     Dim lzType As ItemType = Cache.CITypes(lzStem.CIType)
                     Dim lzVersions As List(Of CIVersion) = Store.GetVersions(lzStem.ObjectID)
@@ -333,8 +336,7 @@ Namespace ZalvaRen.Weltavel.UI
             Try
                 SyncLock Store.SyncRoot
                     If Not CanWrite() Then Return AddItemError(lintRC, rzErr, ErrReadOnlyUser())
-                    Dim lzSource As CIObject = Nothing
-                    If IsReadPermitted(rstrCIObjIDToCopy) Then lzSource = TryCast(Store.Objects(rstrCIObjIDToCopy), CIObject)
+                    Dim lzSource As CIObject = GetReadableItem(rstrCIObjIDToCopy)
                     If lzSource Is Nothing Then Return AddItemError(lintRC, rzErr, ErrNotFound(rstrCIObjIDToCopy))
                     If lzSource.ObjType = CIObject.CIObjectType.CIVersion Then Return AddItemError(lintRC, rzErr, New WeltavelError("CIS022E", "A version cannot be copied; create a new version of its item instead", rstrCIObjIDToCopy, WeltavelError.RC_Error, 0))
                     If Not Cache.CITypes(lzSource.CIType).IsCreatable Then Return AddItemError(lintRC, rzErr, ErrNotCreatable(lzSource.CIType))
@@ -559,8 +561,7 @@ Namespace ZalvaRen.Weltavel.UI
             Try
                 SyncLock Store.SyncRoot
                     If Not CanWrite() Then Return AddItemError(lintRC, rzErr, ErrReadOnlyUser())
-                    Dim lzStored As CIObject = Nothing
-                    If IsReadPermitted(rzCI.ObjectID) Then lzStored = TryCast(Store.Objects(rzCI.ObjectID), CIObject)
+                    Dim lzStored As CIObject = GetReadableItem(rzCI.ObjectID)
                     If lzStored Is Nothing OrElse lzStored.ObjType <> rzCI.ObjType Then Return AddItemError(lintRC, rzErr, ErrNotFound(rzCI.ObjectID))
                     Dim lstrHolder As String = Store.GetLockHolder(lzStored.ObjectID, SessionID)
                     If lstrHolder <> "" Then Return AddItemError(lintRC, rzErr, ErrLocked(lzStored, lstrHolder))
@@ -601,8 +602,7 @@ Namespace ZalvaRen.Weltavel.UI
             Try
                 SyncLock Store.SyncRoot
                     If Not CanWrite() Then Return AddItemError(lintRC, rzErr, ErrReadOnlyUser())
-                    Dim lzItem As CIObject = Nothing
-                    If IsReadPermitted(rstrCIObjID) Then lzItem = TryCast(Store.Objects(rstrCIObjID), CIObject)
+                    Dim lzItem As CIObject = GetReadableItem(rstrCIObjID)
                     If lzItem Is Nothing Then Return AddItemError(lintRC, rzErr, ErrNotFound(rstrCIObjID))
                     Dim lzDoomed As New List(Of CIObject)
                     If lzItem.ObjType = CIObject.CIObjectType.CIStem Then lzDoomed.AddRange(Store.GetVersions(lzItem.ObjectID))
@@ -749,16 +749,14 @@ Namespace ZalvaRen.Weltavel.UI
         Private Function CheckLinkEnds(ByVal rzLink As CILink, Optional ByVal rzSource As CIObject = Nothing) As WeltavelError
             If Not Cache.ValidLinks.Exists(rzLink.ValidLinkObjectID) Then Return ErrLink($"Unknown valid link {rzLink.ValidLinkObjectID}", rzLink.ObjectID)
             Dim lzValidLink As ValidLink = Cache.ValidLinks(rzLink.ValidLinkObjectID)
-            Dim lzTarget As CIObject = Nothing
-            If IsReadPermitted(rzLink.TargetObjectID) Then lzTarget = TryCast(Store.Objects(rzLink.TargetObjectID), CIObject)
+            Dim lzTarget As CIObject = GetReadableItem(rzLink.TargetObjectID)
             If lzTarget Is Nothing Then Return ErrNotFound(rzLink.TargetObjectID)
             If Not PartAccepts(lzValidLink.TargetPart(rzLink.Direction), Cache.CITypes.GetAncestors(lzTarget.CIType), lzTarget.ObjType, lzTarget.StatusID, True) Then
                 Return ErrLink($"{ItemText(lzTarget.ObjectID)} may not be linked by {lzValidLink.ToString_NameAndObjectID}", lzTarget.ObjectID)
             End If
             Dim lzSource As CIObject = rzSource
             If rzLink.SourceObjectID <> "" AndAlso (rzSource Is Nothing OrElse rzSource.ObjectID = "") Then
-                lzSource = Nothing
-                If IsReadPermitted(rzLink.SourceObjectID) Then lzSource = TryCast(Store.Objects(rzLink.SourceObjectID), CIObject)
+                lzSource = GetReadableItem(rzLink.SourceObjectID)
                 If lzSource Is Nothing Then Return ErrNotFound(rzLink.SourceObjectID)
             End If
             If lzSource IsNot Nothing AndAlso rzLink.SourceObjectID <> "" AndAlso Not String.Equals(lzSource.ObjectID, rzLink.SourceObjectID, StringComparison.OrdinalIgnoreCase) Then
