@@ -209,7 +209,7 @@ Namespace ZalvaRen.Weltavel.UI
             Next
             For Each lzLink As CILink In Store.GetLinksFrom(rzItem.ObjectID)
                 If Not IsReadPermitted(lzLink.TargetObjectID) Then Continue For
-                If rblnIgnoreItemsInFinalState AndAlso IsInFinalState(lzLink.TargetObjectID) Then Continue For
+                If rblnIgnoreItemsInFinalState AndAlso Store.IsInFinalState(lzLink.TargetObjectID) Then Continue For
                 If Not rzItem.LinkSets.Exists(lzLink.ValidLinkKey) Then rzItem.LinkSets.Add(New LinkSet(lzLink.ValidLinkKey, UserAccess, rblnIgnoreItemsInFinalState))
                 rzItem.LinkSets.AddLink(lzLink, True)
             Next
@@ -242,16 +242,6 @@ Namespace ZalvaRen.Weltavel.UI
                 Return True
             Next
             Return False
-        End Function
-
-        ''' <summary>
-        ''' True when the stored item has a status that is final.
-        ''' </summary>
-        Private Function IsInFinalState(ByVal rstrObjectID As String) As Boolean
-            Dim lzStored As LiveObject = Nothing
-            If Not Store.Objects.TryGetValue(rstrObjectID, lzStored) OrElse Not TypeOf lzStored Is CIObject Then Return False
-            Dim lstrStatus As String = DirectCast(lzStored, CIObject).StatusID
-            Return lstrStatus <> "" AndAlso Cache.Statuses.Exists(lstrStatus) AndAlso Cache.Statuses(lstrStatus).IsFinal
         End Function
 
 #End Region

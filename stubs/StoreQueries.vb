@@ -94,7 +94,7 @@ Namespace ZalvaRen.Weltavel.Common
             For Each lzItem As CIObject In mzObjects.Values.OfType(Of CIObject).ToList
                 If Not IsKindInQuery(rzQuery.ObjType, lzItem.ObjType) Then Continue For
                 If Not IsReadable(rzContext.Session, lzItem.ObjectID) Then Continue For
-                If rzQuery.IgnoreItemsInFinalState AndAlso IsInFinalState(lzItem) Then Continue For
+                If rzQuery.IgnoreItemsInFinalState AndAlso IsInFinalState(lzItem.ObjectID) Then Continue For
                 If rzQuery.Where IsNot Nothing AndAlso Not rzQuery.Where.Matches(New QueryTarget(lzItem), rzContext) Then Continue For
                 lzResults.Add(lzItem)
             Next
@@ -108,10 +108,7 @@ Namespace ZalvaRen.Weltavel.Common
             Dim lzResults As New List(Of CILink)
             For Each lzView As CILink In GetLinkViews()
                 If Not IsReadable(rzContext.Session, lzView.ObjectID) Then Continue For
-                If rzQuery.IgnoreItemsInFinalState Then
-                    Dim lzFar As LiveObject = Nothing
-                    If mzObjects.TryGetValue(lzView.TargetObjectID, lzFar) AndAlso TypeOf lzFar Is CIObject AndAlso IsInFinalState(DirectCast(lzFar, CIObject)) Then Continue For
-                End If
+                If rzQuery.IgnoreItemsInFinalState AndAlso IsInFinalState(lzView.TargetObjectID) Then Continue For
                 If rzQuery.Where IsNot Nothing AndAlso Not rzQuery.Where.Matches(New QueryTarget(lzView), rzContext) Then Continue For
                 lzResults.Add(lzView)
             Next
@@ -153,10 +150,12 @@ Namespace ZalvaRen.Weltavel.Common
         End Function
 
         ''' <summary>
-        ''' True when the item has a status that is final.
+        ''' True when the stored object is an item with a status that is final.
         ''' </summary>
-        Friend Function IsInFinalState(ByVal rzItem As CIObject) As Boolean
-            Dim lstrStatus As String = If(CStr(rzItem.GetQueryValue(CIObject.FLD_STATUS)), "")
+        Friend Function IsInFinalState(ByVal rstrObjectID As String) As Boolean
+            Dim lzStored As LiveObject = Nothing
+            If Not mzObjects.TryGetValue(rstrObjectID, lzStored) OrElse Not TypeOf lzStored Is CIObject Then Return False
+            Dim lstrStatus As String = DirectCast(lzStored, CIObject).StatusID
             Return lstrStatus <> "" AndAlso Cache.Statuses.Exists(lstrStatus) AndAlso Cache.Statuses(lstrStatus).IsFinal
         End Function
 
