@@ -8,19 +8,14 @@ Namespace ZalvaRen.Weltavel.Common
 #Region " Serialized text "
 
     ''' <summary>
-    ''' Serialized object text (queries, field data); ToString gives the text.
+    ''' Serialized object text (queries, field data); ToString gives the text, as for SerializedData.
     ''' </summary>
     Public Class SerializedObject
-
-        Private mstrText As String
+        Inherits SerializedData
 
         Public Sub New(ByVal rstrText As String)
-            mstrText = If(rstrText, "")
+            MyBase.New(rstrText)
         End Sub
-
-        Public Overrides Function ToString() As String
-            Return mstrText
-        End Function
 
     End Class
 
