@@ -417,12 +417,6 @@ Namespace ZalvaRen.Weltavel.Common
             End Get
         End Property
 
-        Friend Overrides ReadOnly Property StatusID As String
-            Get
-                Return Fields.GetValue(FLD_STATUS)
-            End Get
-        End Property
-
         Friend Overrides Function GetQueryValue(ByVal rstrFieldID As String) As Object
             If String.Equals(rstrFieldID, FLD_STEM, StringComparison.OrdinalIgnoreCase) Then Return Nothing
             Return MyBase.GetQueryValue(rstrFieldID)
