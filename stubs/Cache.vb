@@ -7,13 +7,12 @@ Imports System.Xml.Linq
 Namespace ZalvaRen.Weltavel.Common
 
     ''' <summary>
-    ''' Base of the keyed metadata collections: items in load order, found by ID (without case) or 1-based position.
-    ''' A missing ID gives Nothing.
+    ''' Base of the keyed collections (metadata, live objects, field values): items in the order added, found by ID
+    ''' (without case) or 1-based position. A missing ID gives Nothing.
     ''' </summary>
     Public MustInherit Class IdCollection(Of T As Class)
-        Implements IEnumerable(Of T)
+        Inherits ListCollectionBase(Of T)
 
-        Private mzList As New List(Of T)
         Private mzIndex As New Dictionary(Of String, T)(StringComparer.OrdinalIgnoreCase)
 
         Protected MustOverride Function KeyOf(ByVal rzItem As T) As String
@@ -40,11 +39,17 @@ Namespace ZalvaRen.Weltavel.Common
             Return mzList(CInt(rKey) - 1)
         End Function
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return mzList.Count
-            End Get
-        End Property
+        Friend Function TryGetItem(ByVal rstrKey As String, ByRef rzItem As T) As Boolean
+            Return mzIndex.TryGetValue(rstrKey, rzItem)
+        End Function
+
+        Friend Sub RemoveItem(ByVal rstrKey As String)
+            Dim lzItem As T = Nothing
+            If mzIndex.TryGetValue(rstrKey, lzItem) Then
+                mzList.Remove(lzItem)
+                mzIndex.Remove(rstrKey)
+            End If
+        End Sub
 
         Public Function Exists(ByVal rstrKey As String) As Boolean
             Return rstrKey IsNot Nothing AndAlso mzIndex.ContainsKey(rstrKey)
@@ -64,14 +69,6 @@ Namespace ZalvaRen.Weltavel.Common
                 Return mzList.Select(Function(i) KeyOf(i)).ToList
             End Get
         End Property
-
-        Public Function GetEnumerator() As IEnumerator(Of T) Implements IEnumerable(Of T).GetEnumerator
-            Return mzList.GetEnumerator
-        End Function
-
-        Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return mzList.GetEnumerator
-        End Function
 
     End Class
 
@@ -499,21 +496,11 @@ Namespace ZalvaRen.Weltavel.Common
     End Class
 
     Public Class GroupMemberListCollection
-        Implements IEnumerable(Of GroupMemberList)
-
-        Private mzList As New List(Of GroupMemberList)
+        Inherits ListCollectionBase(Of GroupMemberList)
 
         Friend Sub Add(ByVal rzList As GroupMemberList)
             mzList.Add(rzList)
         End Sub
-
-        Public Function GetEnumerator() As IEnumerator(Of GroupMemberList) Implements IEnumerable(Of GroupMemberList).GetEnumerator
-            Return mzList.GetEnumerator
-        End Function
-
-        Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return mzList.GetEnumerator
-        End Function
 
     End Class
 
@@ -549,24 +536,16 @@ Namespace ZalvaRen.Weltavel.Common
     ''' </summary>
     Public Class MemberPrivileges
 
-        Private mstrMemberID As String
         Private mzMemberships As New List(Of GroupMembership)
 
         ''' <summary>
         ''' The memberships of rstrMemberID in the groups of the cache.
         ''' </summary>
         Friend Sub New(ByVal rstrMemberID As String, ByVal rzGroups As GroupCollection)
-            mstrMemberID = rstrMemberID
             For Each lzGroup As Group In rzGroups
                 If lzGroup.Members.ContainsKey(rstrMemberID) Then mzMemberships.Add(New GroupMembership(lzGroup.ObjectID, lzGroup.Members(rstrMemberID)))
             Next
         End Sub
-
-        Friend ReadOnly Property MemberID As String
-            Get
-                Return mstrMemberID
-            End Get
-        End Property
 
         Public ReadOnly Property GroupMemberships As List(Of GroupMembership)
             Get
@@ -982,19 +961,11 @@ Namespace ZalvaRen.Weltavel.Common
     ''' Transitions from one status, 1-based.
     ''' </summary>
     Public Class LifeCycleTransitionCollection
-        Implements IEnumerable(Of LifeCycleTransition)
-
-        Private mzList As New List(Of LifeCycleTransition)
+        Inherits ListCollectionBase(Of LifeCycleTransition)
 
         Friend Sub Add(ByVal rzTransition As LifeCycleTransition)
             mzList.Add(rzTransition)
         End Sub
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return mzList.Count
-            End Get
-        End Property
 
         Default Public ReadOnly Property Item(ByVal rintIndex As Integer) As LifeCycleTransition
             Get
@@ -1010,14 +981,6 @@ Namespace ZalvaRen.Weltavel.Common
                 Return New KeyList(mzList.Select(Function(t) t.ToStatusObjectID))
             End Get
         End Property
-
-        Public Function GetEnumerator() As IEnumerator(Of LifeCycleTransition) Implements IEnumerable(Of LifeCycleTransition).GetEnumerator
-            Return mzList.GetEnumerator
-        End Function
-
-        Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return mzList.GetEnumerator
-        End Function
 
     End Class
 

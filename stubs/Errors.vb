@@ -49,7 +49,7 @@ Namespace ZalvaRen.Weltavel.Common
             For Each lzFrame As System.Diagnostics.StackFrame In lzTrace.GetFrames
                 Dim lzMethod = lzFrame.GetMethod
                 If lzMethod Is Nothing OrElse lzMethod.DeclaringType Is Nothing Then Continue For
-                If GetType(WeltavelError).IsAssignableFrom(lzMethod.DeclaringType) OrElse lzMethod.DeclaringType Is GetType(CommonErrorFunctions) Then Continue For
+                If GetType(WeltavelError).IsAssignableFrom(lzMethod.DeclaringType) Then Continue For
                 mstrClassName = lzMethod.DeclaringType.FullName
                 mstrMethodName = lzMethod.Name
                 Exit For
@@ -239,9 +239,7 @@ Namespace ZalvaRen.Weltavel.Common
     ''' The errors of an ErrorInfo, 0-based.
     ''' </summary>
     Public Class WeltavelErrorCollection
-        Implements IEnumerable(Of WeltavelError)
-
-        Private mzList As New List(Of WeltavelError)
+        Inherits ListCollectionBase(Of WeltavelError)
 
         Friend Sub Add(ByVal rzError As WeltavelError)
             mzList.Add(rzError)
@@ -253,12 +251,6 @@ Namespace ZalvaRen.Weltavel.Common
             End Get
         End Property
 
-        Public ReadOnly Property Count As Integer
-            Get
-                Return mzList.Count
-            End Get
-        End Property
-
         ''' <summary>
         ''' The error added last, Nothing when there is none.
         ''' </summary>
@@ -267,26 +259,7 @@ Namespace ZalvaRen.Weltavel.Common
             Return mzList(mzList.Count - 1)
         End Function
 
-        Public Function GetEnumerator() As IEnumerator(Of WeltavelError) Implements IEnumerable(Of WeltavelError).GetEnumerator
-            Return mzList.GetEnumerator
-        End Function
-
-        Private Function GetEnumerator1() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return mzList.GetEnumerator
-        End Function
-
     End Class
-
-    ''' <summary>
-    ''' Message functions callable without the class name.
-    ''' </summary>
-    Public Module CommonErrorFunctions
-
-        Public Function CIM001(ByVal rzEx As Exception) As WeltavelError
-            Return WeltavelError.CIM001(rzEx)
-        End Function
-
-    End Module
 
     ''' <summary>
     ''' Thrown where a Select Case meets an enum value it does not handle.
