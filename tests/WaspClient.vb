@@ -1,6 +1,7 @@
 Imports System.IO
 Imports System.Net
 Imports System.Text
+Imports System.Text.RegularExpressions
 Imports System.Web.Script.Serialization
 Imports ZalvaRen.Wasp
 
@@ -133,6 +134,234 @@ Public Class WaspClient
             lText.AppendLine(lCall.Value)
         Next
         Return lText.ToString
+    End Function
+
+    ''' <summary>A property the browser was given for a component, as text ("" when never set or the component is gone).</summary>
+    Public Function Prop(rId As String, rName As String) As String
+        Dim lProperties As Dictionary(Of String, Object) = Nothing
+        Dim lValue As Object = Nothing
+        If Components.TryGetValue(rId, lProperties) Then lProperties.TryGetValue(rName, lValue)
+        Return Convert.ToString(lValue)
+    End Function
+
+    ''' <summary>The live children of a component (none when it is gone).</summary>
+    Public Function Children(rId As String) As List(Of String)
+        If Not Components.ContainsKey(rId) Then Return New List(Of String)
+        Return CType(Components(rId)("children"), List(Of String)).Where(Function(id) Components.ContainsKey(id)).ToList
+    End Function
+
+    ''' <summary>The component holding this one.</summary>
+    Public Function Parent(rId As String) As String
+        Return Components.Last(Function(p) CType(p.Value("children"), List(Of String)).Contains(rId)).Key
+    End Function
+
+    ''' <summary>True when rId is rRoot or lies below it.</summary>
+    Public Function Under(rId As String, rRoot As String) As Boolean
+        Return rId = rRoot OrElse Children(rRoot).Any(Function(strChild) Under(rId, strChild))
+    End Function
+
+    ''' <summary>The arguments of the last window call of that name (msgBox, confirm, setUrl, download ...), Nothing when none.</summary>
+    Public Function LastCall(rName As String) As Object()
+        Dim lCalls = WindowCalls.Where(Function(c) c.Key = rName).ToList
+        If lCalls.Count = 0 Then Return Nothing
+        Return CType(mJson.DeserializeObject(lCalls.Last.Value), Object())
+    End Function
+
+    ''' <summary>The URL the browser was last told to show.</summary>
+    Public Function LastUrl() As String
+        Return CStr(LastCall("setUrl")(0))
+    End Function
+
+    ''' <summary>Answers the last confirm box (Yes_Pressed, No_Pressed ...).</summary>
+    Public Sub Answer(rEvent As EventType)
+        Send("", rEvent, CStr(LastCall("confirm")(3)))
+    End Sub
+
+    ''' <summary>Fetches the file the browser was last told to download.</summary>
+    Public Function Download() As String
+        Dim intStatus As Integer
+        Dim strUrl As String = CStr(LastCall("download")(0))
+        Dim strBody As String = GetPage(strUrl, intStatus)
+        If intStatus <> 200 Then Throw New InvalidOperationException(strUrl & " " & intStatus & ": " & strBody)
+        Return strBody
+    End Function
+
+    ''' <summary>The error boxes (their details, tags removed) and "Error" messages the window shows, one a line; "" when none.</summary>
+    Public Function Errors() As String
+        Dim lText As New StringBuilder
+        For Each strId As String In Components.Keys
+            Dim strHtml As String = Prop(strId, "html")
+            If strHtml.Contains("Message ID") Then lText.AppendLine(WebUtility.HtmlDecode(Regex.Replace(strHtml, "<[^>]*>", " ")))
+        Next
+        For Each lCall In WindowCalls.Where(Function(c) c.Key = "msgBox" AndAlso c.Value.StartsWith("[""Error"""))
+            lText.AppendLine(lCall.Value)
+        Next
+        Return lText.ToString
+    End Function
+
+    ''' <summary>The last shown, enabled component of the type whose text (or other property) is rText.</summary>
+    Public Function Shown(rText As String, Optional rType As String = "Button", Optional rProperty As String = "text") As String
+        Return FindAll(rType, rProperty, rText).Last(Function(id) Prop(id, "visible") <> "False" AndAlso Prop(id, "enabled") <> "False")
+    End Function
+
+    ''' <summary>Clicks the last shown, enabled component of the type whose text (or other property) is rText.</summary>
+    Public Sub Click(rText As String, Optional rType As String = "Button", Optional rProperty As String = "text")
+        Send(Shown(rText, rType, rProperty), EventType.Click, "")
+    End Sub
+
+    ''' <summary>The last shown entry of a menu with the text.</summary>
+    Public Function MenuEntry(rMenuId As String, rText As String) As String
+        Return Children(rMenuId).Last(Function(id) Prop(id, "text") = rText AndAlso Prop(id, "visible") <> "False")
+    End Function
+
+    ''' <summary>Clicks the entries of a menu along the path (each but the last opening its submenu).</summary>
+    Public Sub ClickPath(rMenuId As String, ParamArray rPath As String())
+        If rPath.Length = 0 Then Return
+        Dim strEntry As String = MenuEntry(rMenuId, rPath(0))
+        For intStep As Integer = 1 To rPath.Length - 1
+            strEntry = MenuEntry(Prop(strEntry, "subMenu"), rPath(intStep))
+        Next
+        Send(strEntry, EventType.Click, "")
+    End Sub
+
+    ''' <summary>Drops a context menu down on a row / node key and clicks along the path; returns the menu.</summary>
+    Public Function ContextMenu(rMenuId As String, rKey As String, ParamArray rPath As String()) As String
+        Send(rMenuId, EventType.Before_Dropdown, rKey)
+        ClickPath(rMenuId, rPath)
+        Return rMenuId
+    End Function
+
+    ''' <summary>Selects rows of a grid, drops its row menu down on the first and clicks along the path; returns the menu.</summary>
+    Public Function RowMenu(rGridId As String, rKeys As String(), ParamArray rPath As String()) As String
+        Send(rGridId, EventType.Selection_Changed, mJson.Serialize(rKeys))
+        Return ContextMenu(Prop(rGridId, "contextMenu"), rKeys(0), rPath)
+    End Function
+
+    ''' <summary>Drops the menu of the last shown button with the text down and clicks along the path; returns the menu.</summary>
+    Public Function ButtonMenu(rButtonText As String, ParamArray rPath As String()) As String
+        Dim strButton As String = Shown(rButtonText)
+        Send(strButton, EventType.Before_Dropdown, "")
+        ClickPath(Prop(strButton, "menu"), rPath)
+        Return Prop(strButton, "menu")
+    End Function
+
+    ''' <summary>Picks the entry with that key or text in the last (or first) combo box offering it.</summary>
+    Public Sub Choose(rEntry As String, Optional rFirst As Boolean = False)
+        Dim lCombos As List(Of String) = FindAll("ComboBox", "type", "ComboBox")
+        If Not rFirst Then lCombos.Reverse()
+        For Each strCombo As String In lCombos
+            Dim lItems As Object = Nothing
+            Components(strCombo).TryGetValue("items", lItems)
+            If TypeOf lItems IsNot Object() Then Continue For
+            For Each lItem As Dictionary(Of String, Object) In CType(lItems, Object())
+                If CStr(lItem("key")) = rEntry OrElse CStr(lItem("text")) = rEntry Then
+                    Send(strCombo, EventType.Selection_Changed, mJson.Serialize({lItem("key")}))
+                    Return
+                End If
+            Next
+        Next
+        Throw New KeyNotFoundException("combo entry " & rEntry)
+    End Sub
+
+    ''' <summary>
+    ''' A field of the item form by its label: without a type its input (the first control in the box beside the label),
+    ''' else the last shown control of the type (and text or tooltip) in the label's row.
+    ''' </summary>
+    Public Function Field(rLabel As String, Optional rType As String = Nothing, Optional rText As String = Nothing) As String
+        Dim strLabel As String = Find("Label", "html", rLabel)
+        Dim strRow As String = Parent(strLabel)
+        If rType Is Nothing Then
+            Dim lRow As List(Of String) = Children(strRow)
+            Return Children(lRow(lRow.IndexOf(strLabel) + 1))(0)
+        End If
+        Return Components.Keys.Last(Function(id) Prop(id, "type") = rType AndAlso (rText Is Nothing OrElse Prop(id, "text") = rText OrElse Prop(id, "toolTipText") = rText) AndAlso
+                                               Prop(id, "visible") <> "False" AndAlso Under(id, strRow))
+    End Function
+
+    ''' <summary>Types a value into a form field and leaves it, as the browser reports it.</summary>
+    Public Sub TypeIn(rLabel As String, rText As String)
+        Send(Field(rLabel), EventType.Leave, rText)
+    End Sub
+
+    ''' <summary>
+    ''' The rows a grid shows now, in order (key -> cell texts), replayed from the calls it got: setStore, setRows,
+    ''' load (a super grid's rows, keyed by position), addRow, updateRow, removeRow.
+    ''' </summary>
+    Public Function GridRows(rGridId As String) As Dictionary(Of String, String())
+        Dim lRows As New List(Of KeyValuePair(Of String, String()))
+        Dim lRow = Function(rValue As Object) As KeyValuePair(Of String, String())
+                       Dim lValue = CType(rValue, Dictionary(Of String, Object))
+                       Return New KeyValuePair(Of String, String())(CStr(lValue("key")), CType(lValue("values"), Object()).Select(Function(v) Convert.ToString(v)).ToArray)
+                   End Function
+        For Each lCall In ComponentCalls.Where(Function(c) c(0) = rGridId)
+            Dim lArgs = CType(mJson.DeserializeObject(lCall(2)), Object())
+            Select Case lCall(1)
+                Case "setStore"
+                    lRows = CType(CType(lArgs(0), Dictionary(Of String, Object))("rows"), Object()).Select(lRow).ToList
+                Case "setRows"
+                    lRows = CType(lArgs(0), Object()).Select(lRow).ToList
+                Case "load"
+                    lRows = CType(lArgs(1), Object()).Select(lRow).ToList
+                Case "addRow"
+                    Dim intAt As Integer = If(lArgs.Length > 1 AndAlso TypeOf lArgs(1) Is Integer, CInt(lArgs(1)), lRows.Count)
+                    lRows.Insert(Math.Max(0, Math.Min(intAt, lRows.Count)), lRow(lArgs(0)))
+                Case "updateRow"
+                    Dim intAt As Integer = lRows.FindIndex(Function(r) r.Key = CStr(lArgs(0)))
+                    If intAt >= 0 Then lRows(intAt) = lRow(lArgs(1))
+                Case "removeRow"
+                    lRows.RemoveAll(Function(r) r.Key = CStr(lArgs(0)))
+            End Select
+        Next
+        Dim lResult As New Dictionary(Of String, String())
+        For Each lPair In lRows
+            lResult(lPair.Key) = lPair.Value
+        Next
+        Return lResult
+    End Function
+
+    ''' <summary>The live grid last given rows that now shows rows with all the keys; Nothing when none.</summary>
+    Public Function GridWith(ParamArray rKeys As String()) As String
+        Return GridWithin(Nothing, rKeys)
+    End Function
+
+    ''' <summary>As GridWith, among the grids below rRoot (a component, or a label's row).</summary>
+    Public Function GridWithin(rRoot As String, ParamArray rKeys As String()) As String
+        If rRoot IsNot Nothing AndAlso Prop(rRoot, "type") = "Label" Then rRoot = Parent(rRoot)
+        Dim lGrids = (From lCall In ComponentCalls
+                      Where (lCall(1) = "setStore" OrElse lCall(1) = "setRows" OrElse lCall(1) = "load") AndAlso Components.ContainsKey(lCall(0))
+                      Select lCall(0)).Reverse.Distinct
+        Return lGrids.FirstOrDefault(Function(g) (rRoot Is Nothing OrElse Under(g, rRoot)) AndAlso rKeys.All(AddressOf GridRows(g).ContainsKey))
+    End Function
+
+    ''' <summary>The browser id of a tree node (or diagram node) the server sent with this key (case-insensitive).</summary>
+    Public Function NodeId(rKey As String) As String
+        Return FindNode(rKey)(1)
+    End Function
+
+    ''' <summary>Sends an event for the node with this key to the component it was sent to (a selection as a list of node ids).</summary>
+    Public Sub SendNode(rKey As String, rEvent As EventType)
+        Dim lNode As String() = FindNode(rKey)
+        Send(lNode(0), rEvent, If(rEvent = EventType.Selection_Changed, mJson.Serialize({lNode(1)}), lNode(1)))
+    End Sub
+
+    ''' <summary>The component and the node id of the last call holding a node with this key.</summary>
+    Private Function FindNode(rKey As String) As String()
+        For intCall As Integer = ComponentCalls.Count - 1 To 0 Step -1
+            Dim strId As String = FindKeyed(mJson.DeserializeObject(ComponentCalls(intCall)(2)), rKey)
+            If strId IsNot Nothing Then Return {ComponentCalls(intCall)(0), strId}
+        Next
+        Throw New KeyNotFoundException("node " & rKey)
+    End Function
+
+    Private Shared Function FindKeyed(rValue As Object, rKey As String) As String
+        Dim lChildren As IEnumerable(Of Object) = TryCast(rValue, Object())
+        Dim lValue = TryCast(rValue, Dictionary(Of String, Object))
+        If lValue IsNot Nothing Then
+            If lValue.ContainsKey("key") AndAlso lValue.ContainsKey("id") AndAlso String.Equals(CStr(lValue("key")), rKey, StringComparison.OrdinalIgnoreCase) Then Return CStr(lValue("id"))
+            lChildren = lValue.Values
+        End If
+        If lChildren Is Nothing Then Return Nothing
+        Return lChildren.Select(Function(c) FindKeyed(c, rKey)).FirstOrDefault(Function(id) id IsNot Nothing)
     End Function
 
     Private Function Request(rMethod As String, rPath As String, rBody As Byte(), rContentType As String, ByRef rStatus As Integer) As String
