@@ -72,6 +72,13 @@ Public Module TestServer
         Return lClient
     End Function
 
+    ''' <summary>Opens the Item Explorer (as admin) with a bucket's item type ("BKT:1/TYP:2") selected in its tree.</summary>
+    Public Function OpenExplorer(rBucketType As String) As WaspClient
+        Dim lClient As WaspClient = Open("itemexplorer")
+        lClient.SendNode(rBucketType, EventType.Selection_Changed)
+        Return lClient
+    End Function
+
     ''' <summary>A new session of the stand-in logged on as a user (password: the user's name unless given).</summary>
     Public Function StandIn(Optional rUser As String = "admin", Optional rPassword As String = Nothing) As ZalvaRen.Weltavel.UI.Session
         EnsureStarted()
