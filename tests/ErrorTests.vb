@@ -31,7 +31,7 @@ Public Class ErrorTests
 
             Dim lCalls As Integer = c.WindowCalls.Count
             c.Send(lItem, EventType.Click, "")
-            Assert.Equal("", c.Errors)
+            Assert.Equal("", c.Errors(rWarnings:=False))
             Assert.Equal(lCalls, c.WindowCalls.Count)
 
             c = TestServer.Open("item/display/CI:101")

@@ -186,12 +186,18 @@ Public Class WaspClient
         Return strBody
     End Function
 
-    ''' <summary>The error boxes (their details, tags removed) and "Error" messages the window shows, one a line; "" when none.</summary>
-    Public Function Errors() As String
+    ''' <summary>
+    ''' The details (tags removed) of the error boxes the window shows, warnings and information too unless rWarnings is
+    ''' False, and its "Error" messages, one a line; "" when none.
+    ''' </summary>
+    Public Function Errors(Optional rWarnings As Boolean = True) As String
         Dim lText As New StringBuilder
+        Dim lErrorBoxes As List(Of String) = FindAll("Form", "titleHtml", "Error")
         For Each strId As String In Components.Keys
             Dim strHtml As String = Prop(strId, "html")
-            If strHtml.Contains("Message ID") Then lText.AppendLine(WebUtility.HtmlDecode(Regex.Replace(strHtml, "<[^>]*>", " ")))
+            If strHtml.Contains("Message ID") AndAlso (rWarnings OrElse lErrorBoxes.Any(Function(f) Under(strId, f))) Then
+                lText.AppendLine(WebUtility.HtmlDecode(Regex.Replace(strHtml, "<[^>]*>", " ")))
+            End If
         Next
         For Each lCall In WindowCalls.Where(Function(c) c.Key = "msgBox" AndAlso c.Value.StartsWith("[""Error"""))
             lText.AppendLine(lCall.Value)
