@@ -5,7 +5,7 @@ Public Class BrowseTests
 
     ''' <summary>How many live grids show rows with all these keys.</summary>
     Private Shared Function GridsWith(rClient As WaspClient, ParamArray rKeys As String()) As Integer
-        Return rClient.FindAll("FilterGrid", "type", "FilterGrid").Where(Function(g) rKeys.All(AddressOf rClient.GridRows(g).ContainsKey)).Count
+        Return rClient.Grids.Where(Function(g) rKeys.All(AddressOf rClient.GridRows(g).ContainsKey)).Count
     End Function
 
     ''' <summary>J13: the toolbar search opens an item by ID or UID, lists several matches, else searches full text.</summary>
@@ -82,7 +82,7 @@ Public Class BrowseTests
         Dim lQueues As List(Of String) = lClient.FindAll(Nothing, "userClass", "weltavel-queue-itemslist")
         Assert.Equal(2, lQueues.Count)
         ' Both list the laptop assigned to the user in the Service Desk (among what other tests assign); rows are keyed by position.
-        Dim lLaptops = (From strQueue In lQueues, strGrid In lClient.FindAll("FilterGrid", "type", "FilterGrid"), lRow In lClient.GridRows(strGrid)
+        Dim lLaptops = (From strQueue In lQueues, strGrid In lClient.Grids, lRow In lClient.GridRows(strGrid)
                         Where lClient.Under(strGrid, strQueue) AndAlso lRow.Value.Contains("Laptop [lt-0042]")
                         Select strQueue, strGrid, lRow.Key).ToList
         Assert.All(lQueues, Sub(q) Assert.Contains(lLaptops, Function(l) l.strQueue = q))

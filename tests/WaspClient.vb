@@ -206,13 +206,13 @@ Public Class WaspClient
     End Function
 
     ''' <summary>The last shown, enabled component of the type whose text (or other property) is rText.</summary>
-    Public Function Shown(rText As String, Optional rType As String = "Button", Optional rProperty As String = "text") As String
+    Public Function Clickable(rText As String, Optional rType As String = "Button", Optional rProperty As String = "text") As String
         Return FindAll(rType, rProperty, rText).Last(Function(id) Prop(id, "visible") <> "False" AndAlso Prop(id, "enabled") <> "False")
     End Function
 
     ''' <summary>Clicks the last shown, enabled component of the type whose text (or other property) is rText.</summary>
     Public Sub Click(rText As String, Optional rType As String = "Button", Optional rProperty As String = "text")
-        Send(Shown(rText, rType, rProperty), EventType.Click, "")
+        Send(Clickable(rText, rType, rProperty), EventType.Click, "")
     End Sub
 
     ''' <summary>The last shown entry of a menu with the text.</summary>
@@ -245,7 +245,7 @@ Public Class WaspClient
 
     ''' <summary>Drops the menu of the last shown button with the text down and clicks along the path; returns the menu.</summary>
     Public Function ButtonMenu(rButtonText As String, ParamArray rPath As String()) As String
-        Dim strButton As String = Shown(rButtonText)
+        Dim strButton As String = Clickable(rButtonText)
         Send(strButton, EventType.Before_Dropdown, "")
         ClickPath(Prop(strButton, "menu"), rPath)
         Return Prop(strButton, "menu")
@@ -325,6 +325,13 @@ Public Class WaspClient
         Return lResult
     End Function
 
+    ''' <summary>The live grids (components given rows), the one given rows last first.</summary>
+    Public Function Grids() As List(Of String)
+        Return (From lCall In ComponentCalls
+                Where (lCall(1) = "setStore" OrElse lCall(1) = "setRows" OrElse lCall(1) = "load") AndAlso Components.ContainsKey(lCall(0))
+                Select lCall(0)).Reverse.Distinct.ToList
+    End Function
+
     ''' <summary>The live grid last given rows that now shows rows with all the keys; Nothing when none.</summary>
     Public Function GridWith(ParamArray rKeys As String()) As String
         Return GridWithin(Nothing, rKeys)
@@ -333,10 +340,7 @@ Public Class WaspClient
     ''' <summary>As GridWith, among the grids below rRoot (a component, or a label's row).</summary>
     Public Function GridWithin(rRoot As String, ParamArray rKeys As String()) As String
         If rRoot IsNot Nothing AndAlso Prop(rRoot, "type") = "Label" Then rRoot = Parent(rRoot)
-        Dim lGrids = (From lCall In ComponentCalls
-                      Where (lCall(1) = "setStore" OrElse lCall(1) = "setRows" OrElse lCall(1) = "load") AndAlso Components.ContainsKey(lCall(0))
-                      Select lCall(0)).Reverse.Distinct
-        Return lGrids.FirstOrDefault(Function(g) (rRoot Is Nothing OrElse Under(g, rRoot)) AndAlso rKeys.All(AddressOf GridRows(g).ContainsKey))
+        Return Grids.FirstOrDefault(Function(g) (rRoot Is Nothing OrElse Under(g, rRoot)) AndAlso rKeys.All(AddressOf GridRows(g).ContainsKey))
     End Function
 
     ''' <summary>The browser id of a tree node (or diagram node) the server sent with this key (case-insensitive).</summary>
