@@ -7,7 +7,8 @@ Imports ZalvaRen.Wasp
 
 ''' <summary>
 ''' Test helper: talks to the running web application over HTTP as the browser script does (logon form,
-''' NotifyEvent), and keeps what the server told the browser: each component's type, properties and children.
+''' NotifyEvent), and keeps what the server told the browser: each component's type, properties and children;
+''' finds components and drives them as a user does (buttons, menus, grid rows, form fields, tree nodes).
 ''' </summary>
 Public Class WaspClient
     Private ReadOnly mCookies As New CookieContainer
@@ -206,7 +207,7 @@ Public Class WaspClient
     End Function
 
     ''' <summary>The last shown, enabled component of the type whose text (or other property) is rText.</summary>
-    Public Function Clickable(rText As String, Optional rType As String = "Button", Optional rProperty As String = "text") As String
+    Private Function Clickable(rText As String, Optional rType As String = "Button", Optional rProperty As String = "text") As String
         Return FindAll(rType, rProperty, rText).Last(Function(id) Prop(id, "visible") <> "False" AndAlso Prop(id, "enabled") <> "False")
     End Function
 
@@ -221,7 +222,7 @@ Public Class WaspClient
     End Function
 
     ''' <summary>Clicks the entries of a menu along the path (each but the last opening its submenu).</summary>
-    Public Sub ClickPath(rMenuId As String, ParamArray rPath As String())
+    Private Sub ClickPath(rMenuId As String, ParamArray rPath As String())
         If rPath.Length = 0 Then Return
         Dim strEntry As String = MenuEntry(rMenuId, rPath(0))
         For intStep As Integer = 1 To rPath.Length - 1
