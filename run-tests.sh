@@ -12,12 +12,13 @@ if [ -n "$WELTAVEL_TEST_PORT" ]; then
 fi
 RUNNER=$(ls -d ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net48)/xunit.console.exe
 set +e
-mono "$RUNNER" tests/bin/ZalvaRen.Weltavel.Tests.dll -noshadow -xml tests/bin/results.xml
-RC=$?
-set -e
+rm -f tests/bin/results.xml
+timeout 1800 mono "$RUNNER" tests/bin/ZalvaRen.Weltavel.Tests.dll -noshadow -xml tests/bin/results.xml
+# The results file decides: Mono may still abort a timer thread at shutdown, after every test has run.
 python3 - <<'PY'
-import xml.etree.ElementTree as E
+import sys, xml.etree.ElementTree as E
 a = E.parse("tests/bin/results.xml").getroot().find("assembly")
-print(f"{int(a.get('passed'))} passed, {int(a.get('failed')) + int(a.get('errors', 0))} failed")
+failed = int(a.get('failed')) + int(a.get('errors', 0))
+print(f"{int(a.get('passed'))} passed, {failed} failed")
+sys.exit(1 if failed or int(a.get('total')) == 0 else 0)
 PY
-exit $RC
