@@ -126,7 +126,7 @@ Public Class WeltavelAppManager
         ' existing connection.
         If gzSession Is Nothing Then
             gzSession = New UI.Session
-            UserCallContext.WebSession.UserData.Item("CIMERASESSION") = gzSession
+            BrowserSession.UserData.Item("CIMERASESSION") = gzSession
         End If
         If gzSession.IsConnected Then Return ""
 
