@@ -18,11 +18,7 @@ Namespace ZalvaRen.Weltavel.UI
             Try
                 SyncLock Store.SyncRoot
                     For Each lzItem As CIObject In Store.RunCIQuery(rzQuery, New QueryContext(Store, Me, True))
-                        ' A query gives items, never bare object specs (callers list them as CIObjects), so
-                        ' IdentityOnly reads the item at its basic attributes.
-                        Dim leDetail As ge_CIDetail = rzQuery.DetailFor(lzItem.ObjType)
-                        If leDetail = ge_CIDetail.IdentityOnly Then leDetail = ge_CIDetail.basicAttributes
-                        Dim lzCopy As LiveObject = ReadItem(lzItem.ObjectID, leDetail, rzQuery.IgnoreItemsInFinalState)
+                        Dim lzCopy As LiveObject = ReadItem(lzItem.ObjectID, rzQuery.DetailFor(lzItem.ObjType), rzQuery.IgnoreItemsInFinalState)
                         If lzCopy IsNot Nothing Then rzResults.AddIfNotPresent(lzCopy)
                     Next
                     If rzQuery.IncludesStemsOfVersions Then

@@ -27,8 +27,6 @@ Public Module TestServer
             mApp = New WebApplication("localhost:" & PORT, False, New WeltavelAppManager("WELTAVEL", False),
                                       Path.Combine(lRoot, "library"), AppDomain.CurrentDomain.BaseDirectory, Path.Combine(lRoot, "data"), 25000000)
             mApp.Start()
-            ' Under Mono the first use of System.Web's encoders switches ConfigurationManager to web.config
-            ' reading, which a test process lacks, so every session connects (reads the settings) first.
             Dim lBody As String = Nothing
             If New WaspClient(BASEURL).Logon("admin", "wrong", lBody) = 200 Then WrongPasswordPage = lBody
             For Each strUser As String In {"admin", "user"}

@@ -63,13 +63,8 @@ Public Class WebAppServer
         Using lReader As New StreamReader(loginDataStream, Encoding.UTF8)
             strBody = lReader.ReadToEnd
         End Using
-        ' Parsed by hand: System.Web's parser would switch Mono's configuration to web.config reading.
-        Dim lForm As New Dictionary(Of String, String)
-        For Each strPair As String In strBody.Split("&"c)
-            Dim lParts() As String = strPair.Split({"="c}, 2)
-            If lParts.Length = 2 Then lForm(Uri.UnescapeDataString(lParts(0).Replace("+", " "))) = Uri.UnescapeDataString(lParts(1).Replace("+", " "))
-        Next
-        Dim strNextUrl As String = If(lForm.ContainsKey("nexturl"), lForm("nexturl"), "")
+        Dim lForm = HttpUtility.ParseQueryString(strBody, Encoding.UTF8)
+        Dim strNextUrl As String = If(lForm("nexturl"), "")
         ' Only a path on this server: "/x", not "//host" or "http://...".
         If Not strNextUrl.StartsWith("/") OrElse strNextUrl.StartsWith("//") Then strNextUrl = "/"
 
@@ -80,7 +75,7 @@ Public Class WebAppServer
             lSession.LogOff()
             Dim strMessage As String
             Try
-                strMessage = mApp.AppManager.Logon(If(lForm.ContainsKey("user"), lForm("user"), ""), If(lForm.ContainsKey("password"), lForm("password"), ""))
+                strMessage = mApp.AppManager.Logon(If(lForm("user"), ""), If(lForm("password"), ""))
             Catch ex As Exception
                 Console.WriteLine(ex.ToString)
                 strMessage = ex.Message
