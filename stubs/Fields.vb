@@ -39,6 +39,7 @@ Namespace ZalvaRen.Weltavel.Common
             <Description("History")> History
             <Description("Item reference")> CIReference
             <Description("Section heading")> Section
+            <Description("Password")> Password
         End Enum
 
         ''' <summary>

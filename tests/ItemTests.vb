@@ -33,7 +33,7 @@ Public Class ItemTests
         Assert.Equal("srv-new-01.example.org", lItem.Fields("FLD:U$HOSTNAME").Value)
         ' The form makes the "[ME]" default the home group and user, the form "owned by me" looks for.
         Assert.Equal("GRP:1/USR:1", lItem.Fields("FLD:O$CIOWNER").Value)
-        Assert.Equal("STS:1", lItem.Fields("FLD:O$CISTATUS").Value)
+        Assert.Equal("STA:1", lItem.Fields("FLD:O$CISTATUS").Value)
 
         ' So "Find everything owned by me" lists it.
         Dim lCalls As Integer = lClient.ComponentCalls.Count
@@ -52,7 +52,7 @@ Public Class ItemTests
         Dim lVersion As CIVersion = Assert.IsType(Of CIVersion)(Assert.Single(TestServer.FindItems("FLD:U$SUMMARY", "First edition of " & lStem)))
         Assert.Equal(lStem, lVersion.CIStem)
         Assert.Equal("1", lVersion.CIVersionName)
-        Assert.Equal("STS:4", lVersion.CIStatus)
+        Assert.Equal("STA:4", lVersion.CIStatus)
     End Sub
 
     <Fact>
@@ -110,7 +110,7 @@ Public Class ItemTests
         lClient.ButtonMenu("More", "Promote", "In Service")
         lClient.Click("Promote")
         Assert.Equal("", lClient.Errors(rWarnings:=False))
-        Assert.Equal("STS:2", TestServer.ReadItem(lId).Fields("FLD:O$CISTATUS").Value)
+        Assert.Equal("STA:2", TestServer.ReadItem(lId).Fields("FLD:O$CISTATUS").Value)
     End Sub
 
     <Fact>
@@ -183,7 +183,7 @@ Public Class ItemTests
         RecentListMenu(lClient, lIds, "Promote")
         AssertBulkUpdated(lClient)
         Assert.Equal("", lClient.Errors(rWarnings:=False))
-        Assert.All(lIds, Sub(id) Assert.Equal("STS:2", TestServer.ReadItem(id).Fields("FLD:O$CISTATUS").Value))
+        Assert.All(lIds, Sub(id) Assert.Equal("STA:2", TestServer.ReadItem(id).Fields("FLD:O$CISTATUS").Value))
     End Sub
 
     <Fact>
@@ -233,12 +233,12 @@ Public Class ItemTests
     <Fact>
     Public Sub BulkPromoteFailsItemsNotInTheFirstItemsState()
         Dim lIds As String() = NewServers("srv-bulk-mixed")
-        TestServer.UpdateItem(lIds(1), "FLD:O$CISTATUS", "STS:2")
+        TestServer.UpdateItem(lIds(1), "FLD:O$CISTATUS", "STA:2")
         Dim lClient As WaspClient = TestServer.LoggedOn()
         RecentListMenu(lClient, lIds, "Promote")
         ' The choice comes from the first item (New: In Service), which the second already has.
         Assert.Contains("1 succeeded\r\n1 failed", RunBulkUpdate(lClient))
-        Assert.Equal("STS:2", TestServer.ReadItem(lIds(0)).Fields("FLD:O$CISTATUS").Value)
+        Assert.Equal("STA:2", TestServer.ReadItem(lIds(0)).Fields("FLD:O$CISTATUS").Value)
         Assert.Contains(lClient.ComponentCalls, Function(c) c(1) = "addRow" AndAlso c(2).Contains("Failed: Cannot be promoted to In Service"))
     End Sub
 

@@ -79,9 +79,8 @@ Public Class FieldControl_CustomAction
             End If
 
             ' Checked against the unresolved expression, so it must already start with one of
-            ' WEB_PREFIXES before field references are filled in. A plug-in button runs on the
-            ' server and does not use the expression.
-            If Me.mstrPlugInClassName = "" AndAlso Not Me.isExpressionBrowserCompatible() Then
+            ' WEB_PREFIXES before field references are filled in.
+            If Not Me.isExpressionBrowserCompatible() Then
                 Me.Enabled = False
                 Me.ToolTipText = "Action unsupported in browser"
             End If

@@ -196,6 +196,10 @@ Public Class ConfigExplorerNode_Link
 						Dim ls_FormattedLine As String = ""
 
 						Select Case ao_FieldDef.Type
+							' Password values are never shown in the tree text.
+							Case FieldDef.FieldType.Password
+								Continue For
+
 							Case FieldDef.FieldType.CIReference
 								ls_FormattedLine = gzSession.Cache.ResolveObjectReferences(gzSession.Cache.GetWeltavelObject(ao_Field.Value).ToString)
 

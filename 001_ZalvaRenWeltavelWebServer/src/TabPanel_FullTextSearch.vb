@@ -679,7 +679,7 @@ Public Class TabPanel_FullTextSearch
 
 					Dim lzStatus As Status = FindMatchingStatus(rstrValue)
 					If lzStatus IsNot Nothing Then
-						Return "STS\:" & lzStatus.ObjectID.Substring(4)
+						Return "STA\:" & lzStatus.ObjectID.Substring(4)
 					ElseIf mzType Is Nothing Then
 						Throw New KeywordParseException("No Status matching name '" & rstrValue & "' found.")
 					Else

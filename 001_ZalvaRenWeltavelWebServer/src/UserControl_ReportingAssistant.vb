@@ -92,10 +92,9 @@ Public Class UserControl_ReportingAssistant
 		GeneratedSql.Visible = False
 		FieldSelectionPanel.Visible = False
 
-		' Cached once here. AddSqlForNode reads these for every join, so they take the SQL-safe form
-		' that FieldCheckBoxSet gives the same columns.
-		mstrObjIdColName = gzSession.Cache.CITypes("TYP:$ROOT").CIFields("FLD:A$CIOBJID").Name.ToValidSqlObjectName
-		mstrObjParentObjIdColName = gzSession.Cache.CITypes("TYP:$VER").CIVFields("FLD:A$CIVCIID").Name.ToValidSqlObjectName
+		' Cached once here. AddSqlForNode reads these for every join.
+		mstrObjIdColName = gzSession.Cache.CITypes("TYP:$ROOT").CIFields("FLD:A$CIOBJID").Name
+		mstrObjParentObjIdColName = gzSession.Cache.CITypes("TYP:$VER").CIVFields("FLD:A$CIVCIID").Name
 
 		For Each rzCIType As ItemType In gzSession.Cache.CITypes.BuiltItemTypes
 			' Root and link-category types never appear at top level. A versionable type gets a

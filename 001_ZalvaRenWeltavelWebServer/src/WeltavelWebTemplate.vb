@@ -58,9 +58,9 @@ Public Class WeltavelWebTemplate
             Dim zItem As Common.WeltavelObject = rzWeltavelObjects(intIdx)
             Select Case True
                 Case TypeOf zItem Is Common.CIVersion
-                    ' CIVersion -> Validator/Depiction type should be superclass of CIVersion. CIVersion key ends with '#V' ...Chop that
+                    ' CIVersion -> Validator/Depiction type should be superclass of CIVersion. CIVersion key ends with ':V' ...Chop that
                     If Not ObjectKey.EndsWith(":V") Then Return False
-                    ' Drops the two-character "#V" suffix to get the type to look for among the
+                    ' Drops the two-character ":V" suffix to get the type to look for among the
                     ' version's ancestors.
                     Dim strVersionType As String = ObjectKey.Substring(0, ObjectKey.Length - 2)
 
