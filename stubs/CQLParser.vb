@@ -340,7 +340,7 @@ Namespace ZalvaRen.Weltavel.Common
                     leOperator = QueryCondition.QueryOperator.eqMatches
                 ElseIf Accept("BEGINS", "STARTS") Then
                     Accept("WITH")
-                    leOperator = QueryCondition.QueryOperator.Begins
+                    leOperator = QueryCondition.QueryOperator.eqOnOrBefore
                 ElseIf Accept("ENDS") Then
                     Accept("WITH")
                     leOperator = QueryCondition.QueryOperator.eqOnOrAfter

@@ -239,7 +239,7 @@ Namespace ZalvaRen.Weltavel.Common
             ''' <summary>Contains the text.</summary>
             eqMatches = 6
             ''' <summary>Begins with the text.</summary>
-            Begins = 7
+            eqOnOrBefore = 7
             ''' <summary>Ends with the text.</summary>
             eqOnOrAfter = 8
             ''' <summary>Matches a pattern with % (any text) and _ (one character).</summary>
@@ -322,7 +322,7 @@ Namespace ZalvaRen.Weltavel.Common
                 Case QueryOperator.eqLessThan : Return "<"
                 Case QueryOperator.eqLessThanOrEqualTo : Return "<="
                 Case QueryOperator.eqMatches : Return "Contains"
-                Case QueryOperator.Begins : Return "Begins with"
+                Case QueryOperator.eqOnOrBefore : Return "Begins with"
                 Case QueryOperator.eqOnOrAfter : Return "Ends with"
                 Case QueryOperator.Like : Return "Like"
                 Case QueryOperator.eqIsIn : Return "Is one of"
@@ -383,7 +383,7 @@ Namespace ZalvaRen.Weltavel.Common
                     End Select
                 Case QueryOperator.eqMatches
                     Return lzFieldValues.Any(Function(f) lzValues.Any(Function(v) f.IndexOf(v, StringComparison.OrdinalIgnoreCase) >= 0))
-                Case QueryOperator.Begins
+                Case QueryOperator.eqOnOrBefore
                     Return lzFieldValues.Any(Function(f) lzValues.Any(Function(v) f.StartsWith(v, StringComparison.OrdinalIgnoreCase)))
                 Case QueryOperator.eqOnOrAfter
                     Return lzFieldValues.Any(Function(f) lzValues.Any(Function(v) f.EndsWith(v, StringComparison.OrdinalIgnoreCase)))

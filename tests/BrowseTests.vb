@@ -75,18 +75,30 @@ Public Class BrowseTests
         Assert.Equal("", lClient.Errors)
     End Sub
 
-    ''' <summary>J18: the Home tab's queues list workflow items assigned to the user / the group; a row previews.</summary>
+    ''' <summary>J18: the Home tab's queues list workflow items assigned to the user / to the group itself (to its
+    ''' members too while "Include items individually assigned" is ticked); a row previews.</summary>
     <Fact>
     Public Sub WorkflowQueues()
+        Dim strName As String = "srv-queue-" & Guid.NewGuid.ToString("N").Substring(0, 8)
+        TestServer.UpdateItem(TestServer.NewItem("TYP:2", strName), "FLD:O$CIASSIGNEE", "GRP:1/")
         Dim lClient As WaspClient = TestServer.Open("", "user")
         Dim lQueues As List(Of String) = lClient.FindAll(Nothing, "userClass", "weltavel-queue-itemslist")
         Assert.Equal(2, lQueues.Count)
-        ' Both list the laptop assigned to the user in the Service Desk (among what other tests assign); rows are keyed by position.
-        Dim lLaptops = (From strQueue In lQueues, strGrid In lClient.Grids, lRow In lClient.GridRows(strGrid)
-                        Where lClient.Under(strGrid, strQueue) AndAlso lRow.Value.Contains("Laptop [lt-0042]")
-                        Select strQueue, strGrid, lRow.Key).ToList
-        Assert.All(lQueues, Sub(q) Assert.Contains(lLaptops, Function(l) l.strQueue = q))
-        lClient.Send(lLaptops(0).strGrid, EventType.Selection_Changed, "[""" & lLaptops(0).Key & """]")
+        ' The grid and key of each row of a queue that shows the text (among what other tests assign; rows are keyed by position).
+        Dim lzRowsWith = Function(rstrQueue As String, rstrText As String) (From strGrid In lClient.Grids, lRow In lClient.GridRows(strGrid)
+                                                                             Where lClient.Under(strGrid, rstrQueue) AndAlso lRow.Value.Contains(rstrText)
+                                                                             Select strGrid, lRow.Key).ToList
+        ' My Queue lists the laptop assigned to the user in the Service Desk; the Group Queue the server assigned to the group.
+        Assert.NotEmpty(lzRowsWith(lQueues(0), "Laptop [lt-0042]"))
+        Assert.NotEmpty(lzRowsWith(lQueues(1), "Server [" & strName & "]"))
+        Assert.Empty(lzRowsWith(lQueues(1), "Laptop [lt-0042]"))
+        Dim strMembers As String = lClient.Find("CheckBox", "text", "Include items individually assigned")
+        lClient.Send(strMembers, EventType.Check, "true")
+        Assert.NotEmpty(lzRowsWith(lQueues(1), "Laptop [lt-0042]"))
+        lClient.Send(strMembers, EventType.Check, "false")
+
+        Dim lLaptop = lzRowsWith(lQueues(0), "Laptop [lt-0042]")(0)
+        lClient.Send(lLaptop.strGrid, EventType.Selection_Changed, "[""" & lLaptop.Key & """]")
         Dim strPreview As String = lClient.Find("Panel", "titleHtml", "Preview")
         lClient.Send(strPreview, EventType.Expand, "")
         lClient.Send(strPreview, EventType.Collapse, "")

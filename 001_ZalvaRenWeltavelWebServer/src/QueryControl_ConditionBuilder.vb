@@ -304,7 +304,7 @@ Public Class QueryControl_ConditionBuilder
     End If
 
     If lblnIsBlank Then
-      cboOperator.AddItem(QueryCondition.QueryOperator.Begins, QueryCondition.OperatorToString(QueryCondition.QueryOperator.Begins), Nothing)
+      cboOperator.AddItem(QueryCondition.QueryOperator.eqOnOrBefore, QueryCondition.OperatorToString(QueryCondition.QueryOperator.eqOnOrBefore), Nothing)
       cboOperator.AddItem(QueryCondition.QueryOperator.eqMatches, QueryCondition.OperatorToString(QueryCondition.QueryOperator.eqMatches), Nothing)
       cboOperator.AddItem(QueryCondition.QueryOperator.eqOnOrAfter, QueryCondition.OperatorToString(QueryCondition.QueryOperator.eqOnOrAfter), Nothing)
       cboOperator.AddItem(QueryCondition.QueryOperator.Like, QueryCondition.OperatorToString(QueryCondition.QueryOperator.Like), Nothing)

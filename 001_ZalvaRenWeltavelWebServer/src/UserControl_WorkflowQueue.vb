@@ -152,7 +152,7 @@ Public Class UserControl_WorkflowQueue
                 zoWhereAssignee = New QueryCondition("FLD:O$CIASSIGNEE", QueryCondition.QueryOperator.Like)
                 zoWhereAssignee.AddValue(cboGroups.SelectedItem.Key & "/%")
             Else
-                zoWhereAssignee = New QueryCondition("FLD:O$CIASSIGNEE", QueryCondition.QueryOperator.Begins)
+                zoWhereAssignee = New QueryCondition("FLD:O$CIASSIGNEE", QueryCondition.QueryOperator.eqEqualTo)
                 zoWhereAssignee.AddValue(cboGroups.SelectedItem.Key & "/")
             End If
         End If
