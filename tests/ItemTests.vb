@@ -101,6 +101,24 @@ Public Class ItemTests
         lClient.Click("Save")
         Assert.Equal("", lClient.Errors(rWarnings:=False))
         Assert.Equal("AT-999999", TestServer.ReadItem(lId).Fields("FLD:U$ASSETTAG").Value)
+
+        ' A document's stem and its version are edited from the Item Explorer's row menu as well.
+        Dim lStem As String = NewItem("TYP:4", "doc-edited")
+        Dim lVersion As CIVersion = Nothing
+        Dim lErr As New ErrorInfo
+        Assert.Equal(0, TestServer.Store.GetNewCIVersion(lStem, lVersion, False, Nothing, lErr))
+        Assert.True(TestServer.Store.CreateCI(lVersion, Nothing, lErr) = 0, lErr.ToString)
+        lClient = TestServer.OpenExplorer("BKT:1/TYP:4")
+        lClient.RowMenu(lClient.GridWith(lStem), {lStem}, "Edit")
+        lClient.TypeIn("Document number", "DOC-30")
+        lClient.Click("Save")
+        lClient.Send(lClient.GridWith(lStem), EventType.Selection_Changed, "[""" & lStem & """]")
+        lClient.RowMenu(lClient.GridWith(lVersion.ObjectID), {lVersion.ObjectID}, "Edit")
+        lClient.TypeIn("Summary", "Edited from the explorer")
+        lClient.Click("Save")
+        Assert.Equal("", lClient.Errors(rWarnings:=False))
+        Assert.Equal("DOC-30", TestServer.ReadItem(lStem).Fields("FLD:U$DOCNUMBER").Value)
+        Assert.Equal("Edited from the explorer", TestServer.ReadItem(lVersion.ObjectID).Fields("FLD:U$SUMMARY").Value)
     End Sub
 
     <Fact>

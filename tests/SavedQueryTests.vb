@@ -191,7 +191,7 @@ Public Class SavedQueryTests
         Assert.Contains("<Data ss:Type=""String"">srv-host-01</Data>", lzExport("Export to Excel"))
     End Sub
 
-    ''' <summary>J57: a pie chart of the results grouped on a field; a double-clicked segment lists its items.</summary>
+    ''' <summary>J57: a pie chart of the results grouped on a field, then a column chart; a double-clicked segment lists its items.</summary>
     <Fact>
     Public Sub ChartGroupsAndDrillsDown()
         Dim lClient As WaspClient = RunCql("FIND Server WHERE Name IN ('srv-web-01', 'srv-host-01')")
@@ -200,6 +200,9 @@ Public Class SavedQueryTests
         Dim strChart As String = lClient.Find("Chart", "type", "Chart")
         Assert.Equal("Pie", lClient.Prop(strChart, "chartType"))
         Assert.Contains("""rows"":[[""Physical"",""1""],[""Virtual"",""1""]]", New JavaScriptSerializer().Serialize(lClient.Components(strChart)("data")))
+        lClient.Choose("Column Chart")
+        strChart = lClient.Find("Chart", "type", "Chart")
+        Assert.Equal("Column", lClient.Prop(strChart, "chartType"))
 
         lClient.Send(strChart, EventType.Double_Click, "Physical")
         Assert.Equal("List generated from Chart", lClient.Prop(lClient.Find("Panel", "tabTooltip", "List generated from Chart"), "tabTooltip"))

@@ -454,10 +454,10 @@ Public Class UserControl_ChartManager
                     Chart = New WebChart(Me.BrowserWindow, WebChartType.Bar3D)
 
                 Case ChartUserConfig.ChartType.ColumnChart, ChartUserConfig.ChartType.ColumnStackedChart
-                    Chart = New WebChart(Me.BrowserWindow, WebChartType.Line)
+                    Chart = New WebChart(Me.BrowserWindow, WebChartType.Column)
 
                 Case ChartUserConfig.ChartType.ColumnChart3D, ChartUserConfig.ChartType.ColumnStackedChart3D
-                    Chart = New WebChart(Me.BrowserWindow, WebChartType.Line3D)
+                    Chart = New WebChart(Me.BrowserWindow, WebChartType.Column3d)
 
                 Case ChartUserConfig.ChartType.DoughnutChart
                     Chart = New WebChart(Me.BrowserWindow, WebChartType.Donut)

@@ -70,7 +70,7 @@ Public Class MenuItem_UpdateItem
                      WeltavelObjectType.ChangeRequests,
                      WeltavelObjectType.KnownError
 
-                Case WeltavelObjectType.CI,
+                Case WeltavelObjectType.CI, WeltavelObjectType.CIStem, WeltavelObjectType.CIVersion,
                      WeltavelObjectType.Person,
                      WeltavelObjectType.Location
                     WeltavelCommonFunctions.UpdateCI(BrowserWindow, objectID)
