@@ -21,10 +21,12 @@ Public Class WebForm : Inherits WebPanel
     Public Event Activated(sender As Object, e As EventArgs)
 
     ''' <summary>
-    ''' A form with layout rLayout; it is not shown until Show or ShowDialog.
+    ''' A form with layout rLayout, closable (IsClosable) unless told otherwise; it is not shown until
+    ''' Show or ShowDialog.
     ''' </summary>
     Public Sub New(rBrowserWindow As WebBrowserWindow, Optional rLayout As LayoutType = LayoutType.auto)
         MyBase.New(rBrowserWindow, "Form", rLayout)
+        IsClosable = True
     End Sub
 
     ''' <summary>

@@ -1074,7 +1074,25 @@
         if (isNaN(d.getTime())) return v;
         return col.type === 'Date' || !m[4] ? d.toLocaleDateString() : d.toLocaleString(undefined, { dateStyle: 'short', timeStyle: 'short' });
     }
+    // True when the element's height is fixed from outside: set in pixels, or grown or stretched in a flex box
+    // whose own height is fixed, up to the page. A container sized by its content (a section of a scrolling
+    // form, say) is not.
+    function fixedHeight(e) {
+        for (; e !== document.body; e = e.parentElement) {
+            if (/px$/.test(e.style.height)) return true;
+            if (/%$/.test(e.style.height)) continue;
+            var p = getComputedStyle(e.parentElement), s = getComputedStyle(e), a = s.alignSelf === 'auto' ? p.alignItems : s.alignSelf;
+            if (p.display !== 'flex' || (p.flexDirection === 'column' ? !(parseFloat(s.flexGrow) > 0) : a !== 'stretch' && a !== 'normal')) return false;
+        }
+        return true;
+    }
     function gridRender(c) {
+        // A flexed grid in a column of no fixed height takes the height of its rows, between its min and max
+        // height, and scrolls past the max.
+        var up = c.el.parentElement;
+        if (c.el.classList.contains('w-flex') && document.body.contains(up) && getComputedStyle(up).flexDirection === 'column') {
+            c.el.style.flexBasis = fixedHeight(up) ? '0px' : 'auto';
+        }
         var vis = gridCols(c), rows = c.rows;
         var sc = c.userSort && c.cols.filter(function (x) { return x.name === c.sortCol; })[0];
         if (sc) {
