@@ -84,9 +84,9 @@ Namespace ZalvaRen.Weltavel.UI
         End Function
 
         ''' <summary>
-        ''' Reads several items, each kind at its own detail level (CIs, versions, stems); IDs that do
-        ''' not exist or may not be read give a warning. rzLinkedItems, when given, also receives the
-        ''' items the read items link to.
+        ''' Reads several items, each kind at its own detail level (CIs, versions, stems); IDs that are
+        ''' not item IDs are passed over, and IDs that do not exist or may not be read give a warning.
+        ''' rzLinkedItems, when given, also receives the items the read items link to.
         ''' </summary>
         Public Function GetItems(ByVal rzObjIDs As KeyList, ByVal reCIDetail As ge_CIDetail, ByVal reCIVDetail As ge_CIDetail, ByVal reStemDetail As ge_CIDetail, ByRef rzItems As LiveObjects, ByVal rzLinkedItems As LiveObjects, ByRef rzErr As ErrorInfo) As Integer
             If rzErr Is Nothing Then rzErr = New ErrorInfo
@@ -98,6 +98,7 @@ Namespace ZalvaRen.Weltavel.UI
                     For Each lstrID As String In rzObjIDs
                         Dim leDetail As ge_CIDetail = reCIDetail
                         Select Case CIObject.KindOfID(lstrID)
+                            Case CIObject.CIObjectType.None : Continue For
                             Case CIObject.CIObjectType.CIVersion : leDetail = reCIVDetail
                             Case CIObject.CIObjectType.CIStem : leDetail = reStemDetail
                         End Select
@@ -278,9 +279,9 @@ Namespace ZalvaRen.Weltavel.UI
         End Function
 
         ''' <summary>
-        ''' An unsaved new version of a stem: the fields of the latest version, the next version name,
-        ''' the initial status, a history link to the latest version and (rblnCopyLinks) copies of its
-        ''' other links; rzConnectedItems receives the linked items.
+        ''' An unsaved new version of a stem (or of a given version's stem): the fields of the latest
+        ''' version, the next version name, the initial status, a history link to the latest version and
+        ''' (rblnCopyLinks) copies of its other links; rzConnectedItems receives the linked items.
         ''' </summary>
         Public Function GetNewCIVersion(ByVal rstrStemID As String, ByRef rzNewVersion As CIVersion, ByVal rblnCopyLinks As Boolean, ByRef rzConnectedItems As LiveObjects, ByRef rzErr As ErrorInfo) As Integer
             If rzErr Is Nothing Then rzErr = New ErrorInfo
@@ -289,7 +290,10 @@ Namespace ZalvaRen.Weltavel.UI
             Try
                 SyncLock Store.SyncRoot
                     If Not CanWrite() Then Return AddItemError(lintRC, rzErr, ErrReadOnlyUser())
-                    Dim lzStem As CIStem = TryCast(GetReadableItem(rstrStemID), CIStem)
+                    ' Given a version, the new version goes on that version's stem.
+                    Dim lzGiven As CIObject = GetReadableItem(rstrStemID)
+                    If TypeOf lzGiven Is CIVersion Then lzGiven = GetReadableItem(DirectCast(lzGiven, CIVersion).CIStem)
+                    Dim lzStem As CIStem = TryCast(lzGiven, CIStem)
                     If lzStem Is Nothing OrElse lzStem.ObjType <> CIObject.CIObjectType.CIStem Then Return AddItemError(lintRC, rzErr, ErrNotFound(rstrStemID))
                     Dim lzType As ItemType = Cache.CITypes(lzStem.CIType)
                     Dim lzVersions As List(Of CIVersion) = Store.GetVersions(lzStem.ObjectID)

@@ -53,6 +53,16 @@ Public Class ItemTests
         Assert.Equal(lStem, lVersion.CIStem)
         Assert.Equal("1", lVersion.CIVersionName)
         Assert.Equal("STA:4", lVersion.CIStatus)
+
+        ' From the version itself, the next version goes on its stem.
+        lClient = TestServer.Open("item/display/" & lVersion.ObjectID)
+        lClient.ButtonMenu("More", "Create new Version")
+        lClient.TypeIn("Summary", "Second edition of " & lStem)
+        lClient.Click("Save")
+        Assert.Equal("", lClient.Errors(rWarnings:=False))
+        lVersion = Assert.IsType(Of CIVersion)(Assert.Single(TestServer.FindItems("FLD:U$SUMMARY", "Second edition of " & lStem)))
+        Assert.Equal(lStem, lVersion.CIStem)
+        Assert.Equal("2", lVersion.CIVersionName)
     End Sub
 
     <Fact>

@@ -191,7 +191,7 @@ Public Class SavedQueryTests
         Assert.Contains("<Data ss:Type=""String"">srv-host-01</Data>", lzExport("Export to Excel"))
     End Sub
 
-    ''' <summary>J57: a pie chart of the results grouped on a field, then a column chart; a double-clicked segment lists its items.</summary>
+    ''' <summary>J57: a pie chart of the results grouped on a field, then a column chart with no second field; a double-clicked segment lists its items.</summary>
     <Fact>
     Public Sub ChartGroupsAndDrillsDown()
         Dim lClient As WaspClient = RunCql("FIND Server WHERE Name IN ('srv-web-01', 'srv-host-01')")
@@ -203,6 +203,10 @@ Public Class SavedQueryTests
         lClient.Choose("Column Chart")
         strChart = lClient.Find("Chart", "type", "Chart")
         Assert.Equal("Column", lClient.Prop(strChart, "chartType"))
+        lClient.Choose("Status")
+        lClient.Choose("<none>")
+        Assert.Equal("", lClient.Errors())
+        strChart = lClient.Find("Chart", "type", "Chart")
 
         lClient.Send(strChart, EventType.Double_Click, "Physical")
         Assert.Equal("List generated from Chart", lClient.Prop(lClient.Find("Panel", "tabTooltip", "List generated from Chart"), "tabTooltip"))

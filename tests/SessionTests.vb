@@ -158,10 +158,11 @@ Public Class SessionTests
         Assert.Contains("srv-web-01.example.org", lClient.Prop(strHtml, "html"))
     End Sub
 
-    ''' <summary>J12: the toolbar's Recent lists the items the user has just worked with, as many as chosen.</summary>
+    ''' <summary>J12: the toolbar's Recent lists the items the user has just worked with, as many as chosen; a link displayed between them is passed over.</summary>
     <Fact>
     Public Sub RecentItems()
-        Dim lClient As WaspClient = RecentAfter("user", "item/history/CI:103", "item/history/CI:101")
+        Dim lClient As WaspClient = RecentAfter("user", "item/history/CI:103", "link/display/OLK:107", "item/history/CI:101")
+        Assert.Equal("", lClient.Errors())
         Dim strGrid As String = lClient.GridWith("CI:103", "CI:101")
         Assert.NotNull(strGrid)
         lClient.ComponentCalls.Clear()

@@ -878,7 +878,7 @@ Public Class UserControl_ChartManager
             SetSwapButtonStatus()
 
             If cboGroupByField2.SelectedItem IsNot Nothing Then
-                GroupBy_Field2 = cboGroupByField2.SelectedItem.Key
+                GroupBy_Field2 = If(cboGroupByField2.SelectedItem.Key = "NONE", "", cboGroupByField2.SelectedItem.Key)
             End If
 
             SetControlStates()

@@ -50,8 +50,8 @@ Public Class MenuItem_Template
 End Class
 
 ''' <summary>
-''' Edit action. Only config items, persons and locations open an update form. Incidents, change
-''' requests, known errors and any other type get no action.
+''' Edit action. Only config items, stems, versions, persons and locations open an update form.
+''' Incidents, change requests, known errors and any other type get no action.
 ''' </summary>
 Public Class MenuItem_UpdateItem
     Inherits WeltavelMenuItem

@@ -1451,15 +1451,19 @@
             if (/^Donut/.test(type)) svg('circle', { cx: cx, cy: cy, r: r * 0.5, fill: '#fff' }, s);
             return;
         }
-        var L = 50, B = 60, top = 20, right = 130, ph = H - B - top, pw = W - L - right;
+        // Bar types lay the categories down the left side and the values along the bottom.
+        var across = /^Bar/.test(type);
+        var L = across ? 110 : 50, B = 60, top = 20, right = 130, ph = H - B - top, pw = W - L - right;
         var max = Math.max.apply(null, series.map(function (x) { return Math.max.apply(null, x.values); }).concat([0])) || 1;
         svg('line', { x1: L, y1: top, x2: L, y2: top + ph, stroke: '#888' }, s);
         svg('line', { x1: L, y1: top + ph, x2: L + pw, y2: top + ph, stroke: '#888' }, s);
-        svgText(s, L - 4, top + 4, String(max), 'end');
-        svgText(s, L - 4, top + ph, '0', 'end');
-        var gw = pw / labels.length;
+        svgText(s, across ? L + pw : L - 4, across ? top + ph + 14 : top + 4, String(max), across ? 'middle' : 'end');
+        svgText(s, across ? L : L - 4, across ? top + ph + 14 : top + ph, '0', across ? 'middle' : 'end');
+        var gw = (across ? ph : pw) / labels.length;
         labels.forEach(function (lab, i) {
-            var t = svgText(s, L + gw * (i + 0.5), top + ph + 14, lab.length > 14 ? lab.substr(0, 13) + '\u2026' : lab, 'middle', 10);
+            var short = lab.length > 14 ? lab.substr(0, 13) + '\u2026' : lab;
+            var t = across ? svgText(s, L - 4, top + gw * (i + 0.5) + 4, short, 'end', 10)
+                : svgText(s, L + gw * (i + 0.5), top + ph + 14, short, 'middle', 10);
             svg('title', {}, t).textContent = lab;
         });
         series.forEach(function (se, j) {
@@ -1477,8 +1481,9 @@
             } else {
                 var bw = gw * 0.8 / series.length;
                 se.values.forEach(function (v, i) {
-                    var h = ph * Math.max(0, v) / max;
-                    var bar = svg('rect', { x: L + gw * i + gw * 0.1 + bw * j, y: top + ph - h, width: Math.max(1, bw - 1), height: h, fill: col }, s);
+                    var h = (across ? pw : ph) * Math.max(0, v) / max, at = gw * i + gw * 0.1 + bw * j;
+                    var bar = across ? svg('rect', { x: L, y: top + at, width: h, height: Math.max(1, bw - 1), fill: col }, s)
+                        : svg('rect', { x: L + at, y: top + ph - h, width: Math.max(1, bw - 1), height: h, fill: col }, s);
                     svg('title', {}, bar).textContent = labels[i] + ' - ' + se.name + ': ' + v;
                     hit(bar, labels[i]);
                 });
