@@ -5,7 +5,7 @@ Imports ZalvaRen.Weltavel.WebServer
 
 ''' <summary>
 ''' Report templates on the selection (J60: TEMPLATE#... files in the plug-ins folder, listed in item context
-''' menus; the entry only collects the selection) and the error dialog with its details and error log (J61).
+''' menus; the entry opens the filled template) and the error dialog with its details and error log (J61).
 ''' </summary>
 Public Class ErrorTests
     Public Sub New()
@@ -14,13 +14,14 @@ Public Class ErrorTests
 
     ''' <summary>
     ''' A version template ("#V" key) is offered for a selection of versions, a type template for items whose type
-    ''' inherits it, neither elsewhere; clicking the entry fails nowhere.
+    ''' inherits it, neither elsewhere; the entry opens the filled template, and a template file gone since the
+    ''' start gives "Report template not found".
     ''' </summary>
     <Fact>
     Public Sub TemplateEntriesForMatchingItems()
-        Dim lFiles = {"TEMPLATE#TYP#4#V Version report.txt", "TEMPLATE#TYP#1 Hardware sheet.txt"}.Select(Function(f) gzPlugInManager.PlugInsPath & "\" & f).ToArray
+        Dim lFiles = {"TEMPLATE#TYP#4#V Version report.htm", "TEMPLATE#TYP#1 Hardware sheet.txt"}.Select(Function(f) gzPlugInManager.PlugInsPath & "\" & f).ToArray
         For Each lFile In lFiles
-            File.WriteAllText(lFile, "report")
+            File.WriteAllText(lFile, "<h1>{$TITLE$}</h1>{$BODY$}")
         Next
         Try
             Assert.Equal(0, gzPlugInManager.LoadPlugIns(New ErrorInfo))
@@ -29,15 +30,20 @@ Public Class ErrorTests
             Dim lItem As String = c.MenuEntry(c.RowMenu(c.GridWith("CIV:106"), {"CIV:105", "CIV:106"}), "Version report")
             Assert.Empty(c.FindAll("MenuItem", "text", "Hardware sheet"))
 
-            Dim lCalls As Integer = c.WindowCalls.Count
             c.Send(lItem, EventType.Click, "")
             Assert.Equal("", c.Errors(rWarnings:=False))
-            Assert.Equal(lCalls, c.WindowCalls.Count)
+            Assert.Matches("^/download\?filestore=TEMP&filename=Version%20report%20.*\.htm&downloadas=&open=true$", CStr(c.LastCall("download")(0)))
+            Dim lReport As String = c.Download
+            Assert.StartsWith("<h1>Version report</h1>", lReport)
+            Assert.Contains(">Document [Web server runbook-1]<", lReport)
+            Assert.Contains(">Document [Web server runbook-2]<", lReport)
 
             c = TestServer.Open("item/display/CI:101")
             c.ButtonMenu("More")
-            Assert.NotEmpty(c.FindAll("MenuItem", "text", "Hardware sheet"))
             Assert.Empty(c.FindAll("MenuItem", "text", "Version report"))
+            File.Delete(lFiles(1))
+            c.Send(c.FindAll("MenuItem", "text", "Hardware sheet").Single, EventType.Click, "")
+            Assert.Contains("CWG003S", c.Errors(rWarnings:=False)) ' Report template not found
         Finally
             For Each lFile In lFiles
                 File.Delete(lFile)

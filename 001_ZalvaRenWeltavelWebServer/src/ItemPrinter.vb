@@ -71,6 +71,17 @@ Public Class ItemPrinter
 
     Private Sub OutputItems(rBrowserWindow As WebBrowserWindow, rTarget As PrintTarget)
 
+        'Build the page that will hold the objects and links to print
+        Dim zReport As New HTMLReport("Item Display\ItemPrint_Template.htm", GetItemsHtml(), "")
+        rBrowserWindow.Print(zReport.GenerateHtml, rTarget)
+
+    End Sub
+
+    ''' <summary>
+    ''' The items and links written one after another, as the body of a print or report page.
+    ''' </summary>
+    Public Function GetItemsHtml() As String
+
         'Write out each object and link
         Dim zHTML As New System.Text.StringBuilder
 
@@ -102,11 +113,9 @@ Public Class ItemPrinter
 
         Next
 
-        'Build the page that will hold the objects and links to print
-        Dim zReport As New HTMLReport("Item Display\ItemPrint_Template.htm", zHTML.ToString, "")
-        rBrowserWindow.Print(zReport.GenerateHtml, rTarget)
+        Return zHTML.ToString
 
-    End Sub
+    End Function
 
     ''' <summary>
     ''' Picks the section, display item and field definitions that match the object's kind, then

@@ -45,6 +45,9 @@ Public Class MenuItem_Template
         For Each zItem As WeltavelObject In rzContextMenu.SelectedItems
             colWeltavelObjects.Add(zItem)
         Next
+
+        Dim zErr As New ErrorInfo
+        If mzTemplate.Execute(colWeltavelObjects, zErr) > 0 Then Form_ErrorDisplay.DisplayModal(BrowserWindow, zErr)
     End Sub
 
 End Class

@@ -94,12 +94,46 @@ Public Class WeltavelWebTemplate
     ''' -----------------------------------------------------------------------------
     ''' <summary>
     ''' Execute the specified report template, using the specified set of objects
-    ''' as input
+    ''' as input: fills the template with the objects as an item report writes them,
+    ''' saves the result in the TEMP file store and opens it in the browser
     ''' </summary>
     ''' <param name="rzWeltavelObjects">The objects for which to run the report</param>
     ''' <param name="rzErr">Return the error type generated, if any.</param>
-    ''' <returns>Zero</returns>
+    ''' <returns>Zero, or the return code of the error added to rzErr</returns>
     Public Function Execute(ByVal rzWeltavelObjects As Common.WeltavelObjects, ByRef rzErr As Common.ErrorInfo) As Integer
+
+        If Not IO.File.Exists(Filepath) Then Return rzErr.AddError(WeltavelWebGuiError.CWG003(Filepath))
+
+        ' Execute is given no window: the report opens in the window of the current call
+        Dim zBrowserWindow As Wasp.WebBrowserWindow = Wasp.UserCallContext.BrowserWindow
+
+        Dim zObjIds As New Common.KeyList
+        For intIdx As Integer = 1 To rzWeltavelObjects.Count
+            zObjIds.Add(rzWeltavelObjects(intIdx).ObjectID)
+        Next
+        Dim zItems As Common.LiveObjects = ItemPrinter.GetItemsForPrinting(zBrowserWindow, zObjIds)
+        If zItems Is Nothing Then Return 0 ' GetItemsForPrinting has shown its error
+
+        Dim strHtml As String
+        Try
+            strHtml = New HTMLReport(Filepath, New ItemPrinter(zItems).GetItemsHtml(), Description).GenerateHtml
+        Catch ex As IO.IOException
+            Return rzErr.AddError(WeltavelWebGuiError.CWG004(Filepath, ex))
+        End Try
+
+        Dim strFilename As String = WeltavelCommonFunctions.GetWeltavelTempFileName(Description, IO.Path.GetExtension(Filepath))
+        Dim strFilepath As String = IO.Path.Combine(WeltavelAppManager.GetTempFilesFilepath(), strFilename)
+        Try
+            IO.File.WriteAllText(strFilepath, strHtml)
+        Catch ex As IO.IOException
+            Return rzErr.AddError(WeltavelWebGuiError.CWG005(strFilepath, ex))
+        End Try
+
+        Try
+            zBrowserWindow.DownloadFile(WeltavelAppManager.FILESTORE_TEMP, strFilename, "", True)
+        Catch ex As Exception
+            Return rzErr.AddError(WeltavelWebGuiError.CWG006(strFilepath, ex.Message))
+        End Try
 
         Return 0
     End Function
