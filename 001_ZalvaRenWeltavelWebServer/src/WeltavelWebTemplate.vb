@@ -107,11 +107,7 @@ Public Class WeltavelWebTemplate
         ' Execute is given no window: the report opens in the window of the current call
         Dim zBrowserWindow As Wasp.WebBrowserWindow = Wasp.UserCallContext.BrowserWindow
 
-        Dim zObjIds As New Common.KeyList
-        For intIdx As Integer = 1 To rzWeltavelObjects.Count
-            zObjIds.Add(rzWeltavelObjects(intIdx).ObjectID)
-        Next
-        Dim zItems As Common.LiveObjects = ItemPrinter.GetItemsForPrinting(zBrowserWindow, zObjIds)
+        Dim zItems As Common.LiveObjects = ItemPrinter.GetItemsForPrinting(zBrowserWindow, rzWeltavelObjects.KeyList)
         If zItems Is Nothing Then Return 0 ' GetItemsForPrinting has shown its error
 
         Dim strHtml As String
