@@ -70,12 +70,14 @@ Public Class ActivityContextMenu
 
                 If _strTargetObjectID.StartsWith("OLK:") Then
                     mDisplayItem.Text = "Display link details"
+                    mDisplayItem.Visible = True
                 ElseIf _strTargetObjectID.StartsWith("USR:") Then
                     mDisplayItem.Text = "Display user details"
+                    mDisplayItem.Visible = True
                 ElseIf _strTargetObjectID.StartsWith("CI") Then
                     mDisplayItem.Text = "Display " & gzSession.Cache.ResolveObjectReferences(mSelectedActivity.PrimaryObjectSpec)
+                    mDisplayItem.Visible = True
                 End If
-                mDisplayItem.Visible = True
 
                 ' Explore applies only to CI objects. Users and links never get it.
                 If _strTargetObjectID.StartsWith("CI") Then
