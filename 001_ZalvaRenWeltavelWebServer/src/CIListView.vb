@@ -42,7 +42,7 @@ Public Sub LoadCIVersions(
     mzSections = mzType.CIVSections
     mzDisplayItems = mzType.CIVDisplayItems
     ColsConfig = New Wasp.ColumnsConfig( _
-                    Settings_GetString("VersionList_Cols_" & rstrItemTypeID, ""))
+                    Settings_GetString("VersionList_Cols_" & mzType.ObjectID, ""))
     AllowColumnReorder = True
     Load(rzCIs, "")
 
@@ -470,8 +470,9 @@ Private Sub CIListView_ColumnsReconfigured(
 
     Try
         If mzType Is Nothing Then Exit Sub
-        ' Column changes for the root type are not saved.
-        If mzType.ObjectID = "TYP:$ROOT" Then
+        ' Column changes for the root type and for the combined items-and-versions list are not saved.
+        If mzType.ObjectID = "TYP:$ROOT" OrElse
+                meCIObjType = Common.CIObject.CIObjectType.CIOBJTYPE_CIAndVersion Then
             ' no op
         ElseIf meCIObjType = Common.CIObject.CIObjectType.CIVersion Then
             Settings_SetString(
