@@ -134,7 +134,7 @@ Public Class CIListViewContextMenu
       CIItemTypeID = CType(rzLiveObject, CIStem).CIType
       ' The bucket is only known for CIs and stems; for versions it stays as it was.
       CIBucketID = CType(rzLiveObject, CIObject).Fields.Item("FLD:O$CIBUCKET").Value
-      If rzLiveObject.ObjectID.StartsWith("CIS:") Then ContentTypeCIisStem = True
+      ContentTypeCIisStem = rzLiveObject.ObjectID.StartsWith("CIS:")
     Else
       Me.Content = ContentType.Unknown
     End If
