@@ -7,7 +7,7 @@ Public Class FieldCheckBoxItem : Inherits WebCheckBoxItem
     Public Property ValidLinkKey As String
 
     Public Sub New(ByVal rBrowserWindow As WebBrowserWindow, ByVal rGroup As String, ByVal rObjectId As String, ByVal rText As String)
-        MyBase.New(rBrowserWindow, "FLD", rObjectId, rText)
+        MyBase.New(rBrowserWindow, rGroup, rObjectId, rText)
     End Sub
 
 End Class
