@@ -81,6 +81,9 @@ Public Class FieldControl
         If mFdi.PixelsBeforeControl <> -2 Then
             pixelsBeforeControl = CInt(Math.Max(mFdi.PixelsBeforeControl, 0) * 1.17F)
         End If
+        If Me.mControl IsNot Nothing Then
+            Me.mControl.Margins = New Wasp.Margin(pixelsBeforeControl, CONTROL_TOP_MARGIN, 0, CONTROL_BOTTOM_MARGIN)
+        End If
         MyBase.Controls.Add(Me.mControl)
 
         ' Registration comes last, so the section only ever sees a fully built row.
