@@ -199,7 +199,7 @@ Public Class FieldControl_Boolean
         Get
             If Me.mblnMandatory = False Then Return True
 
-            Return Not Me.mzFieldData.Value = ""
+            Return Not (Me.mzFieldData.Value = "" OrElse CInt(Common.GeneralWeltavelFunctions.CTriState(mzFieldData.Value)) = -1)
 
         End Get
     End Property
