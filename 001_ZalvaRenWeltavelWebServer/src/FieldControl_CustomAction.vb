@@ -80,7 +80,7 @@ Public Class FieldControl_CustomAction
 
             ' Checked against the unresolved expression, so it must already start with one of
             ' WEB_PREFIXES before field references are filled in.
-            If Not Me.isExpressionBrowserCompatible() Then
+            If Me.mstrPlugInClassName = "" AndAlso Not Me.isExpressionBrowserCompatible() Then
                 Me.Enabled = False
                 Me.ToolTipText = "Action unsupported in browser"
             End If
