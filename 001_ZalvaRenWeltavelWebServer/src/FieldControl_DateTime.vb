@@ -185,9 +185,9 @@ Public Class FieldControl_DateTime
 	Private Sub cmdNow_Click(ByVal sender As Object, ByVal e As EventArgs) Handles cmdNow.Clicked
 
 		Try
-			mzFieldData.Value = New WeltavelDateTime(Now.ToUniversalTime, WeltavelDateTime.TimeZoneMode.ForceUTC).ToString
-			SetDisplayValue()
+			DateTimeBoxValue = New WeltavelDateTime(Now.ToUniversalTime, WeltavelDateTime.TimeZoneMode.ForceUTC)
 			CheckForChangeAndNotify()
+			SetDisplayValue()
 		Catch ex As Exception
 			Form_ErrorDisplay.DisplayModal(BrowserWindow, WeltavelWebGuiError.CWG035(ex, mzDisplayItem))
 		End Try
