@@ -115,6 +115,14 @@ Public Class FieldTests
         AttachmentMenu(c, lKey, "Remove")
         Save(c)
         Assert.Empty(Attachments(lId))
+
+        ' A file over the upload limit is refused and the next one still uploads.
+        c = TestServer.Open("item/edit/" & lId)
+        Dim lPicker = c.Field("Attachments", "FilePickerButton")
+        c.Send(lPicker, EventType.File_Selected, mJson.Serialize({New With {.name = "huge.iso", .size = 1000000000000L, .lastModified = 1700000000000L},
+                                                                   New With {.name = "small.txt", .size = 2, .lastModified = 1700000000000L}}))
+        Assert.Contains("CWG016E", c.Errors())
+        Assert.Contains("small.txt", c.ComponentCalls.Last(Function(k) k(0) = lPicker AndAlso k(1) = "upload")(2))
     End Sub
 
     <Fact>

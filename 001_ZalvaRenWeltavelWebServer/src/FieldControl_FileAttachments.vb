@@ -376,6 +376,8 @@ Public Class FieldControl_FileAttachments
                 mUploadControl.UploadFile("IL", FileName, strProposedServerName, FileSize)
             Catch ex As FileTooLargeToUploadException
                 Form_ErrorDisplay.DisplayModal(Me.BrowserWindow, WeltavelWebGuiError.CWG016(ex.Filename, ex.MaxFilesize))
+                RemoveFileFromFileList(mFilesAwaitingUpload(0))
+                ProcessPendingUploads()
             End Try
 
         End If
