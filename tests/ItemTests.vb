@@ -291,6 +291,8 @@ Public Class ItemTests
         TestServer.UpdateItem(lId, "FLD:U$CONTACT", "GRP:2/USR:1")
         Dim lClient As WaspClient = TestServer.Open("item/edit/" & lId)
         Assert.DoesNotContain("CWG012", lClient.Errors(rWarnings:=False))
+        ' The value is dropped with a warning that says so.
+        Assert.Contains("CWG028W", lClient.Errors())
         Assert.Equal("", lClient.Components(lClient.Field("Contact"))("value"))
     End Sub
 

@@ -280,13 +280,14 @@ Public Class FieldControl_GroupUser
     Protected Overrides Sub SetDisplayValue()
 
         'Select the correct item in the combo box
-        SelectItem(mzFieldData.Value)
+        Dim strValue = mzFieldData.Value
+        SelectItem(strValue)
 
         ' A value with no matching list item is shown to the user as an error and then dropped.
-        If Not mzFieldData.Value = "" AndAlso _
-           cboGroupUserList.SelectedItem Is Nothing Then
-            'If there was a value but no selected item, display an error
-            Form_ErrorDisplay.DisplayModal(BrowserWindow, WeltavelWebGuiError.CWG028(mzDisplayItem.DisplayItemLabelTextOrLabelText, mzFieldData.FieldObjectID, mzFieldData.Value))
+        If Not strValue = "" AndAlso _
+           (cboGroupUserList.SelectedItem Is Nothing OrElse cboGroupUserList.SelectedItem.Key <> strValue) Then
+            'If there was a value but no matching selected item, display an error
+            Form_ErrorDisplay.DisplayModal(BrowserWindow, WeltavelWebGuiError.CWG028(mzDisplayItem.DisplayItemLabelTextOrLabelText, mzFieldData.FieldObjectID, strValue))
             'Also remove the erroneous value from the data object
             mzFieldData.Value = ""
         End If
