@@ -433,6 +433,7 @@ Public Class FieldControl_LinkedItems
   ''' </summary>
   Private Sub UpdateNextLink()
     If mLinksToUpdate.Count = 0 Then
+      If mOneOrMoreLinksUpdated Then CheckForChangeAndNotify()
     Else
       mLinkBeingUpdated = mLinksToUpdate(0)
       mLinksToUpdate.RemoveAt(0)
