@@ -156,11 +156,11 @@ Public Class FieldControl_Time
 
   Private Sub cmdNow_Click(sender As Object, e As EventArgs) Handles cmdNow.Clicked
     Try
-      ' Uses the browser window's local time. Field data is set first, the box is refreshed from
-      ' it, and then the change check runs.
-      mzFieldData.Value = New WeltavelTime(BrowserWindow.LocalDateTime).ToString
-      SetDisplayValue()
+      ' Uses the browser window's local time. The box is set first, the change check copies it
+      ' to the field data, and then the box is refreshed from it.
+      TimeBoxValue = New WeltavelTime(BrowserWindow.LocalDateTime)
       CheckForChangeAndNotify()
+      SetDisplayValue()
     Catch ex As System.Exception
       Form_ErrorDisplay.DisplayModal(BrowserWindow, WeltavelWebGuiError.CWG035(ex, mzDisplayItem))
     End Try
