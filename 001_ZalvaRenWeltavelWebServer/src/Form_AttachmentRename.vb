@@ -69,6 +69,9 @@ Public Class Form_AttachmentRename
             If Not mNewFilename.EndsWith(mFileExt, StringComparison.OrdinalIgnoreCase) Then
                 ' Dots are trimmed from both ends before appending, so "report." becomes
                 ' "report.pdf" rather than "report..pdf".
+                If mNewFilename.Trim("."c) = "" Then
+                    Return
+                End If
                 mNewFilename = mNewFilename.Trim("."c) & mFileExt
             End If
 
