@@ -313,6 +313,7 @@ Public Class Form_BulkUpdater
   ''' </summary>
   Private Sub ProgressBar_ProgressSet(sender As Object, e As EventArgs) Handles ProgressBar.ProgressSet
     Try
+      If Not Me.mProcessingUpdates Then Exit Sub
       Me.mNextItemIx += 1
       Me.ProcessNextItem()
     Catch ex As Exception
