@@ -89,9 +89,9 @@ Public Class Form_CaptureQuerySymbolic
 
   Private Sub FormClosed(ByVal sender As Object, ByVal result As DialogResult)
 
-    ' The value is read for every result, so the callback receives GetValue() on Cancel as well as
-    ' on OK.
-    If mModalCallback IsNot Nothing Then mModalCallback.Invoke(result, GetValue())
+    ' The value is read only on OK, after validation; on any other result the callback receives
+    ' an empty string.
+    If mModalCallback IsNot Nothing Then mModalCallback.Invoke(result, If(result = DialogResult.OK, GetValue(), ""))
 
   End Sub
 
