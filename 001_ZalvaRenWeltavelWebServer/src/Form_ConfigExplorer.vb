@@ -210,7 +210,7 @@ Public Class ConfigExplorerNode_Link
 								End If
 						End Select
 
-						If ls_FormattedLine <> "" Then
+						If ls_FormattedLine <> "" AndAlso ao_Link.DisplayItems.Exists(ao_Field.FieldObjectID) Then
 							ls_TextForDisplay &= " [" & ao_Link.DisplayItems(ao_Field.FieldObjectID).LabelText & "] " & ls_FormattedLine
 						End If
 
@@ -395,11 +395,13 @@ Public Class ConfigExplorerTreeView
 		' ToList gives a copy, so RemoveFromTree can change rNode.Nodes while the loop runs.
 		For Each loNode As WebTreeNode In rNode.Nodes.ToList
 
-			' The search only goes down through non-item nodes. When an item node matches, it is
+			' The search goes down through every node that is not removed. When an item node matches, it is
 			' removed together with everything beneath it.
 			If TypeOf loNode Is ConfigExplorerNode_Item Then
 				If CType(loNode, ConfigExplorerNode_Item).ItemObjSpec.ObjectID = rstrObjID Then
 					loNode.RemoveFromTree()
+				Else
+					TraverseTreeLookingForItemsToDelete(loNode, rstrObjID)
 				End If
 			Else
 				TraverseTreeLookingForItemsToDelete(loNode, rstrObjID)
