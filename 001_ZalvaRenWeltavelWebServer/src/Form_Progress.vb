@@ -82,6 +82,7 @@ Public Class Form_Progress
     Private Sub Cancel_Clicked(ByVal sender As Object, ByVal e As System.EventArgs) Handles CancelButton.Clicked
         Try
             Me.Close()
+            RaiseEvent Cancelled(Me, New EventArgs())
         Catch zexception As Exception
             Form_ErrorDisplay.DisplayModal(MyBase.BrowserWindow, WeltavelError.CIM001(zexception))
         End Try
