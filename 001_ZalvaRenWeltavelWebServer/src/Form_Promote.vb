@@ -224,8 +224,9 @@ Public Class Form_Promote
                         ' The user retries in the item display. Its result comes back through
                         ' ItemUpdateClosed.
                         Form_DisplayItem.DisplayModal(MyBase.BrowserWindow, Me.mzPromoteCI, zLiveObjects, DisplayMode.Update, Nothing, AddressOf ItemUpdateClosed)
-                        Me.Close()
-                        Form_ErrorDisplay.DisplayModal(MyBase.BrowserWindow, zErrorInfo)
+                        If zResult = 0 Then
+                            Form_ErrorDisplay.DisplayModal(MyBase.BrowserWindow, zErrorInfo)
+                        End If
                         Exit Sub
                     End If
                     Form_ErrorDisplay.DisplayModal(MyBase.BrowserWindow, zErrorInfo)
