@@ -235,7 +235,7 @@ Public Class Form_Publishing
       Case Mode.DisplayPublishSettings
         Me.Title = "Display Publishing Settings"
         Me.cmdSave.Visible = False
-        Me.pnlButtons.Visible = False
+        Me.pnlButtons.Visible = True
         Me.cmdCancel.Text = "Close"
 
       Case Mode.EditPublishSettings
