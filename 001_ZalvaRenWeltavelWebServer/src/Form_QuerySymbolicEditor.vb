@@ -289,6 +289,7 @@ Public Class Form_QuerySymbolicEditor
       Dim lzChar As String = ""
       Dim liCursor As Integer = txtName.SelectionStart
       Dim lbHasInvalidChars As Boolean = False
+      Dim liRemovedBeforeCursor As Integer = 0
 
       ' The loop reads the unchanged Text while the copy is edited, and Replace drops every
       ' occurrence of a bad character at once.
@@ -297,13 +298,13 @@ Public Class Form_QuerySymbolicEditor
         If ALLOWED_SYMBOLIC_NAME_CHARS.Contains(lzChar) = False Then
           lzCurrentText = lzCurrentText.Replace(lzChar, String.Empty)
           lbHasInvalidChars = True
+          If liCharPos < liCursor Then liRemovedBeforeCursor += 1
         End If
       Next
       txtName.Text = lzCurrentText
       If lbHasInvalidChars Then
-        ' The cursor steps back by one whatever the number of characters removed, so a paste with
-        ' several invalid characters lands it further right than the typed position.
-        txtName.SetSelection(liCursor - 1, 0)
+        ' The cursor steps back by the number of characters removed before it.
+        txtName.SetSelection(liCursor - liRemovedBeforeCursor, 0)
       Else
         txtName.SetSelection(liCursor, 0)
       End If
