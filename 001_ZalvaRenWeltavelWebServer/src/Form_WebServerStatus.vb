@@ -34,7 +34,7 @@ Partial Public Class Form_WebServerStatus
             ' (a failed logon or a sign-out leaves the entry), list only their ID and last call.
             If zWebSession.UserData.ContainsKey("CIMERASESSION") AndAlso CType(zWebSession.UserData.Item("CIMERASESSION"), UI.Session).User IsNot Nothing Then
                 Dim zWeltavelSession As UI.Session = zWebSession.UserData.Item("CIMERASESSION")
-                strb.Append(String.Format("<BR>User: {0} ({1})", zWeltavelSession.User.FullName, zWeltavelSession.User.Userid))
+                strb.Append(String.Format("<BR>User: {0} ({1})", System.Net.WebUtility.HtmlEncode(zWeltavelSession.User.FullName), zWeltavelSession.User.Userid))
 
                 strb.Append("<UL>")
                 ' ToList iterates over a copy, so windows opened or closed meanwhile don't break
