@@ -22,6 +22,8 @@ Public Class ItemTests
     Public Sub CreateFromToolbarMenuStoresOwnerAsHomeGroupAndUser()
         Dim lClient As WaspClient = TestServer.Open("")
         lClient.ButtonMenu("Create", "Server", "in Data Centre")
+        ' The "Files and work log" section's hide rule ($MODE$ = 'CREATE') holds.
+        Assert.Equal("False", lClient.Prop(lClient.Parent(lClient.Find("Label", "html", "Work log")), "visible"))
         lClient.TypeIn("Name", "srv-new-01")
         lClient.TypeIn("Host name", "srv-new-01.example.org")
         lClient.Click("Save")

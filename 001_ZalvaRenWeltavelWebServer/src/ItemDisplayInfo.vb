@@ -190,9 +190,8 @@ Public Class UserControl_ItemDisplayBase
 			End If
 		End If
 
-        Using zEvaluator As New ExpressionEvaluator(gzSession.WeltavelDb.WorkingCalendar, gzSession.User, StringTable)
-            mItemDisplayInfo = New ItemDisplayInfo(rMode, rDisplayItems, rFieldDefs, rFieldRules, rSections, rObject, rObjectDesc, zEvaluator, GroupsAndUserMembers, rReadonlyValidLinkKey)
-        End Using
+        Dim zEvaluator As New ExpressionEvaluator(gzSession.WeltavelDb.WorkingCalendar, gzSession.User, StringTable)
+        mItemDisplayInfo = New ItemDisplayInfo(rMode, rDisplayItems, rFieldDefs, rFieldRules, rSections, rObject, rObjectDesc, zEvaluator, GroupsAndUserMembers, rReadonlyValidLinkKey)
     End Sub
 
 
