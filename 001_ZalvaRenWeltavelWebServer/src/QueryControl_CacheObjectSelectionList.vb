@@ -31,6 +31,7 @@ Public Class QueryControl_CacheObjectSelectionList
     Protected Overrides Sub InitialiseControl(rFindButton As WebButton)
         ' Clears old items so that initialising again does not duplicate tick boxes.
         ListBox.Controls.Clear(True)
+        mzValues.Clear()
 
         ' Needs mstrTypeObjID, which Initialise stores before calling this. Entity types list
         ' only their own buckets or lifecycle statuses; other categories list every cached
@@ -86,6 +87,7 @@ Public Class QueryControl_CacheObjectSelectionList
             ' is absent are unticked.
             For Each loItem As WebCheckBoxItem In ListBox.Controls
                 loItem.Checked = value.Contains(loItem.Key)
+                If loItem.Checked AndAlso Not mzValues.Contains(loItem.Key) Then mzValues.Add(loItem.Key)
             Next
         End Set
     End Property
