@@ -47,6 +47,12 @@ Public Class BrowseTests
         Assert.NotNull(lClient.GridWith("CI:101"))
         Assert.Null(lClient.GridWith("CI:102"))
         Assert.Equal("", lClient.Errors)
+        ' A condition on Bucket after one on Status offers buckets, not statuses.
+        lClient.Choose("Status")
+        lClient.Choose("Bucket")
+        Dim lKeys = lClient.FindAll("CheckBox", "type", "CheckBox").Select(Function(id) lClient.Prop(id, "key"))
+        Assert.Contains("BKT:1", lKeys)
+        Assert.DoesNotContain("STA:1", lKeys)
     End Sub
 
     ''' <summary>J16: SEARCH/ route shows the hits as links; a link displays the item.</summary>

@@ -15,6 +15,7 @@ Public Class QueryControl_ConditionBuilder
   Private meSelectedFieldType As FieldDef.FieldType
 
   Private mzQueryControl As QueryControl_Base
+  Private mstrQueryControlItemID As String
 
   Private mzSelectableItems As ConditionItemCollection
 
@@ -424,6 +425,7 @@ Public Class QueryControl_ConditionBuilder
           SetConditionComplete()
         Else
           'No control and want one
+          mstrQueryControlItemID = CType(cboSubject.SelectedItem.Tag, ConditionItem).ID
           lzNewControl.Initialise(mstrTypeObjID, CType(cboSubject.SelectedItem.Tag, ConditionItem).ID, meSelectedFieldType, mFindButton)
           AddHandler lzNewControl.ValueChanged, AddressOf ValueChanged
           AddHandler lzNewControl.EnterPressed, AddressOf EnterPressedInControl
@@ -446,9 +448,10 @@ Public Class QueryControl_ConditionBuilder
           SetConditionComplete()
         Else
           'Control and want one
-          If mzQueryControl.GetType Is lzNewControl.GetType Then
+          If mzQueryControl.GetType Is lzNewControl.GetType AndAlso mstrQueryControlItemID = CType(cboSubject.SelectedItem.Tag, ConditionItem).ID AndAlso mzQueryControl.FieldType = meSelectedFieldType Then
             'Same control, no changes
           Else
+            mstrQueryControlItemID = CType(cboSubject.SelectedItem.Tag, ConditionItem).ID
             MyBase.Controls.Remove(mzQueryControl)
             mzQueryControl.Dispose()
             lzNewControl.Initialise(mstrTypeObjID, CType(cboSubject.SelectedItem.Tag, ConditionItem).ID, meSelectedFieldType, mFindButton)
