@@ -214,6 +214,7 @@ Public Class TabPanel_CiExplorer
 
         'Nothing available through filter, so just display a notice.
         Me.RemoveExistingControl()
+        mzCIControl = Nothing
         Main.Controls.Add(MessagePanel)
         ' Clearing the IDs stops later deletes or updates from matching a selection that is no
         ' longer shown.
