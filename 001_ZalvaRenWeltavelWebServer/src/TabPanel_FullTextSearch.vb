@@ -303,7 +303,7 @@ Public Class TabPanel_FullTextSearch
 						For Each lzAttachmentMatch As IndexQueryAttachmentMatch In CType(lFieldMatch, IndexQueryFieldMatchAttachment).Matches
 							lBuilder.Append("<TR Class='AttachmentName'>")
 							lBuilder.Append("<TD Class='AttachmentName'>")
-							lBuilder.Append(lzAttachmentMatch.DisplayName)
+							lBuilder.Append(System.Net.WebUtility.HtmlEncode(lzAttachmentMatch.DisplayName))
 							lBuilder.Append(String.Format("&nbsp;{0}", Results.CreateLink("[Preview]", "PREVIEW|" & lzAttachmentMatch.ILMID, "AttachmentPreview", "Display attachment preview (highlighting matches)", "")))
 							lBuilder.Append(String.Format("&nbsp;{0}", Results.CreateLink("[Open]", "DISPLAY|" & lzAttachmentMatch.ILMID & "|" & lzAttachmentMatch.AttachmentName, "AttachmentPreview", "Open original attachment (no highlighting)", "")))
 							lBuilder.Append("</TD></TR>")
