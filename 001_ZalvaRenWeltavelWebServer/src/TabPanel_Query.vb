@@ -707,7 +707,7 @@ Public Class TabPanel_Query
             If intError > WeltavelError.RC_Warning Then
                 zDialogResult = DialogResult.Cancel
             End If
-            If mRunQueryCallback IsNot Nothing Then mRunQueryCallback(DialogResult.Cancel)
+            If mRunQueryCallback IsNot Nothing Then mRunQueryCallback(zDialogResult)
             Return
         Else
             ' When text is selected, only the selection is run.
@@ -1120,7 +1120,7 @@ Public Class TabPanel_Query
                 End If
             End If
             '
-            zHTML.Append("<table>")
+            zHTML.Append("</table>")
 
             ' Write Fields table
             zHTML.Append("<table>")
