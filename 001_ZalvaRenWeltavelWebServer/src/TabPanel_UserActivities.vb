@@ -91,7 +91,7 @@ Partial Public Class TabPanel_UserActivities
 
 		Dim lResult As Integer = gzSession.QueryTransactionLog(rzQuery, lzActivityCollection, lzErrorInfo)
 		If lResult > 0 Then Form_ErrorDisplay.DisplayModal(Me.BrowserWindow, lzErrorInfo)
-		If lResult > 4 Then Return 0
+		If lResult > 4 Then Return lResult
 
         ActivitiesList.Load(lzActivityCollection)
 
