@@ -8,7 +8,7 @@ Public Class TabPanel_VersionPedigree
     Implements IUpdateHandler
     Private mObjectId As String = ""
     Private mSelectedVersionId As String = ""
-    Private mzCIVs As LiveObjects
+    Private mzCIVs As New LiveObjects
     Private PedigreeContextMenu As VersionPedigreeContextMenu
 
     Friend WithEvents Toolbar As WebToolbar
