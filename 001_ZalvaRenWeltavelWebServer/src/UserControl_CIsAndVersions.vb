@@ -166,6 +166,7 @@ Public Class UserControl_CIsAndVersions
         mzCICriteria = rzCICriteria
         mzVersionCriteria = rzVersionCriteria
         mstrCIStemID_ParentOfAllVersions = rstrCIStemID_ParentOfAllVersions
+        mstrBucketID = rstrBucketObjID
 
         Initialise(reDisplayMode, reActionMode, rstrBucketObjID, rblnHideFinalState)
     End Sub
@@ -676,7 +677,7 @@ Public Class UserControl_CIsAndVersions
     ''' <returns>true or false</returns>
     ''' <remarks></remarks>
     Private Function HideItemsInFinalState() As Boolean
-        Return Globals.IsHideItemsInFinalState
+        Return mblnHideFinalState
     End Function
 
 
@@ -748,7 +749,7 @@ Public Class UserControl_CIsAndVersions
                 ' Check if item meets the selection criteria:
                 Try
                     Select Case meDisplayMode
-                        Case DisplayMode.CIs
+                        Case DisplayMode.CIs, DisplayMode.Mixed
                             If mzCICriteria Is Nothing OrElse mzCICriteria.Evaluate(z_affectedCI) Then
                                 CIListView.UpdateHandler(reAction, rstrObjID, rzAffectedObject)
                                 blnDiplayed = True
