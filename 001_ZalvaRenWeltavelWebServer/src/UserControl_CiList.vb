@@ -181,17 +181,17 @@ Public Class UserControl_CiList
 
         'Behavior is the same for the QueryResults and DisplayedResults
         If (mzQueryResults IsNot Nothing AndAlso mzQueryResults.Exists(rstrObjID)) Then
-            ' An existing entry is removed for every action and added back only for Create.
+            ' An existing entry is removed for every action and added back for Create and Update.
             ' IDs not already present are never added.
             mzQueryResults.Remove(rstrObjID)
-            If (reAction = ObjectAction.Create) Then mzQueryResults.Add(DirectCast(rzAffectedObject, CIObject))
+            If (reAction = ObjectAction.Create OrElse reAction = ObjectAction.Update) Then mzQueryResults.Add(DirectCast(rzAffectedObject, CIObject))
         End If
 
         ' When both fields point to the same list, skipping here avoids a second remove and a
         ' duplicate add.
         If (mzDisplayedResults IsNot Nothing AndAlso mzDisplayedResults IsNot mzQueryResults AndAlso mzDisplayedResults.Exists(rstrObjID)) Then
             mzDisplayedResults.Remove(rstrObjID)
-            If (reAction = ObjectAction.Create) Then mzDisplayedResults.Add(DirectCast(rzAffectedObject, CIObject))
+            If (reAction = ObjectAction.Create OrElse reAction = ObjectAction.Update) Then mzDisplayedResults.Add(DirectCast(rzAffectedObject, CIObject))
         End If
     End Sub
 
