@@ -314,6 +314,8 @@ Public Class UserControl_Grid
 
 		Try
 
+			' With no selection there is nothing to preview.
+			If Grid.SelectedRowIndex < 0 Then Exit Sub
 			If GridMenu_Display.Visible Then
 				' We should have query results, need to preview the item
 				GetDesktop(BrowserWindow).PreviewItem(CStr(GetSelectedRow()(mDataTable.Columns("FLD:A$CIOBJID"))))
