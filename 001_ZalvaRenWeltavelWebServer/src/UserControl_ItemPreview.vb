@@ -88,9 +88,6 @@ Public Class UserControl_ItemPreview
         ' back to the current item, though the current item was already pushed onto the
         ' history.
         If (Not mCurrentItem Is Nothing) AndAlso (mCurrentItem.ObjectID = mItemIdToPreview) Then Exit Sub
-        ' A fresh selection starts a new back history; following links inside the preview
-        ' passes False to keep it.
-        If rClearHistory Then mHistory = New Stack(Of CIObject)
 
         Dim lItem As CIObject = Nothing
         Dim lError As New ErrorInfo()
@@ -102,6 +99,10 @@ Public Class UserControl_ItemPreview
         ' Any positive result shows the error, but results 1 to 4 still render. Above 4 the
         ' previous preview and mCurrentItem stay.
         If lResult > 4 Then Exit Sub
+
+        ' A fresh selection starts a new back history; following links inside the preview
+        ' passes False to keep it.
+        If rClearHistory Then mHistory = New Stack(Of CIObject)
 
         PreviewHtml.Html = GetPreviewHtml(lItem)
         NothingSelectedLabel.Visible = False
@@ -347,6 +348,7 @@ Public Class UserControl_ItemPreview
                 Dim lItem As CIObject = mHistory.Pop()
                 PreviewHtml.Html = GetPreviewHtml(lItem)
                 mCurrentItem = lItem
+                mItemIdToPreview = lItem.ObjectID
 
             ElseIf e.Link.StartsWith(LINK_ATTACHMENT) Then
                 Dim lParts As String() = e.Link.Substring(LINK_ATTACHMENT.Length).Split("|"c)
