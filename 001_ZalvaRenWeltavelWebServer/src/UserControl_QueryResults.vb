@@ -96,8 +96,11 @@ Public Class UserControl_QueryResults
 
 	Public Sub Display(ByVal rzResults As LiveObjects)
 
+		Me.WarningLabel.Title = ""
+
 		If rzResults Is Nothing OrElse rzResults.Count = 0 Then
 
+			mzLiveObjects = Nothing
 			Call ShowNoResults()
 
 		Else
@@ -130,6 +133,7 @@ Public Class UserControl_QueryResults
 
 		If rzResults Is Nothing OrElse rzResults.Rows.Count = 0 Then
 
+			mzLiveObjects = Nothing
 			Call ShowNoResults()
 
 		Else
@@ -157,6 +161,7 @@ Public Class UserControl_QueryResults
 	End Sub
 
 	Public Sub Clear()
+		mzLiveObjects = Nothing
 		Call ShowNoResults()
 	End Sub
 
