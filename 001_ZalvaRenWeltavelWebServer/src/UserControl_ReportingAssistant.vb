@@ -117,9 +117,9 @@ Public Class UserControl_ReportingAssistant
 		' Check if we need to add any child nodes
 		'-----=========================================-----
 
-		If e.Node.Nodes.Count <> 1 OrElse e.Node.Nodes(0).Tag IsNot Nothing Then Return
+		If HasNodeBeenExpanded(CType(e.Node, ReportingTreeNode)) Then Return
 
-		' A node whose single child has no Tag is treated as unpopulated. Its children are built
+		' A node whose single child is the Dummy placeholder is treated as unpopulated. Its children are built
 		' only on first expand, which keeps the tree from loading every link up front.
 		PopulateNode(CType(e.Node, ReportingTreeNode))
 
