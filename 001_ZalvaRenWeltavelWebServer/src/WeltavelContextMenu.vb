@@ -162,6 +162,7 @@ Public Class WeltavelContextMenu
                         If blnValid Then
 
                             Me.Items.Add(New MenuItem_Query(BrowserWindow, oSelectedUserQuery, oQuerySymbolic))
+                            blnItemAdded = True
 
                         End If
 
