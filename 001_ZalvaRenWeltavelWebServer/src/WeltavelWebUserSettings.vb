@@ -50,7 +50,7 @@ Public Class WeltavelWebUserSettings
 				strValue = nd.Attributes("Value").Value
 			Catch ex As NullReferenceException
 				Console.WriteLine($"Unable to load setting for user: {User.Userid}({User.ObjectID}{ControlChars.NewLine}{WeltavelError.CIM104(Filepath, strKey).ToString(True, True)}")
-				Exit Sub
+				Continue For
 			End Try
 			mSettings.Add(strValue, strKey)
 		Next
