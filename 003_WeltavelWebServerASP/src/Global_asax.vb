@@ -24,8 +24,8 @@ Public Class Global_asax
         Console.WriteLine(String.Format("Redirecting console to: {0}",lLogPath))
         ' The log file is overwritten on every application start, not appended to.
         mLog = New System.IO.StreamWriter(lLogPath)
-        ' Each line is written straight to disk, so the log is readable even though the writer is
-        ' never closed.
+        ' Each line is written straight to disk, so the log is readable while the writer is still
+        ' open.
         mLog.AutoFlush = True
         Console.SetOut(mLog)
         Console.WriteLine(String.Format("Running as {0}",Environment.UserName))
@@ -96,5 +96,7 @@ Public Class Global_asax
         Console.WriteLine("Stopping WebApplication")
         mWebApp.Stop()
         Console.WriteLine("WebApplication stopped")
+        Console.SetOut(System.IO.TextWriter.Null)
+        mLog.Dispose()
     End Sub
 End Class
