@@ -411,7 +411,7 @@ Public Class UserControl_CIsAndVersions
         Try
             If Mode = DisplayMode.CIsAndVersions AndAlso CIListView.Grid.SelectedRows.Count = 0 Then Exit Sub
 
-            ' New deal - show this with the version listview, not the CI listview (issue#5297)
+            ' New deal - show this with the version listview, not the CI listview
             PopulateVersions()
 
         Catch ex As Exception
