@@ -1,6 +1,6 @@
 Imports ZalvaRen.Wasp
 
-''' <summary>Find and browse (J13-J24).</summary>
+''' <summary>Find and browse.</summary>
 Public Class BrowseTests
 
     ''' <summary>How many live grids show rows with all these keys.</summary>
@@ -8,7 +8,7 @@ Public Class BrowseTests
         Return rClient.Grids.Where(Function(g) rKeys.All(AddressOf rClient.GridRows(g).ContainsKey)).Count
     End Function
 
-    ''' <summary>J13: the toolbar search opens an item by ID or UID, lists several matches, else searches full text.</summary>
+    ''' <summary>The toolbar search opens an item by ID or UID, lists several matches, else searches full text.</summary>
     <Fact>
     Public Sub QuickSearch()
         Dim lClient As WaspClient = TestServer.Open("")
@@ -24,7 +24,7 @@ Public Class BrowseTests
         Assert.Equal("", lClient.Errors)
     End Sub
 
-    ''' <summary>J14: the Item Explorer lists a type's items of a bucket, and a stem's versions.</summary>
+    ''' <summary>The Item Explorer lists a type's items of a bucket, and a stem's versions.</summary>
     <Fact>
     Public Sub ItemExplorer()
         Dim lClient As WaspClient = TestServer.OpenExplorer("BKT:1/TYP:2")
@@ -35,7 +35,7 @@ Public Class BrowseTests
         Assert.Equal("", lClient.Errors)
     End Sub
 
-    ''' <summary>J15: tree menu "Simple query" on a type, a condition on the name, Enter.</summary>
+    ''' <summary>Tree menu "Simple query" on a type, a condition on the name, Enter.</summary>
     <Fact>
     Public Sub SimpleQueryWithinType()
         Dim lClient As WaspClient = TestServer.Open("itemexplorer")
@@ -55,7 +55,7 @@ Public Class BrowseTests
         Assert.DoesNotContain("STA:1", lKeys)
     End Sub
 
-    ''' <summary>J16: SEARCH/ route shows the hits as links; a link displays the item.</summary>
+    ''' <summary>SEARCH/ route shows the hits as links; a link displays the item.</summary>
     <Fact>
     Public Sub FullTextSearch()
         Dim lClient As WaspClient = TestServer.Open("search/srv-web-01")
@@ -69,7 +69,7 @@ Public Class BrowseTests
         Assert.Equal("", lClient.Errors)
     End Sub
 
-    ''' <summary>J17: Query menu / QUERY/RUN/everything... lists what the user owns (also as a bare user) or is assigned.</summary>
+    ''' <summary>Query menu / QUERY/RUN/everything... lists what the user owns (also as a bare user) or is assigned.</summary>
     <Fact>
     Public Sub OwnedByAndAssignedToMe()
         Dim lClient As WaspClient = TestServer.Open("", "user")
@@ -81,7 +81,7 @@ Public Class BrowseTests
         Assert.Equal("", lClient.Errors)
     End Sub
 
-    ''' <summary>J18: the Home tab's queues list workflow items assigned to the user / to the group itself (to its
+    ''' <summary>The Home tab's queues list workflow items assigned to the user / to the group itself (to its
     ''' members too while "Include items individually assigned" is ticked); a row previews.</summary>
     <Fact>
     Public Sub WorkflowQueues()
@@ -112,7 +112,7 @@ Public Class BrowseTests
         Assert.Equal("", lClient.Errors)
     End Sub
 
-    ''' <summary>J19: row menu "List" opens the selected items in a list tab.</summary>
+    ''' <summary>Row menu "List" opens the selected items in a list tab.</summary>
     <Fact>
     Public Sub ListSelected()
         Dim lClient As WaspClient = TestServer.OpenExplorer("BKT:1/TYP:2")
@@ -122,7 +122,7 @@ Public Class BrowseTests
         Assert.Equal("", lClient.Errors)
     End Sub
 
-    ''' <summary>J20: row menu "List related Items" lists the item and what it links with.</summary>
+    ''' <summary>Row menu "List related Items" lists the item and what it links with.</summary>
     <Fact>
     Public Sub ListRelated()
         Dim lClient As WaspClient = TestServer.OpenExplorer("BKT:1/TYP:2")
@@ -132,7 +132,7 @@ Public Class BrowseTests
         Assert.Equal("", lClient.Errors)
     End Sub
 
-    ''' <summary>J21: row menu "List Versions of Stem".</summary>
+    ''' <summary>Row menu "List Versions of Stem".</summary>
     <Fact>
     Public Sub ListVersionsOfStem()
         Dim lClient As WaspClient = TestServer.OpenExplorer("BKT:1/TYP:4")
@@ -142,7 +142,7 @@ Public Class BrowseTests
         Assert.Equal("", lClient.Errors)
     End Sub
 
-    ''' <summary>J22: row menu "Display Stem" on a version opens its stem.</summary>
+    ''' <summary>Row menu "Display Stem" on a version opens its stem.</summary>
     <Fact>
     Public Sub DisplayStemOfVersion()
         Dim lClient As WaspClient = TestServer.OpenExplorer("BKT:1/TYP:4")
@@ -152,7 +152,7 @@ Public Class BrowseTests
         Assert.Equal("", lClient.Errors)
     End Sub
 
-    ''' <summary>J23: ITEM/EXPLORE/ on a stem: its versions, their links; Set Root moves the tree.</summary>
+    ''' <summary>ITEM/EXPLORE/ on a stem: its versions, their links; Set Root moves the tree.</summary>
     <Fact>
     Public Sub ExploreRelationships()
         Dim lClient As WaspClient = TestServer.Open("item/explore/cis:104")
@@ -168,7 +168,7 @@ Public Class BrowseTests
         Assert.Equal("", lClient.Errors)
     End Sub
 
-    ''' <summary>J24: ITEM/PEDIGREE/ draws the versions with their succession; double-click displays one.</summary>
+    ''' <summary>ITEM/PEDIGREE/ draws the versions with their succession; double-click displays one.</summary>
     <Fact>
     Public Sub VersionPedigree()
         Dim lClient As WaspClient = TestServer.Open("item/pedigree/cis:104/civ:106")
@@ -180,7 +180,7 @@ Public Class BrowseTests
         Assert.Equal("", lClient.Errors)
     End Sub
 
-    ''' <summary>J16 rule: a "within" part like status(Draft) is resolved to the status and narrows the hits.</summary>
+    ''' <summary>A "within" part like status(Draft) is resolved to the status and narrows the hits.</summary>
     <Fact>
     Public Sub FullTextSearchWithinStatus()
         Dim strText As String = TestServer.Open("search/procedure/status(Draft)").AllText
@@ -188,7 +188,7 @@ Public Class BrowseTests
         Assert.DoesNotContain("DISPLAY|CIV:105", strText)
     End Sub
 
-    ''' <summary>J24 error path: a pedigree of an item that is no stem reports CWG131E and opens no tab.</summary>
+    ''' <summary>A pedigree of an item that is no stem reports CWG131E and opens no tab.</summary>
     <Fact>
     Public Sub VersionPedigreeOfNoStem()
         Dim lClient As WaspClient = TestServer.Open("item/pedigree/ci:101")

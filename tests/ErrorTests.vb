@@ -4,8 +4,8 @@ Imports ZalvaRen.Weltavel.Common
 Imports ZalvaRen.Weltavel.WebServer
 
 ''' <summary>
-''' Report templates on the selection (J60: TEMPLATE#... files in the plug-ins folder, listed in item context
-''' menus; the entry opens the filled template) and the error dialog with its details and error log (J61).
+''' Report templates on the selection (TEMPLATE#... files in the plug-ins folder, listed in item context
+''' menus; the entry opens the filled template) and the error dialog with its details and error log.
 ''' </summary>
 Public Class ErrorTests
     Public Sub New()

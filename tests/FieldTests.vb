@@ -4,7 +4,7 @@ Imports ZalvaRen.Wasp
 Imports ZalvaRen.Weltavel.Common
 
 ''' <summary>
-''' Editing fields on the item form (J37-J43): ordinary fields, group/user fields, links and their details,
+''' Editing fields on the item form: ordinary fields, group/user fields, links and their details,
 ''' file attachments, history entries, custom action buttons. Each test works on servers of its own, made
 ''' through the stand-in, and drives the item form over HTTP.
 ''' </summary>

@@ -2,7 +2,7 @@ Imports ZalvaRen.Wasp
 Imports ZalvaRen.Weltavel.Common
 
 ''' <summary>
-''' Item lifecycle (J25-J36): create, new version, copy, create related, display, edit, promote, bulk
+''' Item lifecycle: create, new version, copy, create related, display, edit, promote, bulk
 ''' promote, bulk bucket/owner/assignee, delete, print/report, copy to clipboard; each driven over HTTP
 ''' as the browser does and checked in the stand-in's store.
 ''' </summary>

@@ -5,8 +5,8 @@ Imports ZalvaRen.Weltavel.WebServer
 
 ''' <summary>
 ''' The README's example plug-ins (examples/ExamplePlugIns), loaded by PlugInManager from the data folder's
-''' Plugins folder: Standard on the Plugins menu (J58), ObjectAction in item context menus (J59),
-''' CustomAction behind a form's custom-action button (J43).
+''' Plugins folder: Standard on the Plugins menu, ObjectAction in item context menus,
+''' CustomAction behind a form's custom-action button.
 ''' </summary>
 Public Class PlugInTests
     Implements IDisposable

@@ -1,7 +1,7 @@
 Imports System.Text.RegularExpressions
 Imports ZalvaRen.Wasp
 
-''' <summary>Audit history, my activities, saved queries, queries on the selection, CQL queries (J44-J48).</summary>
+''' <summary>Audit history, my activities, saved queries, queries on the selection, CQL queries.</summary>
 Public Class QueryTests
 
     ''' <summary>Everything the browser was told, with the JSON escapes undone (raw HTML).</summary>
@@ -17,7 +17,7 @@ Public Class QueryTests
         rClient.Click("Ok")
     End Sub
 
-    ''' <summary>J44: a non-admin opens an item's history by URL, follows a [history] link, and opens a link's history.</summary>
+    ''' <summary>A non-admin opens an item's history by URL, follows a [history] link, and opens a link's history.</summary>
     <Fact>
     Public Sub AuditHistoryOfItemAndLink()
         Dim lClient As WaspClient = TestServer.Open("item/history/CI:101", "user")
@@ -34,7 +34,7 @@ Public Class QueryTests
         Assert.Contains("History of Link: Server <font color='#5ABDB4'>[srv-web-01]</font> - Runs on - Server <font color='#5ABDB4'>[srv-host-01]</font>", Shown(lClient))
     End Sub
 
-    ''' <summary>J44: a non-admin without read access to the item gets the error and no history tab.</summary>
+    ''' <summary>A non-admin without read access to the item gets the error and no history tab.</summary>
     <Fact>
     Public Sub HistoryNeedsReadAccessForNonAdmin()
         Dim lClient As WaspClient = TestServer.Open("item/history/CI:999", "user")
@@ -43,7 +43,7 @@ Public Class QueryTests
         Assert.DoesNotContain(lClient.Children(lMainTabs), Function(id) lClient.Prop(id, "iconCls") = "weltavel-icon-history")
     End Sub
 
-    ''' <summary>J46: Run reuses the symbolic values given; Run (reset symbolics) asks again, offering the last value.</summary>
+    ''' <summary>Run reuses the symbolic values given; Run (reset symbolics) asks again, offering the last value.</summary>
     <Fact>
     Public Sub RunAgainKeepsSymbolicsUntilReset()
         Dim lClient As WaspClient = TestServer.Open("query/run/Q:201")
@@ -56,7 +56,7 @@ Public Class QueryTests
         Assert.Contains(lClient.FindAll("Textbox", "text", "Production"), Function(id) CInt(id.Substring(1)) > CInt(lForm.Substring(1)))
     End Sub
 
-    ''' <summary>J45: Audit › My activities today lists a change made today; selecting it shows its actions, its menu opens the history.</summary>
+    ''' <summary>Audit › My activities today lists a change made today; selecting it shows its actions, its menu opens the history.</summary>
     <Fact>
     Public Sub MyActivitiesToday()
         TestServer.UpdateItem("CI:102", "FLD:U$NOTES", "Fan replaced")
@@ -73,7 +73,7 @@ Public Class QueryTests
         Assert.Contains("History of Server <font color='#5ABDB4'>[srv-host-01]</font>", Shown(lClient))
     End Sub
 
-    ''' <summary>J46: Query › Servers › Servers by environment asks for its symbolic and lists the matching servers.</summary>
+    ''' <summary>Query › Servers › Servers by environment asks for its symbolic and lists the matching servers.</summary>
     <Fact>
     Public Sub RunSavedQueryFromQueryMenu()
         Dim lClient As WaspClient = TestServer.Open("")
@@ -86,7 +86,7 @@ Public Class QueryTests
         Assert.Null(lClient.GridWith("CI:103"))
     End Sub
 
-    ''' <summary>J47: the item menu of a hardware row offers the query with an item symbolic and runs it on that row.</summary>
+    ''' <summary>The item menu of a hardware row offers the query with an item symbolic and runs it on that row.</summary>
     <Fact>
     Public Sub RunQueryOnSelectedItem()
         Dim lClient As WaspClient = TestServer.Open("query/run/Q:201")
@@ -100,7 +100,7 @@ Public Class QueryTests
         Assert.Empty(lClient.FindAll("Form", "iconCls", "weltavel-icon-querySymbolic"))
     End Sub
 
-    ''' <summary>J48: new CQL query: the dictionary inserts CQL, Run lists the matches, a syntax error is reported, the guide opens.</summary>
+    ''' <summary>New CQL query: the dictionary inserts CQL, Run lists the matches, a syntax error is reported, the guide opens.</summary>
     <Fact>
     Public Sub WriteAndRunCqlQuery()
         Dim lClient As WaspClient = TestServer.Open("query/new/cql")

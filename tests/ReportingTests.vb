@@ -2,8 +2,8 @@ Imports ZalvaRen.Wasp
 Imports ZalvaRen.Weltavel.Common
 
 ''' <summary>
-''' Reporting-DB SQL (J49) run through SqlClient on the stand-in's reporting server, written by the Reporting DB
-''' Assistant (J50) of the SQL query tab.
+''' Reporting-DB SQL run through SqlClient on the stand-in's reporting server, written by the Reporting DB
+''' Assistant of the SQL query tab.
 ''' </summary>
 Public Class ReportingTests
 

@@ -2,23 +2,23 @@ Imports System.Web.Script.Serialization
 Imports ZalvaRen.Wasp
 Imports ZalvaRen.Weltavel.Common
 
-''' <summary>Saved queries: save with publishing options, symbolics, manage, edit, delete, grid and chart (J51-J57).</summary>
+''' <summary>Saved queries: save with publishing options, symbolics, manage, edit, delete, grid and chart.</summary>
 Public Class SavedQueryTests
 
-    ''' <summary>J51: File > Save As on a new CQL query, published to a group with one permitted group.</summary>
+    ''' <summary>File > Save As on a new CQL query, published to a group with one permitted group.</summary>
     <Fact>
     Public Sub SaveAsPublishesQueryToGroup()
         Dim lClient As WaspClient = TestServer.Open("query/new/cql")
         lClient.Send(lClient.Find("Textarea", "type", "Textarea"), EventType.PropertyChange, "FIND Server")
         lClient.Click("Save As...", "MenuItem")
-        lClient.Send(lClient.Find("Textbox", "label", "Name"), EventType.PropertyChange, "J51 servers")
+        lClient.Send(lClient.Find("Textbox", "label", "Name"), EventType.PropertyChange, "Published servers")
         lClient.Send(lClient.Find("ComboBox", "label", "Category"), EventType.PropertyChange, "Inventory")
         lClient.Send(lClient.Find("RadioButtonSet", "type", "RadioButtonSet"), EventType.Selection_Changed, "[""PUBLIC""]")
         lClient.Send(lClient.Find("ComboBox", "label", "Owning Group"), EventType.Selection_Changed, "[""GRP:2""]")
         lClient.Send(lClient.Find("CheckBox", "text", "Service Desk"), EventType.Check, "true")
         lClient.Click("Create")
 
-        Dim lzQuery As UserQuery = StoredQuery("J51 servers")
+        Dim lzQuery As UserQuery = StoredQuery("Published servers")
         Assert.NotNull(lzQuery)
         Assert.Equal("FIND Server", lzQuery.QueryString)
         Assert.Equal("Inventory", lzQuery.PublishingOptions.ShortcutCategory)
@@ -27,43 +27,43 @@ Public Class SavedQueryTests
         Assert.Contains("/query/edit/" & lzQuery.ObjectID.ToLower, lClient.AllText())
     End Sub
 
-    ''' <summary>J51: File > Properties renames the open query, File > Save updates it in place.</summary>
+    ''' <summary>File > Properties renames the open query, File > Save updates it in place.</summary>
     <Fact>
     Public Sub PropertiesThenSaveUpdatesQuery()
-        Dim strQuery As String = SaveQuery("J51 before rename", "FIND Server")
+        Dim strQuery As String = SaveQuery("Before rename", "FIND Server")
         Dim lClient As WaspClient = TestServer.Open("query/edit/" & strQuery)
         lClient.Send(lClient.Find("Textarea", "type", "Textarea"), EventType.PropertyChange, "FIND Laptop")
         lClient.Click("Properties...", "MenuItem")
         lClient.Send(lClient.Find("Textbox", "label", "Description"), EventType.PropertyChange, "All laptops")
-        lClient.Send(lClient.Find("Textbox", "label", "Name"), EventType.PropertyChange, "J51 after rename")
+        lClient.Send(lClient.Find("Textbox", "label", "Name"), EventType.PropertyChange, "After rename")
         lClient.Click("Set")
         lClient.Click("Save", "MenuItem")
 
-        Dim lzQuery As UserQuery = StoredQuery("J51 after rename")
+        Dim lzQuery As UserQuery = StoredQuery("After rename")
         Assert.Equal(strQuery, lzQuery.ObjectID)
         Assert.Equal("FIND Laptop", lzQuery.QueryString)
         Assert.Equal("All laptops", lzQuery.PublishingOptions.Description)
-        Assert.Equal("[""Query Saved"",""Updated 'J51 after rename'"",2000]", lClient.WindowCalls.Last.Value)
+        Assert.Equal("[""Query Saved"",""Updated 'After rename'"",2000]", lClient.WindowCalls.Last.Value)
     End Sub
 
-    ''' <summary>J51: closing a changed query asks to save; Yes saves it and closes the tab.</summary>
+    ''' <summary>Closing a changed query asks to save; Yes saves it and closes the tab.</summary>
     <Fact>
     Public Sub ClosePromptSavesChanges()
-        Dim strQuery As String = SaveQuery("J51 close prompt", "FIND Server")
+        Dim strQuery As String = SaveQuery("Close prompt", "FIND Server")
         Dim lClient As WaspClient = TestServer.Open("query/edit/" & strQuery)
         lClient.Send(lClient.Find("Textarea", "type", "Textarea"), EventType.PropertyChange, "FIND Document")
-        Dim strTab As String = lClient.Find("Panel", "tabTooltip", "J51 close prompt")
+        Dim strTab As String = lClient.Find("Panel", "tabTooltip", "Close prompt")
         lClient.Send(strTab, EventType.Close_Requested, "")
         lClient.Answer(EventType.Yes_Pressed)
 
-        Assert.Equal("FIND Document", StoredQuery("J51 close prompt").QueryString)
+        Assert.Equal("FIND Document", StoredQuery("Close prompt").QueryString)
         Assert.False(lClient.Components.ContainsKey(strTab))
     End Sub
 
-    ''' <summary>J51: saving a query deleted meanwhile (CIS003E) shows the error and offers Save As, which creates it anew.</summary>
+    ''' <summary>Saving a query deleted meanwhile (CIS003E) shows the error and offers Save As, which creates it anew.</summary>
     <Fact>
     Public Sub SaveOfDeletedQueryOffersSaveAs()
-        Dim strQuery As String = SaveQuery("J51 deleted meanwhile", "FIND Server")
+        Dim strQuery As String = SaveQuery("Deleted meanwhile", "FIND Server")
         Dim lClient As WaspClient = TestServer.Open("query/edit/" & strQuery)
         TestServer.Store.DeletePublishableItem(strQuery, Nothing, New ErrorInfo)
 
@@ -72,12 +72,12 @@ Public Class SavedQueryTests
         Assert.Contains("CIS003E", lClient.AllText)
         lClient.Click("Create")
 
-        Dim lzQuery As UserQuery = StoredQuery("J51 deleted meanwhile")
+        Dim lzQuery As UserQuery = StoredQuery("Deleted meanwhile")
         Assert.NotEqual(strQuery, lzQuery.ObjectID)
         Assert.Equal("FIND Laptop", lzQuery.QueryString)
     End Sub
 
-    ''' <summary>J52: Manage Symbolics > New defines the symbolic the query text uses; Apply, then Save As stores it.</summary>
+    ''' <summary>Manage Symbolics > New defines the symbolic the query text uses; Apply, then Save As stores it.</summary>
     <Fact>
     Public Sub NewSymbolicIsSavedWithQuery()
         Dim lClient As WaspClient = TestServer.Open("query/new/cql")
@@ -88,14 +88,14 @@ Public Class SavedQueryTests
         lClient.Send(lClient.Find("ComboBox", "label", "Type"), EventType.Selection_Changed, "[""1""]")
         lClient.Send(lClient.Find("ComboBox", "label", "Item Type"), EventType.Selection_Changed, "[""TYP:2""]")
         lClient.Send(lClient.Find("Textarea", "label", "'Where' Criteria (CQL)"), EventType.PropertyChange, "Status = 'In Service'")
-        ApplySymbolicAndSaveAs(lClient, "J52 one server")
+        ApplySymbolicAndSaveAs(lClient, "One server")
 
-        Dim lzSymbolic As QuerySymbolic = StoredQuery("J52 one server").Symbolics.Item("SRV")
+        Dim lzSymbolic As QuerySymbolic = StoredQuery("One server").Symbolics.Item("SRV")
         Assert.Equal(QuerySymbolic.SymbolicType.ItemID, lzSymbolic.Type)
         Assert.Equal("FIND [TYP:2] WHERE Status = 'In Service'", lzSymbolic.GetItemSelectCql)
     End Sub
 
-    ''' <summary>J52: Manage Symbolics > Edit keeps a text symbolic's type; its new prompt is stored with the query.</summary>
+    ''' <summary>Manage Symbolics > Edit keeps a text symbolic's type; its new prompt is stored with the query.</summary>
     <Fact>
     Public Sub EditedSymbolicKeepsItsType()
         Dim lClient As WaspClient = TestServer.Open("query/edit/Q:201")
@@ -103,21 +103,21 @@ Public Class SavedQueryTests
         Dim strGrid As String = lClient.FindAll(Nothing, "type", "FilterGrid").Last(Function(g) lClient.Components(g).ContainsKey("contextMenu"))
         lClient.RowMenu(strGrid, {"ENVIRONMENT"}, "Edit")
         lClient.Send(lClient.Find("Textbox", "label", "User Prompt"), EventType.PropertyChange, "Which environment?")
-        ApplySymbolicAndSaveAs(lClient, "J52 environment copy")
+        ApplySymbolicAndSaveAs(lClient, "Environment copy")
 
-        Dim lzSymbolic As QuerySymbolic = StoredQuery("J52 environment copy").Symbolics.Item("ENVIRONMENT")
+        Dim lzSymbolic As QuerySymbolic = StoredQuery("Environment copy").Symbolics.Item("ENVIRONMENT")
         Assert.Equal(QuerySymbolic.SymbolicType.Text, lzSymbolic.Type)
         Assert.Equal("Which environment?", lzSymbolic.UserPrompt)
     End Sub
 
-    ''' <summary>J53: Manage Queries lists the queries of the user's groups; the admin's "show all" adds the others' private ones.</summary>
+    ''' <summary>Manage Queries lists the queries of the user's groups; the admin's "show all" adds the others' private ones.</summary>
     <Fact>
     Public Sub ManageQueriesListsOwnAndAll()
-        Dim strUserQuery As String = SaveQuery("J53 private of user", "FIND Laptop", "user")
+        Dim strUserQuery As String = SaveQuery("Private of user", "FIND Laptop", "user")
 
         Dim lClient As WaspClient = TestServer.Open("queries", "user")
         Dim strGrid As String = lClient.FindAll(Nothing, "type", "FilterGrid").Last
-        Assert.Equal({"J53 private of user", "CQL", "Private", "Uma User"}, lClient.GridRows(strGrid)(strUserQuery).Take(4).ToArray)
+        Assert.Equal({"Private of user", "CQL", "Private", "Uma User"}, lClient.GridRows(strGrid)(strUserQuery).Take(4).ToArray)
         Assert.False(lClient.GridRows(strGrid).ContainsKey("Q:201"))
 
         lClient = TestServer.Open("queries")
@@ -128,7 +128,7 @@ Public Class SavedQueryTests
         Assert.True(lClient.GridRows(strGrid).ContainsKey(strUserQuery))
     End Sub
 
-    ''' <summary>J54: Manage Queries > Edit opens the saved query in an editable tab at its edit URL.</summary>
+    ''' <summary>Manage Queries > Edit opens the saved query in an editable tab at its edit URL.</summary>
     <Fact>
     Public Sub EditFromManageQueriesOpensEditableTab()
         Dim lClient As WaspClient = TestServer.Open("queries")
@@ -141,7 +141,7 @@ Public Class SavedQueryTests
         Assert.Equal("True", lClient.Prop(lClient.Find("MenuItem", "text", "Save"), "enabled"))
     End Sub
 
-    ''' <summary>J54: a query owned by a group the user may not publish to opens read-only: Save is off, Save As stays.</summary>
+    ''' <summary>A query owned by a group the user may not publish to opens read-only: Save is off, Save As stays.</summary>
     <Fact>
     Public Sub EditOfOthersQueryIsReadOnly()
         Dim lClient As WaspClient = TestServer.Open("query/edit/Q:201", "user")
@@ -149,24 +149,24 @@ Public Class SavedQueryTests
         Assert.Equal("True", lClient.Prop(lClient.Find("MenuItem", "text", "Save As..."), "enabled"))
     End Sub
 
-    ''' <summary>J55: Manage Queries > Delete asks first; No keeps the query, Yes deletes it and drops its row.</summary>
+    ''' <summary>Manage Queries > Delete asks first; No keeps the query, Yes deletes it and drops its row.</summary>
     <Fact>
     Public Sub DeleteAsksThenDeletes()
-        Dim strQuery As String = SaveQuery("J55 to delete", "FIND Server")
+        Dim strQuery As String = SaveQuery("To delete", "FIND Server")
         Dim lClient As WaspClient = TestServer.Open("queries")
         Dim strGrid As String = lClient.FindAll(Nothing, "type", "FilterGrid").Last
 
         lClient.RowMenu(strGrid, {strQuery}, "Delete")
         lClient.Answer(EventType.No_Pressed)
-        Assert.NotNull(StoredQuery("J55 to delete"))
+        Assert.NotNull(StoredQuery("To delete"))
 
         lClient.RowMenu(strGrid, {strQuery}, "Delete")
         lClient.Answer(EventType.Yes_Pressed)
-        Assert.Null(StoredQuery("J55 to delete"))
+        Assert.Null(StoredQuery("To delete"))
         Assert.False(lClient.GridRows(strGrid).ContainsKey(strQuery))
     End Sub
 
-    ''' <summary>J56: the results grid of a run query exports as shown (pinned column first, hidden one left out) to CSV and XLS.</summary>
+    ''' <summary>The results grid of a run query exports as shown (pinned column first, hidden one left out) to CSV and XLS.</summary>
     <Fact>
     Public Sub GridExportsVisibleColumns()
         Dim lClient As WaspClient = RunCql("FIND Server WHERE Name IN ('srv-web-01', 'srv-host-01')")
@@ -191,7 +191,7 @@ Public Class SavedQueryTests
         Assert.Contains("<Data ss:Type=""String"">srv-host-01</Data>", lzExport("Export to Excel"))
     End Sub
 
-    ''' <summary>J57: a pie chart of the results grouped on a field, then a column chart with no second field; a double-clicked segment lists its items.</summary>
+    ''' <summary>A pie chart of the results grouped on a field, then a column chart with no second field; a double-clicked segment lists its items.</summary>
     <Fact>
     Public Sub ChartGroupsAndDrillsDown()
         Dim lClient As WaspClient = RunCql("FIND Server WHERE Name IN ('srv-web-01', 'srv-host-01')")
@@ -214,7 +214,7 @@ Public Class SavedQueryTests
         Assert.Equal({"CI:102"}, lClient.GridRows(strList).Keys.ToArray)
     End Sub
 
-    ''' <summary>J57 with J51: the chart settings and the chart view are saved with the query and come back when it runs.</summary>
+    ''' <summary>The chart settings and the chart view are saved with the query and come back when it runs.</summary>
     <Fact>
     Public Sub ChartSettingsAreSavedWithQuery()
         Dim lClient As WaspClient = RunCql("FIND Server")
@@ -222,9 +222,9 @@ Public Class SavedQueryTests
         lClient.Send(lClient.Parent(strChartPanel), EventType.Tab_Selected, strChartPanel)
         lClient.Choose("Bar Chart")
         lClient.Choose("Virtual", True)
-        SaveAs(lClient, "J57 servers chart")
+        SaveAs(lClient, "Servers chart")
 
-        Dim lzQuery As UserQuery = StoredQuery("J57 servers chart")
+        Dim lzQuery As UserQuery = StoredQuery("Servers chart")
         Assert.Equal(UserQuery.ViewType.Chart, lzQuery.DefaultView)
         Assert.Equal(ChartUserConfig.ChartType.BarChart, lzQuery.ChartConfig.Type)
         Assert.Equal("FLD:U$VIRTUAL", lzQuery.ChartConfig.GroupByField1)

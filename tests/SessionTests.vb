@@ -2,7 +2,7 @@ Imports ZalvaRen.Wasp
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
-''' <summary>Log on, the desktop and its routes, sign out, personal settings, preview and recent items (J01-J12).</summary>
+''' <summary>Log on, the desktop and its routes, sign out, personal settings, preview and recent items.</summary>
 Public Class SessionTests
 
     <Fact>
@@ -19,7 +19,7 @@ Public Class SessionTests
         Assert.NotEmpty(lClient.FindAll("TabPanel", "type", "TabPanel"))
     End Sub
 
-    ''' <summary>J03: Settings › Log out asks first; No keeps the logon, Yes ends the logon, so the browser gets the logon page again.</summary>
+    ''' <summary>Settings › Log out asks first; No keeps the logon, Yes ends the logon, so the browser gets the logon page again.</summary>
     <Fact>
     Public Sub SignOut()
         Dim lClient As WaspClient = TestServer.NewSession("user")
@@ -36,7 +36,7 @@ Public Class SessionTests
         Assert.Equal("logout", CStr(lClient.OpenWindow("")(0)("n")))
     End Sub
 
-    ''' <summary>J04: Settings › Change Password… changes the user's password in the back end.</summary>
+    ''' <summary>Settings › Change Password… changes the user's password in the back end.</summary>
     <Fact>
     Public Sub ChangePassword()
         Dim lClient As WaspClient = ChangePasswordDialog("user", "s3cret", "s3cret")
@@ -46,7 +46,7 @@ Public Class SessionTests
         lSession.SetPassword("USR:2", "s3cret", "user", New ZalvaRen.Weltavel.Common.ErrorInfo)
     End Sub
 
-    ''' <summary>J05: route USER/&lt;userid&gt; shows another user's profile (no Edit) and its e-mail button mails them.</summary>
+    ''' <summary>Route USER/&lt;userid&gt; shows another user's profile (no Edit) and its e-mail button mails them.</summary>
     <Fact>
     Public Sub UserProfile()
         Dim lClient As WaspClient = TestServer.Open("user/admin", "user")
@@ -58,7 +58,7 @@ Public Class SessionTests
         Assert.Equal("admin@example.org", CStr(lClient.LastCall("email")(0)))
     End Sub
 
-    ''' <summary>J06: Settings › User Details…, Edit, change contact fields, Apply saves them to the user.</summary>
+    ''' <summary>Settings › User Details…, Edit, change contact fields, Apply saves them to the user.</summary>
     <Fact>
     Public Sub EditOwnContactDetails()
         Dim lClient As WaspClient = TestServer.Open("", "user")
@@ -75,7 +75,7 @@ Public Class SessionTests
         Assert.Equal("Uma", lUser.FirstName)
     End Sub
 
-    ''' <summary>J07: Settings › Home group › &lt;group&gt; switches the home group and keeps it for the next logon.</summary>
+    ''' <summary>Settings › Home group › &lt;group&gt; switches the home group and keeps it for the next logon.</summary>
     <Fact>
     Public Sub HomeGroup()
         Dim lClient As WaspClient = TestServer.NewSession("user")
@@ -91,7 +91,7 @@ Public Class SessionTests
         Assert.Equal("Home group: Service Desk", lNext.Prop(strMenu, "text"))
     End Sub
 
-    ''' <summary>J08: Settings › "Hide items in final state" decides whether queries leave final-state items out, and is kept.</summary>
+    ''' <summary>Settings › "Hide items in final state" decides whether queries leave final-state items out, and is kept.</summary>
     <Fact>
     Public Sub HideItemsInFinalState()
         Dim lClient As WaspClient = TestServer.NewSession("user")
@@ -110,7 +110,7 @@ Public Class SessionTests
         Assert.Contains("Items owned by me (ignoring items in final state)", lClient.AllText())
     End Sub
 
-    ''' <summary>J09: an administrator's "Elevated mode" offers every status of the life cycle to promote to.</summary>
+    ''' <summary>An administrator's "Elevated mode" offers every status of the life cycle to promote to.</summary>
     <Fact>
     Public Sub ElevatedMode()
         Dim lClient As WaspClient = RecentAfter("admin", "item/history/CI:101")
@@ -123,7 +123,7 @@ Public Class SessionTests
         Assert.Single(PromoteTargets(lClient, strMenu, "New"))
     End Sub
 
-    ''' <summary>J10: an administrator's Settings › Server Status lists the sessions, their users, windows and tabs.</summary>
+    ''' <summary>An administrator's Settings › Server Status lists the sessions, their users, windows and tabs.</summary>
     <Fact>
     Public Sub ServerStatus()
         Dim lClient As WaspClient = TestServer.Open("")
@@ -140,7 +140,7 @@ Public Class SessionTests
         Assert.Equal("False", lUser.Prop(lUser.Find("MenuItem", "text", "Server Status"), "visible"))
     End Sub
 
-    ''' <summary>J11: selecting one row previews the item in the side pane; a linked item opens in the pane with a way back.</summary>
+    ''' <summary>Selecting one row previews the item in the side pane; a linked item opens in the pane with a way back.</summary>
     <Fact>
     Public Sub PreviewItem()
         Dim lClient As WaspClient = RecentAfter("admin", "item/history/CI:101")
@@ -158,7 +158,7 @@ Public Class SessionTests
         Assert.Contains("srv-web-01.example.org", lClient.Prop(strHtml, "html"))
     End Sub
 
-    ''' <summary>J12: the toolbar's Recent lists the items the user has just worked with, as many as chosen; a link displayed between them is passed over.</summary>
+    ''' <summary>The toolbar's Recent lists the items the user has just worked with, as many as chosen; a link displayed between them is passed over.</summary>
     <Fact>
     Public Sub RecentItems()
         Dim lClient As WaspClient = RecentAfter("user", "item/history/CI:103", "link/display/OLK:107", "item/history/CI:101")
