@@ -5,7 +5,7 @@ cd "$(dirname "$0")"
 export MONO_IOMAP=all
 dotnet build examples/ExamplePlugIns/ExamplePlugIns.vbproj -nologo -v q
 dotnet build tests/Tests.vbproj -nologo -v q
-dotnet build 003_WeltavelWebServerASP/src/WeltavelWebServerASP.vbproj -nologo -v q
+dotnet build WeltavelWebServerASP/src/WeltavelWebServerASP.vbproj -nologo -v q
 # A test port of its own also moves the stand-in's reporting server, so that several runs can share a machine.
 if [ -n "$WELTAVEL_TEST_PORT" ]; then
     sed -i "s/\"ReportingServerPort\" value=\"[0-9]*\"/\"ReportingServerPort\" value=\"$((WELTAVEL_TEST_PORT + 1000))\"/" tests/bin/ZalvaRen.Weltavel.Tests.dll.config

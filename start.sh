@@ -6,7 +6,7 @@
 set -e
 cd "$(dirname "$0")"
 export MONO_IOMAP=all
-SITE=$PWD/003_WeltavelWebServerASP/src
+SITE=$PWD/WeltavelWebServerASP/src
 RUN=$PWD/.run
 mkdir -p "$RUN"
 dotnet build "$SITE/WeltavelWebServerASP.vbproj" -nologo -v q
