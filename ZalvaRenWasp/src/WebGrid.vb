@@ -5,7 +5,7 @@
 ''' removeRow [key], updateRow [key, row], setRows [rows, sortColumn, sortOrder],
 ''' autosizeColumns [].
 ''' </summary>
-Public Class WebGrid : Inherits WebSomething
+Public Class WebGrid : Inherits WebControl
 
     Private mDataStore As DataStore
     Private mColumnsConfig As ColumnsConfig

@@ -1,7 +1,7 @@
 ''' <summary>
 ''' One option of a WebRadioButtonSet (made by its AddItem).
 ''' </summary>
-Public Class WebRadioButtonItem : Inherits WebSomething
+Public Class WebRadioButtonItem : Inherits WebControl
 
     Private mKey As String
     Private mText As String

@@ -37,11 +37,11 @@ Public Class FieldControl_Boolean
         RadioButtons = New WebRadioButtonSet(BrowserWindow)
         Controls.Add(RadioButtons)
         RadioButtons.AddItem(Id, "1", "Yes")
-        DirectCast(RadioButtons.Controls(0), WebSomething).Margins = New Margin(0, 0, 5, 0)
+        RadioButtons.Controls(0).Margins = New Margin(0, 0, 5, 0)
         RadioButtons.AddItem(Id, "0", "No")
-        DirectCast(RadioButtons.Controls(1), WebSomething).Margins = New Margin(0, 0, 5, 0)
+        RadioButtons.Controls(1).Margins = New Margin(0, 0, 5, 0)
         RadioButtons.AddItem(Id, "-1", "Undecided")
-        DirectCast(RadioButtons.Controls(2), WebSomething).Margins = New Margin(0, 0, 5, 0)
+        RadioButtons.Controls(2).Margins = New Margin(0, 0, 5, 0)
 
         RadioButtons.FocusEventsEnabled = True
         Controls.Add(Me.ErrorIndicator)

@@ -30,11 +30,11 @@ Public Class FieldControl_LinkedItems
     '-------------------------------------------------
 
     Me.CIsTabbedByType = New UserControl_CisTabbedByType(Me.BrowserWindow)
-    DirectCast(CIsTabbedByType.CIsAndVersionsList.CIListView.Grid, WebSomething).MinHeight = Height.Absolute(60)
-    DirectCast(CIsTabbedByType.CIsAndVersionsList.CIListView.Grid, WebSomething).MaxHeight = Height.Absolute(500)
+    CIsTabbedByType.CIsAndVersionsList.CIListView.Grid.MinHeight = Height.Absolute(60)
+    CIsTabbedByType.CIsAndVersionsList.CIListView.Grid.MaxHeight = Height.Absolute(500)
     CIsTabbedByType.CIsAndVersionsList.CIListView.AllowDeleteKey = False
-    DirectCast(CIsTabbedByType.CIsAndVersionsList.VersionListView.Grid, WebSomething).MinHeight = Height.Absolute(60)
-    DirectCast(CIsTabbedByType.CIsAndVersionsList.VersionListView.Grid, WebSomething).MaxHeight = Height.Absolute(500)
+    CIsTabbedByType.CIsAndVersionsList.VersionListView.Grid.MinHeight = Height.Absolute(60)
+    CIsTabbedByType.CIsAndVersionsList.VersionListView.Grid.MaxHeight = Height.Absolute(500)
     CIsTabbedByType.CIsAndVersionsList.VersionListView.AllowDeleteKey = False
     Me.pnlLinks.Controls.Add(CIsTabbedByType)
 
