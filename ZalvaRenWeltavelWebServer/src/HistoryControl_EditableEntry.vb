@@ -271,7 +271,7 @@ Public Class HistoryControl_EditableEntry
                 mUploadControl.UploadFile("IL", lName, lServerName, lLength)
             Catch ex As FileTooLargeToUploadException
                 Form_ErrorDisplay.DisplayModal(MyBase.BrowserWindow, WeltavelWebGuiError.CWG016(ex.Filename, ex.MaxFilesize))
-                mFilesAwaitingUpload.Remove(mFilesAwaitingUpload(0))
+                RemoveFileFromFileList(mFilesAwaitingUpload(0))
                 ProcessPendingUploads()
             End Try
 

@@ -25,6 +25,15 @@ Public Class QueryControl_Base
 
 #Region "Field Specifics"
     Public ReadOnly Property FieldType As FieldDef.FieldType
+
+    ''' <summary>
+    ''' The field ID given to Initialise.
+    ''' </summary>
+    Public ReadOnly Property FieldObjID As String
+        Get
+            Return mstrFieldObjID
+        End Get
+    End Property
 #End Region
 
     Public Sub New(rBrowserWindow As WebBrowserWindow)

@@ -15,7 +15,6 @@ Public Class QueryControl_ConditionBuilder
   Private meSelectedFieldType As FieldDef.FieldType
 
   Private mzQueryControl As QueryControl_Base
-  Private mstrQueryControlItemID As String
 
   Private mzSelectableItems As ConditionItemCollection
 
@@ -425,7 +424,6 @@ Public Class QueryControl_ConditionBuilder
           SetConditionComplete()
         Else
           'No control and want one
-          mstrQueryControlItemID = CType(cboSubject.SelectedItem.Tag, ConditionItem).ID
           lzNewControl.Initialise(mstrTypeObjID, CType(cboSubject.SelectedItem.Tag, ConditionItem).ID, meSelectedFieldType, mFindButton)
           AddHandler lzNewControl.ValueChanged, AddressOf ValueChanged
           AddHandler lzNewControl.EnterPressed, AddressOf EnterPressedInControl
@@ -448,10 +446,9 @@ Public Class QueryControl_ConditionBuilder
           SetConditionComplete()
         Else
           'Control and want one
-          If mzQueryControl.GetType Is lzNewControl.GetType AndAlso mstrQueryControlItemID = CType(cboSubject.SelectedItem.Tag, ConditionItem).ID AndAlso mzQueryControl.FieldType = meSelectedFieldType Then
+          If mzQueryControl.GetType Is lzNewControl.GetType AndAlso mzQueryControl.FieldObjID = CType(cboSubject.SelectedItem.Tag, ConditionItem).ID AndAlso mzQueryControl.FieldType = meSelectedFieldType Then
             'Same control, no changes
           Else
-            mstrQueryControlItemID = CType(cboSubject.SelectedItem.Tag, ConditionItem).ID
             MyBase.Controls.Remove(mzQueryControl)
             mzQueryControl.Dispose()
             lzNewControl.Initialise(mstrTypeObjID, CType(cboSubject.SelectedItem.Tag, ConditionItem).ID, meSelectedFieldType, mFindButton)
