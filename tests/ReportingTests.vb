@@ -63,6 +63,24 @@ Public Class ReportingTests
         lClient.Click("Run", "SplitButton")
         Assert.Contains("CWG077E", lClient.AllText)
         Assert.Contains("no such table: vw_NoSuchView", lClient.AllText)
+
+        ' Markup in the SQL is shown as text, in the message and in the details.
+        lClient.Send(lClient.Find("Textarea", "spellCheck", "false"), EventType.PropertyChange, "SELECT [Name] FROM [<i>x</i>]")
+        lClient.Click("Run", "SplitButton")
+        Assert.Equal(2, Enumerable.Count(lClient.Components.Keys, Function(id) lClient.Prop(id, "html").Contains("&lt;i&gt;x&lt;/i&gt;")))
+        Assert.DoesNotContain(lClient.Components.Keys, Function(id) lClient.Prop(id, "html").Contains("<i>x</i>"))
+    End Sub
+
+    ''' <summary>One row of numbers can be charted as a summary row, one segment per column.</summary>
+    <Fact>
+    Public Sub SingleRowOfNumbersChartsEachColumn()
+        Dim lClient As WaspClient = NewSqlQuery()
+        lClient.Send(lClient.Find("Textarea", "spellCheck", "false"), EventType.PropertyChange, "SELECT 2.0 AS [Open], 3.0 AS [Closed]")
+        lClient.Click("Run", "SplitButton")
+        lClient.Choose("Summary single row")
+        lClient.Choose("Pie Chart")
+        Dim strChart As String = lClient.Find("Chart", "type", "Chart")
+        Assert.Contains("""rows"":[[""Open"",""2""],[""Closed"",""3""]]", New System.Web.Script.Serialization.JavaScriptSerializer().Serialize(lClient.Components(strChart)("data")))
     End Sub
 
 End Class

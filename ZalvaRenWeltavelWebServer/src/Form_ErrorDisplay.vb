@@ -119,7 +119,7 @@ Public Class Form_ErrorDisplay
         'Text:
         Dim lErrorText As New WebContainer(BrowserWindow, LayoutType.auto)
         lErrorText.Flex = 1
-        lErrorText.Html = rError.MessageText
+        lErrorText.Html = System.Net.WebUtility.HtmlEncode(rError.MessageText)
         lErrorText.Margins = New Margin(0, 3, 0, 0)
         lBar.Controls.Add(lErrorText)
 
@@ -180,7 +180,7 @@ Public Class Form_ErrorDisplay
         lStr.Append(String.Format("<tr><td width=110>Method</td><td>{0}::{1}</td></tr>", rErr.ClassName, rErr.MethodName))
 
         If rErr.Diagnostics <> "" Then
-            lStr.Append(String.Format("<tr><td width=110 style='vertical-align:top'>Diagnostics</td><td style='word-break: break-all'>{0}</td></tr>", rErr.Diagnostics.Replace(vbCrLf, "<br>")))
+            lStr.Append(String.Format("<tr><td width=110 style='vertical-align:top'>Diagnostics</td><td style='word-break: break-all'>{0}</td></tr>", System.Net.WebUtility.HtmlEncode(rErr.Diagnostics).Replace(vbCrLf, "<br>")))
         End If
 
         lStr.Append("</table>")

@@ -218,12 +218,12 @@ Public Class UserControl_ChartManager
 
     Private Function CouldDataBeASingleSummarizedRow() As Boolean
 
-        ' Offered only for exactly one row in which every column, ObjectIDKey included, is Int32
-        ' or Double. Each column then becomes one chart segment.
+        ' Offered only for exactly one row in which every column but ObjectIDKey is Int32 or
+        ' Double. Each such column then becomes one chart segment.
         If mdtDataTable_Base.Rows.Count <> 1 Then Return False
 
         For Each colDC As DataColumn In mdtDataTable_Base.Columns
-            If colDC.DataType IsNot GetType(System.Int32) AndAlso colDC.DataType IsNot GetType(System.Double) Then Return False
+            If colDC.ColumnName <> "ObjectIDKey" AndAlso colDC.DataType IsNot GetType(System.Int32) AndAlso colDC.DataType IsNot GetType(System.Double) Then Return False
         Next
 
         Return True
