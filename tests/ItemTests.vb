@@ -298,4 +298,32 @@ Public Class ItemTests
         Assert.Equal("", lClient.Components(lClient.Field("Contact"))("value"))
     End Sub
 
+    ''' <summary>After Apply, a new edit with changes still asks before Cancel drops them.</summary>
+    <Fact>
+    Public Sub CancelAfterApplyAsksAboutNewChanges()
+        Dim lId As String = NewItem("TYP:2", "srv-applied")
+        Dim lClient As WaspClient = TestServer.Open("item/display/" & lId)
+        lClient.Click("Edit")
+        lClient.TypeIn("Asset tag", "AT-100001")
+        lClient.Click("Apply")
+        lClient.Click("Edit")
+        lClient.TypeIn("Asset tag", "AT-100002")
+        lClient.Click("Cancel")
+        Assert.Equal("Unsaved Changes", lClient.LastCall("confirm")?(0))
+        Assert.Equal("AT-100001", TestServer.ReadItem(lId).Fields("FLD:U$ASSETTAG").Value)
+    End Sub
+
+    ''' <summary>An Edit refused because another session is updating the item leaves the display working.</summary>
+    <Fact>
+    Public Sub EditOfAnItemLockedElsewhereKeepsTheDisplay()
+        Dim lId As String = NewItem("TYP:2", "srv-locked")
+        TestServer.NewSession("admin").OpenWindow("item/edit/" & lId)
+        Dim lClient As WaspClient = TestServer.Open("item/display/" & lId)
+        lClient.Click("Edit")
+        Assert.Contains("CIS012E", lClient.Errors())
+        lClient.Click("Refresh")
+        Assert.DoesNotContain("CIM001", lClient.Errors())
+        Assert.Equal("srv-locked", lClient.Prop(lClient.Field("Name"), "text"))
+    End Sub
+
 End Class

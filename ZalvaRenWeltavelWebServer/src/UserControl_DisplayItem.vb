@@ -138,6 +138,7 @@ Public Class UserControl_DisplayItem
 	Private Function Initialise(reMode As DisplayMode, rAllowApply As Boolean, rEditAfterDisplay As Boolean, rReadonlyValidLinkKey As ValidLinkKey, ByRef rzErr As ErrorInfo) As Integer
 		Try
 			meMode = reMode
+			mblnUpdateOrCreateSuccessful = False
 			mAllowApply = rAllowApply
 			mEditAfterDisplay = rEditAfterDisplay
 			mReadonlyValidLinkKey = rReadonlyValidLinkKey
@@ -252,21 +253,21 @@ Public Class UserControl_DisplayItem
 	''' Gets the item to display/update from the server, along with all links. For initialising edit, the item is requested for update (ie locked)
 	''' </summary>
 	Private Shared Function GetObjectToDisplay(rstrObjID As string, rMode As DisplayMode, ByRef rItem As CIObject, ByRef rLinkedItems As LiveObjects, ByRef rzErr As ErrorInfo) As Integer
-		' Callers pass mItem and mzLinkedItems by reference, so a failed fetch leaves mItem
-		' Nothing and the link list empty.
-		rItem = Nothing
-		rLinkedItems = New LiveObjects
+		' Callers pass mItem and mzLinkedItems by reference, so a failed fetch leaves both as
+		' they were and the item on show stays usable.
+		Dim lLinkedItems As New LiveObjects
 
 		Dim lItem As CIObject = Nothing
 		If rMode = DisplayMode.Display Then
-			Dim lReturnCode = gzSession.GetCI(rstrObjID, lItem, rzErr, ge_CIDetail.SimpleWithFields, True, True, rLinkedItems)
+			Dim lReturnCode = gzSession.GetCI(rstrObjID, lItem, rzErr, ge_CIDetail.SimpleWithFields, True, True, lLinkedItems)
 			If lReturnCode > 4 Then Return lReturnCode
 		Else
-			Dim lReturnCode = gzSession.GetCIForUpdate(rstrObjID, lItem, rzErr, ge_CIDetail.SimpleWithFields, True, True, rLinkedItems)
+			Dim lReturnCode = gzSession.GetCIForUpdate(rstrObjID, lItem, rzErr, ge_CIDetail.SimpleWithFields, True, True, lLinkedItems)
 			If lReturnCode > 4 Then Return lReturnCode
 		End If
 
 		rItem = lItem
+		rLinkedItems = lLinkedItems
 
 		Return 0
 
