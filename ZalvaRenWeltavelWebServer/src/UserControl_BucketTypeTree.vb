@@ -150,15 +150,18 @@ Partial Public Class UserControl_BucketTypeTree
 
           lzBucketNode = New WebTreeNode(lzBucket.ObjectID, lzBucket.Name, False, False, "", "")
           lzBucketNode.Tag = lzBucket
-          BucketTypeTree.RootNode.AddChild(lzBucketNode)
-          lblnTreeSortRequired = True
 
+          ' As in BuildTree: only creatable types, and the bucket only if it gets one.
           For Each lstrTypeID As String In lzBucket.ValidItemTypes
             If Globals.gzSession.ReadPermittedBucketsAndItemTypes.IsUserAllowedToViewItemType(lstrTypeID) Then
               lzItemType = CType(Globals.gzSession.Cache.CITypes(lstrTypeID), ItemType)
-              lzBucketNode.AddChild(GetNodeForItemType(lzBucket, lzItemType))
+              If lzItemType.IsCreatable Then lzBucketNode.AddChild(GetNodeForItemType(lzBucket, lzItemType))
             End If
           Next
+          If lzBucketNode.Nodes.Count > 0 Then
+            BucketTypeTree.RootNode.AddChild(lzBucketNode)
+            lblnTreeSortRequired = True
+          End If
         End If
 
       Else
@@ -197,7 +200,7 @@ Partial Public Class UserControl_BucketTypeTree
                     End If
                   Next
 
-                  If lblnAddType Then
+                  If lblnAddType AndAlso CType(Globals.gzSession.Cache.CITypes(lstrTypeID), ItemType).IsCreatable Then
                     lzItemType = CType(Globals.gzSession.Cache.CITypes(lstrTypeID), ItemType)
                     lzBucketNode.AddChild(GetNodeForItemType(lzBucket, lzItemType))
                     lblnTreeSortRequired = True
@@ -221,7 +224,9 @@ Partial Public Class UserControl_BucketTypeTree
                 'Found the correct node
 
                 If reAction = Common.ObjectAction.Delete Then
+                  ' A type has one node per bucket, and removing it changes the list being walked.
                   lzChildNode.RemoveFromTree()
+                  Exit For
                 Else
                   lzItemType = CType(rzWeltavelObject, ItemType)
                   lzChildNode.Text = lzItemType.Name
