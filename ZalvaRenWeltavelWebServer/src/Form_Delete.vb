@@ -164,7 +164,7 @@ Public Class Form_Delete
 
     ' A single item is deleted at once, without the progress bar.
     If mItems.Count = 1 Then
-      WeltavelCommonFunctions.DeleteCI(BrowserWindow, mItems.GetLiveObject(1).ObjectID, Nothing)
+      DialogResult = If(WeltavelCommonFunctions.DeleteCI(BrowserWindow, mItems.GetLiveObject(1).ObjectID, Nothing) > 4, DialogResult.Abort, DialogResult.OK)
       Close()
       Return
     End If
@@ -221,7 +221,7 @@ Public Class Form_Delete
     Close()
   End Sub
 
-  Private Sub CancelButton_Clicked(sender As Object, e As EventArgs) Handles CancelButton.Clicked
+  Private Sub CancelButton_Clicked(sender As Object, e As EventArgs)
     Try
       Me.DialogResult = DialogResult.Abort
       Me.Close()
