@@ -33,6 +33,12 @@ Public Class ReportingTests
         Return lClient
     End Function
 
+    ''' <summary>Runs the SQL text in the query tab.</summary>
+    Private Shared Sub RunSql(rClient As WaspClient, rSql As String)
+        rClient.Send(rClient.Find("Textarea", "spellCheck", "false"), EventType.PropertyChange, rSql)
+        rClient.Click("Run", "SplitButton")
+    End Sub
+
     <Fact>
     Public Sub AssistantSqlGetsTheRowsOfNewItems()
         Dim lServer As String = "srv-" & Guid.NewGuid.ToString("N").Substring(0, 8)
@@ -59,14 +65,12 @@ Public Class ReportingTests
     <Fact>
     Public Sub BadSqlGivesCWG077()
         Dim lClient As WaspClient = NewSqlQuery()
-        lClient.Send(lClient.Find("Textarea", "spellCheck", "false"), EventType.PropertyChange, "SELECT [Name] FROM vw_NoSuchView")
-        lClient.Click("Run", "SplitButton")
+        RunSql(lClient, "SELECT [Name] FROM vw_NoSuchView")
         Assert.Contains("CWG077E", lClient.AllText)
         Assert.Contains("no such table: vw_NoSuchView", lClient.AllText)
 
         ' Markup in the SQL is shown as text, in the message and in the details.
-        lClient.Send(lClient.Find("Textarea", "spellCheck", "false"), EventType.PropertyChange, "SELECT [Name] FROM [<i>x</i>]")
-        lClient.Click("Run", "SplitButton")
+        RunSql(lClient, "SELECT [Name] FROM [<i>x</i>]")
         Assert.Equal(2, Enumerable.Count(lClient.Components.Keys, Function(id) lClient.Prop(id, "html").Contains("&lt;i&gt;x&lt;/i&gt;")))
         Assert.DoesNotContain(lClient.Components.Keys, Function(id) lClient.Prop(id, "html").Contains("<i>x</i>"))
     End Sub
@@ -75,8 +79,7 @@ Public Class ReportingTests
     <Fact>
     Public Sub SingleRowOfNumbersChartsEachColumn()
         Dim lClient As WaspClient = NewSqlQuery()
-        lClient.Send(lClient.Find("Textarea", "spellCheck", "false"), EventType.PropertyChange, "SELECT 2.0 AS [Open], 3.0 AS [Closed]")
-        lClient.Click("Run", "SplitButton")
+        RunSql(lClient, "SELECT 2.0 AS [Open], 3.0 AS [Closed]")
         lClient.Choose("Summary single row")
         lClient.Choose("Pie Chart")
         Dim strChart As String = lClient.Find("Chart", "type", "Chart")
