@@ -200,8 +200,8 @@ Partial Public Class UserControl_BucketTypeTree
                     End If
                   Next
 
-                  If lblnAddType AndAlso CType(Globals.gzSession.Cache.CITypes(lstrTypeID), ItemType).IsCreatable Then
-                    lzItemType = CType(Globals.gzSession.Cache.CITypes(lstrTypeID), ItemType)
+                  lzItemType = CType(Globals.gzSession.Cache.CITypes(lstrTypeID), ItemType)
+                  If lblnAddType AndAlso lzItemType.IsCreatable Then
                     lzBucketNode.AddChild(GetNodeForItemType(lzBucket, lzItemType))
                     lblnTreeSortRequired = True
                   End If
